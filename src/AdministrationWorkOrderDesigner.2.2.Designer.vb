@@ -1,0 +1,4 @@
+Partial Class AdministrationWorkOrderDesigner
+    Inherits System.Windows.Forms.Form
+
+End Class

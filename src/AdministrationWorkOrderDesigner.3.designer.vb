@@ -1,0 +1,60 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class AdministrationWorkOrderDesigner
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ctxWorkOrders As ContextMenuStrip
+    Friend WithEvents mnuWoRefresh As ToolStripMenuItem
+    Friend WithEvents mnuWoNew As ToolStripMenuItem
+    Friend WithEvents mnuWoDuplicate As ToolStripMenuItem
+    Friend WithEvents mnuWoDelete As ToolStripMenuItem
+    Friend WithEvents mainSplit As SplitContainer
+    Friend WithEvents leftPanel As Panel
+    Friend WithEvents leftLayout As TableLayoutPanel
+    Friend WithEvents lblWorkOrders As Label
+    Friend WithEvents lstWorkOrders As ListView
+    Friend WithEvents colWoName As ColumnHeader
+    Friend WithEvents leftBtnGrid As TableLayoutPanel
+    Friend WithEvents btnRefresh As Button
+    Friend WithEvents btnNew As Button
+    Friend WithEvents btnDuplicate As Button
+    Friend WithEvents btnDelete As Button
+    Friend WithEvents rightSplit As SplitContainer
+    Friend WithEvents topRight As TableLayoutPanel
+    Friend WithEvents tblDefinitionLeft As TableLayoutPanel
+    Friend WithEvents tblPagesRight As TableLayoutPanel
+    Friend WithEvents lblDefHeader As Label
+    Friend WithEvents lblId As Label
+    Friend WithEvents txtWorkOrderId As TextBox
+    Friend WithEvents lblTitle As Label
+    Friend WithEvents txtTitle As TextBox
+    Friend WithEvents lblTrigger As Label
+    Friend WithEvents txtTriggerTag As TextBox
+    Friend WithEvents lblTriggerValue As Label
+    Friend WithEvents txtTriggerValue As TextBox
+    Friend WithEvents lblPages As Label
+    Friend WithEvents pageRowLayout As TableLayoutPanel
+    Friend WithEvents pageTitleRow As TableLayoutPanel
+    Friend WithEvents lblPageTitle As Label
+    Friend WithEvents txtPageTitle As TextBox
+    Friend WithEvents lstPages As ListBox
+    Friend WithEvents pageButtonsCol As TableLayoutPanel
+    Friend WithEvents btnPageAdd As Button
+    Friend WithEvents btnPageRemove As Button
+    Friend WithEvents btnPageUp As Button
+    Friend WithEvents btnPageDown As Button
+    Friend WithEvents bottomSplit As SplitContainer
+    Friend WithEvents pnlElements As TableLayoutPanel
+    Friend WithEvents lblElements As Label
+    Friend WithEvents lstElements As ListBox
+    Friend WithEvents elemToolsTop As FlowLayoutPanel
+    Friend WithEvents lblElemType As Label
+    Friend WithEvents cboAddElementType As ComboBox
+    Friend WithEvents btnElemAdd As Button
+    Friend WithEvents elemToolsBottom As FlowLayoutPanel
+    Friend WithEvents btnElemRemove As Button
+    Friend WithEvents btnElemUp As Button
+    Friend WithEvents btnElemDown As Button
+    Friend WithEvents pnlProps As Panel
+    Friend WithEvents propsScroll As Panel
+    Friend WithEvents lblPropsTitle As Label
+End Class

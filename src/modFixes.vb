@@ -1,0 +1,3 @@
+Public Class modFixes
+
+End Class
