@@ -1,6 +1,6 @@
 Imports System.ComponentModel
-Imports BeltadorLookup
-Imports BeltadorNotification
+Imports DataservLookup
+Imports DataservNotification
 
 Partial Public Class AdministrationWorkOrderDesigner
     Inherits System.Windows.Forms.Form

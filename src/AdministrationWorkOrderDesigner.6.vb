@@ -2,7 +2,6 @@ Imports System.ComponentModel
 Imports AlveZa.BeltadorData.WorkOrder.Models
 Imports Newtonsoft.Json
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class AdministrationWorkOrderDesigner
     Inherits System.Windows.Forms.Form
 

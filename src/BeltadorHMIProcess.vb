@@ -1,4 +1,4 @@
-Imports BeltadorNeighborhood
+Imports DataservNeighborhood
 
 Public Class BeltadorHMIProcessCollection
     Inherits NotifiableCollection(Of BeltadorHMIProcess)

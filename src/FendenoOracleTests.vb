@@ -1,4 +1,4 @@
-Imports AlveZa.BeltadorData
+Imports DataservData
 
 Public Class FendenoOracleTests
 
@@ -160,7 +160,7 @@ Public Class FendenoOracleTests
             Catch ex As Exception
                 ' A failed write is only logged, so the label stays blank from the clear at the
                 ' start.
-                AllBeltadorLog.AddLogItem("DB Write Error: " & bInsertResult, LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("DB Write Error: " & bInsertResult, LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
         Else

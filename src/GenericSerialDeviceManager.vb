@@ -5,7 +5,7 @@ Imports System.Threading
 Imports AlveZa.Components
 Imports AlveZa.Components.Tags
 
-Imports BeltadorPLC.Device.GenericSerial
+Imports DataservPLC.Device.GenericSerial
 
 Imports Newtonsoft.Json
 
@@ -20,7 +20,7 @@ Public Module GenericSerialDeviceManager
 
 #Region "Load and Cleanup"
     Public Sub LoadDevices()
-        AllBeltadorLog.AddLogItem("Loading GenericSerialDevices", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Loading GenericSerialDevices", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         ' EX-11741
         ' * Reload & monitor GenericSerialDevice work.
@@ -34,13 +34,13 @@ Public Module GenericSerialDeviceManager
                                          Try
                                              ReprocessLoadDevices()
                                          Catch ex As Exception
-                                             AllBeltadorLog.AddLogItem("GenericSerialDeviceManager - Load  - Failed", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                                             AllBeltadorLog.AddLogItem("GenericSerialDeviceManager - Load  - Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                                          End Try
 
                                          Await Task.Delay(TimeSpan.FromMilliseconds(250))
                                      End While
 
-                                     AllBeltadorLog.AddLogItem("GenericSerialDeviceManager Reload Monitor Task Completed.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                     AllBeltadorLog.AddLogItem("GenericSerialDeviceManager Reload Monitor Task Completed.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                  End Sub, _cts.Token)
         End If
 
@@ -70,7 +70,7 @@ Public Module GenericSerialDeviceManager
 
                 Dim gsd As New GenericSerialDevice(dr)
                 AllBeltadorGenericSerialDevices.Add(gsd.Name, gsd)
-                AllBeltadorLog.AddLogItem($"Added Generic Serial Device: {gsd.Name}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Added Generic Serial Device: {gsd.Name}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                 AddHandler gsd.DataReceivedEvent, AddressOf ProcessGenericSerialDataRecieved
                 AddHandler gsd.ErrorEvent, AddressOf ProcessGenericSerialErrorEvent
@@ -111,7 +111,7 @@ Public Module GenericSerialDeviceManager
                 ' array is empty when its table is absent.
                 Dim ad As New ASCIISerialDevice(dr, rfv.ToArray, av.ToArray)
                 AllBeltadorGenericSerialDevices.Add(ad.Name, ad)
-                AllBeltadorLog.AddLogItem($"Added ASCII Serial Device: {ad.Name}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Added ASCII Serial Device: {ad.Name}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                 AddHandler ad.DataReceivedEvent, AddressOf ProcessGenericSerialDataRecieved
                 AddHandler ad.ErrorEvent, AddressOf ProcessGenericSerialErrorEvent
@@ -138,7 +138,7 @@ Public Module GenericSerialDeviceManager
     End Sub
 
     Private Sub ProcessCleanupRequested(sender As GenericSerialDevice, e As EventArgs)
-        Try : AllBeltadorLog.AddLogItem($"Generic Serial Device: '{sender.Name}' on '{sender.PortName}' has requested cleanup.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info) : Catch ex As Exception : End Try
+        Try : AllBeltadorLog.AddLogItem($"Generic Serial Device: '{sender.Name}' on '{sender.PortName}' has requested cleanup.", LogItem.DataservEvents.Checkpoint, LogLevel.Info) : Catch ex As Exception : End Try
         Try : RemoveHandler sender.DataReceivedEvent, AddressOf ProcessGenericSerialDataRecieved : Catch ex As Exception : End Try
         Try : RemoveHandler sender.ErrorEvent, AddressOf ProcessGenericSerialErrorEvent : Catch ex As Exception : End Try
         Try : RemoveHandler sender.LogEvent, AddressOf ProcessGenericSerialLogEvent : Catch ex As Exception : End Try
@@ -176,12 +176,12 @@ Public Module GenericSerialDeviceManager
                         Select Case sender.GetType
                             Case GetType(ASCIISerialDevice)
                                 Console.WriteLine(Encoding.ASCII.GetString(value))
-                                Log(sender, Encoding.ASCII.GetString(value))
+                                LogDeviceText(sender, Encoding.ASCII.GetString(value))
                                 ProcessASCIIPacket(sender, value)
                             Case Else
                                 ' Bytes {&H0A, &HFF} become "0AFF".
                                 Console.WriteLine(BitConverter.ToString(value).Replace("-", ""))
-                                Log(sender, BitConverter.ToString(value).Replace("-", ""))
+                                LogDeviceText(sender, BitConverter.ToString(value).Replace("-", ""))
                         End Select
                     End If
                 End While
@@ -204,7 +204,7 @@ Public Module GenericSerialDeviceManager
         errTag.Value = e.Message
         AllBeltadorTaglist.AddOrUpdateIfNew(errTag)
 
-        AllBeltadorLog.AddLogItem($"Error on GenericSerialDevice '{sender.PortName}' - {e.Message}", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+        AllBeltadorLog.AddLogItem($"Error on GenericSerialDevice '{sender.PortName}' - {e.Message}", LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
     End Sub
 
     Private Sub ProcessGenericSerialLogEvent(sender As GenericSerialDevice, e As GenericSerialDevice.LogEventArgs)
@@ -217,7 +217,7 @@ Public Module GenericSerialDeviceManager
         errTag.Value = e.Message
         AllBeltadorTaglist.AddOrUpdateIfNew(errTag)
 
-        AllBeltadorLog.AddLogItem($"Log Item from GenericSerialDevice '{sender.PortName}' - {e.Message}", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+        AllBeltadorLog.AddLogItem($"Log Item from GenericSerialDevice '{sender.PortName}' - {e.Message}", LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
     End Sub
 
     Private Sub ProcessGenericSerialHeartbeatEvent(sender As GenericSerialDevice, e As GenericSerialDevice.HeartbeatEventArgs)
@@ -283,7 +283,7 @@ Public Module GenericSerialDeviceManager
 
 #End Region
 
-    Private Sub Log(device As GenericSerialDevice, text As String)
+    Private Sub LogDeviceText(device As GenericSerialDevice, text As String)
         ' The base folder is worked out on the first call and reused after that.
         If String.IsNullOrEmpty(_logPath) Then
             _logPath = Path.Combine(Global.AlveZa.[Global].Configuration.ConfigurationDataPath, "SerialDevices")
@@ -319,7 +319,7 @@ Public Module GenericSerialDeviceManager
     End Enum
 
     Public Sub ShowAdminForm_GenericSerialDeviceEditor()
-        Dim admin As New AdministrationGenericSerialDevice
+        Dim admin As New DataservAdministration.AdministrationGenericSerialDevice
         admin.DataPath = AlveZa.[Global].Configuration.ConfigurationDataPath
         ' Opens as an MDI child of the main form.
         admin.MdiParent = BeltadorForm
@@ -363,17 +363,17 @@ Public Module GenericSerialDeviceManager
 
                         WipeSerialDeviceTags(sp)
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem($"GenericSerialDeviceManager - Wipe for Device {sp.Name} - Failed", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace)
+                        AllBeltadorLog.AddLogItem($"GenericSerialDeviceManager - Wipe for Device {sp.Name} - Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace)
                     End Try
                 Next
             Catch ex As Exception
                 ' Reached when the reload loop or a cleanup changes the device dictionary while
                 ' this loop walks it. The pass is logged and simply retried on the next tick.
-                AllBeltadorLog.AddLogItem($"GenericSerialDeviceManager - List of devices changed - Failed", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace)
+                AllBeltadorLog.AddLogItem($"GenericSerialDeviceManager - List of devices changed - Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace)
             End Try
         End While
 
-        AllBeltadorLog.AddLogItem("GenericSerialDeviceManager Wipe Task Completed.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("GenericSerialDeviceManager Wipe Task Completed.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
     End Sub
 #End Region
 

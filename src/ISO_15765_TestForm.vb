@@ -1,6 +1,6 @@
-Imports BeltadorCustomizations
-Imports BeltadorCustomizations.ISO_15765_DPA_5
-Imports BeltadorLog
+Imports DataservCustomizations
+Imports DataservCustomizations.ISO_15765_DPA_5
+Imports DataservLog
 Imports System.IO
 
 ''' <summary>

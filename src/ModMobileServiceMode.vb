@@ -83,7 +83,7 @@ Public Module ModMobileServiceMode
                     RespondBadCommand(myRequest, "Unsupported MobileServiceMode Type '" & typeValue & "'.")
             End Select
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("MobileServiceMode handler failed.", LogItem.BeltadorEvents.RequestUnrecognized, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("MobileServiceMode handler failed.", LogItem.DataservEvents.RequestUnrecognized, ex.Message, ex.StackTrace, LogLevel.Info)
             RespondBadCommand(myRequest, "MobileServiceMode failed: " & ex.Message)
         End Try
     End Sub
@@ -160,7 +160,7 @@ Public Module ModMobileServiceMode
 
             ApplyPendingSessionTagsLocked(Session.QrPayload)
 
-            AllBeltadorLog.AddLogItem($"MobileServiceMode request created. Guid={newGuid}; ClientIp={Session.ClientIp}; Qr={Session.QrPayload}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"MobileServiceMode request created. Guid={newGuid}; ClientIp={Session.ClientIp}; Qr={Session.QrPayload}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             RespondPayload(myRequest, "State:Pending&Guid:" & newGuid & "&QrPayload:" & Session.QrPayload & "&ExpiresAt:" & expiresAt.ToString("o", CultureInfo.InvariantCulture))
         End SyncLock
     End Sub
@@ -195,7 +195,7 @@ Public Module ModMobileServiceMode
 
         SyncLock SessionLock
             If Session Is Nothing OrElse Session.State <> SessionState.Pending OrElse Not String.Equals(Session.Guid, guid, StringComparison.OrdinalIgnoreCase) Then
-                AllBeltadorLog.AddLogItem($"MobileServiceMode confirm aborted — pending session gone after PLC wait. Guid={guid}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MobileServiceMode confirm aborted — pending session gone after PLC wait. Guid={guid}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 RespondPayload(myRequest, "Allowed:False&State:Error&Error:No matching pending mobile service mode request.")
                 Exit Sub
             End If
@@ -204,7 +204,7 @@ Public Module ModMobileServiceMode
                 ClearSessionLocked()
                 ClearPendingSessionTagsLocked()
                 SetSpecialStreamTagInt(TagSessionActive, 0)
-                AllBeltadorLog.AddLogItem($"MobileServiceMode confirm failed — PLC did not enter service mode. Guid={guid}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MobileServiceMode confirm failed — PLC did not enter service mode. Guid={guid}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 RespondPayload(myRequest, "Allowed:False&PlcTransitionOk:False&State:Error&Error:PLC did not transition to service mode.")
                 Exit Sub
             End If
@@ -215,7 +215,7 @@ Public Module ModMobileServiceMode
             Session.Allowed = True
             ClearPendingSessionTagsLocked()
             SetSpecialStreamTagInt(TagSessionActive, 1)
-            AllBeltadorLog.AddLogItem($"MobileServiceMode confirmed. Guid={Session.Guid}; ClientIp={Session.ClientIp}; AlreadyInService={alreadyInService}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"MobileServiceMode confirmed. Guid={Session.Guid}; ClientIp={Session.ClientIp}; AlreadyInService={alreadyInService}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             RespondPayload(myRequest, "Allowed:True&State:Active&PlcTransitionOk:True&Guid:" & Session.Guid)
         End SyncLock
     End Sub
@@ -248,7 +248,7 @@ Public Module ModMobileServiceMode
                 Session.Allowed = False
                 ClearSessionLocked()
                 SetSpecialStreamTagInt(TagSessionActive, 0)
-                AllBeltadorLog.AddLogItem("MobileServiceMode heartbeat expired on heartbeat call. Guid=" & guid, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("MobileServiceMode heartbeat expired on heartbeat call. Guid=" & guid, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 RespondPayload(myRequest, "Allowed:False&State:Disconnected&Guid:" & guid)
                 Exit Sub
             End If
@@ -262,7 +262,7 @@ Public Module ModMobileServiceMode
         Dim guid = GetQueryGuid(myRequest)
         SyncLock SessionLock
             If Session IsNot Nothing AndAlso SessionGuidMatchesLocked(guid) Then
-                AllBeltadorLog.AddLogItem($"MobileServiceMode exit. Guid={Session.Guid}; ClientIp={Session.ClientIp}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MobileServiceMode exit. Guid={Session.Guid}; ClientIp={Session.ClientIp}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ClearSessionLocked()
                 SetSpecialStreamTagInt(TagSessionActive, 0)
             ElseIf Session Is Nothing Then
@@ -276,7 +276,7 @@ Public Module ModMobileServiceMode
         Dim guid = GetQueryGuid(myRequest)
         SyncLock SessionLock
             If Session IsNot Nothing AndAlso Session.State = SessionState.Pending AndAlso SessionGuidMatchesLocked(guid) Then
-                AllBeltadorLog.AddLogItem($"MobileServiceMode deny. Guid={Session.Guid}; ClientIp={Session.ClientIp}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MobileServiceMode deny. Guid={Session.Guid}; ClientIp={Session.ClientIp}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ClearSessionLocked()
             End If
             ClearPendingSessionTagsLocked()
@@ -289,7 +289,7 @@ Public Module ModMobileServiceMode
         Dim clientIp = GetClientIp(myRequest)
         SyncLock SessionLock
             If Session IsNot Nothing AndAlso Session.State = SessionState.Pending AndAlso String.Equals(Session.ClientIp, clientIp, StringComparison.OrdinalIgnoreCase) AndAlso SessionGuidMatchesLocked(guid) Then
-                AllBeltadorLog.AddLogItem($"MobileServiceMode cancel. Guid={Session.Guid}; ClientIp={clientIp}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MobileServiceMode cancel. Guid={Session.Guid}; ClientIp={clientIp}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ClearSessionLocked()
                 ClearPendingSessionTagsLocked()
             End If
@@ -303,7 +303,7 @@ Public Module ModMobileServiceMode
         SyncLock SessionLock
             If Session IsNot Nothing AndAlso Session.State = SessionState.Active AndAlso SessionGuidMatchesLocked(guid) Then
                 clientIp = Session.ClientIp
-                AllBeltadorLog.AddLogItem($"MobileServiceMode revoke. Guid={Session.Guid}; ClientIp={clientIp}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MobileServiceMode revoke. Guid={Session.Guid}; ClientIp={clientIp}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 Session.Allowed = False
                 ClearSessionLocked()
                 SetSpecialStreamTagInt(TagSessionActive, 0)
@@ -393,21 +393,21 @@ Public Module ModMobileServiceMode
         If Session Is Nothing Then Exit Sub
 
         If Session.State = SessionState.Pending AndAlso DateTime.UtcNow > Session.ExpiresAt Then
-            AllBeltadorLog.AddLogItem($"MobileServiceMode pending expired. Guid={Session.Guid}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"MobileServiceMode pending expired. Guid={Session.Guid}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             ClearSessionLocked()
             ClearPendingSessionTagsLocked()
             Exit Sub
         End If
 
         If Session.State = SessionState.Active AndAlso Not IsPlcInServiceMode() Then
-            AllBeltadorLog.AddLogItem($"MobileServiceMode cleared — PLC left service mode. Guid={Session.Guid}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"MobileServiceMode cleared — PLC left service mode. Guid={Session.Guid}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             ClearSessionLocked()
             SetSpecialStreamTagInt(TagSessionActive, 0)
             Exit Sub
         End If
 
         If Session.State = SessionState.Active AndAlso IsHeartbeatExpiredLocked(Session) Then
-            AllBeltadorLog.AddLogItem($"MobileServiceMode cleared — heartbeat timeout. Guid={Session.Guid}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"MobileServiceMode cleared — heartbeat timeout. Guid={Session.Guid}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             Session.Allowed = False
             ClearSessionLocked()
             SetSpecialStreamTagInt(TagSessionActive, 0)
@@ -536,7 +536,7 @@ Public Module ModMobileServiceMode
                 End If
             End If
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("MobileServiceMode: failed reading HMI_SETTINGS.XML.", LogItem.BeltadorEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("MobileServiceMode: failed reading HMI_SETTINGS.XML.", LogItem.DataservEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         SettingsCache = result

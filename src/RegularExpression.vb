@@ -1,7 +1,7 @@
 Imports System.Text
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.Tags
-Imports AlveZa.DataservData
+Imports DataservData
 Imports AlveZa.Global
 Imports AlveZa.My
 Imports AlveZa.Resources

@@ -18,19 +18,19 @@ Module RequestController
         If IsVerboseLogging Then
             AllBeltadorLog.AddLogItem(
                 "Received request (" & myRequest.GUID.ToString() & ") from " & If(sender Is DummyClient, "Dummy Client", myRequest.Client.Socket.RemoteEndPoint.ToString()) & vbCrLf & myRequest.OriginalRequest,
-                LogItem.BeltadorEvents.RequestRecieved, 1000, LogLevel.Info)
+                LogItem.DataservEvents.RequestRecieved, 1000, LogLevel.Info)
         End If
 
         If myRequest.MainCommand.Contains("%%") Then
             Try
                 myRequest.MainCommand = RegularExpression.ParseInserts(myRequest.MainCommand)
                 If IsVerboseLogging Then
-                    AllBeltadorLog.AddLogItem("Parsed Inserts on Main Command, new value is: '" & myRequest.MainCommand & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Parsed Inserts on Main Command, new value is: '" & myRequest.MainCommand & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 End If
 
             Catch ex As Exception
                 ' The request goes on with the unparsed command.
-                AllBeltadorLog.AddLogItem("Failed to parse inserts on main command, this request will most likely fail.", LogItem.BeltadorEvents.RequestParseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to parse inserts on main command, this request will most likely fail.", LogItem.DataservEvents.RequestParseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         End If
 
@@ -47,11 +47,11 @@ Module RequestController
                 End If
             Next
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to process Query String items for request: '" & myRequest.OriginalRequest & "'", LogItem.BeltadorEvents.RequestParseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to process Query String items for request: '" & myRequest.OriginalRequest & "'", LogItem.DataservEvents.RequestParseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         If IsVerboseLogging Then
-            AllBeltadorLog.AddLogItem("Validating request " & myRequest.GUID.ToString, LogItem.BeltadorEvents.RequestValidationAttempted, 5000, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Validating request " & myRequest.GUID.ToString, LogItem.DataservEvents.RequestValidationAttempted, 5000, LogLevel.Info)
         End If
 
         Dim bIsValidRequest As Boolean = False
@@ -129,14 +129,14 @@ Module RequestController
 
             Return True
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem(String.Format("Failed to accept validate request. Request: '{0}'", myRequest.OriginalRequest), LogItem.BeltadorEvents.RequestValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Failed to accept validate request. Request: '{0}'", myRequest.OriginalRequest), LogItem.DataservEvents.RequestValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
 
             Try
                 ' Clears out a request that may have been added before the exception, so it
                 ' doesn't stay in the list.
                 AllBeltadorRequests.Remove(myRequest)
             Catch exx As Exception
-                AllBeltadorLog.AddLogItem(String.Format("Could not remove failed request: '{0}'", myRequest.OriginalRequest), LogItem.BeltadorEvents.RequestValidationFailed, exx.Message, exx.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem(String.Format("Could not remove failed request: '{0}'", myRequest.OriginalRequest), LogItem.DataservEvents.RequestValidationFailed, exx.Message, exx.StackTrace, LogLevel.Info)
             End Try
 
             Return False
@@ -194,7 +194,7 @@ Module RequestController
             Try
                 AllBeltadorClients.Remove(lClientsToRemove(i))
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to remove client.", LogItem.BeltadorEvents.RequestValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to remove client.", LogItem.DataservEvents.RequestValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Next
     End Sub
@@ -212,7 +212,7 @@ Module RequestController
             Catch ex As Exception
                 Dim sRequest As String = req.OriginalRequest
                 RespondBadCommand(req, "Handling Request Threw Exception, See Log for Details")
-                AllBeltadorLog.AddLogItem("Failure handling request: " & req.GUID.ToString & vbCrLf & vbCrLf & sRequest, LogItem.BeltadorEvents.RequestHandleFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failure handling request: " & req.GUID.ToString & vbCrLf & vbCrLf & sRequest, LogItem.DataservEvents.RequestHandleFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                 ' Forcing Satisfied ends the loop, so a request that failed is removed rather than
                 ' retried.
                 req.ForceSatisfied(True)

@@ -18,7 +18,6 @@ Imports BeltadorPLC
 Partial Public Class frmBeltaDorConsole
     Inherits System.Windows.Forms.Form
 
-Public Delegate Sub ClosedByUserEventHandler(frm As Form)
 
 Private Async Sub miAdminSnifferTest_Click(ByVal sender As Object, ByVal e As System.EventArgs)
   If Await LoginScreen.HasPermissions("AdministerSnifferTests", Me) Then

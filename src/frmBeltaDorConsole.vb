@@ -44,9 +44,6 @@ Partial Public Class frmBeltaDorConsole
   Friend WithEvents FileUploadConfigurationToolStripMenuItem As ToolStripMenuItem
   Friend WithEvents FluidCalibrationToolStripMenuItem As ToolStripMenuItem
   Friend WithEvents TagSnapshotToolStripMenuItem As ToolStripMenuItem
-  Friend WithEvents AboutToolStripMenuItem As ToolStripMenuItem
-  Friend WithEvents ContactToolStripMenuItem As ToolStripMenuItem
-  Friend WithEvents ThirdPartyAcknowledgementsToolStripMenuItem As ToolStripMenuItem
 
   ''' <summary>
   ''' Add a menu item for a plugin that can be executed by the user.

@@ -36,7 +36,6 @@ Partial Class frmBeltaDorConsole
     Friend WithEvents SisterSystemsToolStripMenuItem As Windows.Forms.ToolStripMenuItem
     Friend WithEvents AutoStartsToolStripMenuItem1 As Windows.Forms.ToolStripMenuItem
     Friend WithEvents WatchdogToolStripMenuItem As Windows.Forms.ToolStripMenuItem
-    Friend WithEvents TagRewritesToolStripMenuItem As Windows.Forms.ToolStripMenuItem
     Friend WithEvents ToolStripSeparator12 As Windows.Forms.ToolStripSeparator
     Friend WithEvents ToolStripSeparator13 As Windows.Forms.ToolStripSeparator
     Friend WithEvents ToolStripSeparator14 As Windows.Forms.ToolStripSeparator

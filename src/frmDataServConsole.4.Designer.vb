@@ -1,4 +1,3 @@
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmDataServConsole
     Inherits System.Windows.Forms.Form
 
@@ -45,4 +44,9 @@ Partial Class frmDataServConsole
     Friend WithEvents ToolStripSeparator2 As ToolStripSeparator
     Friend WithEvents ToolStripSeparator7 As ToolStripSeparator
     Friend WithEvents ToolStripSeparator6 As ToolStripSeparator
+    Friend WithEvents AboutToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ContactToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ThirdPartyAcknowledgementsToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents TagRewritesToolStripMenuItem As Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PluginReviewToolStripMenuItem As ToolStripMenuItem
 End Class

@@ -1,5 +1,4 @@
 Imports AlveZa.Redirect
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class frmDataServConsole
     Inherits System.Windows.Forms.Form
     Implements IRedirectListener

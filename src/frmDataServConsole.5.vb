@@ -13,7 +13,6 @@ Imports DataservPlugin
 Imports DataservPlugin.PluginManager
 Imports DataservTetraCOMM.Forms
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class frmDataServConsole
     Inherits System.Windows.Forms.Form
     Implements IRedirectListener

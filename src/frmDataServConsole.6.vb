@@ -33,7 +33,7 @@ Partial Public Class frmDataServConsole
     ''' Setting MdiParent before Show opens the calibration window inside the console's client area.
     ''' </summary>
     Private Sub FluidCalibrationToolStripMenuItem_Click(sender As Object, e As EventArgs)
-        Dim cal As New AdministrationCalibration()
+        Dim cal As New DataservAdministration.AdministrationCalibration()
         cal.DataPath = AlveZa.Global.Configuration.ConfigurationDataPath
 
         cal.MdiParent = Me

@@ -48,6 +48,7 @@ Partial Public Class frmDataServConsole
 
 #Region " Inputs/Outputs "
 
+    Public Delegate Sub ClosedByUserEventHandler(frm As Form)
     Public Event ClosedByUser As ClosedByUserEventHandler
 
 #End Region
@@ -423,7 +424,7 @@ Partial Public Class frmDataServConsole
         Catch ex As Exception
             ' The message and stack trace are logged at Error level before the user is told, so
             ' the failure is recorded even if the message is dismissed.
-            AllDataservLog.AddLogItem("Failure Running AdministrationTask.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, Global.AlveZa.LogLevel.Error)
+            AllDataservLog.AddLogItem("Failure Running AdministrationTask.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Error)
             Dim md As New DataservMessaging.MessageDisplay("Failure Running AdministartionTask.",
                                                            DataservMessaging.Theme.Themes.Error,
                                                            DataservMessaging.ButtonType.Okay,

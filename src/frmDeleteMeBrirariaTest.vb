@@ -1,4 +1,4 @@
-Imports BeltadorMessaging
+Imports DataservMessaging
 
 Public Class frmDeleteMeBrirariaTest
 

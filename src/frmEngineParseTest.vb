@@ -1,4 +1,4 @@
-Imports BeltadorMessaging
+Imports DataservMessaging
 Public Class frmEngineParseTest
 
     Private Sub ParseTestButton_Click(sender As Object, e As EventArgs) Handles ParseTestButton.Click

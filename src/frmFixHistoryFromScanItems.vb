@@ -60,7 +60,7 @@ Public Class frmFixHistoryFromScanItems
         Message = $"Done. Rows Updated: {count}"
     End Sub
 
-    Private Function UpdateScanItemFields(rel As BeltadorData.Relation, cid As Integer) As Integer
+    Private Function UpdateScanItemFields(rel As DataservData.Relation, cid As Integer) As Integer
         Dim countUpdated As Integer = 0
 
         ' One parent key can have many Circuit rows, and each is checked against its own Cycle.
@@ -132,16 +132,16 @@ Public Class frmFixHistoryFromScanItems
     ''' Each pair maps a scan item name to a destination column. A scan item mapped in several
     ''' cycles gives one pair per mapping.
     ''' </summary>
-    Private Function GetScanItemColumnMappings(rel As BeltadorData.Relation) As List(Of KeyValuePair(Of String, String))
+    Private Function GetScanItemColumnMappings(rel As DataservData.Relation) As List(Of KeyValuePair(Of String, String))
         Dim returnList As New List(Of KeyValuePair(Of String, String))
         'Get All Cycles Entities that equate to the table we care about
 
-        Dim scanItemField As BeltadorData.FieldMapping() = (From cyc As BeltadorCycle.Cycle In modMainProgram.AllBeltadorCycles
+        Dim scanItemField As DataservData.FieldMapping() = (From cyc As BeltadorCycle.Cycle In modMainProgram.AllBeltadorCycles
                                                             From cir As BeltadorCycle.Circuit In cyc.Circuits
-                                                            From om As BeltadorData.OutputMapping In cir.OutputMappings
+                                                            From om As DataservData.OutputMapping In cir.OutputMappings
                                                             Where om.DestinationTable.Name = rel.ParentTable
                                                             Select om
-                                                            From mf As BeltadorData.FieldMapping In om.FieldMappings
+                                                            From mf As DataservData.FieldMapping In om.FieldMappings
                                                             Where mf.Source.ToUpper.Contains("SCANITEM")
                                                             Select mf).ToArray()
 
@@ -180,8 +180,8 @@ Public Class frmFixHistoryFromScanItems
     ''' Only relations whose child is Circuit are processed, and only the first relation field is
     ''' used as the key.
     ''' </summary>
-    Private Function GetCheckParentTables() As BeltadorData.Relation()
-        Return (From r As BeltadorData.Relation In modMainProgram.AllBeltadorTableRelations
+    Private Function GetCheckParentTables() As DataservData.Relation()
+        Return (From r As DataservData.Relation In modMainProgram.AllBeltadorTableRelations
                 Where r.ChildTable = "Circuit"
                 Select r).ToArray()
     End Function

@@ -1,6 +1,6 @@
 Imports System.Globalization
 Imports System.Text.RegularExpressions
-Imports BeltadorNotification
+Imports DataservNotification
 
 Public Class frmTestMail
     Private Sub SendButton_Click(sender As Object, e As EventArgs) Handles SendButton.Click
@@ -16,7 +16,7 @@ Public Class frmTestMail
             Return
         End If
 
-        Dim result = BeltadorMailManager.getInstance().SendMailThroughDefault(ToTextBox.Text, SubjectTextBox.Text, MessageTextBox.Text)
+        Dim result = DataservMailManager.getInstance().SendMailThroughDefault(ToTextBox.Text, SubjectTextBox.Text, MessageTextBox.Text)
 
         ' Only a result of 1 means enqueued. Any other value is reported as a failure.
         If result = 1 Then

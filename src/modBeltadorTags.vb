@@ -1,8 +1,8 @@
 Option Explicit On
 Imports System.Data.SqlTypes
 Imports AlveZa.Global
-Imports AlveZa.BeltadorData
-Imports AlveZa.BeltadorManualOperations
+Imports DataservData
+Imports DataservManualOperations
 Imports AlveZa.Components
 
 Module modBeltadorTags

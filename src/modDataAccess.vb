@@ -1,7 +1,7 @@
 Option Explicit On
 Imports System.Data.SqlTypes
 Imports AlveZa.Global
-Imports AlveZa.BeltadorData
+Imports DataservData
 Imports AlveZa.Components
 Imports System.IO
 Imports System.Linq
@@ -29,8 +29,8 @@ Module modDataAccess
     ''' <param name="iRowsPerPage">The maximum number of rows to return. If set to -1, this function returns all matching rows.</param>
     ''' <param name="iPageNumber">The page number to return.</param>
     ''' <param name="IncludeLookup">Specify whether the Lookup and/or LookupID fields should be included in the table, replacing the non-lookup fields.</param>
-    Public Function GetAssociatedDataFromTable(ByVal myTable As BeltadorData.Table,
-                                               ByVal colCriteria As BeltadorData.CriterionCollection,
+    Public Function GetAssociatedDataFromTable(ByVal myTable As DataservData.Table,
+                                               ByVal colCriteria As DataservData.CriterionCollection,
                                                ByVal sSortField As String,
                                                ByVal sSortDirection As String,
                                                Optional ByVal iRowsPerPage As Integer = -1,
@@ -44,7 +44,7 @@ Module modDataAccess
         ' A missing table is created only when its append method is InsertCreateNew; otherwise
         ' GetData runs against the table as it stands.
         If myTable.Database.TableExists(myTable) = False AndAlso
-           myTable.AppendMethod = BeltadorData.Table.AppendMethods.InsertCreateNew Then
+           myTable.AppendMethod = DataservData.Table.AppendMethods.InsertCreateNew Then
             myTable.Database.CreateTable(myTable)
         End If
 
@@ -98,7 +98,7 @@ Module modDataAccess
 
                             Dim AnnotationTable As Table = AllBeltadorTables.Item(Annotation.AnnotationTable)
                             If AnnotationTable IsNot Nothing Then
-                                Dim AnnotationCriteria As New BeltadorData.CriterionCollection
+                                Dim AnnotationCriteria As New DataservData.CriterionCollection
                                 AnnotationCriteria.Add(New Criterion(AnnotationTable.Fields.Item(Annotation.AnnotationNameField),
                                                                      Criterion.CompareType.Equal,
                                                                      Annotation.Name,
@@ -133,13 +133,13 @@ Module modDataAccess
                                     End If
                                 End Using
                             Else
-                                AllBeltadorLog.AddLogItem(String.Format("Annotation Table '{0}' for Source Table '{1}' does not exist. Annotation Import Skipped.", Annotation.AnnotationTable, myTable.Name), LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem(String.Format("Annotation Table '{0}' for Source Table '{1}' does not exist. Annotation Import Skipped.", Annotation.AnnotationTable, myTable.Name), LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
                             End If
                         End Using
                     Catch ex As Exception
                         ' A failed annotation leaves dtData as it was before that annotation, and
                         ' the loop continues with the next one.
-                        AllBeltadorLog.AddLogItem(String.Format("Could not append table annotation for table '{0}'.", myTable.Name), LogItem.BeltadorEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Error)
+                        AllBeltadorLog.AddLogItem(String.Format("Could not append table annotation for table '{0}'.", myTable.Name), LogItem.DataservEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Error)
                     End Try
                 Next
             End If
@@ -163,7 +163,7 @@ Module modDataAccess
 
     End Function
 
-    Private Function AppendIDLookups(ByVal myTable As BeltadorData.Table,
+    Private Function AppendIDLookups(ByVal myTable As DataservData.Table,
                                     ByVal dtData As System.Data.DataTable,
                                     ByVal bPreserveNumbers As Boolean) As System.Data.DataTable
         Dim dsLookupSchema As New DataSet()

@@ -1,4 +1,4 @@
-Imports BeltadorCustomizations
+Imports DataservCustomizations
 Imports AlveZa.Components
 Imports AlveZa.Components.Tags
 Imports System.Data
@@ -6,12 +6,12 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports System.Text
 Imports AlveZa.Global
-Imports AlveZa.BeltadorData
+Imports DataservData
 Imports IPAddressUtility
 Imports System.IO
 Imports AlveZa.Authentication
 Imports System.Threading
-Imports BeltadorGlobal
+Imports DataservGlobal
 Imports AlveZa.Components.Cycle
 Imports AlveZa.Components.Tags.TagGroup
 Imports AlveZa.DataSources
@@ -65,7 +65,7 @@ Partial Module modEngineCustomizations
                             Continue For
                         End If
 
-                        AllBeltadorLog.AddLogItem($"Setting Status for Process: '{myScanTag}' to '5'", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Trace)
+                        AllBeltadorLog.AddLogItem($"Setting Status for Process: '{myScanTag}' to '5'", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Trace)
 
                         theTag = AllBeltadorTaglist.Tag(myTag)
 
@@ -80,12 +80,12 @@ Partial Module modEngineCustomizations
                     Catch ex As Exception
                         Dim message As String = "Ellazo Interface Could Not Update Status with Failure." & vbCrLf & ex.Message
                         NotifyAllClients(message)
-                        AllBeltadorLog.AddLogItem(message, LogItem.BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Error)
+                        AllBeltadorLog.AddLogItem(message, LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Error)
                     End Try
                 Next
             Catch ex As Exception
                 rv = 0
-                Log.GetInstance.AddLogItem("Error writing failure status.", LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Fatal)
+                Log.GetInstance.AddLogItem("Error writing failure status.", LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Fatal)
             End Try
 
         End If
@@ -104,7 +104,7 @@ Partial Module modEngineCustomizations
 
         If myCustoms.IsEnabled("Ellazo_ECS_AAS") AndAlso (myRequest.Client Is DummyClient) Then
             Try
-                AllBeltadorLog.AddLogItem("Checking if the Ellazo System is still in a state to accept a run.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Debug)
+                AllBeltadorLog.AddLogItem("Checking if the Ellazo System is still in a state to accept a run.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Debug)
                 Dim cust = myCustoms.GetCustomization("Ellazo_ECS_AAS")
                 Dim customData = cust.CustomData.Trim
                 Dim customDataArray = customData.Split(New Char() {"["c, "]"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -147,19 +147,19 @@ Partial Module modEngineCustomizations
                             '' Good to run
                         End If
 
-                        AllBeltadorLog.AddLogItem($"Status for Process: '{myRecipe}' is '{myTag.Value}': GoodToRun: '{GoodToRun}'.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Trace)
+                        AllBeltadorLog.AddLogItem($"Status for Process: '{myRecipe}' is '{myTag.Value}': GoodToRun: '{GoodToRun}'.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Trace)
 
                     Catch ex As Exception
                         Dim message As String = "Ellazo Interface Could Not Update Status with Failure." & vbCrLf & ex.Message
                         NotifyAllClients(message)
-                        AllBeltadorLog.AddLogItem(message, LogItem.BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Error)
+                        AllBeltadorLog.AddLogItem(message, LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Error)
 
                     End Try
                 Next
             Catch ex As Exception
                 GoodToRun = False
                 rv = 0
-                Log.GetInstance.AddLogItem("Error writing failure status.", LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Fatal)
+                Log.GetInstance.AddLogItem("Error writing failure status.", LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Fatal)
             End Try
         End If
         Return rv
@@ -195,7 +195,7 @@ Partial Module modEngineCustomizations
 
                 myUnitUpdate = SetSytanixRuntestSatus(mySerial, GoodFlag, myOPID)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to update Unit Status", LogItem.BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Error)
+                AllBeltadorLog.AddLogItem("Failed to update Unit Status", LogItem.DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Error)
                 returnValue = False
             End Try
             If myUnitUpdate = False Then
@@ -232,7 +232,7 @@ Partial Module modEngineCustomizations
 
         Dim rVal As Boolean = False
         Dim Query As String = ""
-        Dim Database As BeltadorDatabase = New BeltadorSQLInterface(SourceData(DBSourceIndex))
+        Dim Database As DataservDatabase = New DataservSQLInterface(SourceData(DBSourceIndex))
         Dim result As DataSet
         Dim error_msg As String = ""
         Dim stage_msg As String = "Entered Set Routine" & vbCrLf
@@ -262,23 +262,23 @@ Partial Module modEngineCustomizations
                         "' WHERE " & SourceData(IndexColumnIndex) & "=" & result.Tables(0).Rows(0)(SourceData(IndexColumnIndex))
                     stage_msg = stage_msg & "Query = " & Query & vbCrLf
                     File.WriteAllText("CustomLog.txt", stage_msg)
-                    AllBeltadorLog.AddLogItem("Executing Query: """ & Query & """", LogItem.BeltadorEvents.Checkpoint, LogLevel.Trace)
+                    AllBeltadorLog.AddLogItem("Executing Query: """ & Query & """", LogItem.DataservEvents.Checkpoint, LogLevel.Trace)
                     Database.QuickNonQuery(Query)
                     ' True means the statement ran without throwing, not that a row changed.
                     rVal = True
                     File.WriteAllText("CustomError.txt", "Successfully executed Status Update Query: """ & Query & """")
-                    AllBeltadorLog.AddLogItem("Successfully executed Status Update Query: """ & Query & """", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Successfully executed Status Update Query: """ & Query & """", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 Else
-                    AllBeltadorLog.AddLogItem("Could not find row to update.", LogItem.BeltadorEvents.DatabaseWriteFailed, LogLevel.Debug)
+                    AllBeltadorLog.AddLogItem("Could not find row to update.", LogItem.DataservEvents.DatabaseWriteFailed, LogLevel.Debug)
                     File.WriteAllText("CustomError.txt", "Not Row Found")
                 End If
             Catch ex As Exception
                 ' Query is still empty here when the lookup itself failed.
-                AllBeltadorLog.AddLogItem("Connected DB Error fetching Unit Status: failed to execute query """ & Query & """", LogItem.BeltadorEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Trace)
+                AllBeltadorLog.AddLogItem("Connected DB Error fetching Unit Status: failed to execute query """ & Query & """", LogItem.DataservEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Trace)
                 File.WriteAllText("CustomError.txt", "Connected Exception: " & ex.Message & vbCrLf & ex.StackTrace)
             End Try
         Else
-            AllBeltadorLog.AddLogItem("Could not connect to Unit Database.", LogItem.BeltadorEvents.DatabaseReadFailed, LogLevel.Error)
+            AllBeltadorLog.AddLogItem("Could not connect to Unit Database.", LogItem.DataservEvents.DatabaseReadFailed, LogLevel.Error)
             File.WriteAllText("CustomError.txt", "Could not connect to DB")
         End If
 
@@ -300,7 +300,7 @@ Partial Module modEngineCustomizations
         Dim StatusColIndex As Integer = 4
         Dim CanRuntestColIndex As Integer = 5
         Dim Query As String = "SELECT * FROM PROCESS_CHECK WHERE SERIAL='" & Replace(Serial, "'", "''") & "'"
-        Dim Database As BeltadorDatabase = New BeltadorSQLInterface(SourceData(DBSourceIndex))
+        Dim Database As DataservDatabase = New DataservSQLInterface(SourceData(DBSourceIndex))
         Dim result As DataSet
         Dim error_msg As String = ""
         Dim rv As SytanixSaltilloUnitInformation
@@ -314,7 +314,7 @@ Partial Module modEngineCustomizations
                     rv.ModelNumber = Trim(result.Tables(0).Rows(0)(SourceData(ModelColIndex)))
                     rv.ProcessStatus = Trim(result.Tables(0).Rows(0)(SourceData(StatusColIndex)))
                     rv.CanRuntest = True
-                    AllBeltadorLog.AddLogItem("CanRuntest = " + rv.CanRuntest.ToString() + ", Status='" + rv.ProcessStatus + "', '" + SourceData(5) + "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("CanRuntest = " + rv.CanRuntest.ToString() + ", Status='" + rv.ProcessStatus + "', '" + SourceData(5) + "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 Else
                     rv.CanRuntest = False
                     rv.ModelNumber = "UNKNOWN"
@@ -324,13 +324,13 @@ Partial Module modEngineCustomizations
                 rv.CanRuntest = False
                 rv.ModelNumber = "UNKNOWN"
                 rv.ProcessStatus = "Database Read Failed"
-                AllBeltadorLog.AddLogItem("Connected DB Error fetching Unit Status", LogItem.BeltadorEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Connected DB Error fetching Unit Status", LogItem.DataservEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Else
             rv.CanRuntest = False
             rv.ModelNumber = "UNKNOWN"
             rv.ProcessStatus = "Database Read Failed"
-            AllBeltadorLog.AddLogItem("Unconnected DB Error fetching Unit Status, Could not Connect: '" + error_msg + "'", LogItem.BeltadorEvents.DatabaseReadFailed, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Unconnected DB Error fetching Unit Status, Could not Connect: '" + error_msg + "'", LogItem.DataservEvents.DatabaseReadFailed, LogLevel.Info)
         End If
 
         Return rv
@@ -360,7 +360,7 @@ Partial Module modEngineCustomizations
                 If Customization.Length <> 8 Then
                     CheckMelremexFTPModelFromScannedModel = 100
                     Response = "Customization Data for 'Melremex - FTP FCAT FILE for Model' is Malformed."
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Exit Function
                 End If
 
@@ -388,14 +388,14 @@ Partial Module modEngineCustomizations
                     ElseIf AllBeltadorTaglist.Tag(MelremexModality).Value <> 1 AndAlso AllBeltadorTaglist.Tag(MelremexModality).Value <> 2 Then
                         CheckMelremexFTPModelFromScannedModel = 105
                         Response = "Error Processing Customization 'Melremex - FTP FCAT FILE for Model' - Mode Tag is in an Inconsistent State, must be 1 or 2, Current Value = '" & AllBeltadorTaglist.Tag(MelremexModality).Value & "'."
-                        Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                        Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                         Exit Function
                     End If
 
                 ElseIf Not MelremexModality.Equals("NONE") AndAlso AllBeltadorTaglist.Tag(MelremexModality) Is Nothing Then
                     CheckMelremexFTPModelFromScannedModel = 106
                     Response = "Error Processing Customization 'Melremex - FTP FCAT FILE for Model' - Mode Tag Does Not Currently Exist In Tag List, Configured Mode Tag: '" & MelremexModality & "'."
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Exit Function
                 End If
 
@@ -426,7 +426,7 @@ Partial Module modEngineCustomizations
                     If Not IsPathInsideFolder(DefaultSavePath, downloadFilePath) Then
                         CheckMelremexFTPModelFromScannedModel = 107
                         Response = "Error Processing Customization 'Melremex - FTP FCAT FILE for Model' - Issue Downloading File."
-                        Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                        Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                         Exit Function
                     End If
 
@@ -481,7 +481,7 @@ Partial Module modEngineCustomizations
 
                                 CheckMelremexFTPModelFromScannedModel = 107
                                 Response = "Error Processing Customization 'Melremex - FTP FCAT FILE for Model' - Issue Downloading File."
-                                Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, ex.Message, ex.StackTrace, LogLevel.Info)
+                                Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, ex.Message, ex.StackTrace, LogLevel.Info)
                                 Exit Function
                             End Try
 
@@ -500,7 +500,7 @@ Partial Module modEngineCustomizations
                         '' Error Condition # 101
                         CheckMelremexFTPModelFromScannedModel = 101
                         Response = "Error Processing Customization 'Melremex - FTP FCAT FILE for Model' - Supplied Local Directory Does Not Exist."
-                        Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                        Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                         Exit Function
                     End If
 
@@ -510,7 +510,7 @@ Partial Module modEngineCustomizations
                         '' Another Condition that the Model just doesn't have a FCAT File
                         CheckMelremexFTPModelFromScannedModel = 102
                         Response = String.Concat("Customization Data for 'Melremex - FTP FCAT FILE for Model' - The FCAT file '", FCATFileLocation, "' does not exist.")
-                        Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                        Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                         Exit Function
                     Else
                         '' Process the FCAT File
@@ -546,7 +546,7 @@ Partial Module modEngineCustomizations
                             '' There will be a recipe mismatch...
                             CheckMelremexFTPModelFromScannedModel = 114
                             Response = $"Customization Data for 'Melremex - FTP FCAT FILE for Model' - Failed to Process FCODE Index Incorrect '{FtpFoundAtSuccessfulIndex}'"
-                            Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                            Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                             Exit Function
                         End If
                     End If
@@ -573,7 +573,7 @@ Partial Module modEngineCustomizations
                                     '' Error Condition #104
                                     CheckMelremexFTPModelFromScannedModel = 104
                                     Response = String.Concat("Customization Data for 'Melremex - FTP FCAT FILE for Model' - Failed to Process the FCAT File '", Path.Combine(DefaultSavePath, FCATFileName), "', FCAT File does not contain the FCAT '", selector, "'.")
-                                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                                     Exit Function
                                 End If
                             Catch ex As Exception
@@ -591,7 +591,7 @@ Partial Module modEngineCustomizations
                 ' value.
                 CheckMelremexFTPModelFromScannedModel = 103
                 Response = String.Concat("Customization Data for 'Melremex - FTP FCAT FILE for Model' - Failed to Process the FCAT File '", Path.Combine(DefaultSavePath, FCATFileName), "'.")
-                Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                 Exit Function
             End If
 
@@ -599,7 +599,7 @@ Partial Module modEngineCustomizations
         Catch ex As Exception
             CheckMelremexFTPModelFromScannedModel = 0
             Response = "Processing Melremex FTP File Failed. Please check log for error message and stack trace."
-            Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
     End Function

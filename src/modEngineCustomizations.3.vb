@@ -1,6 +1,6 @@
 Option Explicit On
-Imports BeltadorCustomizations
-Imports BeltadorCycle
+Imports DataservCustomizations
+Imports DataservCycle
 Imports AlveZa.Components
 Imports Oracle.ManagedDataAccess.Client
 
@@ -13,7 +13,7 @@ Partial Module modEngineCustomizations
     ''' any other exception. Model is overwritten with the recipe the procedure returns.
     ''' </summary>
     Public Function CheckMelremexOracleModelFramScannedModel(ByVal Serial As String, ByRef Model As String, ByRef Response As String, ByRef ResultingSerial As String, ByRef MONumber As String) As Integer
-        AllBeltadorLog.AddLogItem("Beginning 'CheckMelremexOracleModelFromScannedModel' procedure.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Beginning 'CheckMelremexOracleModelFromScannedModel' procedure.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         CheckMelremexOracleModelFramScannedModel = 1
         Try
             If CustomizationHandler.GetInstance.IsEnabled("Melremex - Oracle Model Lookup") Then
@@ -24,7 +24,7 @@ Partial Module modEngineCustomizations
                 If customdata.Length <> 5 Then
                     CheckMelremexOracleModelFramScannedModel = 100
                     Response = "Customization Data for 'Melremex - Oracle Model Lookup' is Malformed."
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Exit Function
                 End If
 
@@ -39,31 +39,31 @@ Partial Module modEngineCustomizations
                     ' Tag value 2 leaves Model, ResultingSerial and MONumber untouched and still
                     ' returns 1.
                     If AllBeltadorTaglist.Tag(ModeTagstr).Value = 2 Then 'mode = 2 is SO logic 
-                        AllBeltadorLog.AddLogItem("Mode = 2, returning.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Mode = 2, returning.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         Exit Function
                     ElseIf AllBeltadorTaglist.Tag(ModeTagstr).Value <> 1 AndAlso AllBeltadorTaglist.Tag(ModeTagstr).Value <> 2 Then
                         CheckMelremexOracleModelFramScannedModel = 105
                         Response = "Error Processing Customization 'Melremex - Oracle Model Lookup' - Mode Tag is in an Inconsistent State, must be 1 or 2, Current Value = '" & AllBeltadorTaglist.Tag(ModeTagstr).Value & "'."
-                        Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                        Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                         Exit Function
                     End If
                 ElseIf ModeTagstr.Equals("NONE") = False AndAlso AllBeltadorTaglist.Tag(ModeTagstr) Is Nothing Then
                     CheckMelremexOracleModelFramScannedModel = 106
                     Response = "Error Processing Customization 'Melremex - Oracle Model Lookup' - Mode Tag Does Not Currently Exist In Tag List, Configured Mode Tag: '" & ModeTagstr & "'."
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Exit Function
                 End If
 
                 ' Only configured mode "1" runs the procedure. Any other value is reported as code
                 ' 103, the same code a failed procedure call returns.
                 If Modestr.Equals("1") Then
-                    AllBeltadorLog.AddLogItem("Starting Oracle Call", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Starting Oracle Call", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Dim conn2 As New Oracle.ManagedDataAccess.Client.OracleConnection
                     conn2.ConnectionString = ConnStr
                     ' An Open failure here is outside the inner Try, so it reaches the outer Catch
                     ' and returns 0 rather than 103.
                     conn2.Open()
-                    AllBeltadorLog.AddLogItem("Connection Opened", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Connection Opened", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Dim cmd As Oracle.ManagedDataAccess.Client.OracleCommand
                     Dim successful As Boolean = True
 
@@ -71,7 +71,7 @@ Partial Module modEngineCustomizations
                         cmd = conn2.CreateCommand
 
                         cmd.CommandType = CommandType.StoredProcedure
-                        AllBeltadorLog.AddLogItem("Executing Procedure: '" & SPStr & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Executing Procedure: '" & SPStr & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         cmd.CommandText = SPStr ' the procedure to call
                         cmd.Parameters.Add("IN_MAN_ORDER_NBR", Model).Direction = ParameterDirection.Input
                         cmd.Parameters("IN_MAN_ORDER_NBR").OracleDbType = OracleDbType.Varchar2 '16 change 1117 to accoutn for 11 non- sel070
@@ -91,7 +91,7 @@ Partial Module modEngineCustomizations
                         cmd.Parameters.Add("OUT_RESULT_STATUS", OracleDbType.Int32)
                         cmd.Parameters("OUT_RESULT_STATUS").Direction = ParameterDirection.Output
                         cmd.Parameters("OUT_RESULT_STATUS").Size = 20
-                        AllBeltadorLog.AddLogItem("Executing Query", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Executing Query", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         cmd.ExecuteNonQuery()
 
                         ' Output values come back as Oracle types, so ToString is applied to each
@@ -101,13 +101,13 @@ Partial Module modEngineCustomizations
                         MONumber = cmd.Parameters("OUT_MO_NUMBER").Value.ToString
                         ' OUT_RESULT_STATUS is only logged here. It does not change the return
                         ' code.
-                        AllBeltadorLog.AddLogItem("Query Executed, Result Status = '" & cmd.Parameters("OUT_RESULT_STATUS").Value.ToString, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
-                        AllBeltadorLog.AddLogItem("Query Executed, Recipe = '" & Model & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
-                        AllBeltadorLog.AddLogItem("Query Executed, SO = '" & cmd.Parameters("OUT_SO_NUMBER").Value.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
-                        AllBeltadorLog.AddLogItem("Query Executed, MO = '" & cmd.Parameters("OUT_MO_NUMBER").Value.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Query Executed, Result Status = '" & cmd.Parameters("OUT_RESULT_STATUS").Value.ToString, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Query Executed, Recipe = '" & Model & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Query Executed, SO = '" & cmd.Parameters("OUT_SO_NUMBER").Value.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Query Executed, MO = '" & cmd.Parameters("OUT_MO_NUMBER").Value.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Catch ex As Exception
                         Response = "Error Executing Stored Procedure - '" & ex.Message & vbCrLf & ex.StackTrace & "'"
-                        Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                        Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                         CheckMelremexOracleModelFramScannedModel = 103
                         successful = False
                     Finally
@@ -118,14 +118,14 @@ Partial Module modEngineCustomizations
                 Else
                     CheckMelremexOracleModelFramScannedModel = 103
                     Response = "Customization Data for 'Melremex - Oracle Model Lookup' - Failed to Process Stored Procedure - Invalid Mode"
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Exit Function
                 End If
             End If
         Catch ex As Exception
             CheckMelremexOracleModelFramScannedModel = 0
             Response = "Running Melremex Oracle Stored Procedure Failed. Please check log for error message and stack trace."
-            Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Function
 
@@ -144,7 +144,7 @@ Partial Module modEngineCustomizations
                 If ThisRecipe Is Nothing Then
                     CheckMelremexContinueCycle = 0
                     Response = "There is no Model for '" & Model & "'."
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.CircuitProcessError, "", "", LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.CircuitProcessError, "", "", LogLevel.Info)
                     Exit Function
                 End If
 
@@ -156,7 +156,7 @@ Partial Module modEngineCustomizations
                 If customdata.Length <> 6 Then
                     CheckMelremexContinueCycle = 100
                     Response = "Customization Data for 'Melremex - Continue Cycle' is Malformed."
-                    Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Exit Function
                 End If
 
@@ -184,7 +184,7 @@ Partial Module modEngineCustomizations
                 ' anything other than "1", or when either source column is null. A null test-point
                 ' value still counts as a continue cycle.
                 If objds.Tables(0).Rows.Count = 0 OrElse (Not IsDBNull(objds.Tables(0).Rows(0)(TestPointFieldstr)) AndAlso objds.Tables(0).Rows(0)(TestPointFieldstr) <> "1") OrElse IsDBNull(objds.Tables(0).Rows(0)(LSTPSstr)) OrElse IsDBNull(objds.Tables(0).Rows(0)(CSLiquidstr)) Then
-                    AllBeltadorLog.AddLogItem("Melremex Pueblo Customization 'Melremex - Continue Cycle' Did Not Find or Most Recent Was Not a Continue Cycle for Serial '" & Serial & "' Model: '" & Model & "', Preset Being Applied: " & SPLiquidPresetstr & " = '" & CStr(0) & "' " & CSGasPresetstr & " = '" & CStr(0) & "'.", LogItem.BeltadorEvents.RecipeFieldValueAssigned, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Melremex Pueblo Customization 'Melremex - Continue Cycle' Did Not Find or Most Recent Was Not a Continue Cycle for Serial '" & Serial & "' Model: '" & Model & "', Preset Being Applied: " & SPLiquidPresetstr & " = '" & CStr(0) & "' " & CSGasPresetstr & " = '" & CStr(0) & "'.", LogItem.DataservEvents.RecipeFieldValueAssigned, LogLevel.Info)
                     ' The recipe field and the table value are each updated only if they exist, so
                     ' a preset missing from one of them is skipped silently.
                     If ThisRecipe.RecipeFields(SPLiquidPresetstr) IsNot Nothing Then ThisRecipe.RecipeFields(SPLiquidPresetstr).Value = "0"
@@ -192,7 +192,7 @@ Partial Module modEngineCustomizations
                     If ThisRecipe.RecipeFields(CSGasPresetstr) IsNot Nothing Then ThisRecipe.RecipeFields(CSGasPresetstr).Value = "0"
                     If ThisRecipe.RecipeTableValues.ContainsKey(CSGasPresetstr) Then ThisRecipe.RecipeTableValues(CSGasPresetstr) = "0"
                 Else
-                    AllBeltadorLog.AddLogItem("Melremex Pueblo Customization 'Melremex - Continue Cycle' Found Continue Cycle for Serial '" & Serial & "' Model: '" & Model & "', Preset Being Applied: " & SPLiquidPresetstr & " = '" & objds.Tables(0).Rows(0)(LSTPSstr) & "' " & CSGasPresetstr & " = '" & objds.Tables(0).Rows(0)(CSLiquidstr) & "'.", LogItem.BeltadorEvents.RecipeFieldValueAssigned, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Melremex Pueblo Customization 'Melremex - Continue Cycle' Found Continue Cycle for Serial '" & Serial & "' Model: '" & Model & "', Preset Being Applied: " & SPLiquidPresetstr & " = '" & objds.Tables(0).Rows(0)(LSTPSstr) & "' " & CSGasPresetstr & " = '" & objds.Tables(0).Rows(0)(CSLiquidstr) & "'.", LogItem.DataservEvents.RecipeFieldValueAssigned, LogLevel.Info)
                     ' The SPLiquid preset takes the LSTPS column, and the CSGas preset takes the
                     ' CSLiquid column.
                     If ThisRecipe.RecipeFields(SPLiquidPresetstr) IsNot Nothing Then ThisRecipe.RecipeFields(SPLiquidPresetstr).Value = objds.Tables(0).Rows(0)(LSTPSstr)
@@ -205,7 +205,7 @@ Partial Module modEngineCustomizations
         Catch ex As Exception
             CheckMelremexContinueCycle = 0
             Response = "Processing Melremex Continue Cycle Failed. Please check log for error message and stack trace."
-            Log.GetInstance.AddLogItem(Response, LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance.AddLogItem(Response, LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Function
 
@@ -234,10 +234,10 @@ Partial Module modEngineCustomizations
 
         Try
             cn = OpenBrirariaConnection(ConnectionString)
-            AllBeltadorLog.AddLogItem("Opened Oracle Connection", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Opened Oracle Connection", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         Catch ex As Exception
             Dim Message As String = String.Format("Melremex Database - Failed to open connection - {0}", ex.Message)
-            AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             NotifyAllClients(Message)
             Return "0 0"
         End Try
@@ -248,7 +248,7 @@ Partial Module modEngineCustomizations
             GetUnitsAttributesFromBrirariaShopFloorSystem(sSerial, sModel, bChargeCircumt1, bChargeCircuit2, iFillType, cn)
         Catch ex As Exception
             Dim Message As String = String.Format("Melremex Database - Failed to open attributes - {0}", ex.Message)
-            AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             NotifyAllClients(Message)
             Return "0 0"
         End Try
@@ -262,7 +262,7 @@ Partial Module modEngineCustomizations
                 sParamModel = GetParameterModelNumber(sModel, cn)
             Catch ex As Exception
                 Dim Message As String = String.Format("Melremex Database - Failed to translate parameter model. - {0}", ex.Message)
-                AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                 NotifyAllClients(Message)
                 Return "0 0"
             End Try
@@ -272,12 +272,12 @@ Partial Module modEngineCustomizations
             GetChargeAmountsFromParameterDatabase(sParamModel, sngCharge1, sngCharge2, cn)
         Catch ex As Exception
             Dim Message As String = String.Format("Melremex Database - Failed to open charge amounts - {0}", ex.Message)
-            AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             NotifyAllClients(Message)
             Return "0 0"
         End Try
 
-        AllBeltadorLog.AddLogItem(String.Format("Charging circuits?: {0}, {1}", bChargeCircumt1, bChargeCircuit2), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem(String.Format("Charging circuits?: {0}, {1}", bChargeCircumt1, bChargeCircuit2), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         ' A circuit that is not flagged for charging reports 0, whatever amount the parameter
         ' database gave.
@@ -286,7 +286,7 @@ Partial Module modEngineCustomizations
 
         cn.Close()
 
-        AllBeltadorLog.AddLogItem(String.Format("final Charging amounts?: {0}, {1}", sngCharge1, sngCharge2), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem(String.Format("final Charging amounts?: {0}, {1}", sngCharge1, sngCharge2), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         Return String.Format("{0} {1}", sngCharge1, sngCharge2)
     End Function
@@ -347,7 +347,7 @@ Partial Module modEngineCustomizations
                     iFillType = 0
             End Select
 
-            AllBeltadorLog.AddLogItem(String.Format("Values returned: {0} {1} {2} {3}", dr.Item("modelnumber"), dr.Item("charge1"), dr.Item("charge2"), dr.Item("refrig_type")), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Values returned: {0} {1} {2} {3}", dr.Item("modelnumber"), dr.Item("charge1"), dr.Item("charge2"), dr.Item("refrig_type")), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         End While
 
         dr.Close()

@@ -2,18 +2,18 @@ Imports System.Text
 Imports System.ServiceProcess
 Imports System.Data.OleDb
 Imports AlveZa.AutodiscoveryParse
-Imports BeltadorAutoDiscovery.Objects
+Imports DataservAutoDiscovery.Objects
 Imports System.IO.Ports
-Imports BeltadorMessaging
+Imports DataservMessaging
 Imports System.IO
-Imports BeltadorPlugin
-Imports BeltadorSampling
-Imports BeltadorImport
-Imports BeltadorFileTemplate
-Imports BeltadorTag
-Imports BeltadorEngineerTools.OptionCodes
+Imports DataservPlugin
+Imports DataservSampling
+Imports DataservImport
+Imports DataservFileTemplate
+Imports DataservTag
+Imports DataservEngineerTools.OptionCodes
 Imports Oracle.ManagedDataAccess.Client
-Imports BeltadorCustomizations.WebServiceCalls
+Imports DataservCustomizations.WebServiceCalls
 
 Partial Module modEngineCustomizations
 
@@ -143,9 +143,9 @@ Partial Module modEngineCustomizations
         cmd.ExecuteNonQuery()
         Try
             sP_ModelNumber = cmd.Parameters("retval").Value.ToString
-            AllBeltadorLog.AddLogItem(String.Format("BRIRARIA DB Model Translation Success: Function: '{0}', Input ModelNum: '{1}', Result Model: '{2}'", cmd.CommandText, sModel, sP_ModelNumber), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("BRIRARIA DB Model Translation Success: Function: '{0}', Input ModelNum: '{1}', Result Model: '{2}'", cmd.CommandText, sModel, sP_ModelNumber), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem(String.Format("BRIRARIA DB Model Translation Error: Function: '{0}', ModelNum: '{1}', retval: '{2}'", cmd.CommandText, sModel, sP_ModelNumber), LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("BRIRARIA DB Model Translation Error: Function: '{0}', ModelNum: '{1}', retval: '{2}'", cmd.CommandText, sModel, sP_ModelNumber), LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
         cmd.Dispose()
         Return sP_ModelNumber
@@ -179,7 +179,7 @@ Partial Module modEngineCustomizations
             AllBeltadorLog.AddLogItem(String.Format("Charge Values returned: {0}, {1}",
                                                     ds.Tables(0).Rows(0)("CHARGE_1_WEIGHT"),
                                                     ds.Tables(0).Rows(0)("CHARGE_2_WEIGHT")),
-                                      LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                      LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         End If
         ' The weights are applied only when exactly one row matches. With several rows the first
         ' row is logged but both outputs stay 0. CSng on a null column throws
@@ -377,7 +377,7 @@ Partial Module modEngineCustomizations
         ' Field 0 of CustomData is only the port number, and "COM" is prefixed to it. Line
         ' settings are fixed at 38400 baud, 8 data bits, no parity, 1 stop bit.
         If mCustomizationHandler.IsEnabled(FENDENO_SERIAL_SCANNER) Then
-            AllBeltadorLog.AddLogItem("Configuring Fendeno Scanner", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Configuring Fendeno Scanner", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             Dim customdata() As String = mCustomizationHandler.GetCustomization(FENDENO_SERIAL_SCANNER).CustomData.Split("|"c)
 
             fendenoscanner = New OpenNETCF.IO.Ports.SerialPort
@@ -413,7 +413,7 @@ Partial Module modEngineCustomizations
     Private Sub SendMyKeys(ByVal sender As Object, ByVal e As OpenNETCF.IO.Ports.SerialReceivedEventArgs)
         ' Serializes events so two bursts cannot interleave their keystrokes.
         SyncLock seriallock
-            AllBeltadorLog.AddLogItem("Receiving Serial Data on Fendeno Scanner", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Receiving Serial Data on Fendeno Scanner", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             Try
                 Dim ColData(fendenoscanner.BytesToRead - 1) As Byte
                 fendenoscanner.Read(ColData, 0, ColData.Length)
@@ -442,7 +442,7 @@ Partial Module modEngineCustomizations
 
                 ' The error is logged and not rethrown, so the scanner keeps receiving after a
                 ' failed send.
-                AllBeltadorLog.AddLogItem("Failed To send String.", LogItem.BeltadorEvents.ScanItemValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed To send String.", LogItem.DataservEvents.ScanItemValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         End SyncLock
 

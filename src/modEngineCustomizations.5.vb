@@ -1,24 +1,24 @@
 Imports System.IO
 Imports System.Threading
 Imports AlveZa.Components.Tags
-Imports BeltadorTetraCOMM
+Imports DataservTetraCOMM
 Imports AlveZa.Global
-Imports BeltadorCustomizations
-Imports BeltadorLog
+Imports DataservCustomizations
+Imports DataservLog
 Imports SerialPort
 Imports AlveZa.Components.Cycles
 Imports AlveZa.Components.Cycles.CycleAction
-Imports BeltadorParseEngine
-Imports BeltadorCommandLine.BeltadorCommandLine
-Imports BeltadorAnalytics.Components
+Imports DataservParseEngine
+Imports DataservCommandLine.BeltadorCommandLine
+Imports DataservAnalytics.Components
 Imports IPAddressUtility
 Imports AlveZa.Components
-Imports BeltadorDesktopStream
-Imports BeltadorCommunications
-Imports BeltadorTag
-Imports AlveZa.BeltadorGlobal
+Imports DataservDesktopStream
+Imports DataservCommunications
+Imports DataservTag
+Imports DataservGlobal
 Imports AlveZa.GlobalMethods
-Imports BeltadorCycle
+Imports DataservCycle
 Imports Oracle.ManagedDataAccess.Client
 
 Partial Module modEngineCustomizations
@@ -31,7 +31,7 @@ Partial Module modEngineCustomizations
         Dim UnprogrammedNumber As String = ""
         Dim ProgrammedNumber As String = ""
         Dim PMFileBytes As Byte() = Nothing
-        Dim UseOracle As Boolean = CBool(CType(RegularExpression.Parse("ENVIRONMENT::GetOPMFileNameFromOracle", Nothing), BeltadorEnvironmentItem).Value)
+        Dim UseOracle As Boolean = CBool(CType(RegularExpression.Parse("ENVIRONMENT::GetOPMFileNameFromOracle", Nothing), DataservEnvironmentItem).Value)
 
         'Make sure the failure tags exist so we dont have KeyNotFoundExceptions
         Dim lastFailureTag As New Tag("LastOracleFailure", "BELTADORTAGS", "", Tag.Tag_Type.STR, 0, "", Nothing)
@@ -52,13 +52,13 @@ Partial Module modEngineCustomizations
         If UseOracle Then
             Dim OracleRetry As Integer = -1
             Try
-                OracleRetry = CInt(CType(RegularExpression.Parse("ENVIRONMENT::OPMOracleRetryCount", Nothing), BeltadorEnvironmentItem).Value)
+                OracleRetry = CInt(CType(RegularExpression.Parse("ENVIRONMENT::OPMOracleRetryCount", Nothing), DataservEnvironmentItem).Value)
             Catch ex As Exception
             End Try
 
             Dim OPMFilePath As String = AllBeltadorEnvironmentItems.Item("OPMFilePath").Value
             If Not OPMFilePath.EndsWith("\") Then OPMFilePath &= "\"
-            AllBeltadorLog.AddLogItem("Using ORACLE to lookup PM File Entry", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Using ORACLE to lookup PM File Entry", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
             'Get the oracle connection string
             Dim sOraConnString As String = AllBeltadorEnvironmentItems.Item("OPMOracleConnectionString").Value
@@ -92,7 +92,7 @@ Partial Module modEngineCustomizations
                 connection.Open()
             Catch cEx As Exception
                 OracleFailure()
-                AllBeltadorLog.AddLogItem("Could not open oracle connection to download PM Module Data", LogItem.BeltadorEvents.DatabaseConnectionFailed, cEx.Message, cEx.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Could not open oracle connection to download PM Module Data", LogItem.DataservEvents.DatabaseConnectionFailed, cEx.Message, cEx.StackTrace, LogLevel.Info)
                 Return Nothing
             End Try
 
@@ -115,7 +115,7 @@ Partial Module modEngineCustomizations
                     ' It is expected to get one OPM file, but error if there is more than one etc.
 
                     TempFileLocation = IO.Path.Combine(OPMFilePath, oraDS.Tables(0).Rows(0).Item("PROGRAMMED").ToString & ".opm")
-                    AllBeltadorLog.AddLogItem("Looking for '" & TempFileLocation & ".opm' PM File", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Looking for '" & TempFileLocation & ".opm' PM File", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                     UnprogrammedNumber = oraDS.Tables(0).Rows(0).Item("UNPROGRAMMED").ToString
                     ProgrammedNumber = oraDS.Tables(0).Rows(0).Item("PROGRAMMED").ToString
@@ -126,15 +126,15 @@ Partial Module modEngineCustomizations
                         If (IO.File.Exists(TempFileLocation)) Then
                             ' do nothing
                         Else
-                            AllBeltadorLog.AddLogItem("File '" & TempFileLocation & "' Not found in source directory '" & OPMFilePath & "'", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("File '" & TempFileLocation & "' Not found in source directory '" & OPMFilePath & "'", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                             Return Nothing
                         End If
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem("Failed to copy .OPM File", LogItem.BeltadorEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Failed to copy .OPM File", LogItem.DataservEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                         Return Nothing
                     End Try
                 Else
-                    AllBeltadorLog.AddLogItem("ORACLE RETURNED NOTHING PM RELATED", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("ORACLE RETURNED NOTHING PM RELATED", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                 End If
             Catch oPlcEx As Exception
                 OracleFailure()
@@ -144,14 +144,14 @@ Partial Module modEngineCustomizations
                 ' open are retried; a failed Open returns Nothing at once.
                 If OracleRetry > 0 Then
                     If retryCounter < OracleRetry Then
-                        AllBeltadorLog.AddLogItem(String.Format("Error Executing PM Oracle Command -- Retry Active -- Attempt {0}", retryCounter), LogItem.BeltadorEvents.DatabaseReadFailed, oPlcEx.Message, oPlcEx.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(String.Format("Error Executing PM Oracle Command -- Retry Active -- Attempt {0}", retryCounter), LogItem.DataservEvents.DatabaseReadFailed, oPlcEx.Message, oPlcEx.StackTrace, LogLevel.Info)
                         ' The retry opens its own connection and reruns the whole lookup. This
                         ' call's Finally closes the first connection only after the retry has
                         ' returned.
                         Return GetPMFileBytes(SerialNumber, ModelNumber, retryCounter + 1)
                     End If
                 End If
-                AllBeltadorLog.AddLogItem("Error Executing PM Oracle Command", LogItem.BeltadorEvents.DatabaseReadFailed, oPlcEx.Message, oPlcEx.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error Executing PM Oracle Command", LogItem.DataservEvents.DatabaseReadFailed, oPlcEx.Message, oPlcEx.StackTrace, LogLevel.Info)
                 Return Nothing
             Finally
                 connection.Close()
@@ -164,11 +164,11 @@ Partial Module modEngineCustomizations
             ' 1234.opm in the NoOracleOPMFilePath folder.
             Dim PMFullName As String = IO.Path.Combine(NoOraclePath, ModelNumber & ".opm")
             Try
-                AllBeltadorLog.AddLogItem("Local OPM File is: '" & PMFullName & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Local OPM File is: '" & PMFullName & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 TempFileLocation = PMFullName
-                AllBeltadorLog.AddLogItem("Local OPM File Name Retrieved", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Local OPM File Name Retrieved", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to retrieve Local OPM file name.", LogItem.BeltadorEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to retrieve Local OPM file name.", LogItem.DataservEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         End If
 
@@ -189,7 +189,7 @@ Partial Module modEngineCustomizations
             PMFileBytes = CompileOPMDownload(ModelNumber, SerialNumber, UnprogrammedNumber, ProgrammedNumber, TempFileLocation)
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to compile PMX file for download.", LogItem.BeltadorEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to compile PMX file for download.", LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             PMFileBytes = Nothing
         End Try
 
@@ -205,7 +205,7 @@ Partial Module modEngineCustomizations
 
         Dim OPMFilePath As String = AllBeltadorEnvironmentItems.Item("OPMFilePath").Value
         If Not OPMFilePath.EndsWith("\") Then OPMFilePath &= "\"
-        AllBeltadorLog.AddLogItem("Using ORACLE to lookup PM File Entry", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Using ORACLE to lookup PM File Entry", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         'Get the oracle connection string
         Dim sOraConnString As String = AllBeltadorEnvironmentItems.Item("OPMOracleConnectionString").Value
@@ -236,7 +236,7 @@ Partial Module modEngineCustomizations
 
         Catch cEx As Exception
             OracleFailure()
-            AllBeltadorLog.AddLogItem("Could not open oracle connection to download PM Module Data", LogItem.BeltadorEvents.DatabaseConnectionFailed, cEx.Message, cEx.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Could not open oracle connection to download PM Module Data", LogItem.DataservEvents.DatabaseConnectionFailed, cEx.Message, cEx.StackTrace, LogLevel.Info)
             Return Nothing
         End Try
 
@@ -353,12 +353,12 @@ Partial Module modEngineCustomizations
         Dim orConn As New OracleConnection(AllBeltadorEnvironmentItems("OperatorSecurityConnectionString").Value.ToString)
         Dim orDs As New DataSet
 
-        AllBeltadorLog.AddLogItem("FC=" & facilityCode & ", app=" & applicationName & ", pc=" & workstationName, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("FC=" & facilityCode & ", app=" & applicationName & ", pc=" & workstationName, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         Try
             orConn.Open()
-            AllBeltadorLog.AddLogItem("custom security DB opened" & workstationName, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("custom security DB opened" & workstationName, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to open connection to Oracle database for Operator Security Check", LogItem.BeltadorEvents.DatabaseConnectionFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to open connection to Oracle database for Operator Security Check", LogItem.DataservEvents.DatabaseConnectionFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             Return False
         End Try
 
@@ -404,7 +404,7 @@ Partial Module modEngineCustomizations
 
             ' A non-zero return code denies access, whatever rows the cursor returned.
             If Integer.Parse(proc_return_code.Value.ToString) <> 0 Then
-                AllBeltadorLog.AddLogItem("Error Number: " & proc_return_code.Value.ToString & " Error Message: " & proc_return_message.Value.ToString, LogItem.BeltadorEvents.DatabaseReadFailed, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error Number: " & proc_return_code.Value.ToString & " Error Message: " & proc_return_message.Value.ToString, LogItem.DataservEvents.DatabaseReadFailed, LogLevel.Info)
                 Return False
             End If
             orConn.Close()

@@ -1,14 +1,14 @@
 Imports System.IO
 Imports System.Net.Http
-Imports BeltadorAnalytics
-Imports BeltadorCustomizations
-Imports BeltadorCustomizations.ISO_15765_DPA_5
-Imports BeltadorCustomizations.ISO_15765_DPA_5.m15765_Declarations
+Imports DataservAnalytics
+Imports DataservCustomizations
+Imports DataservCustomizations.ISO_15765_DPA_5
+Imports DataservCustomizations.ISO_15765_DPA_5.m15765_Declarations
 Imports AlveZa.Components.Tags
-Imports BeltadorGlobal
-Imports BeltadorHybridUI
-Imports BeltadorScanning
-Imports BeltadorTag
+Imports DataservGlobal
+Imports DataservHybridUI
+Imports DataservScanning
+Imports DataservTag
 Imports Newtonsoft.Json
 Imports ParallelExtensionsExtras
 
@@ -65,7 +65,7 @@ Partial Module modEngineCustomizations
 
         '   If we have the 15765 customization enabled...
         If CustomizationHandler.GetInstance().IsEnabled("ISO_15765_DPA_5") Then
-            AllBeltadorLog.AddLogItem("Enabling ISO 15765 Monitoring.", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Enabling ISO 15765 Monitoring.", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
             '   Get the customization.
             Dim ISO15765Customization As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("ISO_15765_DPA_5")
             '   Break into sub components
@@ -205,7 +205,7 @@ Partial Module modEngineCustomizations
             If EnableStepParse AndAlso EnableSequenceParse Then
                 If CANABS_ExtensiveLogging Then
                     Try
-                        AllBeltadorLog.AddLogItem($"ISO 15765 - StepParseResult And SequenceParseResult Are True, Evaluating", LogItem.BeltadorEvents.CustomizationCheckpoint, 5, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"ISO 15765 - StepParseResult And SequenceParseResult Are True, Evaluating", LogItem.DataservEvents.CustomizationCheckpoint, 5, LogLevel.Info)
                     Catch ex As Exception
 
                     End Try
@@ -240,11 +240,11 @@ Partial Module modEngineCustomizations
                             AllBeltadorLog.AddLogItem($"Checking State:{vbNewLine}" &
                                                       $"MessageTag Value : '{CMTag.Value}'{vbNewLine}" &
                                                       $"Last Value: '{CANABS_LastMessageValue}'{vbNewLine}" &
-                                                      $"Message Text: '{AllBeltadorTaglist.Tag(CANABS_PLC_Messages(CMTag.Value)).Value}'", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                                                      $"Message Text: '{AllBeltadorTaglist.Tag(CANABS_PLC_Messages(CMTag.Value)).Value}'", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
 
 
                         Catch ex As Exception
-                            AllBeltadorLog.AddLogItem($"Could Not Check State.", LogItem.BeltadorEvents.CustomizationNotice, ex.Message, ex.StackTrace, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem($"Could Not Check State.", LogItem.DataservEvents.CustomizationNotice, ex.Message, ex.StackTrace, LogLevel.Info)
                         End Try
 
                     End If
@@ -271,7 +271,7 @@ Partial Module modEngineCustomizations
                                     Dim isoRequest As New ISO15765Request(MessageTextTag.Value, "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString(), $"send - {MessageTextTag.Value}")
                                     Dim SendResult = CANABS_SendMessage(isoRequest)
 
-                                    AllBeltadorLog.AddLogItem($"Send - '{MessageTextTag.Value}' was '{IIf(SendResult, "Good", "Bad")}'.", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem($"Send - '{MessageTextTag.Value}' was '{IIf(SendResult, "Good", "Bad")}'.", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
 
                                     If SendResult Then
 
@@ -338,7 +338,7 @@ Partial Module modEngineCustomizations
         Catch ex As Exception
             ' An exception ends only this pass. Finally restarts the timer and the next pass
             ' retries.
-            AllBeltadorLog.AddLogItem("ISO 15765 Failed During Loop.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("ISO 15765 Failed During Loop.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
         Finally
             sender.Start()
         End Try
@@ -346,15 +346,15 @@ Partial Module modEngineCustomizations
 
     Private Sub CANABS_ReportComFailure(message As String)
         Try
-            AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error : {message}", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error : {message}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Dim COMErrorTag As Components.Tags.Tag = AllBeltadorTaglist.Tag(CANABS_PLC_ComErrorTag)
             If COMErrorTag Is Nothing Then
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error Tag '{CANABS_PLC_ComErrorTag}' is Nothing, cannot report.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error Tag '{CANABS_PLC_ComErrorTag}' is Nothing, cannot report.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Else
                 ' 1 signals a communication error to the controller.
                 COMErrorTag.Value = 1
                 WriteSpecificTag(COMErrorTag)
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error Tag '{CANABS_PLC_ComErrorTag}' Set to '1'.", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error Tag '{CANABS_PLC_ComErrorTag}' Set to '1'.", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
             End If
         Catch ex As Exception
 
@@ -365,16 +365,16 @@ Partial Module modEngineCustomizations
     Private Sub CANABS_ReportCommandFailure(message As String)
         Try
 
-            AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error : {message}", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error : {message}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Dim CommandAckTag As Components.Tags.Tag = AllBeltadorTaglist.Tag(CANABS_PLC_Ack_Tag)
             If CommandAckTag Is Nothing Then
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{CANABS_PLC_Ack_Tag}' is Nothing, Cannot Write.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{CANABS_PLC_Ack_Tag}' is Nothing, Cannot Write.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Else
                 ' On the acknowledgement tag, 2 means command failure and 1 means success. The ABS
                 ' result tag uses the same values.
                 CommandAckTag.Value = 2
                 WriteSpecificTag(CommandAckTag)
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{CANABS_PLC_Ack_Tag}' Set to '2'.", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{CANABS_PLC_Ack_Tag}' Set to '2'.", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
             End If
 
         Catch ex As Exception
@@ -387,16 +387,16 @@ Partial Module modEngineCustomizations
     ''' With sendToPLC False, only the log entry is made.
     ''' </summary>
     Private Sub CANABS_ReportCommandSuccess(message As String, sendToPLC As Boolean)
-        AllBeltadorLog.AddLogItem($"ISO 15765 - Command Success : {message}", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+        AllBeltadorLog.AddLogItem($"ISO 15765 - Command Success : {message}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
         If sendToPLC Then
             Dim CommandAckTag As Components.Tags.Tag = AllBeltadorTaglist.Tag(CANABS_PLC_Ack_Tag)
             If CommandAckTag Is Nothing Then
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{CANABS_PLC_Ack_Tag}' is Nothing, Cannot Write.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{CANABS_PLC_Ack_Tag}' is Nothing, Cannot Write.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Else
                 CommandAckTag.Value = 1
                 WriteSpecificTag(CommandAckTag)
                 If CANABS_ExtensiveLogging Then
-                    AllBeltadorLog.AddLogItem($"ISO 15765 - Command Tag '{CANABS_PLC_Ack_Tag}' Set to '1'.", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"ISO 15765 - Command Tag '{CANABS_PLC_Ack_Tag}' Set to '1'.", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
                 End If
 
             End If
@@ -433,7 +433,7 @@ Partial Module modEngineCustomizations
         Else
             ret = SessionSuccessfullyBegun
         End If
-        AllBeltadorLog.AddLogItem($"ISO 15765 - Session Begin Result '{ret}''.", LogItem.BeltadorEvents.CustomizationNotice, 5, LogLevel.Info)
+        AllBeltadorLog.AddLogItem($"ISO 15765 - Session Begin Result '{ret}''.", LogItem.DataservEvents.CustomizationNotice, 5, LogLevel.Info)
         Return ret
 
     End Function
@@ -506,7 +506,7 @@ Partial Module modEngineCustomizations
 
                 If counter > 100 Then
                     ret = False
-                    AllBeltadorLog.AddLogItem($"ISO 15765 - Failed to Read Message In 2500 seconds, abandoning.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"ISO 15765 - Failed to Read Message In 2500 seconds, abandoning.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Return ret
                 End If
             End While
@@ -596,7 +596,7 @@ Partial Module modEngineCustomizations
         Catch ex As Exception
             ' An exception counts as failure. It is logged but not written to the controller.
             ret = False
-            AllBeltadorLog.AddLogItem($"ISO 15765 Failed During Get Response for request '{request.Request}'.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"ISO 15765 Failed During Get Response for request '{request.Request}'.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
         Return ret
     End Function
@@ -664,7 +664,7 @@ Partial Module modEngineCustomizations
             StartGalradexImportTimer()
         End If
         If CustomizationHandler.GetInstance.IsEnabled("OptionCodes") Then
-            BeltadorOptionCodes.BeltadorOptionCodes.modOptionCodes.BeginImport()
+            DataservOptionCodes.DataservOptionCodes.modOptionCodes.BeginImport()
         End If
 
         If CustomizationHandler.GetInstance.IsEnabled("AM_ABS") Then
@@ -716,10 +716,10 @@ Partial Module modEngineCustomizations
                 Tag.Value = 1
             End If
             WriteSpecificTag(AllBeltadorTaglist.Tag(GaldeRix.AbsBridge.ResultTag))
-            AllBeltadorLog.AddLogItem("Good command: " + GaldeRix.Tools.GetHexStringFromBytes(args.ResponseBuffer), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Good command: " + GaldeRix.Tools.GetHexStringFromBytes(args.ResponseBuffer), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
         ElseIf args.ResponseBuffer(ResponseHeaderIndex) = &H7F AndAlso Not args.ResponseBuffer(ResponseHeaderIndex + 2) = BadCommand Then
             ' bad response
-            AllBeltadorLog.AddLogItem("Bad command: " + GaldeRix.Tools.GetHexStringFromBytes(args.ResponseBuffer), LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Bad command: " + GaldeRix.Tools.GetHexStringFromBytes(args.ResponseBuffer), LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             ' A 7F service byte means failure. The result tag gets 2, the error byte goes to the
             ' bridge, and the connection is exited and reopened with errors ignored.
             Dim Tag = AllBeltadorTaglist.Tag(GaldeRix.AbsBridge.ResultTag)
@@ -746,7 +746,7 @@ Partial Module modEngineCustomizations
                 GaldeRix.AbsBridge.ExitDiagnosticMode()
 
                 If Not GaldeRix.AbsBridge.OpenConnection() Then
-                    AllBeltadorLog.AddLogItem("Unable to open DPA after 0x22 - Conditions not met!!!", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Unable to open DPA after 0x22 - Conditions not met!!!", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 End If
             Catch
             End Try

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports BeltadorTetraCOMM
+Imports DataservTetraCOMM
 
 Partial Module modEngineCustomizations
 
@@ -69,9 +69,9 @@ Partial Module modEngineCustomizations
         'You are the only one using it now... just in case.
         XModemDownloader = New BeltadorTetraCOMM.XModemDownloader(selectedPort)
         AddHandler XModemDownloader.Timeout, Sub()
-                                                 AllBeltadorLog.AddLogItem("XMODEM Download Timed Out", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                                 AllBeltadorLog.AddLogItem("XMODEM Download Timed Out", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                              End Sub
-        AllBeltadorLog.AddLogItem("XMODEM Port Opened at " & selectedPort, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("XMODEM Port Opened at " & selectedPort, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         Dim token As New Threading.CancellationTokenSource()
 
@@ -85,7 +85,7 @@ Partial Module modEngineCustomizations
             buff = downloadResult.Logger
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("PM Download Failed", LogItem.BeltadorEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("PM Download Failed", LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
 
         Finally
             ' Runs on success, error or cancel, so the port is always closed for the next user.

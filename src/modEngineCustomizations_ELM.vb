@@ -4,7 +4,7 @@ Imports System.Threading
 Imports System.Text
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.BitConverter
-Imports BeltadorCustomizations
+Imports DataservCustomizations
 Imports AlveZa.Components.Tags
 Imports System.IO
 Imports System.Xml.Serialization
@@ -589,7 +589,7 @@ Module modEngineCustomizations_ELM
                 Dim ELM_IDT_CFG_Parameters() As String = ELM_IDT_CFG.CustomData.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
 
                 If (ELM_IDT_CFG_Parameters.Length < 6) Then
-                    AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT is Not fully defined", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT is Not fully defined", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Exit Sub
                 End If
 
@@ -608,7 +608,7 @@ Module modEngineCustomizations_ELM
                 InitializeTags()
             End If
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failed to Load Configuration.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failed to Load Configuration.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Sub
 
@@ -645,7 +645,7 @@ Module modEngineCustomizations_ELM
                             _ServiceRequestConfigs.Add(config.ServiceNumber, config)
                         End If
                     Catch connEx As Exception
-                        AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Importing Service Request Configuration.", LogItem.BeltadorEvents.CustomizationError, connEx.Message, connEx.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Importing Service Request Configuration.", LogItem.DataservEvents.CustomizationError, connEx.Message, connEx.StackTrace, LogLevel.Info)
                     End Try
                 Next
             End If
@@ -791,7 +791,7 @@ Module modEngineCustomizations_ELM
 
             Dim rxRequestMessage As New DSARequestMessage(receiveBytes)
 
-            If _isDebug Then AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Message received: {vbCrLf}{rxRequestMessage.ToString}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+            If _isDebug Then AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Message received: {vbCrLf}{rxRequestMessage.ToString}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
             _LastRxMessage = rxRequestMessage.ToString
 
             Dim errorStatus1 As SByte = 0
@@ -807,19 +807,19 @@ Module modEngineCustomizations_ELM
                     Try
                         errorStatus1 = BitArrayToByteArray(statusBits)(0)
                     Catch conEx As Exception
-                        AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Bit conversion incomplete.", LogItem.BeltadorEvents.CustomizationError, conEx.Message, conEx.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Bit conversion incomplete.", LogItem.DataservEvents.CustomizationError, conEx.Message, conEx.StackTrace, LogLevel.Info)
                     End Try
-                    If _isDebug Then AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Message not from Test Stand {rxRequestMessage.ID} != {_MFTID}, did not process.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If _isDebug Then AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Message not from Test Stand {rxRequestMessage.ID} != {_MFTID}, did not process.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 End If
             Else
-                If _isDebug Then AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Message had invalid checksum, did not process.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                If _isDebug Then AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Message had invalid checksum, did not process.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
             End If
 
             Dim txResponseMessage As DSAResponseMessage = GenerateResponseMessage(rxRequestMessage, serviceResponse, errorStatus1, errorStatus2)
-            If _isDebug Then AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Responding with Message: {txResponseMessage.ToString} - values: {GenerateServiceDataString(txResponseMessage)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+            If _isDebug Then AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Responding with Message: {txResponseMessage.ToString} - values: {GenerateServiceDataString(txResponseMessage)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
             Client_SendMessage(txResponseMessage)
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Exception Handling Received Bytes {receiveBytes}", LogItem.BeltadorEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Exception Handling Received Bytes {receiveBytes}", LogItem.DataservEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
 
@@ -903,7 +903,7 @@ Module modEngineCustomizations_ELM
                 Try
                     outErrorStatus1 = BitArrayToByteArray(statusBits)(0)
                 Catch conEx As Exception
-                    AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Bit conversion incomplete.", LogItem.BeltadorEvents.CustomizationError, conEx.Message, conEx.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Bit conversion incomplete.", LogItem.DataservEvents.CustomizationError, conEx.Message, conEx.StackTrace, LogLevel.Info)
                 End Try
         End Select
 
@@ -931,7 +931,7 @@ Module modEngineCustomizations_ELM
             End If
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 01.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 01.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -952,7 +952,7 @@ Module modEngineCustomizations_ELM
 
             returnValue = 1
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 32.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 32.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -979,7 +979,7 @@ Module modEngineCustomizations_ELM
                 autoTriggerTagName = tagNames(1)
             End If
 
-            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Handling '32' vinTagName: '{vinTagName}' autoTriggerTagName: '{autoTriggerTagName}' pushed VIN: '{vinString}'", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Handling '32' vinTagName: '{vinTagName}' autoTriggerTagName: '{autoTriggerTagName}' pushed VIN: '{vinString}'", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
 
             Dim vinTag As Tag = AllBeltadorTaglist.Tag(vinTagName)
             vinTag.Value = vinString
@@ -997,7 +997,7 @@ Module modEngineCustomizations_ELM
 
             returnValue = 1 'Service Response: Service request is ok. 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 32.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 32.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -1021,7 +1021,7 @@ Module modEngineCustomizations_ELM
 
             returnValue = 1
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 33.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 33.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -1069,7 +1069,7 @@ Module modEngineCustomizations_ELM
 
             returnValue = 1
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 45.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 45.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -1081,7 +1081,7 @@ Module modEngineCustomizations_ELM
         Try
             returnValue = 1
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 55.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 55.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -1093,7 +1093,7 @@ Module modEngineCustomizations_ELM
         Try
             returnValue = 1
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 56.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Processing Service Request 56.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return returnValue
@@ -1135,7 +1135,7 @@ Module modEngineCustomizations_ELM
         Try
             errorByte = BitArrayToByteArray(statusBits)(0)
         Catch conEx As Exception
-            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Bit conversion incomplete.", LogItem.BeltadorEvents.CustomizationError, conEx.Message, conEx.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Bit conversion incomplete.", LogItem.DataservEvents.CustomizationError, conEx.Message, conEx.StackTrace, LogLevel.Info)
         End Try
 
         newResponseMessage.StatusInformation02 = errorByte
@@ -1184,7 +1184,7 @@ Module modEngineCustomizations_ELM
                         serviceDataBits(i + dataConfig.StartBit) = retrievedBits(i)
                     Next
                 Else
-                    AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Databits would exceed data length {dataConfig.Name}.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Databits would exceed data length {dataConfig.Name}.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 End If
             Next
         Else
@@ -1196,7 +1196,7 @@ Module modEngineCustomizations_ELM
                         serviceDataBits(i + dataConfig.StartBit) = retrievedBits(i)
                     Next
                 Else
-                    AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Databits would exceed data length {dataConfig.Name}.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Databits would exceed data length {dataConfig.Name}.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 End If
             Next
         End If
@@ -1274,7 +1274,7 @@ Module modEngineCustomizations_ELM
                 result(i) = longResult(i)
             Next
         Else
-            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Value Parsing was Incomplete for {datadef.Name}.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Value Parsing was Incomplete for {datadef.Name}.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
         End If
 
 
@@ -1349,7 +1349,7 @@ Module modEngineCustomizations_ELM
             Await _udpClient.SendAsync(sendBytes, sendBytes.Length)
         Catch ex As Exception
             queueException = ex
-            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Failure Sending Response Message '{ResponseMessage.ToString}'.", LogItem.BeltadorEvents.CustomizationError, queueException.Message, queueException.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Failure Sending Response Message '{ResponseMessage.ToString}'.", LogItem.DataservEvents.CustomizationError, queueException.Message, queueException.StackTrace, LogLevel.Info)
         End Try
     End Sub
 

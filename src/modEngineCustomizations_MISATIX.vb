@@ -1,8 +1,8 @@
-Imports BeltadorCustomizations
-Imports BeltadorCycle
-Imports BeltadorImport.Data.Model
+Imports DataservCustomizations
+Imports DataservCycle
+Imports DataservImport.Data.Model
 Imports AlveZa.Components.Tags
-Imports AlveZa.BeltadorData
+Imports DataservData
 
 Public Module modEngineCustomizations_MISATIX
     'Requires "MISATIX - UseMISATIXInterfaceDLL" Customization.
@@ -59,7 +59,7 @@ Public Module modEngineCustomizations_MISATIX
                 If CurrentRecipe Is Nothing Then 'Because we reload the recipe when we have inserts, or beginning with next circuit.
                     iReturn = 0
                     Response = "There is no Recipe for '" & Model & "'."
-                    Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.CircuitProcessError, "", "", LogLevel.Info)
+                    Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.CircuitProcessError, "", "", LogLevel.Info)
                     Return iReturn
                 End If
                 Dim MISATIXConfig_FileLoaded As Boolean = False
@@ -69,7 +69,7 @@ Public Module modEngineCustomizations_MISATIX
                 Catch ex As Exception
                     iReturn = 101
                     Response = String.Format("Customization - MISATIX - Failure Validating Config with message '{0}'.", ex.Message)
-                    Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                    Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                     Return iReturn
                 End Try
                 ' A non-DONE validation code is returned as is, with Response already set by
@@ -83,7 +83,7 @@ Public Module modEngineCustomizations_MISATIX
                     RegularExpression.Parse(String.Format("EQUAL({0},LITERAL::1)", MISATIX_ByPassTag), Nothing) Then
                     ' The bypass needs a configured tag that exists and evaluates equal to 1. The
                     ' interface is then skipped and DONE is returned with the recipe unchanged.
-                    AllBeltadorLog.AddLogItem(String.Format("Customization - MISATIX - By Passing MES Interface '{0}' = '1'", MISATIX_ByPassTag), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("Customization - MISATIX - By Passing MES Interface '{0}' = '1'", MISATIX_ByPassTag), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     Return iReturn
                 End If
 
@@ -109,7 +109,7 @@ Public Module modEngineCustomizations_MISATIX
                             ' TargetInvocationException, so the inner exception carries the
                             ' library's own message and stack trace.
                             Response = String.Format("Customization - MISATIX - Failure Getting Segment Requirements for '{0}' with message: '{1}'.", SegmentRequirementID, IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message))
-                            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.CustomizationError, IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message), IIf(ex.InnerException IsNot Nothing, ex.InnerException.StackTrace, ex.StackTrace))
+                            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.CustomizationError, IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message), IIf(ex.InnerException IsNot Nothing, ex.InnerException.StackTrace, ex.StackTrace))
                             Return iReturn
                         End Try
                         ' Nothing from the library is treated as no requirement for this serial
@@ -117,7 +117,7 @@ Public Module modEngineCustomizations_MISATIX
                         If result Is Nothing Then
                             iReturn = 59
                             Response = String.Format("Customization - MISATIX - Failure Getting Segment Requirements from '{0}' for Serial: '{1}'. Make sure there is a Unit Definition for the Supplied Serial and System Type.", SegmentRequirementID, Serial)
-                            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                             Return iReturn
                         End If
 
@@ -181,7 +181,7 @@ Public Module modEngineCustomizations_MISATIX
                                         'Conversion Failed
                                         iReturn = 71
                                         Response = String.Format("Customization - MISATIX - Failure Applying Segment Requirement of '{0}' to Recipe. '{1}' could not be converted to '{2}'.", SegmentRequirementID, sVal.ToString(), AllBeltadorTables(CurrentRecipe.SourceTable).Fields(DestTag).DataType.ToString())
-                                        Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                                        Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                                         ' Values already applied for earlier parameters are not
                                         ' undone; only the caller's reference is cleared.
                                         CurrentRecipe = Nothing
@@ -195,11 +195,11 @@ Public Module modEngineCustomizations_MISATIX
                                     Else
                                         CurrentRecipe.RecipeTableValues.Add(DestTag, SourceTagValue)
                                     End If
-                                    Log.GetInstance().AddLogItem(String.Format("Customization - MISATIX - Setting field '{0}' to '{1}'.", DestTag, SourceTagValue), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                    Log.GetInstance().AddLogItem(String.Format("Customization - MISATIX - Setting field '{0}' to '{1}'.", DestTag, SourceTagValue), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                                 Else
                                     iReturn = 60
                                     Response = String.Format("Customization - MISATIX - Failure Applying Segment Requirement of '{0}' to Recipe. '{1}' returned nothing for '{2}'.", SegmentRequirementID, SourceTag, Serial)
-                                    Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                                    Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                                     CurrentRecipe = Nothing
                                     Return iReturn
                                 End If
@@ -210,11 +210,11 @@ Public Module modEngineCustomizations_MISATIX
                                     ' for every SegmentRequirementParameter row of the
                                     ' requirement. The serial cache is what keeps those repeated
                                     ' passes from sending more than one close.
-                                    Log.GetInstance().AddLogItem("Customization - MISATIX - Checking if we need to Close on Scan.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                    Log.GetInstance().AddLogItem("Customization - MISATIX - Checking if we need to Close on Scan.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                                     If MISATIX_DefinitionDS.Tables.Contains("CloseOnScan") Then
                                         'Closes Early on Scan
                                         For Each taskClose As DataRow In MISATIX_DefinitionDS.Tables("CloseOnScan").Select(String.Format("SegmentRequirement_ID='{0}'", SegmentRequirementID))
-                                            Log.GetInstance().AddLogItem(String.Format("Customization - MISATIX - Running Close on Scan for '{0}'.", SegmentRequirementID), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                            Log.GetInstance().AddLogItem(String.Format("Customization - MISATIX - Running Close on Scan for '{0}'.", SegmentRequirementID), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                                             Dim condition As String = CType(taskClose("Condition"), String)
                                             Dim employeeSource As String = CType(taskClose("EmployeeNumberSource"), String)
 
@@ -266,7 +266,7 @@ Public Module modEngineCustomizations_MISATIX
 
                                                 If alreadySentTaskClose Then
                                                     Dim taskCloseResult As Integer = MISATIX_CheckTaskClose(taskClose, chassisKey, segmentid, Response)
-                                                    Log.GetInstance().AddLogItem(String.Format("Customization - MISATIX - Close on Scan TaskClose Call Finished for '{0}'.", SegmentRequirementID), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                                    Log.GetInstance().AddLogItem(String.Format("Customization - MISATIX - Close on Scan TaskClose Call Finished for '{0}'.", SegmentRequirementID), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                                                     ' The entry is added whatever the call returned, so
                                                     ' a close that failed is not sent again for this
                                                     ' chassis key and segment until the entry expires.
@@ -279,7 +279,7 @@ Public Module modEngineCustomizations_MISATIX
                                 Catch ex As Exception
                                     'Don't hold up the system.  Will have to manually correct.
                                     Response = String.Format("Customization - MISATIX - Failure doing CloseOnScan Config with message '{0}'.", ex.Message)
-                                    Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                                    Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                                     ' A close-on-scan failure does not stop the recipe from being
                                     ' filled. iReturn stays 0 unless a later step returns early,
                                     ' so the function reports 0 at the end even though the values
@@ -308,7 +308,7 @@ Public Module modEngineCustomizations_MISATIX
             End If
         Catch ex As Exception
             Response = String.Format("Customization - MISATIX - Failure doing GetMISATIXRecipe Config with message '{0}'.", ex.Message)
-            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             iReturn = 0
         End Try
 
@@ -334,7 +334,7 @@ Public Module modEngineCustomizations_MISATIX
                 'Test for Bypass
                 If Not String.IsNullOrEmpty(MISATIX_ByPassTag) AndAlso AllBeltadorTaglist.Tag(MISATIX_ByPassTag) IsNot Nothing AndAlso
                     RegularExpression.Parse(String.Format("EQUAL({0},LITERAL::1)", MISATIX_ByPassTag), Nothing) Then
-                    AllBeltadorLog.AddLogItem(String.Format("Customization - MISATIX - By Passing MES Interface '{0}' = '1'", MISATIX_ByPassTag), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("Customization - MISATIX - By Passing MES Interface '{0}' = '1'", MISATIX_ByPassTag), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     Return iReturn
                 End If
 
@@ -347,10 +347,10 @@ Public Module modEngineCustomizations_MISATIX
                             ' that throws is logged, and the response is still sent.
                             If row.Table.Columns.Contains("GenerateRecord") AndAlso Not IsDBNull(row("GenerateRecord")) AndAlso RegularExpression.Parse(row("GenerateRecord"), True) = False Then
                                 SendProductionResponse = False
-                                AllBeltadorLog.AddLogItem(String.Format("Skipping generating record for '{0}' because the GenerateRecord condition returned 'False'.", row("Name")), LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem(String.Format("Skipping generating record for '{0}' because the GenerateRecord condition returned 'False'.", row("Name")), LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
                             End If
                         Catch ex As Exception
-                            AllBeltadorLog.AddLogItem(String.Format("Something went wrong checking if we should generate a record for {0}.", row("Name")), LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem(String.Format("Something went wrong checking if we should generate a record for {0}.", row("Name")), LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                         End Try
 
                         If Not SendProductionResponse Then
@@ -408,7 +408,7 @@ Public Module modEngineCustomizations_MISATIX
         Catch ex As Exception
             iReturn = 0
             Response = $"MISATIX SendFinal Failed: {ex.Message} at {ex.StackTrace}."
-            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return iReturn
@@ -502,7 +502,7 @@ Public Module modEngineCustomizations_MISATIX
                 ProdResponseCacheDS.Relations.Add(New DataRelation("SegmentToProduction", ProdResponseTable.Columns("ProductionResponse_Id"), SegmentResponseTable.Columns("ProductionResponse_Id")))
             Catch ex As Exception
                 cacheProdResponse = False
-                AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Output of Production Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Output of Production Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
             Dim prodResponseDr As DataRow = Nothing
@@ -523,7 +523,7 @@ Public Module modEngineCustomizations_MISATIX
                     ProdResponseID = prodResponseDr("ProductionResponse_Id")
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Segment Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Segment Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
             For Each SegResp As DataRow In SegmentResponses
@@ -542,7 +542,7 @@ Public Module modEngineCustomizations_MISATIX
                 If procSegments.Count <> 1 Then
                     iReturn = 62
                     sResponse = String.Format("Customization - MISATIX - Failure Sending Production Response. Incorrect number of SegmentResponseProcessSegments defined for '{0}'.", FinishedCircuit.Name)
-                    Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Return iReturn
                 End If
 
@@ -561,7 +561,7 @@ Public Module modEngineCustomizations_MISATIX
                 If EquipmentActuals.Count <> 1 Then
                     iReturn = 66
                     sResponse = String.Format("Customization - MISATIX - Failure Sending Production Response. Incorrect number of SegmentResponseEquipmentActual defined for '{0}'.", FinishedCircuit.Name)
-                    Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Return iReturn
                 End If
                 Dim tEquipmentActual As Type = MISATIXInterfaceS95EntitiesDLL.GetType($"{MISATIXNameSpace_S95}.EquipmentActual")
@@ -587,7 +587,7 @@ Public Module modEngineCustomizations_MISATIX
                 If EquipmentActuals.Count <= 0 Then
                     iReturn = 67
                     sResponse = String.Format("Customization - MISATIX - Failure Sending Production Response. Incorrect number of SegmentResponseProductionData defined for '{0}'.", FinishedCircuit.Name)
-                    Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Return iReturn
                 End If
 
@@ -610,7 +610,7 @@ Public Module modEngineCustomizations_MISATIX
 
                     End If
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Segment Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Segment Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 Dim ProdParamList As New List(Of MISATIX_ProductionParameter)
@@ -652,10 +652,10 @@ Public Module modEngineCustomizations_MISATIX
                                 ProdResponseCacheDS.Tables("SegmentParameter").Rows.Add(paramDr)
                             End If
                         Catch ex As Exception
-                            AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Segment Parameter.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Segment Parameter.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                         End Try
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem($"MISATIX - Issue Processing Parameter '{sParamName}'.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"MISATIX - Issue Processing Parameter '{sParamName}'.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                     End Try
                 Next
 
@@ -688,7 +688,7 @@ Public Module modEngineCustomizations_MISATIX
                 fcName = FinishedCircuit.Name
             End If
             sResponse = String.Format("Customization - MISATIX - Failure Sending Production Response. From Circuit '{0}'.", fcName)
-            Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             Return iReturn
         End Try
         Return iReturn
@@ -711,7 +711,7 @@ Public Module modEngineCustomizations_MISATIX
                 'Test for Bypass
                 If Not String.IsNullOrEmpty(MISATIX_ByPassTag) AndAlso AllBeltadorTaglist.Tag(MISATIX_ByPassTag) IsNot Nothing AndAlso
                     RegularExpression.Parse(String.Format("EQUAL({0},LITERAL::1)", MISATIX_ByPassTag), Nothing) Then
-                    AllBeltadorLog.AddLogItem(String.Format("Customization - MISATIX - By Passing MES Interface '{0}' = '1'", MISATIX_ByPassTag), LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("Customization - MISATIX - By Passing MES Interface '{0}' = '1'", MISATIX_ByPassTag), LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     Return iReturn
                 End If
 
@@ -728,7 +728,7 @@ Public Module modEngineCustomizations_MISATIX
                 Try
                     iReturn = SendMISATIXResult(AllBeltadorCycles(0).Circuits(0), sMessage)
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("Failure in MISATIX Test.", LogItem.BeltadorEvents.CustomizationError, $"Message: {ex.Message}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", $"Stack: {ex.Message}{vbCrLf}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failure in MISATIX Test.", LogItem.DataservEvents.CustomizationError, $"Message: {ex.Message}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", $"Stack: {ex.Message}{vbCrLf}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", LogLevel.Info)
                 End Try
 
                 If Not iReturn = Intellisense.DONE Then
@@ -741,7 +741,7 @@ Public Module modEngineCustomizations_MISATIX
                 Return iReturn
             End If
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failure in MISATIX Test.", LogItem.BeltadorEvents.CustomizationError, $"Message: {ex.Message}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", $"Stack: {ex.Message}{vbCrLf}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failure in MISATIX Test.", LogItem.DataservEvents.CustomizationError, $"Message: {ex.Message}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", $"Stack: {ex.Message}{vbCrLf}{vbCrLf}Inner: {IIf(ex.InnerException IsNot Nothing, ex.InnerException.Message, "N/A")}", LogLevel.Info)
             iReturn = 0
         End Try
 
@@ -767,7 +767,7 @@ Public Module modEngineCustomizations_MISATIX
         If Not config.Length >= 2 Then
             iReturn = 100
             Response = "Customization Data for 'MISATIX - UseMISATIXInterfaceDLL' is Malformed."
-            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
             Return iReturn
         End If
 
@@ -780,7 +780,7 @@ Public Module modEngineCustomizations_MISATIX
         If Not IO.File.Exists(DefinitionXMLPath) Then
             iReturn = 55
             Response = String.Format("Customization - MISATIX - Interface Definition XML Could Not be Loaded. '{0}' does not exist.", DefinitionXMLPath)
-            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
             Return iReturn
         Else
             Try
@@ -795,7 +795,7 @@ Public Module modEngineCustomizations_MISATIX
             Catch ex As Exception
                 iReturn = 54
                 Response = String.Format("Customization - MISATIX - Interface Definition XML Could Not be Loaded. '{0}' with message '{1}'.", DefinitionXMLPath, ex.Message)
-                Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                 Return iReturn
             End Try
         End If
@@ -810,13 +810,13 @@ Public Module modEngineCustomizations_MISATIX
             Catch ex As Exception
                 iReturn = 50
                 Response = String.Format("Customization - MISATIX - Interface DLL Could Not Load. {0}", ex.Message)
-                Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                 Return iReturn
             End Try
         Else
             iReturn = 51
             Response = String.Format("Customization - MISATIX - Interface DLL Could Not Load. '{0}' does not exist.", MISATIXInterfaceDLLPath)
-            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
             Return iReturn
         End If
         If IO.File.Exists(MISATIXInterfaceS95EntitiesDLLPath) Then
@@ -825,13 +825,13 @@ Public Module modEngineCustomizations_MISATIX
             Catch ex As Exception
                 iReturn = 52
                 Response = String.Format("Customization - MISATIX - Interface DLL Could Not Load. {0}", ex.Message)
-                Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                 Return iReturn
             End Try
         Else
             iReturn = 53
             Response = String.Format("Customization - MISATIX - Interface DLL Could Not Load. '{0}' does not exist.", MISATIXInterfaceS95EntitiesDLLPath)
-            Log.GetInstance().AddLogItem(Response, LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+            Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
             Return iReturn
         End If
 
@@ -980,7 +980,7 @@ Public Module modEngineCustomizations_MISATIX
             ElseIf drTaskClose.Table.TableName.Equals("CloseOnScan") Then
                 SendTaskClose = "True"
             Else
-                AllBeltadorLog.AddLogItem("MISATIX - TaskClose misconfigured, no Conditional and not EarlyClose", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("MISATIX - TaskClose misconfigured, no Conditional and not EarlyClose", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             End If
             If SendTaskClose.Equals("True", StringComparison.CurrentCultureIgnoreCase) Then
 
@@ -1028,7 +1028,7 @@ Public Module modEngineCustomizations_MISATIX
                     TaskCloseCacheDS.WriteXml(IO.Path.Combine(CacheFilePath, $"{ChassisKey}.xml"))
                 Catch ex As Exception
                     cacheTaskClose = False
-                    AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Output of Task Close Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Output of Task Close Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 Dim taskCloseResult As Integer = MISATIX_ExecuteTaskClose(ChassisKey, employeeNo, empSegmentID)
@@ -1036,7 +1036,7 @@ Public Module modEngineCustomizations_MISATIX
                 If taskCloseResult <= 0 Then
                     iReturn = 65
                     sResponse = String.Format("Customization - MISATIX - Task Close for '{0}' Failed.", ChassisKey)
-                    Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Return iReturn
                 End If
 
@@ -1044,7 +1044,7 @@ Public Module modEngineCustomizations_MISATIX
         Catch ex As Exception
             iReturn = 66
             sResponse = String.Format("Customization - MISATIX - Task Close for '{0}' threw an Execption: {1}", ChassisKey, ex.Message)
-            Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             Return iReturn
         End Try
         Return iReturn
@@ -1066,14 +1066,14 @@ Public Module modEngineCustomizations_MISATIX
             Dim tSR As Object = MISATIXInterface_TaskClose.Invoke(MISATIXInterfaceInstance_Handle, x_Args)
 
             Try
-                AllBeltadorLog.AddLogItem($"MISATIX - Result of Task Close Was '{tSR}'", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MISATIX - Result of Task Close Was '{tSR}'", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem($"Customization MISATIX - Task Close - Result malformed.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Customization MISATIX - Task Close - Result malformed.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             End Try
 
         Catch ex As Exception
             iReturn = 68
-            Log.GetInstance().AddLogItem("MISATIX - Could not Execute Send Task Close", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem("MISATIX - Could not Execute Send Task Close", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             Return iReturn
         End Try
         Return iReturn
@@ -1145,7 +1145,7 @@ Public Module modEngineCustomizations_MISATIX
                     TaskDefectCacheDS.WriteXml(IO.Path.Combine(CacheFilePath, $"{ChassisKey}.xml"))
                 Catch ex As Exception
                     cacheTaskDefect = False
-                    AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Output of Task Close Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("MISATIX - Could not Cache Output of Task Close Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 Dim taskCloseResult As Integer = MISATIX_ExecuteTaskDefect(ChassisKey, employeeNo, empSegmentID, locText)
@@ -1153,14 +1153,14 @@ Public Module modEngineCustomizations_MISATIX
                 If taskCloseResult <= 0 Then
                     iReturn = 65
                     sResponse = String.Format("Customization - MISATIX - Task Defect for '{0}' Failed.", ChassisKey)
-                    Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Return iReturn
                 End If
             End If
         Catch ex As Exception
             iReturn = 66
             sResponse = String.Format("Customization - MISATIX - Task Defect for '{0}' threw an Execption: {1}", ChassisKey, ex.Message)
-            Log.GetInstance().AddLogItem(sResponse, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             Return iReturn
         End Try
         Return iReturn
@@ -1183,14 +1183,14 @@ Public Module modEngineCustomizations_MISATIX
             Dim tSR As Object = MISATIXInterface_TaskDefect.Invoke(MISATIXInterfaceInstance_Handle, x_Args)
 
             Try
-                AllBeltadorLog.AddLogItem($"MISATIX - Result of Task Defect Was '{tSR}'", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MISATIX - Result of Task Defect Was '{tSR}'", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem($"Customization MISATIX - Task Defect - Result Malformed.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Customization MISATIX - Task Defect - Result Malformed.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             End Try
 
         Catch ex As Exception
             iReturn = 68
-            Log.GetInstance().AddLogItem("MISATIX - Could not Execute Send Task Defect", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem("MISATIX - Could not Execute Send Task Defect", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             Return iReturn
         End Try
         Return iReturn
@@ -1291,7 +1291,7 @@ Public Module modEngineCustomizations_MISATIX
 
             If MISATIXInterface_ProcessProductionResponse Is Nothing Then
                 iReturn = 73
-                AllBeltadorLog.AddLogItem($"MISATIX - Could not execute production response, method was not found.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"MISATIX - Could not execute production response, method was not found.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Else
                 'Execute send Production Result
                 Dim x As Integer = MISATIXInterface_ProcessProductionResponse.Invoke(MISATIXInterfaceInstance_Handle, Args_SendProductionResult)
@@ -1299,7 +1299,7 @@ Public Module modEngineCustomizations_MISATIX
 
         Catch ex As Exception
             iReturn = 72
-            Log.GetInstance().AddLogItem("MISATIX - Could not Execute Send Production Result", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance().AddLogItem("MISATIX - Could not Execute Send Production Result", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             Return iReturn
         End Try
 
@@ -1414,7 +1414,7 @@ Public Module modEngineCustomizations_MISATIX
                 Dim config As String() = cItem.CustomData.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
 
                 If config.Length < 8 Then
-                    AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO is Not fully defined", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO is Not fully defined", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     Exit Sub
                 End If
 
@@ -1449,7 +1449,7 @@ Public Module modEngineCustomizations_MISATIX
                 MISATIX_FIFO_StartMonitor()
             End If
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Failed to Load Configuration.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Failed to Load Configuration.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Sub
 
@@ -1500,7 +1500,7 @@ Public Module modEngineCustomizations_MISATIX
                      Try
                          Await MISATIX_FIFO_ProcessLineFile()
                      Catch ex As Exception
-                         AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Failed to process line file.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                         AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Failed to process line file.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                      End Try
                      Do Until _FIFO_CancelSource.Token.IsCancellationRequested
                          MISATIX_FIFO_ProcessDataModel()
@@ -1522,12 +1522,12 @@ Public Module modEngineCustomizations_MISATIX
                          Try
                              Await Task.Delay(1500)
                              Await MISATIX_FIFO_ProcessLineFile()
-                             AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Processed updated line file.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                             AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Processed updated line file.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                              Exit For
                          Catch ex As IO.IOException
-                             AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Failed to process line file.  Probably a read lock, trying again..", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                             AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Failed to process line file.  Probably a read lock, trying again..", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                          Catch ex As Exception
-                             AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Failed to process line file.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                             AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Failed to process line file.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                              Exit For
                          End Try
                      Next
@@ -1599,12 +1599,12 @@ Public Module modEngineCustomizations_MISATIX
             Finally
                 If CleanupTempFile Then
                     IO.File.Delete(FIFO_FilePath)
-                    AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Deleted temp file", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Deleted temp file", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 End If
             End Try
 
         Else
-            AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Line Status Source File '{_originalfilepath}' does not exist.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Line Status Source File '{_originalfilepath}' does not exist.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
         End If
 
         Console.WriteLine($"MISATIX - FIFO - Total File Process Time: {tstWatch.ElapsedMilliseconds}")
@@ -1681,7 +1681,7 @@ Public Module modEngineCustomizations_MISATIX
                 iReturn = -1
             End If
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Error Processing Data Model", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Error Processing Data Model", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
         Finally
             If lockTaken Then Threading.Monitor.Exit(_datamodelLock)
         End Try
@@ -1786,7 +1786,7 @@ Public Module modEngineCustomizations_MISATIX
                 End If
 
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Error checking Chassis States", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Customization MISATIX - FIFO - Error checking Chassis States", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Next
     End Sub
@@ -1819,7 +1819,7 @@ Public Module modEngineCustomizations_MISATIX
             Criteria.Add(New Criterion(historyTable.Fields(historyTable.SerialField), Criterion.CompareType.Equal, chassis, Nothing))
             If String.IsNullOrWhiteSpace(historyTable.SerialField) Then
                 'Log Error (Expecting a Serial Field to search on)
-                AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Table {_FIFO_History_Table} - Verify Specific Table Column Parameters (Code, Serial, Date, etc.).", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Table {_FIFO_History_Table} - Verify Specific Table Column Parameters (Code, Serial, Date, etc.).", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 Continue For
             End If
             Dim dt As DataTable = historyTable.Database.GetData(historyTable, Criteria, historyTable.DateField, System.ComponentModel.ListSortDirection.Descending)
@@ -1973,7 +1973,7 @@ Public Module modEngineCustomizations_MISATIX
                     End If
 
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Error checking Exempt, Circuit Skip Could Not Be Processed - Likely checking for Scan Items We Do Not Have Available", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Error checking Exempt, Circuit Skip Could Not Be Processed - Likely checking for Scan Items We Do Not Have Available", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 End Try
             Next cycleCircuit
             If hadFail Then Exit For
@@ -2007,7 +2007,7 @@ Public Module modEngineCustomizations_MISATIX
                         FIFORecipes.Add(cycleCircuit.Name, circuitRecipe)
                     End If
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Error checking Exempt, Circuit Skip Could Not Be Processed - Likely checking for Scan Items We Do Not Have Available", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Customization MISATIX - FIFO - Error checking Exempt, Circuit Skip Could Not Be Processed - Likely checking for Scan Items We Do Not Have Available", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 End Try
             Next cycleCircuit
         Next currentCycle
@@ -2019,7 +2019,7 @@ Public Module modEngineCustomizations_MISATIX
         Dim toReturn As Boolean = True
         'If this process is on a PC online and comes across a chassis (most likely late because of an offline condtion) and it got skiped past the 
         '   retaining tool then we should send the defect on comence so the operator takes care of the defect at the Pacceptance
-        AllBeltadorLog.AddLogItem("MISATIX_FIFO_SendTaskDefect", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("MISATIX_FIFO_SendTaskDefect", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
         Dim FIFORecipes As Dictionary(Of String, Recipe) = MISATIX_FIFO_GetChassisRecipes(chassis)
 
         ' Every ProductionResponse row is used, not only those for one circuit, and every

@@ -3,7 +3,7 @@ Imports System.Collections.ObjectModel
 Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.Threading
-Imports BeltadorCustomizations.RP1210_DPA_5
+Imports DataservCustomizations.RP1210_DPA_5
 Imports AlveZa.Components.Tags
 Imports Newtonsoft.Json
 
@@ -100,7 +100,7 @@ Partial Public Module modEngineCustomizations_RP1210
             Try
                 ' Logs the method names of the current call stack, to see which path triggered tag
                 ' setup.
-                AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name}", LogItem.BeltadorEvents.CustomizationCheckpoint, "Detail DEBUG", String.Join(vbCrLf, (New StackTrace).GetFrames.Select(Function(frame) frame.GetMethod.Name)), LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name}", LogItem.DataservEvents.CustomizationCheckpoint, "Detail DEBUG", String.Join(vbCrLf, (New StackTrace).GetFrames.Select(Function(frame) frame.GetMethod.Name)), LogLevel.Info)
             Catch ex As Exception
             End Try
         End If
@@ -152,7 +152,7 @@ Partial Public Module modEngineCustomizations_RP1210
                                 Catch ex As Exception
                                     If CAN_RP1210_DebugLoging Then
                                         Try
-                                            AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 3", LogItem.BeltadorEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+                                            AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 3", LogItem.DataservEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
                                         Catch inex As Exception
                                         End Try
                                     End If
@@ -161,7 +161,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         Catch ex As Exception
                             If CAN_RP1210_DebugLoging Then
                                 Try
-                                    AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 2", LogItem.BeltadorEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 2", LogItem.DataservEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
                                 Catch inex As Exception
                                 End Try
                             End If
@@ -170,7 +170,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 Catch ex As Exception
                     If CAN_RP1210_DebugLoging Then
                         Try
-                            AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 1", LogItem.BeltadorEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 1", LogItem.DataservEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
                         Catch inex As Exception
                         End Try
                     End If
@@ -180,7 +180,7 @@ Partial Public Module modEngineCustomizations_RP1210
         Catch ex As Exception
             If CAN_RP1210_DebugLoging Then
                 Try
-                    AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 0", LogItem.BeltadorEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {MethodInfo.GetCurrentMethod.Name} - level 0", LogItem.DataservEvents.CustomizationCheckpoint, ex.Message, ex.StackTrace, LogLevel.Info)
                 Catch inex As Exception
                 End Try
             End If
@@ -320,7 +320,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 .ucData = packet.CANDATA
                 ' J1939RxMessageToString is called on CAN_RP1210 here and below; if that instance
                 ' is Nothing, the catch drops the frame without a trace.
-                If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - PCAN Gateway to J1939 : {CAN_RP1210.J1939RxMessageToString(newmsg)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - PCAN Gateway to J1939 : {CAN_RP1210.J1939RxMessageToString(newmsg)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
             End With
 

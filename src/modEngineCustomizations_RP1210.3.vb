@@ -1,5 +1,5 @@
 #If Not DEBUG Then
-Imports BeltadorCustomizations
+Imports DataservCustomizations
 #End If
 Imports System.Text
 Imports System.Threading
@@ -105,7 +105,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 Monitor.TryEnter(_CleanupLock, gotLock)
                 If gotLock Then
                     Try
-                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Cleanup Called.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Cleanup Called.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     Catch ex As Exception
 
                     End Try
@@ -115,7 +115,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         If CAN_RP1210_WasEnabled Then
                             If CAN_RP1210_DebugLoging Then
                                 Try
-                                    AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {System.Reflection.MethodBase.GetCurrentMethod().Name}", LogItem.BeltadorEvents.CustomizationCheckpoint, $"Detail DEBUG - Before ClientDisconnect", String.Join(vbCrLf, (New StackTrace()).GetFrames().Select(Function(frame) frame.GetMethod().Name)), LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem($"RP1210 DEBUG - Calling Stack of {System.Reflection.MethodBase.GetCurrentMethod().Name}", LogItem.DataservEvents.CustomizationCheckpoint, $"Detail DEBUG - Before ClientDisconnect", String.Join(vbCrLf, (New StackTrace()).GetFrames().Select(Function(frame) frame.GetMethod().Name)), LogLevel.Info)
                                 Catch ex As Exception
 
                                 End Try
@@ -166,7 +166,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         Dim CheckCustomization As CustomizationHandler = CustomizationHandler.GetInstance()
                         If CheckCustomization.IsEnabled("RP1210-DisableLibraryCleanup") Then
                             Try
-                                If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Library Cleanup is Disabled in Customization.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Library Cleanup is Disabled in Customization.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                             Catch ex As Exception
 
                             End Try
@@ -190,7 +190,7 @@ Partial Public Module modEngineCustomizations_RP1210
                     End Try
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("RP1210 - Failure Handling Cleanup Locking.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("RP1210 - Failure Handling Cleanup Locking.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             Finally
                 ' Monitor.Exit on a lock that was not acquired throws
                 ' SynchronizationLockException, hence the gotLock guard.
@@ -349,7 +349,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
             Catch ex As Exception
                 ' The log shows the map position i, not the channel number.
-                If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Error Updating Info on Channel '{i}'", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Error Updating Info on Channel '{i}'", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Next
 
@@ -387,7 +387,7 @@ Partial Public Module modEngineCustomizations_RP1210
             End If
 
         Catch ex As Exception
-            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Error Updating Info Overall", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Error Updating Info Overall", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Sub
 
@@ -408,10 +408,10 @@ Partial Public Module modEngineCustomizations_RP1210
                 If CAN_RP1210 Is Nothing Then Exit Sub
 
                 Try
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Connecting", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Connecting", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     ' Device ID 1 is fixed. Every call after the first two passes zero.
                     CAN_J1939_CLIENTID = CAN_RP1210.pRP1210_ClientConnect.Invoke(IntPtr.Zero, &H1, ClientConnectString, &H0, &H0, &H0)
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Connected with '{CAN_J1939_CLIENTID}' & '{ClientConnectString.ToString}'", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Connected with '{CAN_J1939_CLIENTID}' & '{ClientConnectString.ToString}'", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 Catch ex1 As AccessViolationException
                     CAN_RP1210_ReportComFailure($"RP1210 - OpenJ1939Connection.ClientConnect - Managed Library Memory Corruption - Delay And try again.")
                     ' CAN_RP1210_WasEnabled is still False at this point, so cleanup performs
@@ -424,7 +424,7 @@ Partial Public Module modEngineCustomizations_RP1210
                     Exit Sub
                 Catch ex As Exception
                     Dim Message = "RP1210 - Failed issuing firmware request."
-                    AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
                     Exit Sub
                 End Try
 
@@ -464,7 +464,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
                 If AllClaimed = True Then
                     Try
-                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - All Claimed", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - All Claimed", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
                         ' rVal is only logged. The connection is marked enabled whatever the
                         ' filter command returns.
@@ -473,7 +473,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         ' From here on CleanupRP1210 will disconnect CAN_J1939_CLIENTID before
                         ' it frees the library.
                         CAN_RP1210_WasEnabled = True
-                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - All Filter states to pass: {rVal}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - All Filter states to pass: {rVal}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     Catch ex1 As AccessViolationException
                         CAN_RP1210_ReportComFailure($"RP1210 - OpenJ1939Connection.SendCommand - Managed Library Memory Corruption - Delay And try again.")
                         CleanupRP1210()
@@ -482,7 +482,7 @@ Partial Public Module modEngineCustomizations_RP1210
                     End Try
 
                     Try
-                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Get Version and Hardware Status", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                        If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Get Version and Hardware Status", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                         Dim maj_dll As New StringBuilder(255)
                         Dim min_dll As New StringBuilder(255)
 
@@ -522,7 +522,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
                         Catch ex As Exception
                             Dim Message = "RP1210 - Failed issuing firmware request."
-                            AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
                         End Try
 
                     Catch ex1 As AccessViolationException
@@ -533,7 +533,7 @@ Partial Public Module modEngineCustomizations_RP1210
                     End Try
                 Else
                     Dim Message = $"RP1210 - Could not Claim Tool IDs of RP1210 Network. IDs failed to claim: {String.Join(",", FailedClaims)}"
-                    AllBeltadorLog.AddLogItem(Message, LogItem.BeltadorEvents.CustomizationCheckpoint, 5, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationCheckpoint, 5, LogLevel.Info)
                     CAN_RP1210_ReportComFailure(Message)
                     CleanupRP1210()
                     Thread.Sleep(6000)

@@ -1,10 +1,10 @@
-Imports BeltadorCommunications
-Imports BeltadorCustomizations.GaldeRix
-Imports BeltadorCustomizations.RP1210_DPA_5
-Imports BeltadorData
+Imports DataservCommunications
+Imports DataservCustomizations.GaldeRix
+Imports DataservCustomizations.RP1210_DPA_5
+Imports DataservData
 Imports AlveZa.Components.Tags
 Imports AlveZa.modEngineCustomizations
-Imports BeltadorGlobal
+Imports DataservGlobal
 Imports System.Collections.Concurrent
 Imports System.Collections.ObjectModel
 Imports System.Runtime.ExceptionServices
@@ -66,7 +66,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 conditionCheck = CBool(RegularExpression.Parse(txMsg.ConditionParseStatement, False))
             Catch ex As Exception
                 conditionCheck = False
-                AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Condition Parse Statement Malformed - {txMsg.ConditionParseStatement} - EX: {ex.Message}", LogItem.BeltadorEvents.CustomizationError)
+                AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Condition Parse Statement Malformed - {txMsg.ConditionParseStatement} - EX: {ex.Message}", LogItem.DataservEvents.CustomizationError)
             End Try
         End If
 
@@ -75,7 +75,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 triggerCheck = CBool(RegularExpression.Parse(txMsg.TriggerTag, False))
             Catch ex As Exception
                 triggerCheck = False
-                AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Trigger Parse Statement Malformed - {txMsg.TriggerTag} - EX: {ex.Message}", LogItem.BeltadorEvents.CustomizationError)
+                AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Trigger Parse Statement Malformed - {txMsg.TriggerTag} - EX: {ex.Message}", LogItem.DataservEvents.CustomizationError)
             End Try
         End If
         ' At this point, the message has passed its condition and its trigger has been pulled, should we send the message?
@@ -93,7 +93,7 @@ Partial Public Module modEngineCustomizations_RP1210
             End If
         Catch ex As Exception
             delayCheck = False
-            AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Delay Failure - {txMsg.Delay} - {txMsg.LastSendTime} - EX: {ex.Message}", LogItem.BeltadorEvents.CustomizationError)
+            AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Delay Failure - {txMsg.Delay} - {txMsg.LastSendTime} - EX: {ex.Message}", LogItem.DataservEvents.CustomizationError)
         End Try
 
 
@@ -118,7 +118,7 @@ Partial Public Module modEngineCustomizations_RP1210
             If txMsg.OneShot = 1 AndAlso txMsg.OneShotLatch Then
                 Return Nothing
             ElseIf txMsg.OneShot = 1 Then
-                AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Latched", LogItem.BeltadorEvents.CustomizationCheckpoint)
+                AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Latched", LogItem.DataservEvents.CustomizationCheckpoint)
                 txMsg.OneShotLatch = True
                 If cmdTrigger Then cmdState.Value = False
             End If
@@ -132,7 +132,7 @@ Partial Public Module modEngineCustomizations_RP1210
             End Select
 
         ElseIf txMsg.OneShot = 1 AndAlso txMsg.OneShotLatch Then
-            AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - UnLatched", LogItem.BeltadorEvents.CustomizationCheckpoint)
+            AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - UnLatched", LogItem.DataservEvents.CustomizationCheckpoint)
             txMsg.OneShotLatch = False
         End If
 
@@ -179,7 +179,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 retval = False
             End Try
         Else
-            AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Selected Tool SA is not defined in customization.", LogItem.BeltadorEvents.CustomizationError)
+            AllBeltadorLog.AddLogItem($"RP1210 - TX Message '{txMsg.Name}' - Selected Tool SA is not defined in customization.", LogItem.DataservEvents.CustomizationError)
         End If
 
         Return retval
@@ -230,10 +230,10 @@ Partial Public Module modEngineCustomizations_RP1210
                         sendData(i + dataPart.StartBit) = holderData(i)
                     Next
                 Else
-                    AllBeltadorLog.AddLogItem($"'holderData' would extend beyond length of 'sendData' in modEngineCustomizations_RP1210 - datadef - '{dataPart.Name}' of '{txMsg.Name}'", LogItem.BeltadorEvents.CustomizationError)
+                    AllBeltadorLog.AddLogItem($"'holderData' would extend beyond length of 'sendData' in modEngineCustomizations_RP1210 - datadef - '{dataPart.Name}' of '{txMsg.Name}'", LogItem.DataservEvents.CustomizationError)
                 End If
             Else
-                AllBeltadorLog.AddLogItem("'holderData' was nothing in modEngineCustomizations_RP1210 when attempting to compile CANBus Command", LogItem.BeltadorEvents.CustomizationError)
+                AllBeltadorLog.AddLogItem("'holderData' was nothing in modEngineCustomizations_RP1210 when attempting to compile CANBus Command", LogItem.DataservEvents.CustomizationError)
             End If
         Next
         Dim sData = CType(BitArrayToByteArray(sendData), Byte())
@@ -245,19 +245,19 @@ Partial Public Module modEngineCustomizations_RP1210
 #Region "Custom Error Reporting"
     Private Sub CAN_RP1210_ReportComFailure(message As String)
         Try
-            AllBeltadorLog.AddLogItem($"RP1210 - Com Error : {message}", LogItem.BeltadorEvents.CustomizationError)
+            AllBeltadorLog.AddLogItem($"RP1210 - Com Error : {message}", LogItem.DataservEvents.CustomizationError)
             ' A com failure marks both the gateway and this connection closed before the PLC is
             ' told.
             BoschBridge.Open = False
             Open = False
             Dim ComError = AllBeltadorTaglist.Tag(CAN_RP1210_PLC_ComErrorTag)
             If ComError Is Nothing Then
-                AllBeltadorLog.AddLogItem($"RP1210 - Com Error Tag '{CAN_RP1210_PLC_ComErrorTag}' is Nothing, cannot report.", LogItem.BeltadorEvents.CustomizationError)
+                AllBeltadorLog.AddLogItem($"RP1210 - Com Error Tag '{CAN_RP1210_PLC_ComErrorTag}' is Nothing, cannot report.", LogItem.DataservEvents.CustomizationError)
             Else
                 ' A value of 2 signals an error to the PLC, and 1 signals success.
                 ComError.Value = 2
                 WriteSpecificTag(ComError)
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error Tag '{CAN_RP1210_PLC_ComErrorTag}' Set to '2'.", LogItem.BeltadorEvents.CustomizationNotice)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Com Error Tag '{CAN_RP1210_PLC_ComErrorTag}' Set to '2'.", LogItem.DataservEvents.CustomizationNotice)
             End If
         Catch ex As Exception
 
@@ -266,14 +266,14 @@ Partial Public Module modEngineCustomizations_RP1210
 
     Private Sub CAN_RP1210_ReportCommandFailure(message As String, Optional AckTag As String = "")
         Try
-            AllBeltadorLog.AddLogItem($"RP1210 - Command Error : {message}", LogItem.BeltadorEvents.CustomizationError)
+            AllBeltadorLog.AddLogItem($"RP1210 - Command Error : {message}", LogItem.DataservEvents.CustomizationError)
             Dim ComError = AllBeltadorTaglist.Tag(AckTag)
             If ComError Is Nothing Then
-                AllBeltadorLog.AddLogItem($"RP1210 - Command Error Tag '{AckTag}' is Nothing, Cannot Write.", LogItem.BeltadorEvents.CustomizationError)
+                AllBeltadorLog.AddLogItem($"RP1210 - Command Error Tag '{AckTag}' is Nothing, Cannot Write.", LogItem.DataservEvents.CustomizationError)
             Else
                 ComError.Value = 2
                 WriteSpecificTag(ComError)
-                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{AckTag}' Set to '2'.", LogItem.BeltadorEvents.CustomizationNotice)
+                AllBeltadorLog.AddLogItem($"ISO 15765 - Command Error Tag '{AckTag}' Set to '2'.", LogItem.DataservEvents.CustomizationNotice)
             End If
         Catch ex As Exception
 
@@ -284,13 +284,13 @@ Partial Public Module modEngineCustomizations_RP1210
         If sendToPLC AndAlso Not String.IsNullOrEmpty(AckTag) Then
             Dim ComError = AllBeltadorTaglist.Tag(AckTag)
             If ComError Is Nothing Then
-                AllBeltadorLog.AddLogItem($"RP1210 - Command Error Tag '{AckTag}' is Nothing, Cannot Write.", LogItem.BeltadorEvents.CustomizationError)
+                AllBeltadorLog.AddLogItem($"RP1210 - Command Error Tag '{AckTag}' is Nothing, Cannot Write.", LogItem.DataservEvents.CustomizationError)
             Else
                 ComError.Value = 1
                 Try
                     WriteSpecificTag(ComError)
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem($"RP1210 - Failure Writing Tag '{AckTag}', Destination Likely Disposed.", LogItem.BeltadorEvents.CustomizationError)
+                    AllBeltadorLog.AddLogItem($"RP1210 - Failure Writing Tag '{AckTag}', Destination Likely Disposed.", LogItem.DataservEvents.CustomizationError)
                 End Try
             End If
         End If
@@ -326,7 +326,7 @@ Partial Public Module modEngineCustomizations_RP1210
             If wipeCheck AndAlso condition Then ForceWipe()
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem($"RP1210 - Failed parsing wipe condition - '{CAN_RP1210_WipeTag}' - '{CAN_RP1210_WipeValueTag}'. EX: '{ex.Message}'", LogItem.BeltadorEvents.CustomizationError)
+            AllBeltadorLog.AddLogItem($"RP1210 - Failed parsing wipe condition - '{CAN_RP1210_WipeTag}' - '{CAN_RP1210_WipeValueTag}'. EX: '{ex.Message}'", LogItem.DataservEvents.CustomizationError)
         End Try
 
         Return retval
@@ -409,7 +409,7 @@ Partial Public Module modEngineCustomizations_RP1210
             riposeSentMessage = CAN_RP1210.J1939TxMessageToString(msg)
             _LastTxMessage.AddOrUpdate(riposteJ1939TxID, riposeSentMessage, Function(id, Rmessage) riposeSentMessage)
 
-            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Sending : {CAN_RP1210.J1939TxMessageToString(msg)}", LogItem.BeltadorEvents.CustomizationCheckpoint)
+            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Sending : {CAN_RP1210.J1939TxMessageToString(msg)}", LogItem.DataservEvents.CustomizationCheckpoint)
 
         Catch ex As AccessViolationException
             CAN_RP1210_ReportComFailure("RP1210 - CAN_RP1210_SendMessage.DecodeTx - Managed Library Memory Corruption - Delay And try again.")
@@ -418,7 +418,7 @@ Partial Public Module modEngineCustomizations_RP1210
             System.Threading.Thread.Sleep(6000)
             Return False
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("RP1210 Failed During Get Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace)
+            AllBeltadorLog.AddLogItem("RP1210 Failed During Get Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace)
             CleanupRP1210()
             Return False
         End Try
@@ -433,7 +433,7 @@ Partial Public Module modEngineCustomizations_RP1210
             System.Threading.Thread.Sleep(6000)
             Return False
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("RP1210 Failed During Get Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace)
+            AllBeltadorLog.AddLogItem("RP1210 Failed During Get Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace)
             CleanupRP1210()
             Return False
         End Try

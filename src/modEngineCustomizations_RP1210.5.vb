@@ -1,7 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.Runtime.ExceptionServices
 Imports AlveZa.Components.Tags
-Imports BeltadorCustomizations.RP1210_DPA_5.RP1210_Class
+Imports DataservCustomizations.RP1210_DPA_5.RP1210_Class
 
 Partial Public Module modEngineCustomizations_RP1210
 
@@ -64,7 +64,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 Dim rxMessage = CAN_RP1210.DecodeRxJ1939Message(RxBuffer, BytesRead, ClientID)
 
                 If CAN_RP1210_DebugLoging Then
-                    AllBeltadorLog.AddLogItem($"RP1210 - Received : {CAN_RP1210.J1939RxMessageToString(rxMessage)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"RP1210 - Received : {CAN_RP1210.J1939RxMessageToString(rxMessage)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 End If
 
                 BeltadorCustomizations.GaldeRix.BoschBridge.Open = True
@@ -93,7 +93,7 @@ Partial Public Module modEngineCustomizations_RP1210
             ' Short.MinValue tells the caller a managed exception occurred rather than a read
             ' result.
             CAN_RP1210_GetResponse = -32768
-            AllBeltadorLog.AddLogItem("RP1210 Failed During Get Response.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("RP1210 Failed During Get Response.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             CleanupRP1210()
         End Try
 
@@ -117,7 +117,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 Try
                     Parsemessage(MessageDef, message)
                 Catch e As Exception
-                    AllBeltadorLog.AddLogItem($"RP1210 - Message Processing Failed. In {MessageDef?.Name}", LogItem.BeltadorEvents.CustomizationError, e.Message, e.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"RP1210 - Message Processing Failed. In {MessageDef?.Name}", LogItem.DataservEvents.CustomizationError, e.Message, e.StackTrace, LogLevel.Info)
                 End Try
             Next
 
@@ -125,7 +125,7 @@ Partial Public Module modEngineCustomizations_RP1210
             If message.ulPGN = 60160 AndAlso (Not (message.ucDestAddress <> 239 AndAlso message.ucDestAddress <> 249 AndAlso message.ucDestAddress <> 243) OrElse message.ucDestAddress = 33) Then
                 Try
 
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EB00 : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EB00 : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
                     ' Byte 0 keys the buffer, and only bytes 1 onward are stored, so an 8-byte
                     ' packet adds 7 bytes. An empty ucData throws here and is logged below.
@@ -142,7 +142,7 @@ Partial Public Module modEngineCustomizations_RP1210
                     End SyncLock
 
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("RP1210 - PGN EB00 Message Processing Failed.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - PGN EB00 Message Processing Failed.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
             End If
@@ -152,7 +152,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 ' Check If Message Is A CM-RTS CMTP Request
                 If message.ulPGN = 60416 Then
 
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EC00 : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EC00 : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
                     SyncLock _CMTP_Lock
 
@@ -188,7 +188,7 @@ Partial Public Module modEngineCustomizations_RP1210
                             Response.ucData(6) = _CMTP_ActiveControl?.ucData(6)
                             Response.ucData(7) = _CMTP_ActiveControl?.ucData(7)
 
-                            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Sending EC00 : {CAN_RP1210.J1939RxMessageToString(Response)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Sending EC00 : {CAN_RP1210.J1939RxMessageToString(Response)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                             ' This is sent while _CMTP_Lock is held, so no 60160 packet is filed
                             ' before the request is recorded.
                             CAN_RP1210_SendMessage(CAN_J1939_CLIENTID, Response.ucSourceAddress, Response.ucDestAddress, Response.ulPGN, Response.ucPriority, Response.ucData, "")
@@ -200,7 +200,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 End If
 
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("RP1210 - CM-RTS Message Processing Failed.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("RP1210 - CM-RTS Message Processing Failed.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
             Try
@@ -210,7 +210,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 ' kept while an RTS is active.
                 If message.ulPGN = 60160 Then
 
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EB00 : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EB00 : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
                     SyncLock _CMTP_Lock
 
@@ -244,7 +244,7 @@ Partial Public Module modEngineCustomizations_RP1210
                                             str.Append(" ")
                                         Next
                                     Next
-                                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EB00 : PGN '{CoRP1210dmid}' @ '{str.ToString()}'", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received EB00 : PGN '{CoRP1210dmid}' @ '{str.ToString()}'", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                                 End If
 
                                 Dim MsgCount As Integer = .Count
@@ -309,7 +309,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
             For Each MessageDef In RP1210_Messages.Where(Function(msg) msg.Multibyte = True).ToArray
                 Try
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received MultiByte PGN : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received MultiByte PGN : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
                     Dim MultiPacket As J1939MultiPacket = Nothing
 
@@ -370,7 +370,7 @@ Partial Public Module modEngineCustomizations_RP1210
             Threading.Thread.Sleep(6000)
             Return False
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("RP1210 - Message Processing Failed.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("RP1210 - Message Processing Failed.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
     End Function

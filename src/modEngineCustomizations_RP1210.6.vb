@@ -1,6 +1,6 @@
 Imports AlveZa.modEngineCustomizations
 Imports System.Collections.Concurrent
-Imports BeltadorCommunications.Adapters.RP1210_DPA_5
+Imports DataservCommunications.Adapters.RP1210_DPA_5
 
 Partial Public Module modEngineCustomizations_RP1210
 
@@ -13,7 +13,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 parsecondition = RegularExpression.Parse(MessageDef.ConditionParseStatement, False)
             Catch ex As Exception
                 parsecondition = False
-                AllBeltadorLog.AddLogItem($"RP1210 - RX Message '{MessageDef.Name}' - Condition Parse Statement Malformed - {MessageDef.ConditionParseStatement} - EX: {ex.Message}", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"RP1210 - RX Message '{MessageDef.Name}' - Condition Parse Statement Malformed - {MessageDef.ConditionParseStatement} - EX: {ex.Message}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             End Try
         End If
 
@@ -25,7 +25,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 ' rest of the message still parses. Example: 8 bytes give 64 bits, so StartBit 56
                 ' with Length 16 needs 72 and is skipped.
                 If ba.Length < msgDef.StartBit + msgDef.Length Then
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - RX Message '{MessageDef.Name}' - Message Definition Longer than Data Provided", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - RX Message '{MessageDef.Name}' - Message Definition Longer than Data Provided", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 Else
                     Dim data = BitArraySlice(ba, msgDef.StartBit, msgDef.Length)
                     Dim ivalue As UInteger = BitArrayToUInt32(data)
@@ -220,7 +220,7 @@ Partial Public Module modEngineCustomizations_RP1210
     ''' exception ends the request without a log entry.
     ''' </summary>
     Private Sub Galveza_Issue_FirmwareRequest()
-        AllBeltadorLog.AddLogItem("RP1210 - Entered Galveza Firmware Request", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("RP1210 - Entered Galveza Firmware Request", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
         Try
             Dim FirmwareRequest1 As RP1210_Message = Nothing
             Dim FirmwareRequest2 As RP1210_Message = Nothing
@@ -242,7 +242,7 @@ Partial Public Module modEngineCustomizations_RP1210
                             parsecondition = RegularExpression.Parse(reqMessage.ConditionParseStatement, False)
                         Catch ex As Exception
                             parsecondition = False
-                            AllBeltadorLog.AddLogItem($"RP1210 - RX Message '{reqMessage.Name}' - Condition Parse Statement Malformed - {reqMessage.ConditionParseStatement} - EX: {ex.Message}", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem($"RP1210 - RX Message '{reqMessage.Name}' - Condition Parse Statement Malformed - {reqMessage.ConditionParseStatement} - EX: {ex.Message}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                         End Try
                     End If
                     If parsecondition Then
@@ -263,25 +263,25 @@ Partial Public Module modEngineCustomizations_RP1210
                     ' The tag and the reply buffer are cleared before sending, so an old reply
                     ' cannot mix into the new one.
                     AllBeltadorTaglist.Tag(CAN_RP1210_InfoTaggroup, "GalvezaFirmware_Result").Value = String.Empty
-                    AllBeltadorLog.AddLogItem("RP1210 - Entered Galveza Firmware Clearing Message", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Entered Galveza Firmware Clearing Message", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     SyncLock _EB00_Lock
                         _EB00_Message.Clear()
                     End SyncLock
-                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request FEDA", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request FEDA", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     SendTxMessage(FirmwareRequest1)
                     ' The sleeps give about 3 s in total for the replies to reach _EB00_Message
                     ' before it is read.
                     Threading.Thread.Sleep(500)
-                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request First Response", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request First Response", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     SendTxMessage(FirmwareRequest2)
                     Threading.Thread.Sleep(1000)
-                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request Second Response", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request Second Response", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     SendTxMessage(FirmwareRequest3)
                     Threading.Thread.Sleep(1000)
-                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request Finished", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Sending Galveza Firmware Request Finished", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     SendTxMessage(FirmwareRequest4)
                     Threading.Thread.Sleep(500)
-                    AllBeltadorLog.AddLogItem("RP1210 - Entered Galveza Firmware Ordering Results", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Entered Galveza Firmware Ordering Results", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                     SyncLock _EB00_Lock
                         Dim sb As New Text.StringBuilder
                         ' Reply parts are joined in ascending key order, whatever order they
@@ -302,7 +302,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         Next
                         AllBeltadorTaglist.Tag(CAN_RP1210_InfoTaggroup, "GalvezaFirmware_Result").Value = sb.ToString
                     End SyncLock
-                    AllBeltadorLog.AddLogItem("RP1210 - Finished Galveza Firmware Request FEDA", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("RP1210 - Finished Galveza Firmware Request FEDA", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 End If
             End If
         Catch ex As Exception

@@ -1,13 +1,13 @@
 Imports System.IO
-Imports BeltadorCustomizations.RP1210_DPA_5
-Imports BeltadorData
-Imports BeltadorGlobal
-Imports BeltadorNeighborhood
-Imports BeltadorTag
+Imports DataservCustomizations.RP1210_DPA_5
+Imports DataservData
+Imports DataservGlobal
+Imports DataservNeighborhood
+Imports DataservTag
 Imports Newtonsoft.Json
 Imports SerialPort
 Imports ParallelExtensionsExtras
-Imports BeltadorOptionCodes
+Imports DataservOptionCodes
 Imports System.Net
 Imports System.Net.Sockets
 
@@ -98,7 +98,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
                                         Catch ex As Exception
                                             If CAN_RP1210_DebugLoging = True Then AllBeltadorLog.AddLogItem("RP1210 - PCANGATEWAY - In Sender FastPacket.",
-                                                    LogItem.BeltadorEvents.CustomizationError,
+                                                    LogItem.DataservEvents.CustomizationError,
                                                     ex.Message,
                                                     ex.StackTrace,
                                                     LogLevel.Info)
@@ -112,7 +112,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
                         Catch Exception As Exception
                             If CAN_RP1210_DebugLoging = True Then AllBeltadorLog.AddLogItem("RP1210 - PCANGATEWAY - In Sender ProcessTX.",
-                                                    LogItem.BeltadorEvents.CustomizationError,
+                                                    LogItem.DataservEvents.CustomizationError,
                                                     Exception.Message,
                                                     Exception.StackTrace,
                                                     LogLevel.Info)
@@ -123,7 +123,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
             Catch ex As Exception
                 If CAN_RP1210_DebugLoging = True Then AllBeltadorLog.AddLogItem("RP1210 - PCANGATEWAY - In Sender Client Connection.",
-                                            LogItem.BeltadorEvents.CustomizationError,
+                                            LogItem.DataservEvents.CustomizationError,
                                             ex.Message,
                                             ex.StackTrace,
                                             LogLevel.Info)
@@ -214,7 +214,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         dataString.Append(readBuffer(i).ToString("X2"))
                         dataString.Append("]")
                     Next
-                    AllBeltadorLog.AddLogItem($"RP1210 - PCAN Gateway ({port}) : {dataString.ToString()}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"RP1210 - PCAN Gateway ({port}) : {dataString.ToString()}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 End If
                 ProcessReceive_PCANGATEWAY(gatewayFrame)
             End While

@@ -1,19 +1,19 @@
 Option Explicit On
 
 Imports ProjectProgress.Controls
-Imports BeltadorComponents
+Imports DataservComponents
 Imports AlveZa.Components.Tags
 Imports AlveZa.CustomizationCSV
 Imports AlveZa.CustomizationXML
-Imports BeltadorParseEngine
-Imports BeltadorScheduledTasks
+Imports DataservParseEngine
+Imports DataservScheduledTasks
 Imports SerialPort
 Imports System
 Imports System.IO.Ports
-Imports BeltadorCustomizations.RP1210_DPA_5.RP1210_Class
+Imports DataservCustomizations.RP1210_DPA_5.RP1210_Class
 Imports System.Threading.Tasks
 Imports WindowsInput
-Imports BeltadorCustomizations.RP1210_DPA_5
+Imports DataservCustomizations.RP1210_DPA_5
 Imports System.Threading
 
 Partial Public Module modEngineCustomizations_RP1210
@@ -35,7 +35,7 @@ Partial Public Module modEngineCustomizations_RP1210
             Catch ex As Exception
             End Try
             InWrite = True
-            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Loop Started.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Loop Started.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
             Try
 
@@ -82,7 +82,7 @@ Partial Public Module modEngineCustomizations_RP1210
             Catch ex As ObjectDisposedException
                 Console.WriteLine("It hits here.")
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("RP1210 Failed During Loop.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("RP1210 Failed During Loop.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
 
             Finally
                 ' Runs on every path, so the flag is cleared and the timer restarted even after an
@@ -91,7 +91,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 Try
                     If CAN_RP1210_Send_Timer IsNot Nothing Then CAN_RP1210_Send_Timer?.Start()
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("Unable to start back up send timer.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Unable to start back up send timer.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
                 End Try
             End Try
         End If
@@ -119,7 +119,7 @@ Partial Public Module modEngineCustomizations_RP1210
             _LastExecuteTime_ReadMonitor = Date.Now
             If CAN_RP1210_Read_Timer IsNot Nothing Then CAN_RP1210_Read_Timer?.Stop()
             _InRead = True
-            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Read Loop Started.", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+            If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem("RP1210 - Read Loop Started.", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
 
             Try
@@ -141,7 +141,7 @@ Partial Public Module modEngineCustomizations_RP1210
                         ' a negative result ends the loop.
                         lastread = CAN_RP1210_GetResponse(CAN_J1939_CLIENTID)
                     Loop While lastread > 0
-                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"Exited reading loop, lastRead: {lastread}", LogItem.BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                    If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"Exited reading loop, lastRead: {lastread}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                 Else
                     Try
                         CleanupRP1210()
@@ -164,7 +164,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 CAN_RP1210_ReportComFailure("RP1210 - Read_MonitorLoop - Disposed Catch.")
             Catch ex As Exception
 
-                AllBeltadorLog.AddLogItem("RP1210 Failed During Loop.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("RP1210 Failed During Loop.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
             Finally
                 ' Cleared on every path, together with the read timer restart below.
                 _InRead = False
@@ -173,7 +173,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 Try
                     If CAN_RP1210_Read_Timer IsNot Nothing Then CAN_RP1210_Read_Timer?.Start()
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("Unable to start back up read timer.", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Unable to start back up read timer.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, 5, LogLevel.Info)
                 End Try
             End Try
         End If

@@ -1,7 +1,7 @@
 #Region "References"
 
-Imports BeltadorCustomizations
-Imports BeltadorCustomizations.RP1210_DPA_5
+Imports DataservCustomizations
+Imports DataservCustomizations.RP1210_DPA_5
 Imports AlveZa.Components
 Imports AlveZa.Components.Tags
 Imports AlveZa.[Global]
@@ -12,7 +12,7 @@ Imports System.Threading
 Imports System.Timers
 Imports TcpComm
 Imports ThreadComm
-Imports BeltadorPLC
+Imports DataservPLC
 
 #End Region
 
@@ -148,14 +148,14 @@ Partial Public Module modEngineCustomizations_RP1210
 					If Not (TypeOf control Is Tag AndAlso Boolean.Parse(control.Value).Equals(True)) AndAlso Not (TypeOf control IsNot Tag AndAlso Boolean.Parse(control).Equals(True)) Then
 						If CAN_RP1210_DebugLoging Then
 							AllBeltadorLog.AddLogItem($"RP1210 - Controlled Connect 'False' from '{tagexpression}'",
-													  LogItem.BeltadorEvents.CustomizationCheckpoint,
+													  LogItem.DataservEvents.CustomizationCheckpoint,
 													  LogLevel.Info)
 						End If
 						Exit Sub
 					Else
 						If CAN_RP1210_DebugLoging Then
 							AllBeltadorLog.AddLogItem($"RP1210 - Controlled Connect 'True' from '{tagexpression}'",
-													  LogItem.BeltadorEvents.CustomizationCheckpoint,
+													  LogItem.DataservEvents.CustomizationCheckpoint,
 													  LogLevel.Info)
 						End If
 					End If
@@ -180,7 +180,7 @@ Partial Public Module modEngineCustomizations_RP1210
 			RP1210_Messages.Clear()
 		End SyncLock
 
-		AllBeltadorLog.AddLogItem("Enabling RP1210 Monitoring.", LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+		AllBeltadorLog.AddLogItem("Enabling RP1210 Monitoring.", LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
 
 		Dim customization As CustomizationItem = Nothing
 		If CustomizationHandler.GetInstance.IsEnabled("RP1210_DPA_5") Then
@@ -199,7 +199,7 @@ Partial Public Module modEngineCustomizations_RP1210
 		' number, default baud, and reconnect delay in ms. RemoveEmptyEntries drops empty fields,
 		' so an empty field shifts every later one down by one place.
 		If customDataItems.Length < 7 Then
-			AllBeltadorLog.AddLogItem("Customization RP1210 is Not fully defined", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+			AllBeltadorLog.AddLogItem("Customization RP1210 is Not fully defined", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
 			Exit Sub
 		End If
 
@@ -212,7 +212,7 @@ Partial Public Module modEngineCustomizations_RP1210
 				' skipped, and the rest are still added.
 				CAN_J1939_TOOL_IDS.Add(Convert.ToByte(item, 16))
 			Catch ex As Exception
-				AllBeltadorLog.AddLogItem($"RP1210 - Tool ID '{item}' is Invalid.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+				AllBeltadorLog.AddLogItem($"RP1210 - Tool ID '{item}' is Invalid.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
 			End Try
 		Next
 		CAN_RP1210_PLC_ComErrorTag = customDataItems(2)

@@ -9,22 +9,22 @@ Imports System.Threading.Thread
 Imports System.Text.RegularExpressions
 Imports System.Security.Cryptography
 Imports System.Reflection
-Imports BeltadorComponents.IDeviceController
-Imports BeltadorPLC.Device
-Imports BeltadorPLC.SLC500
-Imports BeltadorCycle
+Imports DataservComponents.IDeviceController
+Imports DataservPLC.Device
+Imports DataservPLC.SLC500
+Imports DataservCycle
 Imports AlveZa.Components.Communications.HTTP.Protocol
 Imports AlveZa.[Global].Functions
 Imports BeltadorCycle.Cycle
-Imports BeltadorCommunications.TetraCOMM
+Imports DataservCommunications.TetraCOMM
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Communications.HTTP
-Imports BeltadorComponents
+Imports DataservComponents
 Imports AlveZa.Components.Communications
-Imports BeltadorEngerineerTools.BeltadorAdministration
-Imports BeltadorEngerineerTools.BeltadorScheduledTasks
+Imports DataservEngerineerTools.BeltadorAdministration
+Imports DataservEngerineerTools.BeltadorScheduledTasks
 Imports System.ServiceProcess
-Imports BeltadorPLC
+Imports DataservPLC
 Imports System.Threading
 Imports System.Security.Principal
 Imports System.Net.Mail
@@ -32,38 +32,58 @@ Imports Oracle.ManagedDataAccess.Client
 Imports Newtonsoft.Json
 Imports DocumentFormat.OpenXml.Drawing
 Imports System.IO.Compression
-Imports BeltadorEngerineerTools.BeltadorDataTransfer.Directory
-Imports BeltadorWatchdog
-Imports BeltadorOptionCodes
-Imports BeltadorTranslation.TranslationHandler
+Imports DataservEngerineerTools.BeltadorDataTransfer.Directory
+Imports DataservWatchdog
+Imports DataservOptionCodes
+Imports DataservTranslation.TranslationHandler
 
 
 Imports Timer = System.Timers.Timer
 Imports InputSimulatorEx
-Imports BeltadorEngerineerTools.BeltadorDataTransfer
-Imports AlveZa.BeltadorLookup
-Imports BeltadorEngerineerTools.BeltadorDataTransfer.Components
-Imports AlveZa.BeltadorCommandLine
-Imports BeltadorKeyComponent
+Imports DataservEngerineerTools.BeltadorDataTransfer
+Imports DataservLookup
+Imports DataservEngerineerTools.BeltadorDataTransfer.Components
+Imports DataservCommandLine
+Imports DataservKeyComponent
 Imports SerialPort = System.IO.Ports.SerialPort
-Imports BeltadorSecurity
+Imports DataservSecurity
 
-Imports BeltadorEngerineerTools.BeltadorDataTransfer.Transports.Ipc
+Imports DataservEngerineerTools.BeltadorDataTransfer.Transports.Ipc
 Imports Autodiscovery = BeltadorAutoDiscovery
-Imports BeltadorAutoDiscovery
-Imports BeltadorComponents.SnifferTests
-Imports BeltadorComponents.SnifferTests.Protocol.Data
-Imports BeltadorComponents.SnifferTests.Data
-Imports BeltadorAnalytics
+Imports DataservAutoDiscovery
+Imports DataservComponents.SnifferTests
+Imports DataservComponents.SnifferTests.Protocol.Data
+Imports DataservComponents.SnifferTests.Data
+Imports DataservAnalytics
 
 #End Region
 
 Partial Public Module modMainProgram
-    Public AllBeltadorClients As ClientCollection
-    Public AllBeltadorRequests As RequestCollection
-    Public AllBeltadorSnifferTests As SnifferTestDiskRepo
-    Public AllBeltadorLeakPrompts As LeakPromptCollection
-    Public AllBeltadorPromptRequests As PromptRequestCollection
+    Public ReadOnly Property AllBeltadorClients As ClientCollection
+        Get
+            Return AllDataservClients
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorRequests As RequestCollection
+        Get
+            Return AllDataservRequests
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorSnifferTests As DataservComponents.SnifferTests.Data.SnifferTestDiskRepo
+        Get
+            Return AllDataservSnifferTests
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorLeakPrompts As LeakPromptCollection
+        Get
+            Return AllDataservLeakPrompts
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorPromptRequests As PromptRequestCollection
+        Get
+            Return AllDataservPromptRequests
+        End Get
+    End Property
 
     ''' <summary>
     ''' Timer handler for all tag-driven triggers. The timer is stopped on entry and restarted in
@@ -138,7 +158,7 @@ Partial Public Module modMainProgram
                             If TriggerTagValue IsNot Nothing Then
                             Else
                                 'The trigger is not a tag and cannot be resolved
-                                AllBeltadorLog.AddLogItem("The trigger '" & manualOperation.Trigger & "' in manual operation '" & manualOperation.Display & "does not resolve to a valid tag or value.", LogItem.BeltadorEvents.ManualOperationTriggerInvalid, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("The trigger '" & manualOperation.Trigger & "' in manual operation '" & manualOperation.Display & "does not resolve to a valid tag or value.", LogItem.DataservEvents.ManualOperationTriggerInvalid, LogLevel.Info)
                             End If
                         End If
 
@@ -157,7 +177,7 @@ Partial Public Module modMainProgram
                                 'Trigger value changed - do we act on this?
                                 If TriggerTagValue IsNot Nothing AndAlso TriggerTagValue.ToString = expectedPLCValue.ToString Then
                                     'Yes we do
-                                    AllBeltadorLog.AddLogItem("Performing Manual Operation '" & manualOperation.Name & "'", LogItem.BeltadorEvents.ManualOperationInitiated, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem("Performing Manual Operation '" & manualOperation.Name & "'", LogItem.DataservEvents.ManualOperationInitiated, LogLevel.Info)
 
                                     Dim writeSucess As Boolean = False
                                     Dim writeResults As String = ""
@@ -179,17 +199,17 @@ Partial Public Module modMainProgram
                                     Select Case manualOperation.Type
                                         Case Operation.OperationType.DatabaseRead
                                             AllBeltadorLog.AddLogItem("The type '" & manualOperation.Type.ToString & "' has not been implemented for this type of usage.",
-                                                LogItem.BeltadorEvents.ManualOperationTypeNotImplemented, LogLevel.Info)
+                                                LogItem.DataservEvents.ManualOperationTypeNotImplemented, LogLevel.Info)
                                         Case Operation.OperationType.DatabaseWrite
                                             AllBeltadorLog.AddLogItem("The type '" & manualOperation.Type.ToString & "' has not been implemented for this type of usage.",
-                                                LogItem.BeltadorEvents.ManualOperationTypeNotImplemented, LogLevel.Info)
+                                                LogItem.DataservEvents.ManualOperationTypeNotImplemented, LogLevel.Info)
                                         Case Operation.OperationType.PLCRead
                                             AllBeltadorLog.AddLogItem("The type '" & manualOperation.Type.ToString & "' has not been implemented for this type of usage.",
-                                                LogItem.BeltadorEvents.ManualOperationTypeNotImplemented, LogLevel.Info)
+                                                LogItem.DataservEvents.ManualOperationTypeNotImplemented, LogLevel.Info)
                                         Case Operation.OperationType.PLCWrite
                                             FillManualOperationParameters(Nothing, ops)
                                             writeSucess = RunManualOperation_PLCWrite(writeResults, ops)
-                                            If Not writeSucess Then AllBeltadorLog.AddLogItem(writeResults, LogItem.BeltadorEvents.ManualOperationFailed, LogLevel.Info)
+                                            If Not writeSucess Then AllBeltadorLog.AddLogItem(writeResults, LogItem.DataservEvents.ManualOperationFailed, LogLevel.Info)
                                         Case Operation.OperationType.Prompt_OK
 
                                         Case Operation.OperationType.PerformCustomAction
@@ -296,7 +316,7 @@ Partial Public Module modMainProgram
                                 LPCopy = AlveZa.[Global].Functions.Clone(LP)
                                 ' String.Join calls ToString on each running circuit of this cycle
                                 ' and separates them with commas.
-                                LPCopy.CircuitID = String.Join(",", (From c As Circuit In Cyc.RunningCircuits Select c).ToArray)
+                                LPCopy.CircuitID = String.Join(",", (From c As Circuit In Cyc.RunningCircuits Select CObj(c)).ToArray)
                                 Task.Run(
                                 Sub()
                                     IssueLeakPromptRequest(LPCopy)
@@ -313,7 +333,7 @@ Partial Public Module modMainProgram
         Catch ex As Exception
             ' Any exception ends the remaining checks for this tick. The timer still restarts in
             ' Finally.
-            AllBeltadorLog.AddLogItem("Failure processing Manual Operation and Leak Prompt Triggers", LogItem.BeltadorEvents.ManualOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failure processing Manual Operation and Leak Prompt Triggers", LogItem.DataservEvents.ManualOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         Finally
             BeltadorManualOperationTimer.Start()
         End Try
@@ -325,9 +345,9 @@ Partial Public Module modMainProgram
         BeltadorForm.Invoke(Sub()
                                 Try
                                     Capture.Start(-1)
-                                    Log.GetInstance.AddLogItem($"Video recording started for tag = {hitTag}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                    Log.GetInstance.AddLogItem($"Video recording started for tag = {hitTag}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 Catch ex As Exception
-                                    Log.GetInstance.AddLogItem("Video recording could not start.", LogItem.BeltadorEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+                                    Log.GetInstance.AddLogItem("Video recording could not start.", LogItem.DataservEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
                                 End Try
                             End Sub)
     End Sub
@@ -336,7 +356,7 @@ Partial Public Module modMainProgram
         ' Unlike StartCapture there is no Catch, so a Stop failure reaches the caller's handler.
         BeltadorForm.Invoke(Sub()
                                 Capture.Stop("")
-                                Log.GetInstance.AddLogItem($"Video recording finished for tag = {hitTag}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                Log.GetInstance.AddLogItem($"Video recording finished for tag = {hitTag}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             End Sub)
 
     End Sub
@@ -346,7 +366,7 @@ Partial Public Module modMainProgram
     ''' </summary>
     Public Sub IssueLeakPromptRequest(LP As Object, Optional SpecificClient As Client = Nothing)
         'Make a note that we have requested this data
-        AllBeltadorLog.AddLogItem("Issue Prompt Request Hit.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Issue Prompt Request Hit.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         'Serialize the leak prompt to send
         Dim LPData As String = SerializeToBase64(LP)
@@ -398,7 +418,7 @@ Partial Public Module modMainProgram
         Dim sData As String = "GET /SendDirect?Message=" & SerializeToBase64(Message)
         Dim bData As Byte() = System.Text.Encoding.UTF8.GetBytes(sData)
         For Each c In Clients
-            AllBeltadorLog.AddLogItem("Sending LeakPrompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Sending LeakPrompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             ' One queued request per client, all carrying the same bytes.
             AllBeltadorRequests.Add(New Components.Communications.Request(c, bData, Request.PostContentTypes.IsGetNotPost), True)
         Next
@@ -443,7 +463,7 @@ Partial Public Module modMainProgram
         End If
 
         'Make a note that we have requested this data
-        AllBeltadorLog.AddLogItem("Issue Prompt Request Hit.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Issue Prompt Request Hit.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         'Serialize the operation to send
         Dim OpData As String = SerializeToBase64(op)
@@ -487,7 +507,7 @@ Partial Public Module modMainProgram
         Dim bData As Byte() = System.Text.Encoding.UTF8.GetBytes(sData)
 
         For Each c In Clients
-            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             AllBeltadorRequests.Add(New Components.Communications.Request(c, bData, Request.PostContentTypes.IsGetNotPost), True)
         Next
     End Sub

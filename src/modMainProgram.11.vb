@@ -1,6 +1,6 @@
 Imports System.IO
 Imports AlveZa.Components.Communications
-Imports AlveZa.DataservData
+Imports DataservData
 Imports AlveZa.Global
 
 Partial Public Module modMainProgram

@@ -591,7 +591,11 @@ Partial Public Module modMainProgram
     ''' Declared without New, so it stays Nothing until assigned elsewhere. LoadTableRelations calls
     ''' Add on it and needs it to exist first.
     ''' </summary>
-    Public AllBeltadorTableRelations As Global.AlveZa.BeltadorData.RelationCollection
+    Public ReadOnly Property AllBeltadorTableRelations As RelationCollection
+        Get
+            Return AllDataservTableRelations
+        End Get
+    End Property
 
     ''' <summary>
     ''' Loads the relation definitions from TableRelation.xml in the configuration folder and
@@ -641,7 +645,7 @@ Partial Public Module modMainProgram
             For Each row As DataRow In tempDataSet.Tables("TableRelation").Rows
                 ' Entries are appended without clearing the collection first, so calling this
                 ' method twice adds every relation twice.
-                AllBeltadorTableRelations.Add(New BeltadorData.Relation(row))
+                AllBeltadorTableRelations.Add(New DataservData.Relation(row))
             Next
         Else
 

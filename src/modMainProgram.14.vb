@@ -4,22 +4,42 @@ Imports System.ServiceProcess
 Imports System.Text
 Imports System.Threading
 
-Imports BeltadorPLC.PLC.PLC_Type
-Imports BeltadorPLC.PLC.PLC_DriverType
+Imports DataservPLC.PLC.PLC_Type
+Imports DataservPLC.PLC.PLC_DriverType
 Imports AlveZa.Components.Tags.Tag.Tag_Type
 Imports System.Threading.Tasks
 Imports AlveZa.Components.Communications
-Imports AlveZa.BeltadorData
-Imports BeltadorCycle
+Imports DataservData
+Imports DataservCycle
 
 Partial Public Module modMainProgram
 
-    Private _LastParseBeltadorTagsStart As DateTime
-    Private _LastParseBeltadorTagsStop As DateTime
+    Private ReadOnly Property _LastParseBeltadorTagsStart As Date
+        Get
+            Return _LastParseDataservTagsStart
+        End Get
+    End Property
+    Private ReadOnly Property _LastParseBeltadorTagsStop As Date
+        Get
+            Return _LastParseDataservTagsStop
+        End Get
+    End Property
 
-    Public AllBeltadorNotifications As RestrictedCollection(Of Notification)
-    Public AllBeltadorCycles As CycleCollection
-    Public AllBeltadorPLCs As BeltadorPLC.PLCCollection
+    Public ReadOnly Property AllBeltadorNotifications As RestrictedCollection(Of DataservCycle.Notification)
+        Get
+            Return AllDataservNotifications
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorCycles As CycleCollection
+        Get
+            Return AllDataservCycles
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorPLCs As PLCCollection
+        Get
+            Return AllDataservPLCs
+        End Get
+    End Property
 
     Public Sub RefreshTags()
 
@@ -88,7 +108,7 @@ Partial Public Module modMainProgram
                     End With
                 Next
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to load taggroup '" & ReadInTaggroupXML.Tables("TAGGROUP").Rows(i)("GroupName"), LogItem.BeltadorEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to load taggroup '" & ReadInTaggroupXML.Tables("TAGGROUP").Rows(i)("GroupName"), LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Next
         'Update the master Taglist and Polling Lists
@@ -100,20 +120,20 @@ Partial Public Module modMainProgram
         Try
             Call AddCompletionStatusTagsToTaglist()
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed re-adding Completion Status Tags to SpecialStream.", LogItem.BeltadorEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed re-adding Completion Status Tags to SpecialStream.", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Try
             Call AddScanItemHistoryTagstoTaglist()
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed re-adding Completion Status Tags to SpecialStream.", LogItem.BeltadorEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed re-adding Completion Status Tags to SpecialStream.", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
 
         Try
             Call AddNotificationTagGroup()
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed re-adding Completion Status Tags to SpecialStream.", LogItem.BeltadorEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed re-adding Completion Status Tags to SpecialStream.", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
 
@@ -127,7 +147,7 @@ Partial Public Module modMainProgram
                 plg.UpdateContextTaglist(AllBeltadorTaglist)
             Next
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed Updating Plugin Taglist Reference.", LogItem.BeltadorEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed Updating Plugin Taglist Reference.", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         RefreshWorkOrderEngineTriggers()
@@ -153,7 +173,7 @@ Partial Public Module modMainProgram
                 Task.Run(Sub()
                          End Sub)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to open PLC '" & AllBeltadorPLCs(capturedPlcIndex).Name & "' at " & AllBeltadorPLCs(capturedPlcIndex).IPAddress, LogItem.BeltadorEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to open PLC '" & AllBeltadorPLCs(capturedPlcIndex).Name & "' at " & AllBeltadorPLCs(capturedPlcIndex).IPAddress, LogItem.DataservEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
             ' The handler is attached after the Try, so it is wired up even when the open step
             ' logged a failure.
@@ -193,10 +213,10 @@ Partial Public Module modMainProgram
                         ' missing one, and FinalDataTriggerTag is not assigned.
                         circ.FinalDataTriggerTag = RegularExpression.Parse(circ.FinalDataTrigger, Nothing)
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem("WARNING:  Circuit '" & circ.Name & "' does not have a Final Data Trigger defined.  This is only valid if this system does not have a PLC.", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("WARNING:  Circuit '" & circ.Name & "' does not have a Final Data Trigger defined.  This is only valid if this system does not have a PLC.", LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
                     End Try
                 Else
-                    AllBeltadorLog.AddLogItem("WARNING:  Circuit '" & circ.Name & "' does not have a Final Data Trigger defined.  This is only valid if this system does not have a PLC.", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("WARNING:  Circuit '" & circ.Name & "' does not have a Final Data Trigger defined.  This is only valid if this system does not have a PLC.", LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
                 End If
             Next
         Next
@@ -293,10 +313,10 @@ Partial Public Module modMainProgram
     Public Function NotifyAllClients(ByVal sMessage As String) As String
 
         ' The message is logged even when notifications are disabled.
-        AllBeltadorLog.AddLogItem("Adding notification message: '" & sMessage & "'", LogItem.BeltadorEvents.AllClientsNotified, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Adding notification message: '" & sMessage & "'", LogItem.DataservEvents.AllClientsNotified, LogLevel.Info)
         Dim deNotificationsDisabled As Boolean = False
         ' A missing NotificationsDisabled item means notifications stay enabled.
-        Dim deItem As BeltadorEnvironmentItem = AllBeltadorEnvironmentItems("NotificationsDisabled")
+        Dim deItem As DataservEnvironmentItem = AllBeltadorEnvironmentItems("NotificationsDisabled")
 
         ' Value is converted to Boolean implicitly, so it must hold something convertible, such as
         ' True or "False".
@@ -313,7 +333,7 @@ Partial Public Module modMainProgram
         Try
             Monitor_ParseBeltadorTagsTimer()
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Application Monitoring Failed", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Application Monitoring Failed", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Sub
 
@@ -329,16 +349,16 @@ Partial Public Module modMainProgram
             If statusTag IsNot Nothing Then
                 currentStatus = statusTag.Value
             End If
-            AllBeltadorLog.AddLogItem($"Beltador Tag Timer is Stopped and Has Not Started in over 10 seconds. Last Stop: {_LastParseBeltadorTagsStop}, Last Start: {_LastParseBeltadorTagsStart} - ParseBeltadorTags Status: '{currentStatus}'.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem($"Beltador Tag Timer is Stopped and Has Not Started in over 10 seconds. Last Stop: {_LastParseBeltadorTagsStop}, Last Start: {_LastParseBeltadorTagsStart} - ParseBeltadorTags Status: '{currentStatus}'.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             Try
                 BeltadorTagTimer.Start()
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem($"Application Monitor Could Not Restart BeltadorTagTimer", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Application Monitor Could Not Restart BeltadorTagTimer", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         End If
     End Sub
 
-    Private Sub Monitor_ParseBeltadorTags_Status(Value As Integer)
+    Private Sub Monitor_ParseDataservTags_Status(Value As Integer)
         Try
             ' The group and tag are created when absent, for example after RefreshTags has swapped
             ' in a list without them, so a status write always has a target.
@@ -355,7 +375,7 @@ Partial Public Module modMainProgram
                 t.Value = Value
             End If
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Could Not Update ParseBeltadorTags Status Tag.", LogItem.BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Could Not Update ParseBeltadorTags Status Tag.", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Sub
 

@@ -4,47 +4,51 @@ Imports AlveZa.Components
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.Communications.Management
-Imports AlveZa.BeltadorData
-Imports AlveZa.BeltadorData.FileDataOperations
+Imports DataservData
+Imports DataservData.FileDataOperations
 Imports System.Threading
 Imports System.Timers
-Imports BeltadorAdministration
-Imports BeltadorParseEngine
-Imports BeltadorCycle
+Imports DataservAdministration
+Imports DataservParseEngine
+Imports DataservCycle
 
 Imports System.ServiceProcess
 Imports System.Configuration
-Imports BeltadorCommunications
-Imports BeltadorLog
-Imports BeltadorSecurity
+Imports DataservCommunications
+Imports DataservLog
+Imports DataservSecurity
 Imports System.IO
-Imports BeltadorGlobal
+Imports DataservGlobal
 
-Imports BeltadorTranslation
-Imports BeltadorComponents
-Imports BeltadorSampling
+Imports DataservTranslation
+Imports DataservComponents
+Imports DataservSampling
 Imports System.Data.SqlTypes
-Imports BeltadorCycle.Requesting
+Imports DataservCycle.Requesting
 Imports System.Reflection
 Imports BeltadorData
-Imports BeltadorAutoDiscovery
-Imports BeltadorManualOperations
-Imports BeltadorPLC
+Imports DataservAutoDiscovery
+Imports DataservManualOperations
+Imports DataservPLC
 Imports System.Runtime.Remoting
-Imports BeltadorGraphics
-Imports BeltadorKeyComponent
-Imports BeltadorScheduledTasks
+Imports DataservGraphics
+Imports DataservKeyComponent
+Imports DataservScheduledTasks
 Imports System.Collections.Concurrent
-Imports BeltadorTetraCOMM
+Imports DataservTetraCOMM
 Imports Newtonsoft.Json
-Imports BeltadorPlugin
-Imports BeltadorImport
+Imports DataservPlugin
+Imports DataservImport
 
 Partial Public Module modMainProgram
 
 #Region "Global Collections"
 
-  Public AllBeltadorStreamSamplings As BeltadorSampling.BeltadorSampleCollection
+  Public ReadOnly Property AllBeltadorStreamSamplings As DataservSampleCollection
+      Get
+          Return AllDataservStreamSamplings
+      End Get
+  End Property
 #End Region
 
 
@@ -88,7 +92,7 @@ Partial Public Module modMainProgram
 
 
     For Each hmiClient As Client In AllHMIClients
-      AllBeltadorLog.AddLogItem(String.Format("Sending Operation Prompt Request To '{0}'", hmiClient.Socket.RemoteEndPoint.ToString), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+      AllBeltadorLog.AddLogItem(String.Format("Sending Operation Prompt Request To '{0}'", hmiClient.Socket.RemoteEndPoint.ToString), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
       AllBeltadorRequests.Add(New Components.Communications.Request(hmiClient, HTTPData, Request.PostContentTypes.IsGetNotPost), True)
     Next
   End Sub
@@ -116,7 +120,7 @@ Partial Public Module modMainProgram
           ' Values are compared as strings, so a tag holding 1 matches a configured "1" but not
           ' "01".
           If EvaluationTagValue = EvaluationTagCheckValue Then
-            AllBeltadorLog.AddLogItem(String.Format("Checking Autostart Trigger Values for '{0}'", asg.Name), LogItem.BeltadorEvents.Checkpoint, 1 * 60 * 1000, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Checking Autostart Trigger Values for '{0}'", asg.Name), LogItem.DataservEvents.Checkpoint, 1 * 60 * 1000, LogLevel.Info)
 
             Dim TriggerTag As Object = RegularExpression.Parse(asg.TriggerTag, Nothing)
             Dim Tagvalue As String
@@ -128,7 +132,7 @@ Partial Public Module modMainProgram
             Dim CheckValue As String = RegularExpression.Parse(asg.TriggerValue, Nothing).ToString
 
             If Tagvalue = CheckValue Then
-              AllBeltadorLog.AddLogItem(String.Format("Trigger Value matches compare for '{0}'", asg.Name), LogItem.BeltadorEvents.Checkpoint, 1 * 60 * 1000, LogLevel.Info)
+              AllBeltadorLog.AddLogItem(String.Format("Trigger Value matches compare for '{0}'", asg.Name), LogItem.DataservEvents.Checkpoint, 1 * 60 * 1000, LogLevel.Info)
             End If
 
             ' Fires only on a change into the trigger value. While the tag keeps matching,
@@ -146,14 +150,14 @@ Partial Public Module modMainProgram
         Next
       End If
     Catch ex As Exception
-      AllBeltadorLog.AddLogItem("Failed to process Auto Starts", LogItem.BeltadorEvents.AutoStartProcessingFailed, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
+      AllBeltadorLog.AddLogItem("Failed to process Auto Starts", LogItem.DataservEvents.AutoStartProcessingFailed, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
     Finally
       If gotLock Then Monitor.Exit(_AutoStartProcessLock)
     End Try
     CType(sender, System.Timers.Timer).Start()
   End Sub
   Private Sub ProcessAutoStart(ByVal ast As AutoStart)
-    AllBeltadorLog.AddLogItem(String.Format("Processing autostart for '{0}'", ast.Name), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+    AllBeltadorLog.AddLogItem(String.Format("Processing autostart for '{0}'", ast.Name), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
     ' Example: OUTGOING with source tags Serial = "A 1" and Lot = 7 gives "GET
     ' /StartCycle?IsOutgoing=True&Serial=A%201&Lot=7".
@@ -166,7 +170,7 @@ Partial Public Module modMainProgram
       ' A tag that parses to Nothing is logged and left out. The cycle is still requested with the
       ' remaining values.
       If tagvalue Is Nothing Then
-        AllBeltadorLog.AddLogItem(String.Format("Autostart mapping is currently invalid, failed to parse '{0}', returned nothing.", sourcetag.SourceTag), LogItem.BeltadorEvents.AutoStartProcessingFailed, LogLevel.Info)
+        AllBeltadorLog.AddLogItem(String.Format("Autostart mapping is currently invalid, failed to parse '{0}', returned nothing.", sourcetag.SourceTag), LogItem.DataservEvents.AutoStartProcessingFailed, LogLevel.Info)
       Else
         Dim tagdisplay As String
         If TypeOf (tagvalue) Is Tags.Tag Then
@@ -240,7 +244,7 @@ Partial Public Module modMainProgram
         Next
       End If
     Catch ex As Exception
-      AllBeltadorLog.AddLogItem("Failed to process Notification", LogItem.BeltadorEvents.NotificationProcessingFailed, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
+      AllBeltadorLog.AddLogItem("Failed to process Notification", LogItem.DataservEvents.NotificationProcessingFailed, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
     End Try
 
     BeltadorNotificationTimer.Start()
@@ -262,10 +266,10 @@ Partial Public Module modMainProgram
     Dim ErrorDetected As Boolean = False
 
     Try
-      BeltadorData.CacheAgent.GetInstance.ProcessOutputCache(AllBeltadorLog, AllBeltadorTables, AddressOf RegularExpression.FuncParse, ErrorDetected, AddressOf NotifyAllClients)
+      DataservData.CacheAgent.GetInstance.ProcessOutputCache(AllBeltadorLog, AllBeltadorTables, AddressOf RegularExpression.FuncParse, ErrorDetected, AddressOf NotifyAllClients)
     Catch ex As Exception
       ErrorDetected = True
-      AllBeltadorLog.AddLogItem("Error Processing Output Cache", LogItem.BeltadorEvents.OutputCacheProcessingFailed, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
+      AllBeltadorLog.AddLogItem("Error Processing Output Cache", LogItem.DataservEvents.OutputCacheProcessingFailed, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
     End Try
 
     ' DataTimer is restarted only when no error was flagged. After an error it stays stopped for
@@ -278,8 +282,8 @@ Partial Public Module modMainProgram
   End Sub
 
   Private Sub ProcessStreamSamplings(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-    For Each sample As BeltadorSampling.BeltadorSample In AllBeltadorStreamSamplings
-      If sample.SamplingType = BeltadorSampling.BeltadorSample.SamplingTypes.PLC Then
+    For Each sample As DataservSampling.DataservSample In AllBeltadorStreamSamplings
+      If sample.SamplingType = DataservSampling.DataservSample.SamplingTypes.PLC Then
         Dim TriggerTagValue As Tags.Tag = CType(RegularExpression.Parse(sample.TriggerTag, Nothing), Tags.Tag)
 
         ' Sampling happens only while the trigger tag equals TriggerValue, and then once per
@@ -302,7 +306,7 @@ Partial Public Module modMainProgram
     CType(sender, System.Timers.Timer).Stop()
 
     If IsVerboseLogging Then
-      AllBeltadorLog.AddLogItem("Processing Circuits and Cycles", LogItem.BeltadorEvents.CyclesAndCircuitsProcessed, 5 * 1000, BeltadorLog.LogLevel.Info)
+      AllBeltadorLog.AddLogItem("Processing Circuits and Cycles", LogItem.DataservEvents.CyclesAndCircuitsProcessed, 5 * 1000, BeltadorLog.LogLevel.Info)
     End If
 
     Try
@@ -323,7 +327,7 @@ Partial Public Module modMainProgram
             ' tick.
             If CurrentCircuit.FinalDataTrigger <> "" Then ProcessCircuitIfComplete(CurrentCircuit)
           Catch ex As Exception
-            AllBeltadorLog.AddLogItem(String.Format("Failed 'ProcessFinalData' for Circuit '{0}", CurrentCircuit.Name), LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Failed 'ProcessFinalData' for Circuit '{0}", CurrentCircuit.Name), LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
           End Try
 
           Try
@@ -335,13 +339,13 @@ Partial Public Module modMainProgram
               ProcessStepNumber(CurrentCircuit)
             End If
           Catch ex As Exception
-            AllBeltadorLog.AddLogItem(String.Format("Failed 'ProcessStepNumber' or 'ProcessCircuitState' for Circuit '{0}", CurrentCircuit.Name), LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Failed 'ProcessStepNumber' or 'ProcessCircuitState' for Circuit '{0}", CurrentCircuit.Name), LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
           End Try
 
         Next
       Next
     Catch ex As Exception
-      AllBeltadorLog.AddLogItem("General error processing Circuits and Cycles", LogItem.BeltadorEvents.CycleProcessError, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
+      AllBeltadorLog.AddLogItem("General error processing Circuits and Cycles", LogItem.DataservEvents.CycleProcessError, ex.Message, ex.StackTrace, BeltadorLog.LogLevel.Info)
     End Try
 
     CType(sender, System.Timers.Timer).Start()

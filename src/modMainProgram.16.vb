@@ -1,18 +1,18 @@
-Imports BeltadorData
+Imports DataservData
 Imports System.Collections.ObjectModel
 Imports System.ServiceProcess
-Imports BeltadorCycle
+Imports DataservCycle
 Imports AlveZa.Components.Graphics
 Imports AlveZa.Components.Tags
-Imports BeltadorImport
-Imports BeltadorKeyComponent
-Imports BeltadorManualOperations
-Imports BeltadorOptionCodes
-Imports BeltadorPLC
-Imports BeltadorPLC.Transport
-Imports BeltadorScheduledTasks
-Imports BeltadorTranslation
-Imports BeltadorWatchdog
+Imports DataservImport
+Imports DataservKeyComponent
+Imports DataservManualOperations
+Imports DataservOptionCodes
+Imports DataservPLC
+Imports DataservPLC.Transport
+Imports DataservScheduledTasks
+Imports DataservTranslation
+Imports DataservWatchdog
 Imports IPAddressUtility
 Imports Newtonsoft.Json
 Imports System.Data.SqlClient
@@ -24,7 +24,11 @@ Partial Public Module modMainProgram
     ''' <summary>
     ''' A collection of references to scan items. It cannot be added to. It is just a list of pointers to other collections
     ''' </summary>
-    Public AllBeltadorScanItems_Reference As ScanItemCollection
+    Public ReadOnly Property AllBeltadorScanItems_Reference As ScanItemCollection
+        Get
+            Return AllDataservScanItems_Reference
+        End Get
+    End Property
 
     ''' <summary>
     ''' Builds ten slots per circuit and destination table for the newest completed results. Each
@@ -32,21 +36,21 @@ Partial Public Module modMainProgram
     ''' the circuit number.
     ''' </summary>
     Private Sub AddCompletionStatusTagsToTaglist()
-        AllBeltadorLog.AddLogItem("Adding Completion Status Tags", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Adding Completion Status Tags", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         Dim grp1 As TagGroup = AllBeltadorTaglist.TagGroups("SpecialStreams")
         ' Without the SpecialStreams group none of the completion tags can be placed, so the whole
         ' build is skipped.
         If grp1 Is Nothing Then Exit Sub
         For Each c1 As Cycle In AllBeltadorCycles
             For Each circ1 As Circuit In c1.Circuits
-                For Each oM1 As BeltadorData.OutputMapping In circ1.OutputMappings
+                For Each oM1 As DataservData.OutputMapping In circ1.OutputMappings
                     If oM1.DestinationTable Is Nothing Then
-                        AllBeltadorLog.AddLogItem("OutputMapping '" & oM1.Name & "' from Circuit '" & circ1.Name & "'.", LogItem.BeltadorEvents.OutputMappingMalformed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("OutputMapping '" & oM1.Name & "' from Circuit '" & circ1.Name & "'.", LogItem.DataservEvents.OutputMappingMalformed, LogLevel.Info)
                     Else
                         ' Only destination tables with a code field get completion tags, because
                         ' the text and colours come from the lookup on that field.
                         If oM1.DestinationTable.CodeField <> "" Then
-                            Dim dT1 As BeltadorData.Table = oM1.DestinationTable
+                            Dim dT1 As DataservData.Table = oM1.DestinationTable
                             Dim lck1 As LookupList = GetLookupStateForField("TABLE::" & dT1.Name & "::FIELD::" & dT1.CodeField)
                             Dim err As String = ""
                             ' The lookup list is checked before CanConnect, so no connection is
@@ -55,7 +59,7 @@ Partial Public Module modMainProgram
                             If lck1 IsNot Nothing AndAlso dT1.Database IsNot Nothing AndAlso dT1.Database.CanConnect(err) Then
                                 Dim raw_data As DataSet = Nothing
                                 Try
-                                    Dim hasCircuitNumber As Boolean = dT1.Fields.Cast(Of BeltadorData.Field).FirstOrDefault(Function(field) field.Name = "CircuitNumber") IsNot Nothing
+                                    Dim hasCircuitNumber As Boolean = dT1.Fields.Cast(Of DataservData.Field).FirstOrDefault(Function(field) field.Name = "CircuitNumber") IsNot Nothing
                                     Dim optionalCircuitNumber = IIf(hasCircuitNumber, ",[CircuitNumber]", "")
 
                                     ' Newest ten rows by the date field, so slot 1 is the latest
@@ -65,10 +69,10 @@ Partial Public Module modMainProgram
                                                                                      dT1.SerialField, dT1.CodeField, dT1.ModelField, optionalCircuitNumber, dT1.DatabaseName, dT1.DateField))
 
                                     If Not hasCircuitNumber Then
-                                        AllBeltadorLog.AddLogItem(String.Format("Column 'CircuitNumber' (Single) not present in Table: {0}", dT1.Name), LogItem.BeltadorEvents.ListenerStartAttempted, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem(String.Format("Column 'CircuitNumber' (Single) not present in Table: {0}", dT1.Name), LogItem.DataservEvents.ListenerStartAttempted, LogLevel.Info)
                                     End If
                                 Catch ex As Exception
-                                    AllBeltadorLog.AddLogItem("LastTen could not generate.", LogItem.BeltadorEvents.OutputMappingMalformed, ex.Message, ex.StackTrace, LogLevel.Error)
+                                    AllBeltadorLog.AddLogItem("LastTen could not generate.", LogItem.DataservEvents.OutputMappingMalformed, ex.Message, ex.StackTrace, LogLevel.Error)
                                 End Try
 
                                 ' Continue For skips to the next output mapping, so when the query
@@ -188,12 +192,12 @@ Partial Public Module modMainProgram
                                 ' database cannot be reached.
                                 If lck1 Is Nothing Then
                                     If String.IsNullOrEmpty(dT1.CodeField) Then
-                                        AllBeltadorLog.AddLogItem(String.Format("Could not add cycle completion tags. History Table '{0}' does not have a configured Code Field.", dT1.Name), LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem(String.Format("Could not add cycle completion tags. History Table '{0}' does not have a configured Code Field.", dT1.Name), LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
                                     Else
-                                        AllBeltadorLog.AddLogItem(String.Format("Could not add cycle completion tags. History Table '{0}' Code field is not mapped to an IDLookup list.", dT1.Name), LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem(String.Format("Could not add cycle completion tags. History Table '{0}' Code field is not mapped to an IDLookup list.", dT1.Name), LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
                                     End If
                                 Else
-                                    AllBeltadorLog.AddLogItem(String.Format("Could not add cycle completion tags. Database connection cannot be established. Message: `{0}`.", err), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem(String.Format("Could not add cycle completion tags. Database connection cannot be established. Message: `{0}`.", err), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 End If
                             End If
                         End If
@@ -201,7 +205,7 @@ Partial Public Module modMainProgram
                 Next
             Next
         Next
-        AllBeltadorLog.AddLogItem("Done Adding Completion Status Tags", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Done Adding Completion Status Tags", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
     End Sub
     ''' <summary>
     ''' Adds ten placeholder slots per scan item for every cycle, all starting at "N/A". Nothing is
@@ -247,7 +251,7 @@ Partial Public Module modMainProgram
                 CType(RegularExpression.Parse("TAGGROUP::" & fm1.Display & "::TAG::" & fm1.TagPrefix & "Totalizer Unit", Nothing), Tag).Value = (RegularExpression.Parse("LEFT(TAGGROUP::" & fm1.Display & "::TAG::" & fm1.TagPrefix & "Mass Flow Unit,INDEXOF(TAGGROUP::" & fm1.Display & "::TAG::" & fm1.TagPrefix & "Mass Flow Unit,LITERAL::/))", Nothing))
             Next
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("FlowmeterProblem", LogItem.BeltadorEvents.ModbusReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("FlowmeterProblem", LogItem.DataservEvents.ModbusReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
     End Sub
 

@@ -4,12 +4,12 @@ Imports ParallelExtensionsExtras
 Imports System.IO.Compression
 Imports System.ServiceProcess
 Imports WindowsInput
-Imports BeltadorScheduledTasks
+Imports DataservScheduledTasks
 Imports System.CodeDom
 Imports Newtonsoft
 Imports AlveZa.Components.Tags
-Imports BeltadorAutoDiscovery
-Imports BeltadorCommandLine
+Imports DataservAutoDiscovery
+Imports DataservCommandLine
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.EngineeringTools
 Partial Public Module modMainProgram
@@ -151,7 +151,7 @@ Partial Public Module modMainProgram
                             ' the scan is not blocked by the restart itself.
                             Task.Run(Sub()
                                          AllBeltadorLog.AddLogItem("PLC Group Not Read for Abnormal Amount of Time, Restarting Thread",
-                                                                   LogItem.BeltadorEvents.PLCNotReadForTooLong,
+                                                                   LogItem.DataservEvents.PLCNotReadForTooLong,
                                                                    $"Group {IteratingTagGroup.GroupName} has not been polled within the expected time. Restarting the thread",
                                                                    "", LogLevel.Warning)
                                          IteratingTagGroup.StopReading()
@@ -164,7 +164,7 @@ Partial Public Module modMainProgram
                     End If
                 Next
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Error Parsing LastGroupRead Tags", LogItem.BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error Parsing LastGroupRead Tags", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
             Monitor_ParseBeltadorTags_Status(110)
             Try
@@ -218,7 +218,7 @@ Partial Public Module modMainProgram
                     Else
                         ' For a circuit that is not running, the skip state is only computed when
                         ' EnableAdvanceCircuitState is set. Otherwise the state is forced to 0.
-                        Dim tmpCurrentlyLookingToChangeStepTo As BeltadorEnvironmentItem = AllBeltadorEnvironmentItems("EnableAdvanceCircuitState")
+                        Dim tmpCurrentlyLookingToChangeStepTo As DataservEnvironmentItem = AllBeltadorEnvironmentItems("EnableAdvanceCircuitState")
                         If tmpCurrentlyLookingToChangeStepTo IsNot Nothing AndAlso tmpCurrentlyLookingToChangeStepTo.Value Then
                             ' Once a circuit is at 3 it is not re-evaluated. It stays 3 until the
                             ' circuit runs again or the setting is turned off.
@@ -291,11 +291,11 @@ Partial Public Module modMainProgram
                     Monitor_ParseBeltadorTags_Status(114)
                 Next
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Error Parsing Cycle and Circuit State Status Tags", LogItem.BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error Parsing Cycle and Circuit State Status Tags", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
             IsFirstRun = False
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failure Parsing Special Tags", LogItem.BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failure Parsing Special Tags", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
         ' Reached even when the body fails, so the final checkpoint is always recorded.
         Monitor_ParseBeltadorTags_Status(115)

@@ -14,6 +14,7 @@ Imports System.IO.Directory
 Imports Microsoft.Win32
 Imports DataservEngineerTools.DataservRackExpander
 Imports AlveZa.usrCtlAlarmTable
+Imports DataservData
 
 Partial Public Module modMainProgram
 
@@ -79,7 +80,7 @@ Partial Public Module modMainProgram
                                     ' the source a second time.
                                     SyncLock objIDLookup_Lock
                                         Monitor_ParseDataservTags_Status(MonitorValueParseDataserv.ProcessEachTag_LookupEnd)
-                                        Dim objSource = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                        Dim objSource = RegularExpression.Parse(DS.Source)
                                         If objSource Is Nothing = False Then
                                             Select Case objSource.GetType
                                                 Case GetType(Tag)
@@ -90,9 +91,9 @@ Partial Public Module modMainProgram
                                         End If
                                     End SyncLock
                                     If object.ReferenceEquals(associatedLookup, Nothing) = False Then
-                                        Dim StringValue As String = AlveZa.Global.RegularExpression.ParseInserts(associatedLookup.BaseText)
+                                        Dim StringValue As String = RegularExpression.ParseInserts(associatedLookup.BaseText)
                                         Dim lookupSource As LookupSource = Nothing
-                                        Dim objSource = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                        Dim objSource = RegularExpression.Parse(DS.Source)
                                         Select Case objSource.GetType
                                             Case GetType(Tag)
                                                 lookupSource = AllDataservLookups.LookupSource(objSource)
@@ -117,13 +118,13 @@ Partial Public Module modMainProgram
                                         ' <Name>_ForegroundColor and <Name>_BackgroundColor in
                                         ' DATASERVTAGS. DS.Value is already assigned above, so if
                                         ' a companion is missing, only the error is logged.
-                                        DirectCast(AlveZa.Global.RegularExpression.Parse("TAGGROUP::DATASERVTAGS::TAG::" & DS.Name & "_ForegroundColor"), Tag).Value = associatedLookup.ForegroundColor
-                                        DirectCast(AlveZa.Global.RegularExpression.Parse("TAGGROUP::DATASERVTAGS::TAG::" & DS.Name & "_BackgroundColor"), Tag).Value = associatedLookup.BackgroundColor
+                                        DirectCast(RegularExpression.Parse("TAGGROUP::DATASERVTAGS::TAG::" & DS.Name & "_ForegroundColor"), Tag).Value = associatedLookup.ForegroundColor
+                                        DirectCast(RegularExpression.Parse("TAGGROUP::DATASERVTAGS::TAG::" & DS.Name & "_BackgroundColor"), Tag).Value = associatedLookup.BackgroundColor
                                     Else
                                         AllDataservLog.AddLogItem("Check ID Lookup Mappings for " & DS.Source & ", Lookup Value not found.", LogItem.DataservEvents.TagValueAssignmentFailed, 5, LogLevel.Info)
                                     End If
                                 Catch e5 As InvalidCastException
-                                    AllDataservLog.AddLogItem("Invalid Cast assigning value '" & AllDataservLookups.LookupValue(DirectCast(AlveZa.Global.RegularExpression.Parse(DS.Source), Tag)).BaseText & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, e5.Message, e5.StackTrace)
+                                    AllDataservLog.AddLogItem("Invalid Cast assigning value '" & AllDataservLookups.LookupValue(DirectCast(RegularExpression.Parse(DS.Source), Tag)).BaseText & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, e5.Message, e5.StackTrace)
                                 Catch ex As Exception
                                     AllDataservLog.AddLogItem("Error parsing Lookup DataservTag: (Source=" & DS.Source & ")", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
                                 End Try
@@ -133,11 +134,11 @@ Partial Public Module modMainProgram
                                 If DS.Type = Tag.Tag_Type.Special Then
                                     Monitor_ParseDataservTags_Status(MonitorValueParseDataserv.ProcessEachTag_Special)
                                     Try
-                                        DS.Value = DirectCast(AlveZa.Global.RegularExpression.Parse(DS.Source), ScanItem).Value
+                                        DS.Value = DirectCast(RegularExpression.Parse(DS.Source), ScanItem).Value
                                     Catch e5 As InvalidCastException
-                                        AllDataservLog.AddLogItem("Invalid Cast assigning value '" & DirectCast(AlveZa.Global.RegularExpression.Parse(DS.Source), ScanItem).Value.ToString & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, e5.Message, e5.StackTrace)
+                                        AllDataservLog.AddLogItem("Invalid Cast assigning value '" & DirectCast(RegularExpression.Parse(DS.Source), ScanItem).Value.ToString & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, e5.Message, e5.StackTrace)
                                     Catch ex As Exception
-                                        AllDataservLog.AddLogItem("Error assigning value '" & DirectCast(AlveZa.Global.RegularExpression.Parse(DS.Source), ScanItem).Value.ToString & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
+                                        AllDataservLog.AddLogItem("Error assigning value '" & DirectCast(RegularExpression.Parse(DS.Source), ScanItem).Value.ToString & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
                                     End Try
                                     Monitor_ParseDataservTags_Status(MonitorValueParseDataserv.ProcessEachTag_SpecialEnd)
                                 End If
@@ -147,9 +148,9 @@ Partial Public Module modMainProgram
                                 Try
                                     ' The bit at DS.BitPosition is taken from the value of the
                                     ' source tag.
-                                    DS.Value = GetBitValue(DirectCast(AlveZa.Global.RegularExpression.Parse(DS.Source), Tag).Value, DS.BitPosition)
+                                    DS.Value = GetBitValue(DirectCast(RegularExpression.Parse(DS.Source), Tag).Value, DS.BitPosition)
                                 Catch e5 As InvalidCastException
-                                    AllDataservLog.AddLogItem("Invalid Cast assigning value '" & GetBitValue(DirectCast(AlveZa.Global.RegularExpression.Parse(DS.Source), Tag).Value, DS.BitPosition).ToString & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, e5.Message, e5.StackTrace)
+                                    AllDataservLog.AddLogItem("Invalid Cast assigning value '" & GetBitValue(DirectCast(RegularExpression.Parse(DS.Source), Tag).Value, DS.BitPosition).ToString & "' to '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, e5.Message, e5.StackTrace)
                                 Catch ex As Exception
                                     AllDataservLog.AddLogItem("Tag: " & DS.FullName & " caused an exception during processing." & vbNewLine _
                                     & ex.Message & vbNewLine & ex.StackTrace, LogItem.DataservEvents.GenericLoggedError)
@@ -163,11 +164,11 @@ Partial Public Module modMainProgram
                                     ' A source that resolves to a Tag copies that tag's value. Any
                                     ' other result is assigned as parsed, after parsing the source
                                     ' again.
-                                    Dim objResult = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                    Dim objResult = RegularExpression.Parse(DS.Source)
                                     If TypeOf objResult Is Tag Then
                                         DS.Value = DirectCast(objResult, Tag).Value
                                     Else
-                                        DS.Value = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                        DS.Value = RegularExpression.Parse(DS.Source)
                                     End If
                                 Catch ex As Exception
                                     AllDataservLog.AddLogItem("Error assigning value to tag '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
@@ -177,11 +178,11 @@ Partial Public Module modMainProgram
                             Case Tag.Tag_Type.Raw
                                 Monitor_ParseDataservTags_Status(MonitorValueParseDataserv.ProcessEachTag_Raw)
                                 Try
-                                    Dim objResult = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                    Dim objResult = RegularExpression.Parse(DS.Source)
                                     If TypeOf objResult Is Tag Then
                                         DS.Value = DirectCast(objResult, Tag).Value
                                     Else
-                                        DS.Value = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                        DS.Value = RegularExpression.Parse(DS.Source)
                                     End If
                                 Catch ex As Exception
                                     AllDataservLog.AddLogItem("Error assigning value to tag '" & DS.ToString & "'", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
@@ -194,7 +195,7 @@ Partial Public Module modMainProgram
                                     ' A blank or "UNDEFINED" source leaves the value unchanged. A
                                     ' source that parses to Nothing is shown as "[Null]".
                                     If String.IsNullOrWhiteSpace(DS.Source) = False AndAlso DS.Source <> "UNDEFINED" Then
-                                        Dim objResult = AlveZa.Global.RegularExpression.Parse(DS.Source)
+                                        Dim objResult = RegularExpression.Parse(DS.Source)
                                         If objResult IsNot Nothing Then
                                             DS.Value = objResult.ToString
                                         Else
@@ -431,7 +432,7 @@ Partial Public Module modMainProgram
     End Sub
 
     Private Sub ProcessStepNumber(ThisCircuit As DataservCycle.Circuit)
-        Dim CircuitStepNumberTag As Tag = AlveZa.Global.RegularExpression.Parse(ThisCircuit.StepNumberTag)
+        Dim CircuitStepNumberTag As Tag = RegularExpression.Parse(ThisCircuit.StepNumberTag)
         ' -1 is kept when the tag value cannot be converted, so neither the step-0 nor the running
         ' branch acts on that pass.
         Dim iStepNumber As Decimal = -1

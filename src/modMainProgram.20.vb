@@ -1,12 +1,12 @@
-Imports AlveZa.DataservAnalytics
-Imports AlveZa.DataservCycle
-Imports AlveZa.DataservData
-Imports AlveZa.DataservPLC.Device
+Imports DataservAnalytics
+Imports DataservCycle
+Imports DataservData
+Imports DataservPLC.Device
 Imports System.Reflection
-Imports AlveZa.DataservPlugin
+Imports DataservPlugin
 Imports AlveZa.KeySightStartCycleRequest
 Imports System.IO
-Imports AlveZa.DataservTranslation
+Imports DataservTranslation
 Imports System.Runtime
 
 Partial Public Module modMainProgram

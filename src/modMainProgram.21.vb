@@ -3,59 +3,63 @@ Imports Newtonsoft.Json
 
 Imports System.Threading
 Imports System.Text
-Imports BeltadorCustomizations
+Imports DataservCustomizations
 Imports AlveZa.Components.Tags
-Imports BeltadorParseEngine
+Imports DataservParseEngine
 Imports System.Text.RegularExpressions
 Imports AlveZa.Components.Tags.Tag
-Imports AlveZa.BeltadorData
-Imports AlveZa.BeltadorData.OutputMapping
-Imports AlveZa.BeltadorData.FieldMapping
+Imports DataservData
+Imports DataservData.OutputMapping
+Imports DataservData.FieldMapping
 Imports AlveZa.Shared
 Imports AlveZa.Global
 Imports AlveZa.Shared.Log
-Imports BeltadorPLC
-Imports BeltadorPLC.PLC
-Imports BeltadorPLC.DeviceMap
-Imports BeltadorGraphics.Shared
-Imports BeltadorNotification
+Imports DataservPLC
+Imports DataservPLC.PLC
+Imports DataservPLC.DeviceMap
+Imports DataservGraphics.Shared
+Imports DataservNotification
 Imports System.Data.SqlClient
 Imports System.IO
-Imports AlveZa.BeltadorData.CustomValidation
-Imports BeltadorLog
-Imports BeltadorFileTemplate
-Imports BeltadorFileTemplate.FileTemplate
+Imports DataservData.CustomValidation
+Imports DataservLog
+Imports DataservFileTemplate
+Imports DataservFileTemplate.FileTemplate
 Imports System.Xml
 Imports Oracle.ManagedDataAccess.Client
 Imports System.Runtime.InteropServices
 Imports System.Drawing.Printing
-Imports BeltadorCycle
-Imports BeltadorCycle.Circuit
-Imports BeltadorWatchdog
-Imports BeltadorManualOperations.ManualSystemOperation
-Imports AlveZa.BeltadorData.ManualOperations
+Imports DataservCycle
+Imports DataservCycle.Circuit
+Imports DataservWatchdog
+Imports DataservManualOperations.ManualSystemOperation
+Imports DataservData.ManualOperations
 Imports System.Reflection
-Imports AlveZa.BeltadorData.DataPreProcessors
-Imports AlveZa.BeltadorData.DataPostProcessors
-Imports AlveZa.BeltadorData.ScheduledTasks
-Imports AlveZa.BeltadorData.CircuitActivationEventArgs
-Imports AlveZa.BeltadorData.ManualOperations.ManualSystemOperationTypes
-Imports AlveZa.BeltadorData.ManualOperations.ManualSystemOperations
-Imports BeltadorLog.LogItem
-Imports AlveZa.BeltadorData.Shift
-Imports AlveZa.BeltadorData.Crew
+Imports DataservData.DataPreProcessors
+Imports DataservData.DataPostProcessors
+Imports DataservData.ScheduledTasks
+Imports DataservData.CircuitActivationEventArgs
+Imports DataservData.ManualOperations.ManualSystemOperationTypes
+Imports DataservData.ManualOperations.ManualSystemOperations
+Imports DataservLog.LogItem
+Imports DataservData.Shift
+Imports DataservData.Crew
 
-Imports BeltadorEngineerTools
-Imports BeltadorEngineerTools.EngineerToolsCore
-Imports BeltadorScheduledTasks
-Imports BeltadorMessaging
-Imports BeltadorParseEngine.RegularExpression
-Imports BeltadorSampling.Sampling
-Imports BeltadorCustomizations.CustomizationHandler
+Imports DataservEngineerTools
+Imports DataservEngineerTools.EngineerToolsCore
+Imports DataservScheduledTasks
+Imports DataservMessaging
+Imports DataservParseEngine.RegularExpression
+Imports DataservSampling.Sampling
+Imports DataservCustomizations.CustomizationHandler
 
 Partial Public Module modMainProgram
 
-    Public BeltadorSystemDatabase As AlveZa.BeltadorData.BeltadorDatabase
+    Public ReadOnly Property BeltadorSystemDatabase As DataservDatabase
+        Get
+            Return DataservSystemDatabase
+        End Get
+    End Property
 
     ''' <summary>
     ''' Runs the end-of-cycle steps once, on the change of the final data trigger to 1. A
@@ -71,7 +75,7 @@ Partial Public Module modMainProgram
             circuit.LastFinalDataTriggerValue = CInt(circuit.FinalDataTriggerTag.Value)
 
             If circuit.FinalDataTriggerTag.Value = 1 AndAlso circuit.FinalDataWritten = False Then
-                AllBeltadorLog.AddLogItem("Final data trigger changed from 0 to 1 in Circuit '" & circuit.Name & "'", BeltadorEvents.OutputDataWriteAttempted, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Final data trigger changed from 0 to 1 in Circuit '" & circuit.Name & "'", DataservEvents.OutputDataWriteAttempted, LogLevel.Info)
                 Try
                     'Verify taggroups involved in the final write are settled
                     Dim _involvedtaggroups = New List(Of String)
@@ -92,7 +96,7 @@ Partial Public Module modMainProgram
                                         End If
                                     End If
                                 Catch ex As Exception
-                                    AllBeltadorLog.AddLogItem("Error Applying TagGroup Filter for Forced Reads, taggroup is '" & CStr(Split(_match.Groups(1).Value, "::")(1)) & "'", BeltadorEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, 1, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem("Error Applying TagGroup Filter for Forced Reads, taggroup is '" & CStr(Split(_match.Groups(1).Value, "::")(1)) & "'", DataservEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, 1, LogLevel.Info)
                                 End Try
                             End If
                         Next
@@ -138,7 +142,7 @@ Partial Public Module modMainProgram
                                         End Try
 
                                         If CodeValueResult = 0 Then
-                                            AllBeltadorLog.AddLogItem($"CircuitIfComplete - Final Output Write - Completion Code bad value - {fm.Source} - {CodeValueResult}", BeltadorEvents.OutputFieldParseFailed, LogLevel.Info)
+                                            AllBeltadorLog.AddLogItem($"CircuitIfComplete - Final Output Write - Completion Code bad value - {fm.Source} - {CodeValueResult}", DataservEvents.OutputFieldParseFailed, LogLevel.Info)
                                         End If
 
                                         ' Leaves only the field loop, so every output mapping
@@ -188,14 +192,14 @@ Partial Public Module modMainProgram
                                     If _v1 > 0 Then
                                         UpdateShopFloor(_v2, _v3, _v4, _v5)
                                     End If
-                                    AllBeltadorLog.AddLogItem($"Briraria Updated ShopFloor Call: 0: {_v1} > 0?, 1: Serial: {_v2}, 2: Circuit#: {_v3}, 3: Pass {_v4} ", BeltadorEvents.CustomizationCheckpoint, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem($"Briraria Updated ShopFloor Call: 0: {_v1} > 0?, 1: Serial: {_v2}, 2: Circuit#: {_v3}, 3: Pass {_v4} ", DataservEvents.CustomizationCheckpoint, LogLevel.Info)
                                 End If
                             End If
 
                         End If
 
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem("BRIRARIA Update Shop Floor Error", BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("BRIRARIA Update Shop Floor Error", DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                     End Try
 
                     Dim SytanixRuntestUpdate As Boolean = modEngineCustomizations.PerformSytanixRuntestStatusCheck
@@ -206,24 +210,24 @@ Partial Public Module modMainProgram
                     ' Statuses 0 and 1 are not logged, and only higher codes count as a
                     ' failure.
                     If MISATIXStatus > 1 Then
-                        AllBeltadorLog.AddLogItem($"MISATIX - Final Processing Failed with result '{BeltaDorMessage}' and Code '{MISATIXStatus}'.", BeltadorEvents.CustomizationError, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"MISATIX - Final Processing Failed with result '{BeltaDorMessage}' and Code '{MISATIXStatus}'.", DataservEvents.CustomizationError, LogLevel.Info)
                     End If
 
-                    AllBeltadorLog.AddLogItem("Output Data Processed for Circuit " & circuit.Name, BeltadorEvents.OutputDataWriteCompleted, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Output Data Processed for Circuit " & circuit.Name, DataservEvents.OutputDataWriteCompleted, LogLevel.Info)
                 Catch exOutputWrite As Exception
                     NotifyAllClients("There was an error processing data for Circuit '" & circuit.Name & "' Started On '" & circuit.CircuitStartTime.ToString & "'!  There seems to be a problem with the output mapping.  Error was: " & exOutputWrite.Message)
-                    AllBeltadorLog.AddLogItem("Failed to process output data for Circuit '" & circuit.Name & "'", BeltadorEvents.OutputDataWriteFailed, exOutputWrite.Message, exOutputWrite.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failed to process output data for Circuit '" & circuit.Name & "'", DataservEvents.OutputDataWriteFailed, exOutputWrite.Message, exOutputWrite.StackTrace, LogLevel.Info)
                 End Try
 
 
                 Try
                     If (BeltadorCustomizations.CustomizationHandler.GetInstance.IsEnabled("BrinenexRecipeTest") AndAlso BrineNexInficon_TestPerformed) Then '  Check for Inficon test
-                        AllBeltadorLog.AddLogItem("Writing Custom BrineNex Inficon Results File", BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Writing Custom BrineNex Inficon Results File", DataservEvents.Checkpoint, LogLevel.Info)
                         modEngineCustomizations.WriteOutBrinenexXml(True)
-                        AllBeltadorLog.AddLogItem("Custom BrineNex Inficon Results File Written", BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Custom BrineNex Inficon Results File Written", DataservEvents.Checkpoint, LogLevel.Info)
                     End If
                 Catch exCustomXML As Exception
-                    AllBeltadorLog.AddLogItem("Customization failed to write XML file! ", BeltadorEvents.OutputDataWriteFailed, exCustomXML.Message, exCustomXML.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Customization failed to write XML file! ", DataservEvents.OutputDataWriteFailed, exCustomXML.Message, exCustomXML.StackTrace, LogLevel.Info)
                 End Try
 
                 ' This call is not inside a Try, so a plugin exception leaves the method
@@ -237,7 +241,7 @@ Partial Public Module modMainProgram
                     Dim PlayCompleteSound As Task = New Task(Sub() PlaySystemSound(circuit.CircuitSuccess, circuit.SoundPlayEvery, circuit.SoundFilename))
                     PlayCompleteSound.Start()
                 Catch ex As Exception 'Just eat it, sounds arent that important
-                    AllBeltadorLog.AddLogItem($"Circuit '{circuit.Name}' failed executing play sound.", BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Circuit '{circuit.Name}' failed executing play sound.", DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 Try
@@ -245,7 +249,7 @@ Partial Public Module modMainProgram
                     ProcessFileTemplates(circuit)
                 Catch ex As Exception
                     NotifyAllClients("There was an error processing File Templates for Circuit '" & circuit.Name & "' Started On '" & circuit.CircuitStartTime.ToString & "'!  There seems to be a problem with the Template Configuration.  Error was: " & ex.Message)
-                    AllBeltadorLog.AddLogItem("Failed to process File Templates for Circuit '" & circuit.Name & "'", BeltadorEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failed to process File Templates for Circuit '" & circuit.Name & "'", DataservEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 Try
@@ -253,26 +257,26 @@ Partial Public Module modMainProgram
                     ProcessPrintLinks(circuit)
                 Catch ex As Exception
                     NotifyAllClients("There was an error printing labels for Circuit '" & circuit.Name & "' Started On '" & circuit.CircuitStartTime.ToString & "'!  There seems to be a problem with the print mapping.  Error was: " & ex.Message)
-                    AllBeltadorLog.AddLogItem("Failed to print labels for Circuit '" & circuit.Name & "'", BeltadorEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failed to print labels for Circuit '" & circuit.Name & "'", DataservEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 Try
-                    Dim HMIPostCycleScreenCap As BeltadorEnvironmentItem = AllBeltadorEnvironmentItems("EnablePostCycleScreenCapture")
+                    Dim HMIPostCycleScreenCap As DataservEnvironmentItem = AllBeltadorEnvironmentItems("EnablePostCycleScreenCapture")
                     If (HMIPostCycleScreenCap IsNot Nothing) AndAlso CBool(HMIPostCycleScreenCap.Value) Then
                         RequestScreenFromAllHMI(CStr(circuit.CircuitID))
                     End If
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("Failed to request screen captures for  '" & circuit.Name & "'", BeltadorEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failed to request screen captures for  '" & circuit.Name & "'", DataservEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
 
-                AllBeltadorLog.AddLogItem("Writing Final Data Trigger Reset Tag '" & circuit.FinalDataWriteback & "'", BeltadorEvents.TagValueAssignmentAttempted, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Writing Final Data Trigger Reset Tag '" & circuit.FinalDataWriteback & "'", DataservEvents.TagValueAssignmentAttempted, LogLevel.Info)
                 'Write back tag
                 Dim SWCircuit As Stopwatch = Stopwatch.StartNew
                 ' If the writeback setting does not parse, no acknowledgement is written and
                 ' the problem is only logged. The cycle is still marked written and closed.
                 If Parse(circuit.FinalDataWriteback) Is Nothing Then
-                    AllBeltadorLog.AddLogItem("FinalDataWriteback is set improperly in circuit '" & circuit.Name & "', Setting is '" & circuit.FinalDataWriteback & "'", BeltadorEvents.OutputDataWriteFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("FinalDataWriteback is set improperly in circuit '" & circuit.Name & "', Setting is '" & circuit.FinalDataWriteback & "'", DataservEvents.OutputDataWriteFailed, LogLevel.Info)
                 Else
                     WriteSpecificTag(circuit.FinalDataWriteback, "1")
                 End If
@@ -280,9 +284,9 @@ Partial Public Module modMainProgram
                 ' A write that took longer than 3000 ms is logged as failed, even though the
                 ' write itself returned.
                 If SWCircuit.ElapsedMilliseconds > 3000 Then
-                    AllBeltadorLog.AddLogItem("Writing Final Data Trigger Reset Tag '" & circuit.FinalDataWriteback & "' Took Longer Than Expected, Check COMs.", BeltadorEvents.TagValueAssignmentFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Writing Final Data Trigger Reset Tag '" & circuit.FinalDataWriteback & "' Took Longer Than Expected, Check COMs.", DataservEvents.TagValueAssignmentFailed, LogLevel.Info)
                 Else
-                    AllBeltadorLog.AddLogItem("Writing Final Data Trigger Reset Tag '" & circuit.FinalDataWriteback & "' Was Successful", BeltadorEvents.TagValueAssignmentCompleted, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Writing Final Data Trigger Reset Tag '" & circuit.FinalDataWriteback & "' Was Successful", DataservEvents.TagValueAssignmentCompleted, LogLevel.Info)
                 End If
 
 
@@ -290,7 +294,7 @@ Partial Public Module modMainProgram
                 circuit.FinalDataWritten = True
 
 
-                AllBeltadorLog.AddLogItem($"Attempting to Close Out Circuit '{circuit.Name}'.", BeltadorEvents.OutputDataWriteAttempted, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Attempting to Close Out Circuit '{circuit.Name}'.", DataservEvents.OutputDataWriteAttempted, LogLevel.Info)
 
                 'Close this circuit
                 Dim SWCloseCircuit As Stopwatch = Stopwatch.StartNew
@@ -301,16 +305,16 @@ Partial Public Module modMainProgram
                 Catch ex As Exception
 
                     AllBeltadorLog.AddLogItem("Failed to Close Circuit " & circuit.Name & " with CircuitID " & circuit.CircuitID.ToString,
-                                              BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                              DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                 End Try
 
                 SWCloseCircuit.Stop()
                 ' Uses the same 3000 ms limit as the writeback. A failed update that returns
                 ' quickly is still logged as a successful close after the error entry.
                 If SWCloseCircuit.ElapsedMilliseconds > 3000 Then
-                    AllBeltadorLog.AddLogItem($"Close Out Circuit '{circuit.Name}' Took Longer Than Expected.", BeltadorEvents.OutputDataWriteFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Close Out Circuit '{circuit.Name}' Took Longer Than Expected.", DataservEvents.OutputDataWriteFailed, LogLevel.Info)
                 Else
-                    AllBeltadorLog.AddLogItem($"Successfully Closed Out Circuit '{circuit.Name}'.", BeltadorEvents.OutputDataWriteCompleted, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Successfully Closed Out Circuit '{circuit.Name}'.", DataservEvents.OutputDataWriteCompleted, LogLevel.Info)
                 End If
 
             End If
@@ -331,7 +335,7 @@ Partial Public Module modMainProgram
                     CType(groupPlc, PLC).ReadTagGroup(TagGrp.GroupName, True)
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Error Reading Tag Group '" & TagGrp.GroupSource & "'", BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error Reading Tag Group '" & TagGrp.GroupSource & "'", DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
         Next
@@ -350,7 +354,7 @@ Partial Public Module modMainProgram
                     CType(groupPlc, PLC).ReadTagGroup(TagGrp.GroupName, True)
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Error Reading Tag Group '" & TagGrp.GroupSource & "'", BeltadorEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error Reading Tag Group '" & TagGrp.GroupSource & "'", DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Next
     End Sub

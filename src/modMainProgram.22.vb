@@ -1,8 +1,8 @@
 Imports AlveZa.Components
 Imports AlveZa.Components.Tags
-Imports AlveZa.BeltadorData
+Imports DataservData
 Imports AlveZa.Global
-Imports BeltadorFileTemplate
+Imports DataservFileTemplate
 Imports System.IO
 
 Partial Public Module modMainProgram
@@ -16,7 +16,7 @@ Partial Public Module modMainProgram
             ' A null result is only logged; it still goes through the type checks below.
             Dim scrapedItem As Object = RegularExpression.Parse(tm.Source, Nothing)
             If scrapedItem Is Nothing Then
-                AllBeltadorLog.AddLogItem("The template mapping source '" & tm.Source & "' Resolved to NOTHING", LogItem.BeltadorEvents.OutputMappingMalformed, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("The template mapping source '" & tm.Source & "' Resolved to NOTHING", LogItem.DataservEvents.OutputMappingMalformed, LogLevel.Info)
             End If
             If TypeOf scrapedItem Is Tag Then
                 tm.Value = CType(scrapedItem, Tag).Value.ToString
@@ -38,7 +38,7 @@ Partial Public Module modMainProgram
                     ' "1,234.57" depending on regional grouping.
                     tm.Value = FormatNumber(tm.Value, 2, TriState.True, TriState.UseDefault, TriState.UseDefault)
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("Failed to apply numeric formatting to Template Mapping '" & ft.Description & "', Source was '" & tm.Source & "'.", LogItem.BeltadorEvents.OutputFieldParseFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failed to apply numeric formatting to Template Mapping '" & ft.Description & "', Source was '" & tm.Source & "'.", LogItem.DataservEvents.OutputFieldParseFailed, LogLevel.Info)
                 End Try
 
             End If
@@ -53,7 +53,7 @@ Partial Public Module modMainProgram
             Dim circuitId As Object = RegularExpression.Parse(childMapping.CircuitIDTag, Nothing)
             If circuitId Is Nothing Then
                 AllBeltadorLog.AddLogItem("Failed to get CircuitID for template mapping, tag source was '" & childMapping.CircuitIDTag & "'" & vbCrLf &
-                                          "Child table parsing aborted.", LogItem.BeltadorEvents.OutputFieldParseFailed, LogLevel.Info)
+                                          "Child table parsing aborted.", LogItem.DataservEvents.OutputFieldParseFailed, LogLevel.Info)
                 Continue For
             End If
 
@@ -91,23 +91,23 @@ Partial Public Module modMainProgram
             'Run the query to get the child data
             Dim childTable As Table = AllBeltadorTables(childMapping.ChildTable)
             Dim xCol = childTable.Fields(childMapping.ChildTableLinkField)
-            Dim xCollection As New AlveZa.BeltadorData.CriterionCollection
+            Dim xCollection As New DataservData.CriterionCollection
             xCollection.Add(New Criterion(xCol, Criterion.CompareType.Equal, circuitId, Nothing))
-            modMainProgram.AllBeltadorLog.AddLogItem("Performing child table query: Table is '" & childTable.Name & "', Field is '" & xCol.Name & "', and value is '" & circuitId.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            modMainProgram.AllBeltadorLog.AddLogItem("Performing child table query: Table is '" & childTable.Name & "', Field is '" & xCol.Name & "', and value is '" & circuitId.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             ' Sort settings come from the first Series row, so the options file needs at least
             ' one. "ASC" in any case sorts ascending; any other value, including empty, sorts
             ' descending.
             Dim xData As DataTable = childTable.Database.GetData(childTable, xCollection, graphOptionsDataset.Tables("Series").Rows(0)("SortCol"), If(graphOptionsDataset.Tables("Series").Rows(0)("SortDir").ToString.ToUpper = "ASC", System.ComponentModel.ListSortDirection.Ascending, System.ComponentModel.ListSortDirection.Descending))
-            AllBeltadorLog.AddLogItem("Rows Returned from Query: " & xData.Rows.Count, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Rows Returned from Query: " & xData.Rows.Count, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
             'Create the graph and save it to a temp file
             If graphOptionsTableHasRows Then
                 Dim graph As Bitmap = CreateGraph(CType(xData.Select, DataRow()), graphOptionsDataset)
                 graphFiles(x) = System.IO.Path.GetTempFileName()
-                modMainProgram.AllBeltadorLog.AddLogItem("Saving Bitmap to: '" & graphFiles(x) & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                modMainProgram.AllBeltadorLog.AddLogItem("Saving Bitmap to: '" & graphFiles(x) & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ' The file is written as BMP even though GetTempFileName gives a .tmp name.
                 graph.Save(graphFiles(x), System.Drawing.Imaging.ImageFormat.Bmp)
-                modMainProgram.AllBeltadorLog.AddLogItem("Bitmap Saved", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                modMainProgram.AllBeltadorLog.AddLogItem("Bitmap Saved", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             End If
 
         Next
@@ -121,7 +121,7 @@ Partial Public Module modMainProgram
             Throw New Exception($"File Template `{ft.Description}` has a malformed DestinationFilePath: `{ft.DestinationFilePath}`.")
         End Try
 
-        modMainProgram.AllBeltadorLog.AddLogItem("Destination Path is '" & ft.DestinationFilePath & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+        modMainProgram.AllBeltadorLog.AddLogItem("Destination Path is '" & ft.DestinationFilePath & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
 
         Try
@@ -260,7 +260,7 @@ Partial Public Module modMainProgram
         'Get the Options row
         Dim graphOptionsDataRow As DataRow = dsGraphOptions.Tables(0).Rows(0)
 
-        Dim dsGraph As New BeltadorGraphics.BeltadorGraph
+        Dim dsGraph As New BeltadorGraphics.DataservGraph
         dsGraph.EnableLegend = True
         dsGraph.Size = New Size(CInt(graphOptionsDataRow("Width")), CInt(graphOptionsDataRow("Height")))
         dsGraph.ScalePrecision = CInt(graphOptionsDataRow("ScalePrecision"))
@@ -273,7 +273,7 @@ Partial Public Module modMainProgram
 
             'Add SERIES
             With seriesRow
-                Dim graphSeries As New BeltadorGraphics.BeltadorGraphSeries
+                Dim graphSeries As New BeltadorGraphics.DataservGraphSeries
                 graphSeries.AutoScaleX = CBool(.Item("AutoScaleX"))
                 graphSeries.AutoScaleY = CBool(.Item("AutoScaleY"))
                 ' Color is a signed ARGB integer. For example, -16776961 (FF0000FF) is opaque
@@ -322,19 +322,19 @@ Partial Public Module modMainProgram
 
 
                 If .Table.Columns.Contains("YScaleLabelPosition") AndAlso Not IsDBNull(.Item("YScaleLabelPosition")) Then
-                    graphSeries.YScaleLabelPosition = CType(.Item("YScaleLabelPosition"), BeltadorGraphics.BeltadorGraphSeries.LabelPostion)
+                    graphSeries.YScaleLabelPosition = CType(.Item("YScaleLabelPosition"), BeltadorGraphics.DataservGraphSeries.LabelPostion)
                 End If
 
                 If .Table.Columns.Contains("XScaleLabelPosition") AndAlso Not IsDBNull(.Item("XScaleLabelPosition")) Then
-                    graphSeries.XScaleLabelPosition = CType(.Item("XScaleLabelPosition"), BeltadorGraphics.BeltadorGraphSeries.LabelPostion)
+                    graphSeries.XScaleLabelPosition = CType(.Item("XScaleLabelPosition"), BeltadorGraphics.DataservGraphSeries.LabelPostion)
                 End If
 
                 If .Table.Columns.Contains("YLabelPosition") AndAlso Not IsDBNull(.Item("YLabelPosition")) Then
-                    graphSeries.YLabelPosition = CType(.Item("YLabelPosition"), BeltadorGraphics.BeltadorGraphSeries.LabelPostion)
+                    graphSeries.YLabelPosition = CType(.Item("YLabelPosition"), BeltadorGraphics.DataservGraphSeries.LabelPostion)
                 End If
 
                 If .Table.Columns.Contains("XLabelPosition") AndAlso Not IsDBNull(.Item("XLabelPosition")) Then
-                    graphSeries.XLabelPostion = CType(.Item("XLabelPosition"), BeltadorGraphics.BeltadorGraphSeries.LabelPostion)
+                    graphSeries.XLabelPostion = CType(.Item("XLabelPosition"), BeltadorGraphics.DataservGraphSeries.LabelPostion)
                 End If
 
                 If .Table.Columns.Contains("SeriesName") AndAlso Not IsDBNull(.Item("SeriesName")) Then
@@ -422,7 +422,7 @@ Partial Public Module modMainProgram
                 End If
 
                 Dim dsTemplate As New DataSet
-                AllBeltadorLog.AddLogItem("Reading " & sourceFile & " into dsTemplate", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Reading " & sourceFile & " into dsTemplate", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ' With an inferred schema, all template columns are strings.
                 dsTemplate.ReadXml(sourceFile, If(ft.ReadSchema, XmlReadMode.ReadSchema, XmlReadMode.InferSchema))
 
@@ -444,7 +444,7 @@ Partial Public Module modMainProgram
                 Next
 
                 'update file
-                AllBeltadorLog.AddLogItem("Saving file to " & ft.DestinationFilePath, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Saving file to " & ft.DestinationFilePath, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ' The destination directory must already exist; unlike the Word path, none is
                 ' created here.
                 dsTemplate.WriteXml(ft.DestinationFilePath, If(ft.WriteSchema, XmlWriteMode.WriteSchema, XmlWriteMode.IgnoreSchema))

@@ -1,22 +1,34 @@
 Imports System.Runtime.InteropServices
 Imports System.Reflection
-Imports BeltadorAutoDiscovery
-Imports BeltadorCycle
+Imports DataservAutoDiscovery
+Imports DataservCycle
 Imports AlveZa.[Global]
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.Communications.Client
 Imports AlveZa.Components.Tags
-Imports AlveZa.BeltadorData
-Imports BeltadorGraphics
-Imports BeltadorPlugin
-Imports BeltadorSecurity
-Imports BeltadorTranslation
+Imports DataservData
+Imports DataservGraphics
+Imports DataservPlugin
+Imports DataservSecurity
+Imports DataservTranslation
 
 Partial Public Module modMainProgram
 
-    Public AllBeltadorPrintMappings As BeltadorPrintMapping_Collection
-    Public AllBeltadorPrintLayouts As BeltadorPrintLayout_Collection
-    Public AllBeltadorPrintLinks As BeltadorPrintLink_Collection
+    Public ReadOnly Property AllBeltadorPrintMappings As DataservPrintMapping_Collection
+        Get
+            Return AllDataservPrintMappings
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorPrintLayouts As DataservPrintLayout_Collection
+        Get
+            Return AllDataservPrintLayouts
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorPrintLinks As DataservPrintLink_Collection
+        Get
+            Return AllDataservPrintLinks
+        End Get
+    End Property
 
     ''' <summary>
     ''' Process the associated print link for the provided object.
@@ -26,33 +38,33 @@ Partial Public Module modMainProgram
         For Each tPrintLink As CircuitPrintLink In ThisCircuit.PrintLinks
 
             If ConditionsTrue(tPrintLink) Then
-                Dim myPrintLink As BeltadorPrintLink = Functions.Clone(AllBeltadorPrintLinks(tPrintLink.PrintLinkName))
+                Dim myPrintLink As DataservPrintLink = Functions.Clone(AllBeltadorPrintLinks(tPrintLink.PrintLinkName))
                 ' A missing link, layout or mapping skips only this print link. The other links of
                 ' the circuit are still processed.
                 If myPrintLink Is Nothing Then
-                    AllBeltadorLog.AddLogItem("Print Link '" & tPrintLink.PrintLinkName & "' not found, validate print configuration", LogItem.BeltadorEvents.LoadPrintLayoutsFailed, LogLevel.Error)
+                    AllBeltadorLog.AddLogItem("Print Link '" & tPrintLink.PrintLinkName & "' not found, validate print configuration", LogItem.DataservEvents.LoadPrintLayoutsFailed, LogLevel.Error)
                     Continue For
                 End If
 
-                Dim myPrintLayout As BeltadorPrintLayout = Functions.Clone(AllBeltadorPrintLayouts(myPrintLink.Layout))
+                Dim myPrintLayout As DataservPrintLayout = Functions.Clone(AllBeltadorPrintLayouts(myPrintLink.Layout))
                 If myPrintLayout Is Nothing Then
-                    AllBeltadorLog.AddLogItem("Print Layout '" & myPrintLink.Layout & "' not found, validate print configuration", LogItem.BeltadorEvents.LoadPrintLayoutsFailed, LogLevel.Error)
+                    AllBeltadorLog.AddLogItem("Print Layout '" & myPrintLink.Layout & "' not found, validate print configuration", LogItem.DataservEvents.LoadPrintLayoutsFailed, LogLevel.Error)
                     Continue For
                 End If
 
-                Dim dsePM As BeltadorPrintMapping = Functions.Clone(AllBeltadorPrintMappings(myPrintLink.Mapping))
+                Dim dsePM As DataservPrintMapping = Functions.Clone(AllBeltadorPrintMappings(myPrintLink.Mapping))
                 If dsePM Is Nothing Then
-                    AllBeltadorLog.AddLogItem("Print Mapping '" & myPrintLink.Mapping & "' not found, validate print configuration", LogItem.BeltadorEvents.LoadPrintLayoutsFailed, LogLevel.Error)
+                    AllBeltadorLog.AddLogItem("Print Mapping '" & myPrintLink.Mapping & "' not found, validate print configuration", LogItem.DataservEvents.LoadPrintLayoutsFailed, LogLevel.Error)
                     Continue For
                 End If
 
                 ' A failure on any variable is rethrown. It abandons the remaining variables, the
                 ' save and all later print links of this circuit.
-                For Each tPrintVar As BeltadorPrintVariable In myPrintLayout.Variables
+                For Each tPrintVar As DataservPrintVariable In myPrintLayout.Variables
                     Try
                         Dim source As String = dsePM.Fields(tPrintVar.Name).Source
 
-                        AllBeltadorLog.AddLogItem("Processing print variable: '" & tPrintVar.Name & "' with source '" & dsePM.Fields(tPrintVar.Name).Source & "'", LogItem.BeltadorEvents.LoadPrintMappingsAttempted, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Processing print variable: '" & tPrintVar.Name & "' with source '" & dsePM.Fields(tPrintVar.Name).Source & "'", LogItem.DataservEvents.LoadPrintMappingsAttempted, LogLevel.Info)
                         Dim obj As Object = RegularExpression.Parse(RegularExpression.ParseInserts(dsePM.Fields(tPrintVar.Name).Source), Nothing)
 
                         ' A Nothing result falls to the Else branch. There obj.GetType raises,
@@ -64,12 +76,12 @@ Partial Public Module modMainProgram
                         ElseIf TypeOf (obj) Is String Then
                             tPrintVar.Value = obj.ToString
                         Else
-                            AllBeltadorLog.AddLogItem("Class of " & obj.GetType.ToString, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Class of " & obj.GetType.ToString, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             tPrintVar.Value = obj.ToString
                         End If
-                        AllBeltadorLog.AddLogItem("Print variable: '" & tPrintVar.Name & "' assigned value of '" & tPrintVar.Value & "'", LogItem.BeltadorEvents.LoadPrintMappingsSucceeded, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Print variable: '" & tPrintVar.Name & "' assigned value of '" & tPrintVar.Value & "'", LogItem.DataservEvents.LoadPrintMappingsSucceeded, LogLevel.Info)
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem($"Print variable: '{tPrintVar.Name}' failed.", LogItem.BeltadorEvents.LoadPrintMappingsFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"Print variable: '{tPrintVar.Name}' failed.", LogItem.DataservEvents.LoadPrintMappingsFailed, LogLevel.Info)
                         Throw ex
                     End Try
                 Next
@@ -83,11 +95,11 @@ Partial Public Module modMainProgram
                     If myPrintLink.Printer <> "DSESaveOnly" Then
                         ' A printer named "DSESaveOnly" saves without printing. The save runs
                         ' first, so a print failure still leaves the database record.
-                        Dim pm As New BeltadorPrintManager(myPrintLink, myPrintLayout, dsePM)
+                        Dim pm As New DataservPrintManager(myPrintLink, myPrintLayout, dsePM)
                         pm.Print()
                     End If
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem($"Print mapping save failed: Null check; myPrintLinke:{myPrintLink Is Nothing} myPrintLayout:{myPrintLayout Is Nothing} myPrintLinke:{dsePM Is Nothing} ThisCircuit:{ThisCircuit Is Nothing}", LogItem.BeltadorEvents.LoadPrintMappingsFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Print mapping save failed: Null check; myPrintLinke:{myPrintLink Is Nothing} myPrintLayout:{myPrintLayout Is Nothing} myPrintLinke:{dsePM Is Nothing} ThisCircuit:{ThisCircuit Is Nothing}", LogItem.DataservEvents.LoadPrintMappingsFailed, LogLevel.Info)
                     Throw ex
                 End Try
 
@@ -108,7 +120,7 @@ Partial Public Module modMainProgram
         Dim ds As DataSet = BeltadorSystemDatabase.QuickQuery(sSQL)
         ' A failed save is only logged, not thrown, so the caller still goes on to print.
         If ds Is Nothing Then
-            AllBeltadorLog.AddLogItem("Failed to save Printed Item of type '" & sType & "', ID=" & iThisID.ToString & ".", LogItem.BeltadorEvents.PrintItemSaveFailed, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to save Printed Item of type '" & sType & "', ID=" & iThisID.ToString & ".", LogItem.DataservEvents.PrintItemSaveFailed, LogLevel.Info)
         End If
     End Sub
 
@@ -151,7 +163,7 @@ Partial Public Module modMainProgram
                     If TypeOf (obj) Is CircuitPrintLink Then
                         ' The print link is looked up again for every term so its inserts can be
                         ' substituted into that term before it is evaluated.
-                        Dim LinkedLink As BeltadorPrintLink = AllBeltadorPrintLinks(CType(obj, CircuitPrintLink).PrintLinkName)
+                        Dim LinkedLink As DataservPrintLink = AllBeltadorPrintLinks(CType(obj, CircuitPrintLink).PrintLinkName)
                         sThisTest = ParsePrintConditionInserts(aThisConditionAND(t), LinkedLink)
                     End If
 
@@ -162,7 +174,7 @@ Partial Public Module modMainProgram
                     ' A term that yields Nothing makes the whole check False at once, even if a
                     ' later OR entry would have passed.
                     If bReply Is Nothing Then
-                        AllBeltadorLog.AddLogItem("Print Conditions Error: '" & sThisCondition & "' returned nothing.", LogItem.BeltadorEvents.PrintConfigurationError, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Print Conditions Error: '" & sThisCondition & "' returned nothing.", LogItem.DataservEvents.PrintConfigurationError, LogLevel.Info)
                         Return False
                     End If
                     If Not CBool(bReply) Then
@@ -198,7 +210,7 @@ Partial Public Module modMainProgram
         Try
             thisTag.Value = sValue
         Catch ex As System.InvalidCastException
-            AllBeltadorLog.AddLogItem("Failed to write value '" & sValue & "' to tag '" & sTag & "'", LogItem.BeltadorEvents.PLCWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to write value '" & sValue & "' to tag '" & sTag & "'", LogItem.DataservEvents.PLCWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Return WriteSpecificTag(thisTag)
@@ -228,7 +240,7 @@ Partial Public Module modMainProgram
 
                     'Write the tag to hypot.
                     Hypot.WriteTag(tag)
-                    AllBeltadorLog.AddLogItem("Writing Tag " & tag.FullName, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Writing Tag " & tag.FullName, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                     'Assume all went well.
                     igRet = 0
@@ -320,7 +332,7 @@ Partial Public Module modMainProgram
                     CType(odst, AlveZa.Components.Tags.Tag).Value = tag.Value
                 End If
             Catch exAccused As Exception
-                AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.BeltadorEvents.TagValueAssignmentFailed, exAccused.Message, exAccused.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.DataservEvents.TagValueAssignmentFailed, exAccused.Message, exAccused.StackTrace, LogLevel.Info)
             End Try
         End If
 
@@ -369,7 +381,7 @@ Partial Public Module modMainProgram
                     If tag IsNot Nothing AndAlso tgRef.GroupName = "HYPOT" Then
                         'Write the tag to hypot.
                         Hypot.WriteTag(tag)
-                        AllBeltadorLog.AddLogItem("Writing Tag " & tag.FullName, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Writing Tag " & tag.FullName, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                         'Assume all went well.
                         igRet = 0
@@ -467,7 +479,7 @@ Partial Public Module modMainProgram
                             CType(odst, AlveZa.Components.Tags.Tag).Value = tag.Value
                         End If
                     Catch exAccused As Exception
-                        AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.BeltadorEvents.TagValueAssignmentFailed, exAccused.Message, exAccused.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.DataservEvents.TagValueAssignmentFailed, exAccused.Message, exAccused.StackTrace, LogLevel.Info)
                     End Try
                 Next
             End If
@@ -475,7 +487,7 @@ Partial Public Module modMainProgram
             ' Any exception in a group write returns 1. Tags already written before the failure
             ' stay written.
             igRet = 1
-            AllBeltadorLog.AddLogItem("Failed to Write As Group.", LogItem.BeltadorEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to Write As Group.", LogItem.DataservEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
         Return igRet
     End Function

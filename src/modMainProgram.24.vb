@@ -1,8 +1,8 @@
 Imports System.IO
 Imports System.Net
 Imports System.Threading
-Imports BeltadorCycle
-Imports BeltadorMessaging
+Imports DataservCycle
+Imports DataservMessaging
 Imports AlveZa.Components.Tags
 
 Partial Public Module modMainProgram
@@ -89,7 +89,7 @@ Partial Public Module modMainProgram
                     End If
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Could not launch  HMI.", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Could not launch  HMI.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
                 Dim dspl As New MessageDisplay("Failure Launching HMI: . See log for additional info.", Theme.Themes.Error, ButtonType.Okay, Nothing)
             End Try
 
@@ -139,14 +139,14 @@ Partial Public Module modMainProgram
                                 'we've already launched this one
                             End If
                         Else
-                            AllBeltadorLog.AddLogItem($"HMI #{HMICount} has environment items, but one or both items is blank, skipping launch.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem($"HMI #{HMICount} has environment items, but one or both items is blank, skipping launch.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             'no screen listed. don't launch anything!
                         End If
                     Else
                         'This HMI is not mapped here and has no parameters
                     End If
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem($"Could not launch addtional HMI #{HMICount}.", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Could not launch addtional HMI #{HMICount}.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
                     Dim dspl As New MessageDisplay($"Failure Launching Additional HMI: {HMICount}. See log for additional info.", Theme.Themes.Error, ButtonType.Okay, Nothing)
                 End Try
             Next
@@ -203,7 +203,7 @@ Partial Public Module modMainProgram
         End Function
 
         Friend Sub ManualOperationFieldEvent(sender As Object, F As OperationField)
-            AllBeltadorLog.AddLogItem("Required Manual Operation Field '" & F.Name & "' in operation '" & DirectCast(sender, Operation).Name & "' was not supplied.", LogItem.BeltadorEvents.ManualOperationFailed, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Required Manual Operation Field '" & F.Name & "' in operation '" & DirectCast(sender, Operation).Name & "' was not supplied.", LogItem.DataservEvents.ManualOperationFailed, LogLevel.Info)
         End Sub
 
         Friend Sub SpecialInficon_AfterSampleSync()
@@ -239,12 +239,12 @@ Partial Public Module modMainProgram
                 ' such handler, so its exceptions reach the caller.
                 Capture.Start(-1)
                 Dim cont As Log = Log.GetInstance()
-                cont.AddLogItem($"Video recording started for tag = {hitTag}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                cont.AddLogItem($"Video recording started for tag = {hitTag}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
             Catch ex As Exception
 
                 Dim cont As Log = Log.GetInstance()
-                cont.AddLogItem("Video recording could not start.", LogItem.BeltadorEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
+                cont.AddLogItem("Video recording could not start.", LogItem.DataservEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
 
             End Try
         End Sub
@@ -252,11 +252,11 @@ Partial Public Module modMainProgram
         Friend Sub StopVideoRecording()
             Capture.Stop("")
             Dim cont As Log = Log.GetInstance()
-            cont.AddLogItem($"Video recording finished for tag = {hitTag}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            cont.AddLogItem($"Video recording finished for tag = {hitTag}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
         End Sub
 
-        Friend Function ToDatabase(tDBs As Object) As BeltadorData.BeltadorDatabase
-            Return DirectCast(tDBs, BeltadorData.BeltadorDatabase)
+        Friend Function ToDatabase(tDBs As Object) As DataservData.DataservDatabase
+            Return DirectCast(tDBs, DataservData.DataservDatabase)
         End Function
 
         Friend Function ToTagGroup(tGroup As Object) As TagGroup

@@ -1,22 +1,22 @@
-Imports BeltadorCommandLine
-Imports BeltadorCommunications
-Imports BeltadorCycle
-Imports BeltadorData
-Imports BeltadorData.Configuration
-Imports BeltadorEnvironment
-Imports BeltadorGlobal
-Imports BeltadorKeyComponent
-Imports BeltadorMessaging
-Imports BeltadorPLC.Device
-Imports BeltadorPlugin
-Imports BeltadorTag
+Imports DataservCommandLine
+Imports DataservCommunications
+Imports DataservCycle
+Imports DataservData
+Imports DataservData.Configuration
+Imports DataservEnvironment
+Imports DataservGlobal
+Imports DataservKeyComponent
+Imports DataservMessaging
+Imports DataservPLC.Device
+Imports DataservPlugin
+Imports DataservTag
 Imports System.Reflection
 Imports WindowsInput
-Imports BeltadorTranslation
+Imports DataservTranslation
 
-Imports BeltadorParseEngine
+Imports DataservParseEngine
 
-Imports BeltadorWatchdog
+Imports DataservWatchdog
 
 Public Module modMainProgram
 

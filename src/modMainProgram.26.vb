@@ -1,12 +1,12 @@
-Imports BeltadorCustomizations
-Imports BeltadorCustomizations.BrineNex
-Imports BeltadorData.Components.Events
+Imports DataservCustomizations
+Imports DataservCustomizations.BrineNex
+Imports DataservData.Components.Events
 Imports AlveZa.Components.Operations
 Imports AlveZa.Components.Tags
-Imports BeltadorGlobal
-Imports BeltadorManualOperations.Components
-Imports BeltadorParseEngine.Components
-Imports BeltadorTetraCOMM
+Imports DataservGlobal
+Imports DataservManualOperations.Components
+Imports DataservParseEngine.Components
+Imports DataservTetraCOMM
 Imports System.Threading
 
 Partial Public Module modMainProgram
@@ -56,7 +56,7 @@ Partial Public Module modMainProgram
                             If valvePosApp.Contains("::") Then valvePosApp = RegularExpression.Parse(valvePosApp, Nothing)
                         End If
                         If valvePosApp IsNot Nothing Then
-                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                             ' Packet 5 carries the open-all command. The position cases use 2, 3
                             ' and 4, each with its last data element set to the position.
@@ -79,13 +79,13 @@ Partial Public Module modMainProgram
                             ' PLC sees the result no earlier than this.
                             Threading.Thread.Sleep(scanInterval)
                             WriteSpecificTag(stepperResponseTag, nAckTagValue)
-                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
                         ' An exception also reports 2, the same code as a missing acknowledge, so
                         ' the PLC cannot tell the two apart.
                         WriteSpecificTag(stepperResponseTag, 2)
-                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "ValveToPositionOne"
@@ -101,7 +101,7 @@ Partial Public Module modMainProgram
                             If valvePosApp.Contains("::") Then valvePosApp = RegularExpression.Parse(valvePosApp, Nothing)
                         End If
                         If valvePosApp IsNot Nothing Then
-                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                             response = pktTrans.SendPacket(PacketTransport.ValidPackets(2).SetLastDataElement(StringToInt(valvePosApp)), retries)
                             stepperResponseTag = valveToPositionOne.CustomData.Split("|")(responseTagCustomDataIndex)
@@ -116,11 +116,11 @@ Partial Public Module modMainProgram
 
                             Threading.Thread.Sleep(scanInterval)
                             WriteSpecificTag(stepperResponseTag, nAckTagValue)
-                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
                         WriteSpecificTag(stepperResponseTag, 2)
-                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "ValveToPositionTwo"
@@ -136,7 +136,7 @@ Partial Public Module modMainProgram
                             If valvePosApp.Contains("::") Then valvePosApp = RegularExpression.Parse(valvePosApp, Nothing)
                         End If
                         If valvePosApp IsNot Nothing Then
-                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                             response = pktTrans.SendPacket(PacketTransport.ValidPackets(3).SetLastDataElement(StringToInt(valvePosApp)), retries)
                             stepperResponseTag = valveToPositionTwo.CustomData.Split("|")(responseTagCustomDataIndex)
@@ -151,11 +151,11 @@ Partial Public Module modMainProgram
 
                             Threading.Thread.Sleep(scanInterval)
                             WriteSpecificTag(stepperResponseTag, nAckTagValue)
-                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
                         WriteSpecificTag(stepperResponseTag, 2)
-                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "ValveToPositionThree"
@@ -171,7 +171,7 @@ Partial Public Module modMainProgram
                             If valvePosApp.Contains("::") Then valvePosApp = RegularExpression.Parse(valvePosApp, Nothing)
                         End If
                         If valvePosApp IsNot Nothing Then
-                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Sending valve position '" & valvePosApp.ToString & "' to stepper.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                             response = pktTrans.SendPacket(PacketTransport.ValidPackets(4).SetLastDataElement(StringToInt(valvePosApp)), retries)
                             stepperResponseTag = valveToPositionThree.CustomData.Split("|")(responseTagCustomDataIndex)
@@ -186,11 +186,11 @@ Partial Public Module modMainProgram
 
                             Threading.Thread.Sleep(scanInterval)
                             WriteSpecificTag(stepperResponseTag, nAckTagValue)
-                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
                         WriteSpecificTag(stepperResponseTag, 2)
-                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "BumpCompressor1"
@@ -200,7 +200,7 @@ Partial Public Module modMainProgram
                         ' Compressor layout: 3 = response tag, 4 = delay in ms, 5 = retries
                         ' (optional). There is no position or readback tag.
                         If bumpComp1.CustomData.Split("|").Length >= 6 Then retries = Integer.Parse(bumpComp1.CustomData.Split("|")(5))
-                        AllBeltadorLog.AddLogItem("Bumping compressor 1.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Bumping compressor 1.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                         response = pktTrans.SendPacket(PacketTransport.Compressor1, retries)
                         stepperResponseTag = bumpComp1.CustomData.Split("|")(responseTagCustomDataIndex)
@@ -208,10 +208,10 @@ Partial Public Module modMainProgram
                         ' Same result codes and delay-before-write order as the valve cases.
                         Threading.Thread.Sleep(scanInterval)
                         WriteSpecificTag(stepperResponseTag, nAckTagValue)
-                        AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Catch ex As Exception
                         WriteSpecificTag(stepperResponseTag, 2)
-                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "BumpCompressor2"
@@ -219,17 +219,17 @@ Partial Public Module modMainProgram
                         Dim bumpComp2 As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("BumpCompressor2")
                         scanInterval = bumpComp2.CustomData.Split("|")(4)
                         If bumpComp2.CustomData.Split("|").Length >= 6 Then retries = Integer.Parse(bumpComp2.CustomData.Split("|")(5))
-                        AllBeltadorLog.AddLogItem("Bumping compressor 2.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Bumping compressor 2.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                         response = pktTrans.SendPacket(PacketTransport.Compressor2, retries)
                         stepperResponseTag = bumpComp2.CustomData.Split("|")(responseTagCustomDataIndex)
                         Dim nAckTagValue As Integer = If(response?.IsAcknowledge, 1, 2)
                         Threading.Thread.Sleep(scanInterval)
                         WriteSpecificTag(stepperResponseTag, nAckTagValue)
-                        AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Catch ex As Exception
                         WriteSpecificTag(stepperResponseTag, 2)
-                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
 
@@ -267,7 +267,7 @@ Partial Public Module modMainProgram
                         lBytes.Add(SpeedBytes(0))
                         Dim iCount As Integer = 1
 
-                        AllBeltadorLog.AddLogItem("Sending '" & TetraGlobals.BytesToSpaceDelimitedString(lBytes.ToArray) & "' to Tetra, Desired Speed = " & Integer.Parse(CStr(RegularExpression.Parse(fanSpeedTag, Nothing))).ToString, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Sending '" & TetraGlobals.BytesToSpaceDelimitedString(lBytes.ToArray) & "' to Tetra, Desired Speed = " & Integer.Parse(CStr(RegularExpression.Parse(fanSpeedTag, Nothing))).ToString, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                         ' The same frame goes out 50 times, one after another, on the calling
                         ' thread. SendMessage's return is not checked.
@@ -329,18 +329,18 @@ Partial Public Module modMainProgram
                     ' Only unit types 6 and 7 download. Any other type writes no response.
                     If unitType = "6" Or unitType = "7" Then
 
-                        AllBeltadorLog.AddLogItem("Kicking off PM File Download via XMODEM", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Kicking off PM File Download via XMODEM", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                         Dim pmFile As String = CType(RegularExpression.Parse(pmFileTag, Nothing), Tag).Value
                         Dim pmFolder As String = CType(RegularExpression.Parse(pmFolderTag, Nothing), Tag).Value
                         Dim pmFileBytes As Byte() = GetPMFileBytes(pmFile, pmFolder, 0)
                         Dim xModemResult As XModemDownloadResult = Await PerformXMODEMDownload(pmFileBytes, 30, {"2", "4", "5", "1"}, "")
                         If xModemResult.Result Then
-                            AllBeltadorLog.AddLogItem("AFC Personality Written", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("AFC Personality Written", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             'write 1 to pmDownloadTags
                             WriteSpecificTag(responseTag, 1)
                         Else
-                            AllBeltadorLog.AddLogItem("FAILED to download AFC Personality", LogItem.BeltadorEvents.ManualOperationFailed, xModemResult.Logger.ToString, "", LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("FAILED to download AFC Personality", LogItem.DataservEvents.ManualOperationFailed, xModemResult.Logger.ToString, "", LogLevel.Info)
                             ' 11000 marks a failed download and 1 a successful one. The XMODEM log
                             ' text goes into the failure entry.
                             WriteSpecificTag(responseTag, 11000)
@@ -407,7 +407,7 @@ Partial Public Module modMainProgram
                         cts.CancelAfter(TimeSpan.FromSeconds(40))
                         Dim result As Integer = Await EvaluateTetraItems(cts)
                         WriteSpecificTag(responseTag, result.ToString)
-                        AllBeltadorLog.AddLogItem("IPC3 Messages Read = " & CType(RegularExpression.Parse("TAGGROUP::IPC3Tags::TAG::IPC3MessagesRead", Nothing), Tag).Value, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("IPC3 Messages Read = " & CType(RegularExpression.Parse("TAGGROUP::IPC3Tags::TAG::IPC3MessagesRead", Nothing), Tag).Value, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End If
 
                 Case "OPEN LITEPORT COMMS"
@@ -419,7 +419,7 @@ Partial Public Module modMainProgram
                         'G5 has been upgraded to include the 0x93 and 0x94
                         Dim file As String = [Global].Configuration.ConfigurationDataPath & "G5_Members.xml"
                         ' Only unit type 1 uses the G5 member file.
-                        AllBeltadorLog.AddLogItem("Opening Liteport Comms.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Opening Liteport Comms.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         StartReadingLiteport(file, "")
                     End If
 
@@ -431,7 +431,7 @@ Partial Public Module modMainProgram
                     'go to 1 for AFC
                     If unitType = "1" Then
                         Dim startTime As Long = Now.Ticks
-                        AllBeltadorLog.AddLogItem("Evaluating Liteport", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Evaluating Liteport", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         Dim cts As New CancellationTokenSource
                         ' Liteport evaluation gets 30 seconds before cancellation, against 40 for
                         ' IPC3.
@@ -441,7 +441,7 @@ Partial Public Module modMainProgram
                         ' example, 25,000,000 ticks is 2500 ms.
                         Dim interval As Integer = CInt((Now.Ticks - startTime) / 10000.0R)
 
-                        AllBeltadorLog.AddLogItem("Liteport response = " & result.ToString & ", " & interval.ToString & " milliseconds.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Liteport response = " & result.ToString & ", " & interval.ToString & " milliseconds.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         WriteSpecificTag(responseTag, result.ToString)
                     End If
 
@@ -464,7 +464,7 @@ Partial Public Module modMainProgram
 
                     Dim unitType As String = RegularExpression.Parse("RUNNINGCIRCUIT::Circuit1::ACTIVERECIPE::PresetControlBoardType", Nothing).Value.ToString
 
-                    AllBeltadorLog.AddLogItem($"Unit Type {unitType}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"Unit Type {unitType}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                     If unitType = "8" Then
                         'Exit function if BioFence
@@ -488,10 +488,10 @@ Partial Public Module modMainProgram
                             ' An unresolved speed tag sends 0 rather than leaving the response tag
                             ' unchanged.
                             If fanSpeed Is Nothing Then
-                                AllBeltadorLog.AddLogItem("Sending '0' to PLC for fan speed, '" & fanSpeedTag & "' not found", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Sending '0' to PLC for fan speed, '" & fanSpeedTag & "' not found", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 WriteSpecificTag(responseTag, 0)
                             Else
-                                AllBeltadorLog.AddLogItem("Sending '" & CType(fanSpeed, Tag).Value.ToString & "' to PLC for fan speed, '", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Sending '" & CType(fanSpeed, Tag).Value.ToString & "' to PLC for fan speed, '", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 WriteSpecificTag(responseTag, CType(fanSpeed, Tag).Value)
                             End If
 
@@ -505,7 +505,7 @@ Partial Public Module modMainProgram
 
         Catch ex As Exception
             ' Only logs. Cases without their own catch write no response tag when they fail.
-            Log.GetInstance.AddLogItem("Error processing custom manual operation!", LogItem.BeltadorEvents.ResponseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            Log.GetInstance.AddLogItem("Error processing custom manual operation!", LogItem.DataservEvents.ResponseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
     End Sub

@@ -1,6 +1,6 @@
 Imports System.Threading
-Imports BeltadorCycle
-Imports AlveZa.BeltadorData
+Imports DataservCycle
+Imports DataservData
 
 Partial Public Module modMainProgram
     Private Async Sub RunPLCConnectionMonitor_Execute()
@@ -35,7 +35,7 @@ Partial Public Module modMainProgram
                                                    Try
                                                        plc.Close()
                                                    Catch ex As Exception
-                                                       AllBeltadorLog.AddLogItem($"PLC could not close", LogItem.BeltadorEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                                       AllBeltadorLog.AddLogItem($"PLC could not close", LogItem.DataservEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                                    End Try
                                                End If
                                                ' IsConnected is read again after Close. If Close
@@ -47,12 +47,12 @@ Partial Public Module modMainProgram
                                                        ' failed Open still falls through to BeginReading.
                                                        Dim openResult = plc.Open().Result
                                                    Catch ex As Exception
-                                                       AllBeltadorLog.AddLogItem($"PLC could not open", LogItem.BeltadorEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                                       AllBeltadorLog.AddLogItem($"PLC could not open", LogItem.DataservEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                                    End Try
                                                    Try
                                                        plc.BeginReading()
                                                    Catch ex As Exception
-                                                       AllBeltadorLog.AddLogItem($"PLC could not beginread", LogItem.BeltadorEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                                       AllBeltadorLog.AddLogItem($"PLC could not beginread", LogItem.DataservEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                                    End Try
                                                End If
                                            End If
@@ -66,7 +66,7 @@ Partial Public Module modMainProgram
                                            Catch
                                            End Try
 
-                                           AllBeltadorLog.AddLogItem($"PLC: '{plc.Name}' has timed out, and could not close/open - with: {plcTypeDetail}", LogItem.BeltadorEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                           AllBeltadorLog.AddLogItem($"PLC: '{plc.Name}' has timed out, and could not close/open - with: {plcTypeDetail}", LogItem.DataservEvents.PLCOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                        Finally
                                            ' Exit only when the lock was taken, since
                                            ' Monitor.Exit without ownership throws
@@ -173,12 +173,12 @@ Partial Public Module modMainProgram
                                      ' If failure sound is set, play the failure
                                      Call IssuePlaySound(New BeltadorSound(CStr(fail.Value)), Nothing)
                                  Catch ex As Exception
-                                     AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' failed but failure sound could not be played correctly.", LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+                                     AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' failed but failure sound could not be played correctly.", LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
                                  End Try
                              Else
                                  ' A fail result with only a pass sound configured is logged
                                  ' and stays silent.
-                                 AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' failed and Pass sound is set, but fail sound is not.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                 AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' failed and Pass sound is set, but fail sound is not.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                              End If
                          ElseIf hasPass Then
                              If pass IsNot Nothing Then
@@ -186,10 +186,10 @@ Partial Public Module modMainProgram
                                      ' If pass sound is set, play the pass sound
                                      Call IssuePlaySound(New BeltadorSound(CStr(pass.Value)), Nothing)
                                  Catch ex As Exception
-                                     AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' passed but pass sound could not be played correctly.", LogItem.BeltadorEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+                                     AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' passed but pass sound could not be played correctly.", LogItem.DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
                                  End Try
                              Else
-                                 AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' passed and fail sound is set, but pass sound is not.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                 AllBeltadorLog.AddLogItem($"Circuit '{cycleCircuit.Name}' passed and fail sound is set, but pass sound is not.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                              End If
                          Else
                              ' If we don't have a pass or fail flag, don't send a sound at all (do nothing).

@@ -7,30 +7,34 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 Imports System.Xml
-Imports BeltadorAnalytics.AnalyticValue
-Imports BeltadorCommunications
-Imports BeltadorCycle
-Imports BeltadorData
+Imports DataservAnalytics.AnalyticValue
+Imports DataservCommunications
+Imports DataservCycle
+Imports DataservData
 Imports AlveZa.[Global]
 Imports AlveZa.[Global].Functions
-Imports BeltadorGlobal.Enums
-Imports BeltadorGraphics
-Imports BeltadorPlugin
-Imports BeltadorSecurity
-Imports BeltadorTag
+Imports DataservGlobal.Enums
+Imports DataservGraphics
+Imports DataservPlugin
+Imports DataservSecurity
+Imports DataservTag
 Imports System.Text.RegularExpressions
-Imports BeltadorParseEngine
-Imports BeltadorLog
+Imports DataservParseEngine
+Imports DataservLog
 
-Imports BeltadorCustomizations.Galradex
-Imports BeltadorCustomizations
+Imports DataservCustomizations.Galradex
+Imports DataservCustomizations
 
 #End Region
 
 Partial Public Module modMainProgram
 #Region " Shared Variables (Data) "
 
-    Public AllBeltadorLog As Log
+    Public ReadOnly Property AllBeltadorLog As Log
+        Get
+            Return AllDataservLog
+        End Get
+    End Property
 
 #End Region
 
@@ -39,9 +43,20 @@ Partial Public Module modMainProgram
 
 #Region " Components "
 
-    Public AllBeltadorTaglist As Components.Tags.TagList
+    Public Property AllBeltadorTaglist As Components.Tags.TagList
+        Get
+            Return AllDataservTaglist
+        End Get
+        Set(value As Components.Tags.TagList)
+            AllDataservTaglist = value
+        End Set
+    End Property
 
-    Public AllBeltadorEnvironmentItems As BeltadorEnvironmentItemCollection
+    Public ReadOnly Property AllBeltadorEnvironmentItems As DataservEnvironmentItemCollection
+        Get
+            Return AllDataservEnvironmentItems
+        End Get
+    End Property
 
 #End Region
 
@@ -146,20 +161,20 @@ Partial Public Module modMainProgram
             If HypotInteractions.CheckCompletion(Hypot, AllBeltadorTaglist) Then
                 modMainProgram.WriteSpecificTag("TAGGROUP::RuntestStream::TAG::DSRunTest1.STREAM[119]",
                                                 RegularExpression.Parse("TAGGROUP::Hypot::TAG::LAST").Value.ToString)
-                AllBeltadorLog.AddLogItem("COMPLETED CheckCompletion!", LogItem.BeltadorEvents.ResponseCompleted,
+                AllBeltadorLog.AddLogItem("COMPLETED CheckCompletion!", LogItem.DataservEvents.ResponseCompleted,
                                           LogLevel.Info)
             End If
 
             If HypotInteractions.CheckError(Hypot, AllBeltadorTaglist) Then
                 modMainProgram.WriteSpecificTag("TAGGROUP::RuntestStream::TAG::DSRunTest1.STREAM[123]",
                                                 RegularExpression.Parse("TAGGROUP::Hypot::TAG::ERROR").Value.ToString)
-                AllBeltadorLog.AddLogItem("COMPLETED CheckError!", LogItem.BeltadorEvents.ResponseCompleted,
+                AllBeltadorLog.AddLogItem("COMPLETED CheckError!", LogItem.DataservEvents.ResponseCompleted,
                                           LogLevel.Info)
             End If
 
         Catch exception As Exception
             AllBeltadorLog.AddLogItem("Hypot Customization Encountered An Error!",
-                                      LogItem.BeltadorEvents.ResponseAttempted, exception.Message, exception.StackTrace,
+                                      LogItem.DataservEvents.ResponseAttempted, exception.Message, exception.StackTrace,
                                       LogLevel.Info)
 
         End Try
@@ -222,7 +237,7 @@ Partial Public Module modMainProgram
                 eLiveLicenseLevels = Integer.MaxValue
             End If
 
-            Dim hasDseSupport = licenseData.Type = BeltadorSecurity.SecurityManager.LicenseTypes.BeltaDorEngine OrElse
+            Dim hasDseSupport = licenseData.Type = BeltadorSecurity.SecurityManager.LicenseTypes.DataservEngine OrElse
                                 licenseData.Type = BeltadorSecurity.SecurityManager.LicenseTypes.SuperLicense
 
             actualMac = GetPlcMacAddress(plcIp)
@@ -266,7 +281,7 @@ Partial Public Module modMainProgram
                                       expectedMac, Environment.NewLine, _
                                       actualMac, Environment.NewLine, _
                                       inGrace, Environment.NewLine), _
-                                              LogItem.BeltadorEvents.LicensingFailure, LogLevel.Info)
+                                              LogItem.DataservEvents.LicensingFailure, LogLevel.Info)
                     ' The dialog is modal and blocks startup until closed. The check still returns
                     ' True, with the type forced to LimitedFunctionality.
                     invalidLicenseForm.ShowDialog()
@@ -290,13 +305,13 @@ Partial Public Module modMainProgram
                                                        expectedMac, Environment.NewLine, _
                                                        actualMac, Environment.NewLine, _
                                                        inGrace, Environment.NewLine), _
-                                                              LogItem.BeltadorEvents.LicensingFailure, LogLevel.Info)
+                                                              LogItem.DataservEvents.LicensingFailure, LogLevel.Info)
                             invalidLicenseForm.ShowDialog()
 
                             Return False
                         Else
                             AllBeltadorLog.AddLogItem("Original license was not valid, but backup was. It will be restored", _
-                                                      LogItem.BeltadorEvents.LicensingFailure, LogLevel.Info)
+                                                      LogItem.DataservEvents.LicensingFailure, LogLevel.Info)
                             ' This is the primary file's type, not the backup's. The nested backup
                             ' check already set eLiveLicenseType from the backup, and this line
                             ' overwrites it.
@@ -428,7 +443,7 @@ Partial Public Module modMainProgram
                         Return row("IP").ToString().Trim()
                     End If
                     AllBeltadorLog.AddLogItem("License specifies a PLC MAC check, but the configured PLC isn't compatible with this check yet.",
-                                              LogItem.BeltadorEvents.LicensingFailure, LogLevel.Info)
+                                              LogItem.DataservEvents.LicensingFailure, LogLevel.Info)
                 Next
             Catch ex As Exception
             End Try
@@ -475,14 +490,14 @@ Partial Public Module modMainProgram
             Dim cycleCollectionJustRead As CycleCollection = Nothing
             If File.Exists(Configuration.ConfigurationDataPath & "CycleState.bin") Then
                 AllBeltadorLog.AddLogItem("CycleState.bin found, checking if CycleState is relevent.",
-                                          LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                          LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 ' A deserialized result that is not a CycleCollection throws here and is logged by
                 ' the outer Catch.
                 cycleCollectionJustRead =
                     DirectCast(DeserializeFromFile(Path.Combine(Configuration.ConfigurationDataPath,
                                                                 "CycleState.bin")), CycleCollection)
             Else
-                AllBeltadorLog.AddLogItem("No CycleState.bin to load from.", LogItem.BeltadorEvents.Checkpoint, _
+                AllBeltadorLog.AddLogItem("No CycleState.bin to load from.", LogItem.DataservEvents.Checkpoint, _
                                           LogLevel.Info)
                 Exit Sub
             End If
@@ -492,7 +507,7 @@ Partial Public Module modMainProgram
                 'First reassign the Circuits
                 AllBeltadorLog.AddLogItem(String.Format("Cycle State Recovery - Checking Recovery of Cycle '{0}'.",
                                                         savedCycle.Name),
-                                          LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                          LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 Dim CircuitsRecovered As Boolean = False
                 For Each savedCircuit As Circuit In savedCycle.RunningCircuits
                     If Not String.IsNullOrEmpty(savedCircuit.CircuitIDTag) Then
@@ -514,7 +529,7 @@ Partial Public Module modMainProgram
                                                          "Cycle State Recovery - CircuitID Set to '{0}' for Circuit '{1}', Current Value is '{2}' PLC Read Not Happening. - Over Time",
                                           savedCircuit.CircuitIDTag, savedCircuit.Name,
                                           If(currentCircuitID IsNot Nothing, currentCircuitID.Value, "null")),
-                             LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                             LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                     Exit Sub
 
                                 End If
@@ -525,7 +540,7 @@ Partial Public Module modMainProgram
                                                          "Cycle State Recovery - CircuitID Set to '{0}' for Circuit '{1}', Current Value is '{2}' PLC Read Not Happening.",
                                           savedCircuit.CircuitIDTag, savedCircuit.Name,
                                           If(currentCircuitID IsNot Nothing, currentCircuitID.Value, "null")),
-                             LogItem.BeltadorEvents.Checkpoint, cycleStateTimeout.Message, cycleStateTimeout.StackTrace, LogLevel.Info)
+                             LogItem.DataservEvents.Checkpoint, cycleStateTimeout.Message, cycleStateTimeout.StackTrace, LogLevel.Info)
                             ' Any failure while polling also ends recovery for all remaining
                             ' cycles.
                             Exit Sub
@@ -538,7 +553,7 @@ Partial Public Module modMainProgram
                             "Cycle State Recovery - CircuitID Set to '{0}' for Circuit '{1}', Current Value is '{2}'",
                             savedCircuit.CircuitIDTag, savedCircuit.Name,
                             If(currentCircuitID IsNot Nothing, currentCircuitID.Value, "null")),
-                                               LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                               LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         ' Only the first circuit whose live CircuitID equals the saved one is
                         ' needed. Exit For then skips the rest, and the whole cycle is restored as
                         ' a clone.
@@ -551,7 +566,7 @@ Partial Public Module modMainProgram
                             AllRunningCycles.Add(DirectCast(Clone(savedCycle), Cycle))
                             AllBeltadorLog.AddLogItem(String.Format(
                                 "Cycle State Recovery - Circuit '{0}' Recovered with Circuit_ID '{1}'. Restoring entire Cycle '{2}'.",
-                                savedCircuit.Name, currentCircuitID.Value, savedCycle.Name), LogItem.BeltadorEvents.Checkpoint,
+                                savedCircuit.Name, currentCircuitID.Value, savedCycle.Name), LogItem.DataservEvents.Checkpoint,
                                                       LogLevel.Info)
 
                             ' The reset is applied to the clone just added, looked up by name, not
@@ -613,7 +628,7 @@ Partial Public Module modMainProgram
                                                                       "Failed Processing `CycleState.bin` Beltador Tag Recovery Write on '{0}' with '{1}'.", _
                                                                       field.Destination, _
                                                                       runningCircuit.ActiveRecipe.RecipeTableValues(field.Source)), _
-                                                                     LogItem.BeltadorEvents.LoadConfigFailed, _
+                                                                     LogItem.DataservEvents.LoadConfigFailed, _
                                                                      IndividualEx.Message, _
                                                                      IndividualEx.StackTrace, _
                                                                      LogLevel.Info)
@@ -633,7 +648,7 @@ Partial Public Module modMainProgram
 
                         Catch ex As Exception
                             AllBeltadorLog.AddLogItem("Failed Processing `CycleState.bin` Beltador Tag Recovery.", _
-                                           LogItem.BeltadorEvents.LoadConfigFailed, _
+                                           LogItem.DataservEvents.LoadConfigFailed, _
                                            ex.Message, _
                                            ex.StackTrace, _
                                            LogLevel.Info)
@@ -645,11 +660,11 @@ Partial Public Module modMainProgram
                 If CircuitsRecovered = False Then
                     AllBeltadorLog.AddLogItem(String.Format("Cycle State Recovery - No Circuits to Recover in Cycle '{0}'.",
                                                             savedCycle.Name),
-                                              LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                              LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 End If
             Next
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed Processing `CycleState.bin`.", LogItem.BeltadorEvents.LoadConfigFailed, _
+            AllBeltadorLog.AddLogItem("Failed Processing `CycleState.bin`.", LogItem.DataservEvents.LoadConfigFailed, _
                                       ex.Message, _
                                       ex.StackTrace, _
                                       LogLevel.Info)

@@ -1,6 +1,6 @@
 Option Strict Off
 Imports System.ServiceProcess
-Imports BeltadorMessaging
+Imports DataservMessaging
 
 Partial Public Module modMainProgram
 
@@ -87,7 +87,7 @@ Partial Public Module modMainProgram
                                                                End If
                                                            End If
                                                        Catch ex As Exception
-                                                           AllBeltadorLog.AddLogItem("Could not launch  HMI.", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                                                           AllBeltadorLog.AddLogItem("Could not launch  HMI.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
 
                                                            Dim msg As New MessageDisplay("Failure Launching HMI: . See log for additional info.", BeltadorMessaging.Theme.Themes.Error, ButtonType.Okay)
                                                        End Try
@@ -142,12 +142,12 @@ Partial Public Module modMainProgram
                                                                            End If
                                                                        End If
                                                                    Else
-                                                                       AllBeltadorLog.AddLogItem(String.Format("HMI #{0} has environment items, but one or both items is blank, skipping launch.", i), LogItem.BeltadorEvents.Checkpoint)
+                                                                       AllBeltadorLog.AddLogItem(String.Format("HMI #{0} has environment items, but one or both items is blank, skipping launch.", i), LogItem.DataservEvents.Checkpoint)
                                                                    End If
 
                                                                End If
                                                            Catch ex As Exception
-                                                               AllBeltadorLog.AddLogItem(String.Format("Could not launch addtional HMI #{0}.", i), LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                                                               AllBeltadorLog.AddLogItem(String.Format("Could not launch addtional HMI #{0}.", i), LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
 
                                                                Dim msg As New MessageDisplay(String.Format("Failure Launching Additional HMI: {0}. See log for additional info.", i), BeltadorMessaging.Theme.Themes.Error, ButtonType.Okay)
                                                            End Try
@@ -159,7 +159,7 @@ Partial Public Module modMainProgram
 
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to launch HMI", LogItem.BeltadorEvents.FileOperationFailed, ex.Message, ex.StackTrace)
+            AllBeltadorLog.AddLogItem("Failed to launch HMI", LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace)
         End Try
     End Sub
 
@@ -168,7 +168,7 @@ Partial Public Module modMainProgram
             Using service As New ServiceController(servicename)
                 ' A start already pending counts as running, so no second Start is issued.
                 If service.Status <> ServiceControllerStatus.Running AndAlso Not service.Status = ServiceControllerStatus.StartPending Then
-                    AllBeltadorLog.AddLogItem(String.Format("Attempting to start '{0}' service.", servicename), LogItem.BeltadorEvents.Checkpoint)
+                    AllBeltadorLog.AddLogItem(String.Format("Attempting to start '{0}' service.", servicename), LogItem.DataservEvents.Checkpoint)
                     service.Start()
                 End If
 
@@ -176,7 +176,7 @@ Partial Public Module modMainProgram
         Catch ex As Exception
             ' Any failure lands here, including a service that does not exist, and leads to both a
             ' client notice and an elevation prompt.
-            AllBeltadorLog.AddLogItem($"Could not start service '{servicename}' automatically, likly an elevation issue. Prompt user.", LogItem.BeltadorEvents.DatabaseConnectionFailed, ex.Message, ex.StackTrace)
+            AllBeltadorLog.AddLogItem($"Could not start service '{servicename}' automatically, likly an elevation issue. Prompt user.", LogItem.DataservEvents.DatabaseConnectionFailed, ex.Message, ex.StackTrace)
 
             NotifyAllClients($"Required Service '{servicename}' is not running. Verify '{servicename}' serivice from `services.msc`")
 
@@ -233,51 +233,51 @@ Partial Public Module modMainProgram
 
         ' Each definition is tried even if an earlier one fails, and the failed names are
         ' collected for one message.
-        If Not BeltadorData.Table.AddCycleDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddCycleDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Cycle")
         End If
 
-        If Not BeltadorData.Table.AddCircuitDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddCircuitDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Circuit")
         End If
 
-        If Not BeltadorData.Table.AddPrintedItemDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddPrintedItemDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Printed Item")
         End If
 
 
-        If Not BeltadorData.Table.AddRecipeRevisionDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddRecipeRevisionDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Recipe Rev")
         End If
 
 
-        If Not BeltadorData.Table.AddRecipeRevisionFieldChangesDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddRecipeRevisionFieldChangesDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Recipe Rev Field Changes")
         End If
 
 
-        If Not BeltadorData.Table.AddAdvancedFluidCalibrationDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddAdvancedFluidCalibrationDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Advanced Fluid Calibration")
         End If
 
-        If Not BeltadorData.Table.AddAnalogCalibrationRecordDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddAnalogCalibrationRecordDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Analog Calibration")
         End If
 
 
-        If Not BeltadorData.Table.AddLeakLocationDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddLeakLocationDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("Leak Location")
         End If
 
-        If Not BeltadorData.Table.AddWatchdogResultDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddWatchdogResultDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("WatchDog")
         End If
 
-        If Not BeltadorData.Table.AddFieldMappingDefinitionToTableDataset(DS) Then
+        If Not DataservData.Table.AddFieldMappingDefinitionToTableDataset(DS) Then
             sNeedsToBeCreated.Add("FieldMapping")
         End If
 
-        If Not BeltadorData.Table.AddBeltadorTableAnnotationToTableDataset(DS) Then
+        If Not DataservData.Table.AddBeltadorTableAnnotationToTableDataset(DS) Then
             sNeedsToBeCreated.Add("BeltadorTableAnnotation")
         End If
 

@@ -6,17 +6,48 @@ Imports AlveZa.Components.Parsing
 Imports AlveZa.Components.Tags
 
 Imports AlveZa.Utilities
-Imports AlveZa.BeltadorData
+Imports DataservData
 
 Partial Public Module modMainProgram
-  Public AllBeltadorTables As BeltadorData.TableCollection
+  Public ReadOnly Property AllBeltadorTables As TableCollection
+      Get
+          Return AllDataservTables
+      End Get
+  End Property
 
-  Public AllBeltadorScheduledTasks As BeltadorScheduledTasks.ScheduledTaskCollection
-  Public AllBeltadorFileTemplates As BeltadorFileTemplate.FileTemplateCollection
-  Public AllBeltadorAutoStarts As BeltadorCycle.AutoStartCollection
-  Public AllBeltadorTableAnnotations As BeltadorData.TableAnnotationCollection
-  Public AllBeltadorRecipes As BeltadorCycle.RecipeCollection
-  Public AllBeltadorKeyComponentModels As ObjectModel.ObservableCollection(Of BeltadorKeyComponent.KeyComponentModel)
+  Public ReadOnly Property AllBeltadorScheduledTasks As ScheduledTaskCollection
+      Get
+          Return AllDataservScheduledTasks
+      End Get
+  End Property
+  Public ReadOnly Property AllBeltadorFileTemplates As FileTemplateCollection
+      Get
+          Return AllDataservFileTemplates
+      End Get
+  End Property
+  Public ReadOnly Property AllBeltadorAutoStarts As AutoStartCollection
+      Get
+          Return AllDataservAutoStarts
+      End Get
+  End Property
+  Public ReadOnly Property AllBeltadorTableAnnotations As TableAnnotationCollection
+      Get
+          Return AllDataservTableAnnotations
+      End Get
+  End Property
+  Public ReadOnly Property AllBeltadorRecipes As RecipeCollection
+      Get
+          Return AllDataservRecipes
+      End Get
+  End Property
+  Public Property AllBeltadorKeyComponentModels As ObjectModel.ObservableCollection(Of KeyComponentModel)
+      Get
+          Return AllDataservKeyComponentModels
+      End Get
+      Set(value As ObjectModel.ObservableCollection(Of KeyComponentModel))
+          AllDataservKeyComponentModels = value
+      End Set
+  End Property
 
   Private Sub LoadTableAnnotations()
 
@@ -160,7 +191,7 @@ Partial Public Module modMainProgram
             End If
             WriteSpecificTag(WriteTag)
           Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to write tag from scheduled task.", LogItem.BeltadorEvents.PLCWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to write tag from scheduled task.", LogItem.DataservEvents.PLCWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
           End Try
         Next
       Case BeltadorScheduledTasks.ScheduledTask.ActionType.ExecuteCommandLine
@@ -171,15 +202,15 @@ Partial Public Module modMainProgram
         Next
       Case BeltadorScheduledTasks.ScheduledTask.ActionType.TableCopy
 
-        Dim SourceTable As BeltadorData.Table = AllBeltadorTables(task.TableMapping.SourceTable)
-        Dim DestinationTable As BeltadorData.Table = AllBeltadorTables(task.TableMapping.DestinationTable)
+        Dim SourceTable As DataservData.Table = AllBeltadorTables(task.TableMapping.SourceTable)
+        Dim DestinationTable As DataservData.Table = AllBeltadorTables(task.TableMapping.DestinationTable)
         Dim MappingCriteria As CriterionCollection = BuildMappingCriterion(task.TableMapping.TableMappingCriteria, DestinationTable)
         Dim SourceDataTable As DataTable
         ' With no criteria, every source row is read. Either way, rows are ordered ascending by
         ' the source table's first field.
         If MappingCriteria Is Nothing Then SourceDataTable = SourceTable.Database.GetData(SourceTable, SourceTable.Fields(0).Name, ComponentModel.ListSortDirection.Ascending) Else SourceDataTable = SourceTable.Database.GetData(SourceTable, MappingCriteria, SourceTable.Fields(0).Name, ComponentModel.ListSortDirection.Ascending)
         Select Case DestinationTable.StorageType
-          Case BeltadorData.Table.DataStoreType.XML
+          Case DataservData.Table.DataStoreType.XML
             With New DataSet
               ' The connection string is expanded and used as the XML file path. ReadSchema
               ' requires the file to carry an inline schema that defines a table named

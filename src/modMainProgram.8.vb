@@ -2,13 +2,13 @@ Imports DataservParseEngine.TagParsing
 Imports AlveZa.Components.Tags
 Imports DataservPLC.Device
 Imports DataservPLC.Comm
-Imports AlveZa.DataservClient
+Imports DataservClient
 Imports System.IO
 Imports System.ServiceProcess
 Imports DataservLog
 Imports AlveZa.DataservCore
-Imports AlveZa.DataservData
-Imports AlveZa.DataservNotifications
+Imports DataservData
+Imports DataservNotifications
 Imports DataservCore.Operations.Admin
 Imports System.Data
 Imports System.Data.OleDb
@@ -25,7 +25,7 @@ Imports DataservHybridUI
 Imports DataservHybridUI.Implementation
 Imports DataservEngineerTools
 Imports DataservOptionCodes
-Imports AlveZa.DataservCommunications
+Imports DataservCommunications
 Imports DataservScheduledTasks
 Imports DataservGraphics
 Imports DataservNotification
@@ -47,9 +47,9 @@ Imports DataservAutoDiscovery
 Imports DataservAnalytics
 Imports System.Net.Http
 Imports Oracle.ManagedDataAccess.Client
-Imports AlveZa.DataservCycle
+Imports DataservCycle
 Imports DataservTranslation
-Imports AlveZa.DataservOperations
+Imports DataservOperations
 Imports DataservWatchdog
 Imports DataservManualOperations
 Imports DataservKeyComponent

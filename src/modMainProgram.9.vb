@@ -3,33 +3,48 @@ Imports AlveZa.Log.LogItem
 Imports System.Reflection
 Imports System.IO.Ports
 Imports System.Xml
-Imports BeltadorData
-Imports BeltadorPlugin
-Imports BeltadorImport
-Imports BeltadorLookup
-Imports BeltadorSampling
+Imports DataservData
+Imports DataservPlugin
+Imports DataservImport
+Imports DataservLookup
+Imports DataservSampling
 Imports AlveZa.Components.ParseEngine
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Mathematics
-Imports BeltadorPLC
-Imports BeltadorPLC.Device
-Imports BeltadorPLC.Transport
-Imports BeltadorPLC.Transport.ModbusMaster
-Imports BeltadorPLC.Tags
+Imports DataservPLC
+Imports DataservPLC.Device
+Imports DataservPLC.Transport
+Imports DataservPLC.Transport.ModbusMaster
+Imports DataservPLC.Tags
 Imports AlveZa.Extensions
-Imports BeltadorCycle
+Imports DataservCycle
 Imports System.Threading
 Imports AlveZa.Components.Notifications
 Imports AlveZa.ScheduledTask
 Imports AlveZa.Security
-Imports BeltadorPLC.Transport.Modbus
+Imports DataservPLC.Transport.Modbus
 Imports AlveZa.DataMigration
-Imports BeltadorOptionCodes
+Imports DataservOptionCodes
 
 Partial Public Module modMainProgram
-    Public AllBeltadorManualOperations As SequenceCollection
-    Public AllBeltadorFlowmeters As FlowmeterCollection
-    Public AllBeltadorModDevices As List(Of ModbusDevice)
+    Public Property AllBeltadorManualOperations As SequenceCollection
+        Get
+            Return AllDataservManualOperations
+        End Get
+        Set(value As SequenceCollection)
+            AllDataservManualOperations = value
+        End Set
+    End Property
+    Public ReadOnly Property AllBeltadorFlowmeters As DataservPLC.Transport.FlowmeterCollection
+        Get
+            Return AllDataservFlowmeters
+        End Get
+    End Property
+    Public ReadOnly Property AllBeltadorModDevices As List(Of DataservPLC.Transport.Modbus.ModbusDevice)
+        Get
+            Return AllDataservModDevices
+        End Get
+    End Property
 
     Private Sub NotifyGbipDeviceTimeout(ByVal sender As Object)
         ' The sender must be an AbstractGbipDevice, or the cast throws.
@@ -39,13 +54,13 @@ Partial Public Module modMainProgram
         ' Once Retry is cleared for an optional device, later timeouts are ignored entirely,
         ' including the log entry.
         If InfDevice.Retry Then
-            AllBeltadorLog.AddLogItem("Inficon '" & InfDevice.Name & "' has exceeded its communication timeout.", BeltadorEvents.InficonTimeoutReached, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Inficon '" & InfDevice.Name & "' has exceeded its communication timeout.", DataservEvents.InficonTimeoutReached, LogLevel.Info)
             NotifyAllClients("Inficon '" & InfDevice.Name & "' has exceeded its communication timeout.")
 
             ' From the fifth timeout on, the port is shut down. A required device is restarted at
             ' once; an optional one stays down and stops retrying.
             If InfDevice.TimeoutCount >= 5 Then
-                AllBeltadorLog.AddLogItem("Inficon '" & InfDevice.Name & "' has exceeded its communication timeout " & InfDevice.TimeoutCount & " times, restarting port unless optional.", BeltadorEvents.InficonTimeoutReached, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Inficon '" & InfDevice.Name & "' has exceeded its communication timeout " & InfDevice.TimeoutCount & " times, restarting port unless optional.", DataservEvents.InficonTimeoutReached, LogLevel.Info)
                 InfDevice.Shutdown()
                 If InfDevice.IsOptional Then
                     NotifyAllClients("Inficon '" & InfDevice.Name & "' cannot be found, and is optional. Retrying will cease.")
@@ -105,11 +120,11 @@ Partial Public Module modMainProgram
     ''' The sender must be a FlowmeterCoil, or the cast throws inside the handler.
     ''' </summary>
     Private Sub LogModbusWriteError(ByVal sender As Object, ByVal ex As Exception)
-        AllBeltadorLog.AddLogItem("Failed to write Modbus Coil:  " + CType(sender, FlowmeterCoil).Display, BeltadorEvents.ModbusWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Failed to write Modbus Coil:  " + CType(sender, FlowmeterCoil).Display, DataservEvents.ModbusWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
     End Sub
 
     Private Sub LogModbusPortOpenFailure(ByVal sender As Object, ByVal ex As Exception)
-        AllBeltadorLog.AddLogItem("Failed to open Modbus Port", BeltadorEvents.ModbusSerialPortOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Failed to open Modbus Port", DataservEvents.ModbusSerialPortOpenFailed, ex.Message, ex.StackTrace, LogLevel.Info)
     End Sub
 
     ''' <summary>
@@ -121,13 +136,13 @@ Partial Public Module modMainProgram
     Private Sub LogModbusReadError(ByVal sender As Object, ByVal ex As Exception)
         modBusReadFailures += 1
 
-        AllBeltadorLog.AddLogItem("Modbus Read Exception Encountered, Read Failure Count is " & modBusReadFailures.ToString, BeltadorEvents.ModbusReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+        AllBeltadorLog.AddLogItem("Modbus Read Exception Encountered, Read Failure Count is " & modBusReadFailures.ToString, DataservEvents.ModbusReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
 
 
         ' The counter returns to 0 before the shutdown, so failures raised while the ports restart
         ' count toward the next reset.
         If modBusReadFailures >= 10 Then
-            AllBeltadorLog.AddLogItem("Resetting all flowmeter ports due to excessive failures.", BeltadorEvents.Checkpoint, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Resetting all flowmeter ports due to excessive failures.", DataservEvents.Checkpoint, LogLevel.Info)
             modBusReadFailures = 0
             'reset all ports
             AllBeltadorFlowmeters.ShutdownAll()
@@ -227,7 +242,7 @@ Partial Public Module modMainProgram
     End Sub
 
     Private Sub CreateModbusTaggroup()
-        For Each Device In AllBeltadorModDevices
+        For Each Device As ModbusDevice In AllBeltadorModDevices
             Dim Taggroup As New Components.Tags.TagGroup(Device.Name, "MODBUS::" + Device.Name, -1, "")
             For Each Register In Device.Registers
                 Taggroup.Tags.Add(New Components.Tags.Tag(Device.Prefix + Register.Name, Device.Name, "N/A", GetTagType(Register.DataType), -1))
@@ -308,7 +323,7 @@ Partial Public Module modMainProgram
                 ' Each operation logs its own missing required fields. The sender is the Operation
                 ' and F is the field that was not supplied.
                 AddHandler op.RequiredFieldNotSupplied, Sub(ByVal sender As Object, ByVal F As OperationField)
-                                                            AllBeltadorLog.AddLogItem("Required Manual Operation Field '" & F.Name & "' in operation '" & CType(sender, Operation).Name & "' was not supplied.", BeltadorEvents.ManualOperationFailed, LogLevel.Info)
+                                                            AllBeltadorLog.AddLogItem("Required Manual Operation Field '" & F.Name & "' in operation '" & CType(sender, Operation).Name & "' was not supplied.", DataservEvents.ManualOperationFailed, LogLevel.Info)
                                                         End Sub
             Next
         Next

@@ -5,7 +5,7 @@ Imports System.Net
 
 Imports DataservAdministration
 Imports DataservComponents.Engine.CriticalConfiguration
-Imports AlveZa.DataservData
+Imports DataservData
 Imports DataservComponents.SnifferTests
 Imports DataservKeyComponent
 Imports DataservNeighborhood

@@ -1,8 +1,8 @@
-Imports BeltadorCycle
-Imports BeltadorLog
-Imports BeltadorMessaging
-Imports BeltadorOptionCodes
-Imports BeltadorData
+Imports DataservCycle
+Imports DataservLog
+Imports DataservMessaging
+Imports DataservOptionCodes
+Imports DataservData
 
 Module modManualCycleMonitor
 
@@ -47,7 +47,7 @@ Module modManualCycleMonitor
 
                         If _circuitTotal = 0 Then
                             _ManualCircuits.Add(_Circuit)
-                            AllBeltadorLog.AddLogItem($"Manual Capture - capturing circuit {_Circuit.Name}", BeltadorLog.LogItem.BeltadorEvents.Checkpoint, 5000, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem($"Manual Capture - capturing circuit {_Circuit.Name}", BeltadorLog.LogItem.DataservEvents.Checkpoint, 5000, LogLevel.Info)
                         End If
                     End If
                 Next
@@ -55,7 +55,7 @@ Module modManualCycleMonitor
         Catch ex As Exception
             ' Any error while scanning clears the whole list, so nothing is captured on this pass.
             _ManualCircuits = New List(Of Circuit)
-            AllBeltadorLog.AddLogItem("Manual Capture Failed", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Manual Capture Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         For Each _Circuit As Circuit In _ManualCircuits
@@ -63,7 +63,7 @@ Module modManualCycleMonitor
                 ' Steps 96 to 99 start no new capture. A circuit that already has a capture keeps
                 ' being updated through those steps.
                 If _captures.ContainsKey(_Circuit.Name) = False AndAlso RegularExpression.Parse($"GREATERTHAN({_Circuit.StepNumberTag},LITERAL::95)") AndAlso RegularExpression.Parse($"LESSTHAN({_Circuit.StepNumberTag},LITERAL::100)") Then
-                    AllBeltadorLog.AddLogItem("Manual Capture - Skipping data collection during step 95-99", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Manual Capture - Skipping data collection during step 95-99", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Continue For
                 End If
 
@@ -73,9 +73,9 @@ Module modManualCycleMonitor
                 ' zero.
                 _captures.AddOrUpdate(_Circuit.Name, _dataset, Function(key, value) _dataset)
 
-                AllBeltadorLog.AddLogItem($"Manual Capture - capturing data snapshot for circuit {_Circuit.Name}", BeltadorLog.LogItem.BeltadorEvents.Checkpoint, 5000, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Manual Capture - capturing data snapshot for circuit {_Circuit.Name}", BeltadorLog.LogItem.DataservEvents.Checkpoint, 5000, LogLevel.Info)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Manual Capture Failed", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Manual Capture Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         Next
 
@@ -94,7 +94,7 @@ Module modManualCycleMonitor
 
             For Each _circuit In _ManualCircuits
 
-                AllBeltadorLog.AddLogItem($"Manual Capture - TRYING to gather database records for circuit {_circuit.Name}", LogItem.BeltadorEvents.Checkpoint, 5000, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Manual Capture - TRYING to gather database records for circuit {_circuit.Name}", LogItem.DataservEvents.Checkpoint, 5000, LogLevel.Info)
 
                 Dim _return As List(Of DataSet) = Nothing
 
@@ -103,7 +103,7 @@ Module modManualCycleMonitor
                 If _captures.TryRemove(_circuit.Name, _return) Then
                     'found
                     If _return IsNot Nothing Then
-                        AllBeltadorLog.AddLogItem($"Manual Capture - writing database records for circuit {_circuit.Name}", LogItem.BeltadorEvents.Checkpoint, 5000, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"Manual Capture - writing database records for circuit {_circuit.Name}", LogItem.DataservEvents.Checkpoint, 5000, LogLevel.Info)
 
                         For Each _data In _return
                             ProcessOutgoingData_SaveRecord(_circuit, _data)
@@ -115,7 +115,7 @@ Module modManualCycleMonitor
             Next
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Manual Capture Write Failed", LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Manual Capture Write Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
     End Sub

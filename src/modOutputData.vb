@@ -3,7 +3,7 @@
 Imports DataservComponents.SnifferTests
 Imports DataservNeighborhood
 Imports AlveZa.Global
-Imports AlveZa.DataservData
+Imports DataservData
 Imports AlveZa.Components
 Imports System.Collections.Concurrent
 Imports Oracle.ManagedDataAccess.Client
@@ -864,9 +864,9 @@ Module modOutputData
 					Dim amsStationId As String = customDataParts(3)
 					Dim amsFixtureId As String = customDataParts(4)
 
-					For Each mapping As AlveZa.DataservData.FieldMapping In output.FieldMappings
+					For Each mapping As DataservData.FieldMapping In output.FieldMappings
 						Dim strSource As String = mapping.Source
-						Dim myDestField As AlveZa.DataservData.Field = mapping.Destination
+						Dim myDestField As DataservData.Field = mapping.Destination
 						Dim item As Object = RegularExpression.Parse(strSource, Nothing)
 						' Tags and scan items are sent as their values, anything else as
 						' ToString. A Nothing item throws into the outer catch.

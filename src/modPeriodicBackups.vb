@@ -1,9 +1,9 @@
 Imports System.Threading
 Imports System.Threading.Tasks
 Imports System.Data.OleDb
-Imports BeltadorData
-Imports BeltadorGlobal
-Imports BeltadorComponents
+Imports DataservData
+Imports DataservGlobal
+Imports DataservComponents
 Imports System.IO
 Imports System.Data.SqlClient
 Imports System.IO.Compression
@@ -212,7 +212,7 @@ Public Module modPeriodicBackups
             Catch ex As Exception
                 ' Any failure reading the log is treated as "backup due" rather than skipping the
                 ' backup.
-                AllBeltadorLog.AddLogItem("Error while checking if backup required.", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Error while checking if backup required.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
                 Return True
             End Try
             Return bAnswer

@@ -19,7 +19,7 @@ Partial Module modResponse
     Private Sub RespondSecurityStartSession(ByVal myRequest As Request)
 
 
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & Regex.Replace(If(myRequest.OriginalRequest, ""), "(PASSWORD=)[^&\s]*", "$1***", RegexOptions.IgnoreCase) & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & Regex.Replace(If(myRequest.OriginalRequest, ""), "(PASSWORD=)[^&\s]*", "$1***", RegexOptions.IgnoreCase) & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         'Is this a non-persistent (meaning no authentication is required)
         If myRequest.QueryString("NONPERSISTENT") IsNot Nothing Then
@@ -29,8 +29,8 @@ Partial Module modResponse
 
                 RespondPlainXML(myRequest, "VALID:" & mySession.SessionKey)
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to start security session.", LogItem.BeltadorEvents.SecuirtySesstionStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
-                If ex.InnerException IsNot Nothing Then AllBeltadorLog.AddLogItem("Failed to start security session. Inner Exception.", LogItem.BeltadorEvents.SecuirtySesstionStartFailed, ex.InnerException.Message, ex.InnerException.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to start security session.", LogItem.DataservEvents.SecuirtySesstionStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                If ex.InnerException IsNot Nothing Then AllBeltadorLog.AddLogItem("Failed to start security session. Inner Exception.", LogItem.DataservEvents.SecuirtySesstionStartFailed, ex.InnerException.Message, ex.InnerException.StackTrace, LogLevel.Info)
                 RespondPlainXML(myRequest, "INVALID: Session can not be started, " & ex.Message)
                 Exit Sub
             End Try
@@ -48,9 +48,9 @@ Partial Module modResponse
 
             'Unencrypt it if it needs it
             If myRequest.QueryString("URI") = "TRUE" Then
-                sPassword = AlveZa.BeltadorSecurity.SecurityManager.Decrypt(Uri.UnescapeDataString(myRequest.QueryString("PASSWORD")))
+                sPassword = DataservSecurity.SecurityManager.Decrypt(Uri.UnescapeDataString(myRequest.QueryString("PASSWORD")))
             Else
-                sPassword = AlveZa.BeltadorSecurity.SecurityManager.Decrypt(myRequest.QueryString("PASSWORD"))
+                sPassword = DataservSecurity.SecurityManager.Decrypt(myRequest.QueryString("PASSWORD"))
             End If
 
         End If
@@ -58,7 +58,7 @@ Partial Module modResponse
 
         'Check for validity
         Try
-            Dim myUser As BeltadorSecurity.BeltadorUser = BeltadorSecurity.SecurityManager.GetInstance.GetUser(sUserName, "")
+            Dim myUser As DataservSecurity.DataservUser = BeltadorSecurity.SecurityManager.GetInstance.GetUser(sUserName, "")
 
             If myUser.IsValidLogin(sUserName, sPassword) Then
 
@@ -81,8 +81,8 @@ Partial Module modResponse
             End If
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to start security session.", LogItem.BeltadorEvents.SecuirtySesstionStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
-            If ex.InnerException IsNot Nothing Then AllBeltadorLog.AddLogItem("Failed to start security session. Inner Exception.", LogItem.BeltadorEvents.SecuirtySesstionStartFailed, ex.InnerException.Message, ex.InnerException.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to start security session.", LogItem.DataservEvents.SecuirtySesstionStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            If ex.InnerException IsNot Nothing Then AllBeltadorLog.AddLogItem("Failed to start security session. Inner Exception.", LogItem.DataservEvents.SecuirtySesstionStartFailed, ex.InnerException.Message, ex.InnerException.StackTrace, LogLevel.Info)
             RespondPlainXML(myRequest, "INVALID: Session can not be started, " & ex.Message)
             Exit Sub
         End Try
@@ -276,7 +276,7 @@ Partial Module modResponse
 
             If sRequestString <> "" Then sRequestString = Mid(sRequestString, 1, sRequestString.Length - 1)
 
-            sRequestString = "GET /" & AlveZa.Global.Functions.BeltadorEscapeUriString(myOperation.SpawnOperations(i).Name & "?" & sRequestString)
+            sRequestString = "GET /" & AlveZa.Global.Functions.DataservEscapeUriString(myOperation.SpawnOperations(i).Name & "?" & sRequestString)
 
             Dim mySpawn As Request = New Request(myRequest.Client, System.Text.Encoding.UTF8.GetBytes(sRequestString), Request.PostContentTypes.IsGetNotPost)
             mySpawn.FromSequence = True
@@ -415,7 +415,7 @@ Partial Module modResponse
 
             Catch ex As Exception
                 'probably an empty table or something
-                AllBeltadorLog.AddLogItem("Manual Operation Output Build Failure, Field=" & lastField, LogItem.BeltadorEvents.ManualOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Manual Operation Output Build Failure, Field=" & lastField, LogItem.DataservEvents.ManualOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
 
                 sMessage = "Failed to build output results for table '" & myOperation.Tables(i) & "', command will be aborted, no output will be written."
                 bValid = False
@@ -491,7 +491,7 @@ Partial Module modResponse
 
 
         'Then add the columns
-        For Each oField As BeltadorData.Field In AllBeltadorTables(sTable).Fields
+        For Each oField As DataservData.Field In AllBeltadorTables(sTable).Fields
             dt.Columns.Add(oField.Name).DataType = oField.DataType
         Next
 

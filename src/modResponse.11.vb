@@ -1,7 +1,7 @@
-Imports BeltadorCommandLine
-Imports BeltadorData
-Imports BeltadorNotification
-Imports BeltadorComponents.SnifferTests
+Imports DataservCommandLine
+Imports DataservData
+Imports DataservNotification
+Imports DataservComponents.SnifferTests
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.ServiceProcess
@@ -9,42 +9,42 @@ Imports AlveZa.Components.Communications
 Imports AlveZa.Global
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Engine
-Imports BeltadorKeyComponent
-Imports BeltadorAdministration
-Imports BeltadorPLC
-Imports BeltadorWatchdog
-Imports BeltadorLog
-Imports BeltadorComponents
-Imports BeltadorImport
-Imports BeltadorCustomizations
-Imports BeltadorCommunications
+Imports DataservKeyComponent
+Imports DataservAdministration
+Imports DataservPLC
+Imports DataservWatchdog
+Imports DataservLog
+Imports DataservComponents
+Imports DataservImport
+Imports DataservCustomizations
+Imports DataservCommunications
 Imports System.Collections.ObjectModel
 Imports System.Reflection
-Imports BeltadorFileTemplate
-Imports BeltadorLookup
-Imports BeltadorAnalytics
+Imports DataservFileTemplate
+Imports DataservLookup
+Imports DataservAnalytics
 Imports System.Data.SqlClient
-Imports BeltadorSampling
-Imports BeltadorCycle
-Imports BeltadorTag
+Imports DataservSampling
+Imports DataservCycle
+Imports DataservTag
 Imports System.Data.Common
-Imports BeltadorScheduledTasks
-Imports BeltadorSecurity
-Imports BeltadorOptionCodes
-Imports BeltadorPlugin
-Imports BeltadorEngineerTools
-Imports BeltadorEnvironment
-Imports BeltadorHybridUI
-Imports BeltadorMessaging
-Imports BeltadorParseEngine
-Imports BeltadorNeighborhood
-Imports BeltadorTetraCOMM
-Imports BeltadorAutoDiscovery
-Imports BeltadorManualOperations
+Imports DataservScheduledTasks
+Imports DataservSecurity
+Imports DataservOptionCodes
+Imports DataservPlugin
+Imports DataservEngineerTools
+Imports DataservEnvironment
+Imports DataservHybridUI
+Imports DataservMessaging
+Imports DataservParseEngine
+Imports DataservNeighborhood
+Imports DataservTetraCOMM
+Imports DataservAutoDiscovery
+Imports DataservManualOperations
 Imports System.Net.NetworkInformation
-Imports BeltadorDesktopStream
+Imports DataservDesktopStream
 Imports System.Security.Cryptography
-Imports BeltadorTranslation
+Imports DataservTranslation
 Imports System.ComponentModel
 
 Partial Module modResponse
@@ -144,7 +144,7 @@ Partial Module modResponse
 		Dim tgWrite As TagGroupCollection = Nothing
 		Dim tWrite As TagCollection = Nothing
 		CompileTaggroupCollection(myOperation, tgWrite, tWrite)
-		AllBeltadorLog.AddLogItem("Write Tag Group Collection Compiled for Manual Operation, Length = " & tgWrite.Count & " There are " & tWrite.Count & " individual tags.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+		AllBeltadorLog.AddLogItem("Write Tag Group Collection Compiled for Manual Operation, Length = " & tgWrite.Count & " There are " & tWrite.Count & " individual tags.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 		Dim sDesignator As String = ""
 		For Each OF1 As OperationField In myOperation.OperationFields
 			If OF1.Direction = OperationField.OperationFieldDirection.Output Then
@@ -166,7 +166,7 @@ Partial Module modResponse
 							tPresent = TagInCollection(tWrite, OF1.Destination, sDesignator)
 							If Not tPresent Is Nothing Then
 								tPresent.Value = OF1.Value
-								AllBeltadorLog.AddLogItem("Setting value of tag '" & tPresent.ToString & "' to '" & tPresent.Value.ToString & "' for writing.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+								AllBeltadorLog.AddLogItem("Setting value of tag '" & tPresent.ToString & "' to '" & tPresent.Value.ToString & "' for writing.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 								Exit For
 							End If
 						Next
@@ -174,7 +174,7 @@ Partial Module modResponse
 					If tPresent Is Nothing Then
 						Dim bProcessed As Boolean = False
 						If OF1.Destination.StartsWith("PROMPTREQUEST") Then
-							Dim oPrompt As Object = BeltadorGlobal.RegularExpression.Parse(OF1.Destination, Nothing)
+							Dim oPrompt As Object = RegularExpression.Parse(OF1.Destination, Nothing)
 							If TypeOf (oPrompt) Is PromptRequest Then
 								' Source "User" (any case) sets who answered the prompt; any other
 								' source sets the answer itself.
@@ -203,9 +203,9 @@ Partial Module modResponse
 			' Whole tag groups are written first. A nonzero result stops the loop and skips the
 			' individual tag writes.
 			For Each tg As TagGroup In tgWrite
-				Dim plcTarget As PLC = BeltadorGlobal.RegularExpression.Parse(tg.GroupSource, Nothing)
+				Dim plcTarget As PLC = RegularExpression.Parse(tg.GroupSource, Nothing)
 				Dim result As Integer = plcTarget.SetTagGroup(tg)
-				AllBeltadorLog.AddLogItem("Group '" & tg.GroupName & "' written, contains " & tg.Tags.Count.ToString & " tags, result = '" & result.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+				AllBeltadorLog.AddLogItem("Group '" & tg.GroupName & "' written, contains " & tg.Tags.Count.ToString & " tags, result = '" & result.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 				If result <> 0 Then
 					bSuccess = False
 					sMessage = "Error Number '" & result.ToString & "' Writing Tag Group '" & tg.GroupName & "'"
@@ -296,7 +296,7 @@ Partial Module modResponse
 		If Not sTagGroupList Is Nothing Then
 			For i = 0 To sTagGroupList.Length - 1
 				SyncLock objSyncLock
-					tgTagGroup.Add(Clone(BeltadorGlobal.RegularExpression.Parse(sTagGroupList(i), Nothing)))
+					tgTagGroup.Add(Clone(RegularExpression.Parse(sTagGroupList(i), Nothing)))
 				End SyncLock
 			Next
 		End If
@@ -305,7 +305,7 @@ Partial Module modResponse
 				' PROMPTREQUEST entries are not tags; the write loop resolves them itself.
 				If Not sTagList(i).StartsWith("PROMPTREQUEST") Then
 					SyncLock objSyncLock
-						Dim oNew As Object = Clone(BeltadorGlobal.RegularExpression.Parse(sTagList(i), Nothing))
+						Dim oNew As Object = Clone(RegularExpression.Parse(sTagList(i), Nothing))
 						If Not oNew Is Nothing Then tTag.Add(oNew)
 					End SyncLock
 				End If
@@ -385,7 +385,7 @@ Partial Module modResponse
 			RespondSerializedObject(myRequest, SerializeToBase64(AllBeltadorConfigurationIssues), AllBeltadorConfigurationIssues.GetType.ToString, "1.0", False)
 		Catch ex As Exception
 			RespondBadCommand(myRequest, "Error Processing Critical Configurations, See Log for Details.")
-			AllBeltadorLog.AddLogItem("Error Processing Critical Configurations.", LogItem.BeltadorEvents.ResponseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+			AllBeltadorLog.AddLogItem("Error Processing Critical Configurations.", LogItem.DataservEvents.ResponseFailed, ex.Message, ex.StackTrace, LogLevel.Info)
 		End Try
 	End Sub
 

@@ -1,12 +1,12 @@
 Imports DataservCycle
-Imports AlveZa.DataservData
+Imports DataservData
 Imports DataservNeighborhood
 Imports DataservPlugin
 Imports DataservWatchdog
 Imports AlveZa.DataServSystemVariables
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Communications
-Imports AlveZa.DataservLog
+Imports DataservLog
 Imports DataservPLC
 Imports AlveZa.ExceptionManager
 

@@ -1,4 +1,4 @@
-Imports BeltadorCycle
+Imports DataservCycle
 
 Partial Module modResponse
 
@@ -21,8 +21,8 @@ Partial Module modResponse
                 ' the remaining locations are skipped.
                 For Each myLocation As BeltadorWatchdog.Location In myWatchdogRule.Locations
                     Dim bContinue = True
-                    Dim myTable As BeltadorData.Table = AllBeltadorTables(myLocation.BeltadorTable)
-                    Dim myCriterionCollection As New BeltadorData.CriterionCollection
+                    Dim myTable As DataservData.Table = AllBeltadorTables(myLocation.DataservTable)
+                    Dim myCriterionCollection As New DataservData.CriterionCollection
                     If myTable IsNot Nothing Then
                         For Each myParameter As BeltadorWatchdog.Parameter In myLocation.Parameters
                             'default to true for each parameter, if we encounter scan item that doesn't exist, set to false and set error message
@@ -34,7 +34,7 @@ Partial Module modResponse
                                         ' the same-named table field, using the first OUTGOING
                                         ' scan item with a matching name. The type comparison
                                         ' ignores case.
-                                        myCriterionCollection.Add(New BeltadorData.Criterion(myTable.Fields(myParameter.Name), BeltadorData.Criterion.CompareType.Equal, si.Value, Nothing))
+                                        myCriterionCollection.Add(New DataservData.Criterion(myTable.Fields(myParameter.Name), DataservData.Criterion.CompareType.Equal, si.Value, Nothing))
                                         bUsed = True
                                         Exit For
                                     End If
@@ -45,7 +45,7 @@ Partial Module modResponse
                                     'I don't think this parameter is able to be evaluated so trigger failure
                                     bContinue = False
                                     sMessage = "Outgoing Scan Item '" & myParameter.ScanItem & "' not found for Parameter '" & myParameter.Name & "'."
-                                    AllBeltadorLog.AddLogItem(sMessage, LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem(sMessage, LogItem.DataservEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
                                     sMessageForPrompt = String.Format("Watchdog check failed with message: '{0}', continue start anyway?", sMessage)
                                     Exit For
                                 End If
@@ -53,8 +53,8 @@ Partial Module modResponse
                         Next
                     Else
                         bContinue = False
-                        sMessage = String.Format("Beltador Table in Watchdog Is Miss Configured. Check {0}.", myLocation.BeltadorTable)
-                        AllBeltadorLog.AddLogItem(sMessage, LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
+                        sMessage = String.Format("Beltador Table in Watchdog Is Miss Configured. Check {0}.", myLocation.DataservTable)
+                        AllBeltadorLog.AddLogItem(sMessage, LogItem.DataservEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
                         sMessageForPrompt = String.Format("Watchdog check failed with message: '{0}', continue start anyway?", sMessage)
                     End If
 
@@ -62,7 +62,7 @@ Partial Module modResponse
                         Dim myData As DataTable = Nothing
 
                         'execute query
-                        AllBeltadorLog.AddLogItem(String.Format("Watchdog - Executing Query: Table Name '{0}', Criteria '{1}'", myTable.Name, myCriterionCollection.ToString), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(String.Format("Watchdog - Executing Query: Table Name '{0}', Criteria '{1}'", myTable.Name, myCriterionCollection.ToString), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         ' With no query parameters the whole table is read, sorted only.
                         If myCriterionCollection.Count > 0 Then
                             ' Only the exact string "ASC" sorts ascending. Any other value,
@@ -78,11 +78,11 @@ Partial Module modResponse
                             ' text. The rule still ends up not passing and is handled by the
                             ' action checks below.
                             If myWatchdogRule.Action <> BeltadorWatchdog.Rule.RuleActions.Ignore Then
-                                AllBeltadorLog.AddLogItem(sMessage, LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem(sMessage, LogItem.DataservEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
                                 sMessageForPrompt = String.Format("Watchdog check failed with message: '{0}', continue start anyway?", sMessage)
                             Else
                                 'The rule action is set to ignore, so ignore it.
-                                AllBeltadorLog.AddLogItem(sMessage & "  Rule Action configured as 'Ignore', Rule will pass.", LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem(sMessage & "  Rule Action configured as 'Ignore', Rule will pass.", LogItem.DataservEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
                             End If
                         Else
                             'Lets dump the data set out into a file so we can use it in case of faulure debugging
@@ -109,13 +109,13 @@ Partial Module modResponse
                                     'Confirm data returned 1 or more rows
                                     If myData.Rows.Count = 0 Then
                                         bContinue = False
-                                        AllBeltadorLog.AddLogItem("Watchdog Check returned NO ROWS", LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem("Watchdog Check returned NO ROWS", LogItem.DataservEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
                                     End If
                                 ElseIf myCriterion.Criterion.ToUpper.StartsWith("EXISTS") Then
                                     'criterion is matching.  Does the existing field matching the criterion?
                                     If myData.Rows.Count = 0 Then
                                         bContinue = False
-                                        AllBeltadorLog.AddLogItem("Watchdog Check returned NO ROWS", LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem("Watchdog Check returned NO ROWS", LogItem.DataservEvents.WatchdogRuleEvaluationFailed, LogLevel.Info)
                                     Else
                                         bContinue = ParseExistsCriterion(myData, myCriterion, myLocation, myScanItems)
                                     End If
@@ -153,7 +153,7 @@ Partial Module modResponse
                     bPromptVisible = True
                 ElseIf myWatchdogRule.Action = BeltadorWatchdog.Rule.RuleActions.Prompt Then
                     bCanStart = False 'could be overwritten to True based on prompt response
-                    AllBeltadorLog.AddLogItem(String.Format("Prompting for user input because of watchdog failure '{0}'", myWatchdogRule.RuleName), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("Prompting for user input because of watchdog failure '{0}'", myWatchdogRule.RuleName), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     ' The specific failure text is preferred. The configured rule prompt is used
                     ' when no failure text was produced, e.g. when criteria simply did not match.
                     myPrompt = Await PromptForUserInput(myRequest, myCycle, If(Not String.IsNullOrEmpty(sMessageForPrompt), sMessageForPrompt, myWatchdogRule.Prompt), Prompt.PromptTypes.YesNo)
@@ -165,7 +165,7 @@ Partial Module modResponse
                     End If
                 ElseIf myWatchdogRule.Action = BeltadorWatchdog.Rule.RuleActions.PasswordPrompt Then
                     bCanStart = False 'could be overwritten to True based on prompt response
-                    AllBeltadorLog.AddLogItem(String.Format("Prompting for user input because of watchdog failure '{0}'", myWatchdogRule.RuleName), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("Prompting for user input because of watchdog failure '{0}'", myWatchdogRule.RuleName), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     myPrompt = Await PromptForUserInput(myRequest, myCycle, If(Not String.IsNullOrEmpty(sMessageForPrompt), sMessageForPrompt, myWatchdogRule.Prompt), Prompt.PromptTypes.PasswordYes_No)
                     If myPrompt.Answer = Windows.Forms.DialogResult.Yes Then
                         'allow start of cycle, must be done in code so the outer loop
@@ -182,7 +182,7 @@ Partial Module modResponse
             End If
             'add log of event
             Try
-                Dim myTableWatchDogResult As BeltadorData.Table
+                Dim myTableWatchDogResult As DataservData.Table
                 myTableWatchDogResult = AllBeltadorTables("WatchdogResults")
                 ' Recorded when no prompt was shown. Otherwise the user who answered the prompt is
                 ' recorded, whatever the answer.
@@ -207,7 +207,7 @@ Partial Module modResponse
                 End If
             Catch ex As Exception
                 ' A failed write is logged but does not affect whether the cycle may start.
-                AllBeltadorLog.AddLogItem("Failure Adding Watchdog Record to WatchdogResult Table.", LogItem.BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failure Adding Watchdog Record to WatchdogResult Table.", LogItem.DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
             ' Evaluation stops at the first rule that blocks the start, so later rules are neither
             ' evaluated nor recorded in WatchdogResults.

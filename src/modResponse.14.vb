@@ -16,10 +16,10 @@ Imports AlveZa.Components.WorkOrders
 Imports AlveZa.Components.FileTemplates
 Imports AlveZa.Global
 Imports AlveZa.Components.WorkOrders.LookupProperty
-Imports BeltadorData
-Imports BeltadorGlobal
-Imports BeltadorCustomizations
-Imports BeltadorCycle
+Imports DataservData
+Imports DataservGlobal
+Imports DataservCustomizations
+Imports DataservCycle
 
 #End Region
 
@@ -54,7 +54,7 @@ Partial Module modResponse
                     blnUserOk = True
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Fendeno custom security failure", LogItem.BeltadorEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Fendeno custom security failure", LogItem.DataservEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
             If blnUserOk = False Then
@@ -89,7 +89,7 @@ Partial Module modResponse
 
                     'Proceed with sent in scan items
                     If Not ValidateScan(myRequest, siOutGoing, strError, isSecondPass) Then
-                        AllBeltadorLog.AddLogItem("Validate Scan Failed", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Validate Scan Failed", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                         sbResponse.AppendLine(strError)
                         blnSuccess = False
                         Exit Sub
@@ -106,7 +106,7 @@ Partial Module modResponse
                             Next
 
                             If blnConditionalScans AndAlso Not ValidateScan(myRequest, siOutGoing, strError, isSecondPass) Then
-                                AllBeltadorLog.AddLogItem("Validate Scan Failed", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Validate Scan Failed", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                                 sbResponse.AppendLine(strError)
                                 blnSuccess = False
                                 Exit Sub
@@ -117,10 +117,10 @@ Partial Module modResponse
 
                     'Galradex Generate appropriate serial number.
                     If CustomizationHandler.GetInstance().IsEnabled("GalradexSerialCreate") OrElse CustomizationHandler.GetInstance().IsEnabled("GalradexSerialCreate_CondoPack") Then
-                        AllBeltadorLog.AddLogItem("Running 'RunGalradexSerialLogic' - This should be first pass", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Running 'RunGalradexSerialLogic' - This should be first pass", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         RunGalradexSerialLogic(siOutGoing, myRequest)
                         If siOutGoing.Item("Serial Number").Value = "ERROR" Then
-                            AllBeltadorLog.AddLogItem("'ERROR' Ruturned From 'RunGalradexSerialLogic'", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("'ERROR' Ruturned From 'RunGalradexSerialLogic'", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                             sbResponse.AppendLine("Failure determining Unit ID, Invalid Scan")
                             blnSuccess = False
                             Exit Sub
@@ -138,14 +138,14 @@ Partial Module modResponse
 
                 'check to see if cycles is empty here. If it is then exit gracefully with description.
                 If Cycles Is Nothing Then
-                    AllBeltadorLog.AddLogItem("Cycles is empty, CYCLE scan item did not evaluate.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Cycles is empty, CYCLE scan item did not evaluate.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     blnNoStartCycles = True
                     sbResponse.AppendLine(String.Format("No Cyles To Start - {0}", strError))
                     blnSuccess = False
                     Exit Sub
                 End If
 
-                AllBeltadorLog.AddLogItem($"Attempting StartCycle with Relevent Cycles Count: {Cycles.Count} and Scan Items: {siOutGoing.ToString()}", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Attempting StartCycle with Relevent Cycles Count: {Cycles.Count} and Scan Items: {siOutGoing.ToString()}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                 Dim incs(Cycles.Count - 1) As IEnumerable(Of Circuit)
                 Dim recs(Cycles.Count - 1) As RecipeCollection
@@ -171,7 +171,7 @@ Partial Module modResponse
                                 r = Startcycle_GetRecipe(incomingCircuits(x), siOutGoing, strError, myRequest, False)
                             Catch ex As Exception
                                 r = Nothing
-                                AllBeltadorLog.AddLogItem("Failed to get recipe", LogItem.BeltadorEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Failed to get recipe", LogItem.DataservEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                             End Try
                             If r Is Nothing Then
                                 blnNoStartCycles = True
@@ -198,11 +198,11 @@ Partial Module modResponse
                     If CustomizationHandler.GetInstance().IsEnabled("GalradexSerialCreate") Then
                         If recipes.Count > 0 Then
                             If siOutGoing.Item("Serial").Value = "" Then
-                                AllBeltadorLog.AddLogItem("Generating Serial Number Because Serial Is Blank", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Generating Serial Number Because Serial Is Blank", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 Try
                                     GenerateGalradexSerialNumber(siOutGoing, myRequest)
                                 Catch ex As Data.NoNullAllowedException
-                                    AllBeltadorLog.AddLogItem("Failed to generate serial number.", LogItem.BeltadorEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem("Failed to generate serial number.", LogItem.DataservEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                 End Try
                                 If siOutGoing.Item("Serial").Value = "" Then
                                     sbResponse.AppendLine(String.Format("Did Not Start {0} - Could not Generate Serial Number, See log for details.", c.Name))
@@ -210,7 +210,7 @@ Partial Module modResponse
                                     Exit Sub
                                 End If
                             Else
-                                AllBeltadorLog.AddLogItem("Not running 'GenerateGalradexSerialNumber' Because Serial Is Filled In", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Not running 'GenerateGalradexSerialNumber' Because Serial Is Filled In", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             End If
                         End If
                     End If
@@ -231,7 +231,7 @@ Partial Module modResponse
                     End If
 
                     If c.Circuits.Count = 0 Then
-                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - {1}", c.Name, " Has no Circuits associated with it."), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - {1}", c.Name, " Has no Circuits associated with it."), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                         sbResponse.AppendLine(String.Format("Did Not Start {0} - {1}", c.Name, " Has no Circuits associated with it."))
                         blnSuccess = False
                         blnNoStartCycles = True
@@ -240,7 +240,7 @@ Partial Module modResponse
 
                     'First if cycle is already running, do not start
                     If AllRunningCycles.Item(c.Name) IsNot Nothing Then
-                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - Is already in the list of Running Cycles.", c.Name), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - Is already in the list of Running Cycles.", c.Name), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                         sbResponse.AppendLine(String.Format("Did Not Start {0} - Is already in the list of Running Cycles.", c.Name))
                         blnSuccess = False
                         blnNoStartCycles = True
@@ -249,9 +249,9 @@ Partial Module modResponse
 
                     Dim slErrors As SpecialResult = Nothing
 
-                    Dim objEI As BeltadorEnvironmentItem = AllBeltadorEnvironmentItems.Item("EarlyWatchdogProcessing")
+                    Dim objEI As DataservEnvironmentItem = AllBeltadorEnvironmentItems.Item("EarlyWatchdogProcessing")
                     If (objEI IsNot Nothing AndAlso (objEI.Value = True OrElse objEI.Value = -1)) Then
-                        AllBeltadorLog.AddLogItem("Performing Watchdog Early.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Performing Watchdog Early.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         Dim blnCheckedOk As Boolean = False
 
                         Dim EarlyWatchdogCycleCatch As Tuple(Of SpecialResult, Boolean, String, Boolean, Boolean) = Nothing
@@ -283,7 +283,7 @@ Partial Module modResponse
 
 
                     If blnCondCheck = False AndAlso CustomizationHandler.GetInstance().IsEnabled("GalradexSerialCreate_CondoPack") Then
-                        AllBeltadorLog.AddLogItem("No Key Component Data, Station 8 requires that there be Key Components", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("No Key Component Data, Station 8 requires that there be Key Components", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                         sbResponse.AppendLine("No Key Components Found to Check!")
                         blnSuccess = False
                         Dim strWO As String = CStr(myRequest.QueryString("Scan Work Order"))
@@ -292,7 +292,7 @@ Partial Module modResponse
                         If strSnapshotPath.StartsWith(strLogFolder, StringComparison.OrdinalIgnoreCase) Then
                             System.IO.File.Copy(Configuration.ConfigurationDataPath & "KeyComponent.xml", strSnapshotPath, True)
                         Else
-                            AllBeltadorLog.AddLogItem("Key Component snapshot not written, work order does not name a file in the log folder.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Key Component snapshot not written, work order does not name a file in the log folder.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                         End If
                         Exit Sub
                     End If
@@ -304,7 +304,7 @@ Partial Module modResponse
                         'Need to check for scan items again before we get to any checkes on serial numbers or models
                         'Intermittent issue wile in customer where parts wrong and failed on Serial form but partially loaded key component data
                         If ValidateScan(myRequest, siOutGoing, strError, False) = False Then
-                            AllBeltadorLog.AddLogItem("Scan was not Validated, exiting start cycle routine", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Scan was not Validated, exiting start cycle routine", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             sbResponse.AppendLine(strError)
                             blnSuccess = False
                             Exit Sub
@@ -312,41 +312,41 @@ Partial Module modResponse
 
                         If CustomizationHandler.GetInstance().IsEnabled("GalradexSerialCreate_CondoPack") Then
                             If recipes.Count > 0 Then
-                                AllBeltadorLog.AddLogItem("Running 'RunGalradexSerialLogic' with scan items, second pass.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Running 'RunGalradexSerialLogic' with scan items, second pass.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 RunGalradexSerialLogic(siOutGoing, myRequest)
                                 If siOutGoing.Item("Serial").Value = "" Then
                                     If siOutGoing.Item("Model Number").Value.Contains("-SER") Then
                                         siOutGoing.Item("Serial").Value = siOutGoing.Item("HeatModuleSerial").Value
                                     Else
-                                        AllBeltadorLog.AddLogItem("Generating Condo Pack Serial Number Because Serial is Blank", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem("Generating Condo Pack Serial Number Because Serial is Blank", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                         Dim strGenError As String = ""
                                         Try
                                             GenerateGalradexSerialNumber(siOutGoing, myRequest)
                                         Catch ex As Data.NoNullAllowedException
-                                            AllBeltadorLog.AddLogItem("Failed to generate Condo Pack serial number.", LogItem.BeltadorEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                            AllBeltadorLog.AddLogItem("Failed to generate Condo Pack serial number.", LogItem.DataservEvents.DatabaseReadFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                         End Try
                                         If CObj(siOutGoing.Item("Serial").Value) Is System.DBNull.Value Then
-                                            AllBeltadorLog.AddLogItem("Serial Generation Failed [NULL]: '" & strGenError & "'", LogItem.BeltadorEvents.CircuitProcessError, LogLevel.Info)
+                                            AllBeltadorLog.AddLogItem("Serial Generation Failed [NULL]: '" & strGenError & "'", LogItem.DataservEvents.CircuitProcessError, LogLevel.Info)
                                             NotifyAllClients("Serial Generation Failed: '" & strGenError & "'")
                                             RespondBadCommand(myRequest, "Could not Generate Serial Number, See log for details.")
                                             Exit Sub
                                         ElseIf siOutGoing.Item("Serial").Value = "" Then
-                                            AllBeltadorLog.AddLogItem("Serial Generation Failed [Blank]: '" & strGenError & "'", LogItem.BeltadorEvents.CircuitProcessError, LogLevel.Info)
+                                            AllBeltadorLog.AddLogItem("Serial Generation Failed [Blank]: '" & strGenError & "'", LogItem.DataservEvents.CircuitProcessError, LogLevel.Info)
                                             NotifyAllClients("Serial Generation Failed: '" & strGenError & "'")
                                             RespondBadCommand(myRequest, "Could not Generate Serial Number, See log for details.")
                                             Exit Sub
                                         ElseIf siOutGoing.Item("Serial").Value = "ERROR" Then
-                                            AllBeltadorLog.AddLogItem("Serial Generation Failed [ERROR]: '" & strGenError & "'", LogItem.BeltadorEvents.CircuitProcessError, LogLevel.Info)
+                                            AllBeltadorLog.AddLogItem("Serial Generation Failed [ERROR]: '" & strGenError & "'", LogItem.DataservEvents.CircuitProcessError, LogLevel.Info)
                                             NotifyAllClients("Serial Generation Failed: '" & strGenError & "'")
                                             RespondBadCommand(myRequest, "Could not Generate Serial Number, See log for details.")
                                             Exit Sub
                                         End If
                                     End If
                                 Else
-                                    AllBeltadorLog.AddLogItem("Not Generating Serial Number Because Serial is Filled In", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem("Not Generating Serial Number Because Serial is Filled In", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                                 End If
                             Else
-                                AllBeltadorLog.AddLogItem("Skipped RunGalradexSerialLogic because there was no recipe.", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Skipped RunGalradexSerialLogic because there was no recipe.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             End If
                         End If
 
@@ -362,7 +362,7 @@ Partial Module modResponse
                                         r = Startcycle_GetRecipe(incomingCircuits(x), siOutGoing, strError, myRequest, False)
                                     Catch ex As Exception
                                         r = Nothing
-                                        AllBeltadorLog.AddLogItem("Failed to get recipe", LogItem.BeltadorEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem("Failed to get recipe", LogItem.DataservEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                     End Try
                                     If r Is Nothing Then
                                         blnNoStartCycles = True
@@ -374,7 +374,7 @@ Partial Module modResponse
                                 recipes.Add(r)
                             Next
                         Catch ex As Exception
-                            AllBeltadorLog.AddLogItem(String.Format("Failed re-processing recipes after conditional incoming. Response from reprocess: '{0}'", strError), LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem(String.Format("Failed re-processing recipes after conditional incoming. Response from reprocess: '{0}'", strError), LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                             sbResponse.AppendLine(strError)
                             blnSuccess = False
                             Exit Sub
@@ -389,7 +389,7 @@ Partial Module modResponse
                     Dim oObj As Object = RegularExpression.Parse(c.BarcodePermissionTag, Nothing)
 
                     If oObj Is Nothing Then
-                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - Has an invalid Scanner Enabled Tag defined.", c.Name), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - Has an invalid Scanner Enabled Tag defined.", c.Name), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                         sbResponse.AppendLine(String.Format("Did Not Start {0} - Has an invalid Scanner Enabled Tag defined.", c.Name))
                         blnSuccess = False
                         blnNoStartCycles = True
@@ -404,17 +404,17 @@ Partial Module modResponse
                         For s As Integer = incomingCircuits.Count - 1 To 0 Step -1
                             Dim objCirc As Circuit = incomingCircuits(s)
                             If objCirc.SkipConditional.Contains("%%") Then
-                                AllBeltadorLog.AddLogItem("Evaluating if WatchDogShould Be Skipped.", LogItem.BeltadorEvents.WatchdogRuleLoadAttempted, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Evaluating if WatchDogShould Be Skipped.", LogItem.DataservEvents.WatchdogRuleLoadAttempted, LogLevel.Info)
                                 Dim strTest As String = ParseSkipConditionalMetaInserts(siOutGoing, objCirc, recipes(s))
                                 Dim objSkip As Object = RegularExpression.Parse(strTest, Nothing)
 
-                                AllBeltadorLog.AddLogItem(String.Format("Potential Skip of {0} for '{1}' = '{2}'", objCirc.Name, strTest, objSkip), LogItem.BeltadorEvents.WatchdogRuleLoadAttempted, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem(String.Format("Potential Skip of {0} for '{1}' = '{2}'", objCirc.Name, strTest, objSkip), LogItem.DataservEvents.WatchdogRuleLoadAttempted, LogLevel.Info)
 
                                 If CBool(objSkip) Then intCircCount = intCircCount - 1
                             End If
                         Next
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem("Failed early skipping.", LogItem.BeltadorEvents.WatchdogRuleEvaluationFailed, ex.Message, ex.StackTrace, LogLevel.Error)
+                        AllBeltadorLog.AddLogItem("Failed early skipping.", LogItem.DataservEvents.WatchdogRuleEvaluationFailed, ex.Message, ex.StackTrace, LogLevel.Error)
                     End Try
 
                     If intCircCount <= 0 Then blnPerformWatchDog = False
@@ -459,7 +459,7 @@ Partial Module modResponse
 
                     'If there are no circuits here then abort.
                     If incomingCircuits.Count = 0 Then
-                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - Cannot start Cycle, No Circuits are configured to start on 'SCAN'.  Total Circuit Count = {1}", c.Name, c.Circuits.Count), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(String.Format("Did Not Start {0} - Cannot start Cycle, No Circuits are configured to start on 'SCAN'.  Total Circuit Count = {1}", c.Name, c.Circuits.Count), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                         sbResponse.AppendLine(String.Format("Did Not Start {0} - Cannot start Cycle, No Circuits are configured to start on 'SCAN'.  Total Circuit Count = {1}", c.Name, c.Circuits.Count))
                         blnSuccess = False
                         blnNoStartCycles = True
@@ -476,7 +476,7 @@ Partial Module modResponse
                             If incomingCircuits(z).FinalDataTrigger <> "" Then
                                 If incomingCircuits(z).FinalDataTriggerTag Is Nothing Then
                                     sbResponse.AppendLine(String.Format("Final Data Trigger Tag is set incorrectly for Circuit # {0}.", z))
-                                    AllBeltadorLog.AddLogItem(String.Format("Final Data Trigger Tag is set incorrectly for Circuit # {0}.", z), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                                    AllBeltadorLog.AddLogItem(String.Format("Final Data Trigger Tag is set incorrectly for Circuit # {0}.", z), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                                     blnSuccess = False
                                     blnNoStartCycles = True
                                     Exit For
@@ -496,7 +496,7 @@ Partial Module modResponse
 
                                     If oObjFtag Is Nothing Then
                                         sbResponse.AppendLine(String.Format("Final Data Trigger Reset Tag is set incorrectly for Circuit # {0}.", z))
-                                        AllBeltadorLog.AddLogItem(String.Format("Final Data Trigger Reset Tag is set incorrectly for Circuit # {0}.", z), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                                        AllBeltadorLog.AddLogItem(String.Format("Final Data Trigger Reset Tag is set incorrectly for Circuit # {0}.", z), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                                         blnSuccess = False
                                         blnNoStartCycles = True
                                         Exit For
@@ -513,7 +513,7 @@ Partial Module modResponse
                                     End If
                                 End If
                             Catch ex As Exception
-                                AllBeltadorLog.AddLogItem("FDT Reset Processing Error", LogItem.BeltadorEvents.CircuitProcessError, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("FDT Reset Processing Error", LogItem.DataservEvents.CircuitProcessError, LogLevel.Info)
                                 sbResponse.AppendLine("FDT Reset Processing Error")
                                 blnSuccess = False
                             End Try
@@ -527,7 +527,7 @@ Partial Module modResponse
                             If incomingCircuits(z).StepNumberTag <> "" AndAlso objVal IsNot Nothing AndAlso CType(objVal, Tag).Value > 0 Then
                                 blnStepNumberGreaterThanZero = True
                                 sbResponse.AppendLine(String.Format("Step Number Tag is either set incorrectly or greater than zero at start for Circuit # {0}.", z))
-                                AllBeltadorLog.AddLogItem(String.Format("Step Number Tag is either set incorrectly or greater than zero at start for Circuit # {0}.", z), LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem(String.Format("Step Number Tag is either set incorrectly or greater than zero at start for Circuit # {0}.", z), LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                                 blnSuccess = False
                                 blnNoStartCycles = True
                                 Exit For
@@ -537,13 +537,13 @@ Partial Module modResponse
 
                         If blnFinalDataTriggerOn Or blnStepNumberGreaterThanZero Or blnNoStartCycles Then
                             If blnFinalDataTriggerOn OrElse blnFinalDataResetTriggerOn Then
-                                AllBeltadorLog.AddLogItem("Final Data Trigger(s) are still on, PLC is in an inconsistent state.", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Final Data Trigger(s) are still on, PLC is in an inconsistent state.", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                                 sbResponse.AppendLine(String.Format("Did Not Start {0} - {1}", c.Name, "Final Data Trigger(s) are still on, PLC is in an inconsistent state."))
                                 blnSuccess = False
                                 blnNoStartCycles = True
                                 Continue For
                             ElseIf blnStepNumberGreaterThanZero Then
-                                AllBeltadorLog.AddLogItem("Start Cycle called when Step Number greater than Zero", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Start Cycle called when Step Number greater than Zero", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
                                 sbResponse.AppendLine(String.Format("Did Not Start {0} - {1}", c.Name, "PLC State Shows Cycle Already In Progress"))
                                 blnSuccess = False
                                 blnNoStartCycles = True
@@ -568,7 +568,7 @@ Partial Module modResponse
 
                         If Not blnCONTINUEOK Then Continue For
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem("Failure checking EllazoGoodToRun.", LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Failure checking EllazoGoodToRun.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     End Try
 
                     Try
@@ -583,20 +583,20 @@ Partial Module modResponse
                             If blnNoStartCycles2 = True Then blnSuccess = False
                         End If
                     Catch ex As Exception
-                        AllBeltadorLog.AddLogItem("Failed To Start Cycle", LogItem.BeltadorEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem("Failed To Start Cycle", LogItem.DataservEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                         NotifyAllClients("Could not start cycle '" & c.Name & "'" & vbCrLf & ex.Message & vbCrLf & vbCrLf & "See Beltador Engine logs for details.")
                     End Try
                 Next
 
                 If blnCONTINUEOK = False Then
                     NotifyAllClients("Ellazo ECS-AAS was no longer in a State to Accept a Truck process, please Redo and Acknowledge Prompt.")
-                    AllBeltadorLog.AddLogItem(String.Format("EllazoGoodToRun was '{0}', Operator must Redo through ECS.", blnCONTINUEOK), LogItem.BeltadorEvents.CustomizationNotice, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("EllazoGoodToRun was '{0}', Operator must Redo through ECS.", blnCONTINUEOK), LogItem.DataservEvents.CustomizationNotice, LogLevel.Info)
                 End If
 
             End If
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to StartCycle.", LogItem.BeltadorEvents.CycleProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to StartCycle.", LogItem.DataservEvents.CycleProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
             sbResponse.Append(String.Format("Failed to StartCycle: {0} @ {1} ", ex.Message, ex.StackTrace))
             blnSuccess = False
         Finally
@@ -628,7 +628,7 @@ Partial Module modResponse
                         Dim msg As Byte() = System.Text.Encoding.UTF8.GetBytes(strMsg)
 
                         For Each c As Client In clients
-                            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             AllBeltadorRequests.Add(New Request(c, msg, Request.PostContentTypes.IsGetNotPost), True)
                         Next
 
@@ -661,7 +661,7 @@ Partial Module modResponse
                         Dim msg As Byte() = System.Text.Encoding.UTF8.GetBytes(strMsg)
 
                         For Each c As Client In clients
-                            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             AllBeltadorRequests.Add(New Request(c, msg, Request.PostContentTypes.IsGetNotPost), True)
                         Next
 
@@ -670,7 +670,7 @@ Partial Module modResponse
                     End If
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("Failed to StartCycle.", LogItem.BeltadorEvents.CycleProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to StartCycle.", LogItem.DataservEvents.CycleProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
                 sbResponse.Append(String.Format("Failed to StartCycle: {0} @ {1} ", ex.Message, ex.StackTrace))
             End Try
         End Try

@@ -1,7 +1,7 @@
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.Logging
 Imports AlveZa.Components.Neighborhood
-Imports AlveZa.DataservCommunications
+Imports DataservCommunications
 Imports AlveZa.Global
 
 Partial Module modResponse
@@ -55,7 +55,7 @@ Partial Module modResponse
         Try
             If myRequest.QueryString.Contains("TableToSync") = True Then
                 Dim myTableName As String = CStr(myRequest.QueryString("TableToSync"))
-                Dim myTable As AlveZa.DataservData.Table = AllDataservTables(myTableName)
+                Dim myTable As DataservData.Table = AllDataservTables(myTableName)
                 If myTable IsNot Nothing Then
                     'Gather table data
                     Dim myTableData As System.Data.DataTable = myTable.Database.GetData(myTable)

@@ -12,7 +12,7 @@ Partial Friend Module modResponse
         Dim okay As Boolean = True
         Dim errmsg As String = ""
 
-        Dim myTable As AlveZa.BeltadorData.Table = modMainProgram.AllBeltadorTables.Item(myRequest.QueryString("Table"))
+        Dim myTable As DataservData.Table = modMainProgram.AllBeltadorTables.Item(myRequest.QueryString("Table"))
 
         Dim mydatarow As DataRow = myTable.ToDataTable.NewRow
         Dim nonNullableMissing As New List(Of String)
@@ -95,7 +95,7 @@ Partial Friend Module modResponse
                 Catch ex As Exception
                     errmsg = "Could not convert '" & TheString _
                         & "' to type " & myTable.Fields(x).DataType.ToString & ", '" & myTable.Fields(x).Name & "'"
-                    modMainProgram.AllBeltadorLog.AddLogItem(errmsg, LogItem.BeltadorEvents.DatabaseWriteFailed, LogLevel.Info)
+                    modMainProgram.AllBeltadorLog.AddLogItem(errmsg, LogItem.DataservEvents.DatabaseWriteFailed, LogLevel.Info)
                     okay = False
                     Exit For
                 End Try
@@ -103,7 +103,7 @@ Partial Friend Module modResponse
         Next x
 
         If okay Then
-            modMainProgram.AllBeltadorLog.AddLogItem(SystemLogText.ToString, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+            modMainProgram.AllBeltadorLog.AddLogItem(SystemLogText.ToString, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
             okay = myTable.Database.DeleteData(myTable, mydatarow, nonNullableMissing)
 
@@ -125,7 +125,7 @@ Partial Friend Module modResponse
         End If
 
     End Sub
-    Private Function SetRecipeRevisionNotesFromDeleteData(ByVal myRequest As AlveZa.Components.Communications.Request, ByVal myTable As AlveZa.BeltadorData.Table) As Boolean
+    Private Function SetRecipeRevisionNotesFromDeleteData(ByVal myRequest As AlveZa.Components.Communications.Request, ByVal myTable As DataservData.Table) As Boolean
         Dim returnSuccessful As Boolean = True
 
         Dim myRecipe As BeltadorCycle.Recipe = AllBeltadorRecipes.Item(myRequest.QueryString("RecipeRevisionRecipeName"))
@@ -168,7 +168,7 @@ Partial Friend Module modResponse
                 RespondPlainXML(myRequest, myXaml)
 
             Case Else
-                AllBeltadorLog.AddLogItem("Unsupported object type requested by GETXAML command", LogItem.BeltadorEvents.ResponseFailed, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Unsupported object type requested by GETXAML command", LogItem.DataservEvents.ResponseFailed, LogLevel.Info)
                 RespondBadCommand(myRequest, objectType & " is currently not a supported GETXAML object type.")
 
         End Select
@@ -297,7 +297,7 @@ Partial Friend Module modResponse
 
     End Sub
     Private Sub RespondRestart(ByVal myRequest As AlveZa.Components.Communications.Request)
-        modMainProgram.AllBeltadorLog.AddLogItem("Engine Restart Requested from: '" & myRequest.HostIP & "'", LogItem.BeltadorEvents.Checkpoint)
+        modMainProgram.AllBeltadorLog.AddLogItem("Engine Restart Requested from: '" & myRequest.HostIP & "'", LogItem.DataservEvents.Checkpoint)
 
         If myRequest.QueryString("KillHMI") Then
             For Each pros As Process In Process.GetProcessesByName("BeltadorHMI")

@@ -1,13 +1,13 @@
 Imports System.Text
-Imports BeltadorCycle
-Imports BeltadorCustomizations
+Imports DataservCycle
+Imports DataservCustomizations
 Imports AlveZa.Components.Communications
 Imports AlveZa.Global
 Imports AlveZa.Components.Tags
-Imports BeltadorPLC
+Imports DataservPLC
 Imports System.IO
-Imports BeltadorManualOperations
-Imports BeltadorData
+Imports DataservManualOperations
+Imports DataservData
 Imports AlveZa.Components.Artemis
 
 Partial Module modResponse
@@ -92,7 +92,7 @@ Partial Module modResponse
         Next
 
         If bFinalIsStillOn = True Then
-            AllBeltadorLog.AddLogItem("Final Data Trigger(s) are still on, PLC is in an inconsistent state.", LogItem.BeltadorEvents.CycleStartFailed, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Final Data Trigger(s) are still on, PLC is in an inconsistent state.", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
             RespondBadCommand(myRequest, "Final Data Trigger(s) are still on, PLC is in an inconsistent state.")
             Exit Sub
         End If
@@ -113,8 +113,8 @@ Partial Module modResponse
 
                         Select Case myRecipeValueType
 
-                            Case GetType(BeltadorEnvironmentItem)
-                                myRecipe.RecipeFields(x).Value = DirectCast(tRecipeValue, BeltadorEnvironmentItem).Value
+                            Case GetType(DataservEnvironmentItem)
+                                myRecipe.RecipeFields(x).Value = DirectCast(tRecipeValue, DataservEnvironmentItem).Value
 
                             Case GetType(Tag)
                                 myRecipe.RecipeFields(x).Value = DirectCast(tRecipeValue, Tag).Value
@@ -123,14 +123,14 @@ Partial Module modResponse
                                 myRecipe.RecipeFields(x).Value = tRecipeValue
 
                             Case Else
-                                AllBeltadorLog.AddLogItem("Recipe Field '" & myRecipe.RecipeFields(x).Destination & "' resolves to unsupported type '" & tRecipeValue.GetType.ToString & "'", LogItem.BeltadorEvents.RecipeConfigurationInvalid, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Recipe Field '" & myRecipe.RecipeFields(x).Destination & "' resolves to unsupported type '" & tRecipeValue.GetType.ToString & "'", LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
                                 Throw New NotImplementedException("Recipe Field '" & myRecipe.RecipeFields(x).Destination & "' resolves to unsupported type '" & tRecipeValue.GetType.ToString & "'")
                         End Select
                     End If
 
-                    AllBeltadorLog.AddLogItem("Recipe Field '" & myRecipe.RecipeFields(x).Destination & "' set to '" & myRecipe.RecipeFields(x).Value & "' from source '" & myRecipe.RecipeFields(x).Source & "'", LogItem.BeltadorEvents.RecipeFieldValueAssigned, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Recipe Field '" & myRecipe.RecipeFields(x).Destination & "' set to '" & myRecipe.RecipeFields(x).Value & "' from source '" & myRecipe.RecipeFields(x).Source & "'", LogItem.DataservEvents.RecipeFieldValueAssigned, LogLevel.Info)
                 Catch ex As Exception
-                    AllBeltadorLog.AddLogItem("Failure populating recipe field '" & myRecipe.RecipeFields(x).Source, LogItem.BeltadorEvents.RecipeConfigurationInvalid, ex.Message, ex.StackTrace, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failure populating recipe field '" & myRecipe.RecipeFields(x).Source, LogItem.DataservEvents.RecipeConfigurationInvalid, ex.Message, ex.StackTrace, LogLevel.Info)
                     myRecipe = Nothing
                     bCanStart = False
                     Exit For
@@ -148,7 +148,7 @@ Partial Module modResponse
         Try
             StartCycle_RunThisModel(myRequest, myCycle, CircuitsToBePrepared, sDeserializedPreviousScanItem)
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed To Start Cycle", LogItem.BeltadorEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed To Start Cycle", LogItem.DataservEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             Exit Sub
         End Try
 
@@ -213,7 +213,7 @@ Partial Module modResponse
                             End If
                         ElseIf sThisData(0).ToUpper = "SCANITEM" Then
                             sMetaInsertValue = "LITERAL::" & sic(sThisData(1)).Value
-                            AllBeltadorLog.AddLogItem("Scan Item " & sThisData(1) & " is '" & sMetaInsertValue & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Scan Item " & sThisData(1) & " is '" & sMetaInsertValue & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         Else
                             Throw New NotImplementedException("Insert type '" & sThisData(0) & "' not supported.")
                         End If
@@ -266,7 +266,7 @@ Partial Module modResponse
         Return sResult.ToString
     End Function
 
-    Public Function ParsePrintConditionInserts(ByVal sBaseText As String, ByVal R As BeltadorGraphics.BeltadorPrintLink) As String
+    Public Function ParsePrintConditionInserts(ByVal sBaseText As String, ByVal R As BeltadorGraphics.DataservPrintLink) As String
         Dim sResult As New StringBuilder("")
         Dim iPosition1 As Integer
         Dim iPosition2 As Integer

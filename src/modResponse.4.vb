@@ -1,6 +1,6 @@
-Imports BeltadorCycle
+Imports DataservCycle
 Imports AlveZa.Components.Communications
-Imports AlveZa.BeltadorData
+Imports DataservData
 Imports AlveZa.Global
 Imports AlveZa.Global.Constants
 Imports AlveZa.Global.Functions
@@ -121,7 +121,7 @@ Partial Module modResponse
         myRow.Item("OriginalRequest") = myRequest.OriginalRequest
         myRow.Item("RequestGUID") = myRequest.GUID.ToString
         myRow.Item("ResponseStatus") = 1
-        myRow.Item("ObjectClass") = GetType(BeltadorData.Table).ToString
+        myRow.Item("ObjectClass") = GetType(DataservData.Table).ToString
         myRow.Item("ObjectData") = sTableStructure
         myRow.Item("ObjectCompressed") = False
         myRespDataSet.Tables("Response").Rows.Add(myRow)
@@ -154,7 +154,7 @@ Partial Module modResponse
             myTable.Database.UpdateAllRows(myTable, sFieldName, sNewValue)
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Failed to perform Global Preset Update.", LogItem.BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to perform Global Preset Update.", LogItem.DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             success = False
         End Try
 
@@ -244,7 +244,7 @@ Partial Module modResponse
         If myRecipe Is Nothing Then myRecipe = AllBeltadorRecipes(Uri.UnescapeDataString(CStr(myRequest.QueryString("RECIPENAME"))))
 
         If myRecipe Is Nothing Then
-            AllBeltadorLog.AddLogItem(String.Format("Recipe '{0}' from Multiupdate request was not found.", sRecipeName), LogItem.BeltadorEvents.RecipeWriteFailed, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Recipe '{0}' from Multiupdate request was not found.", sRecipeName), LogItem.DataservEvents.RecipeWriteFailed, LogLevel.Info)
             RespondBadCommand(myRequest, String.Format("Failed to write required recipe '{0}'.", sRecipeName))
             Return
         End If
@@ -254,9 +254,9 @@ Partial Module modResponse
         'Retrieve current data (required for Recipe Revision code)
         Dim dtPrevious As DataTable = Nothing
         Dim success_GetdtPrevious As Boolean = True
-        Dim criteriaCollection As New BeltadorData.CriterionCollection
+        Dim criteriaCollection As New DataservData.CriterionCollection
 
-        criteriaCollection.Add(New BeltadorData.Criterion(myTable.Fields(myRecipe.LookupField), BeltadorData.Criterion.CompareType.In, myRequest.QueryString("MODELLIST"), Nothing))
+        criteriaCollection.Add(New DataservData.Criterion(myTable.Fields(myRecipe.LookupField), DataservData.Criterion.CompareType.In, myRequest.QueryString("MODELLIST"), Nothing))
 
         If Not myRequest.QueryString.Item("RecipeRevisionRecipeName") Is Nothing Then
             dtPrevious = myTable.Database.GetData(myTable, criteriaCollection, "", System.ComponentModel.ListSortDirection.Ascending)
@@ -278,7 +278,7 @@ Partial Module modResponse
                 End If
             Next
             Try
-                Dim modelList As List(Of String) = Split(BeltadorUnescapeUriString(CStr(myRequest.QueryString("MODELLIST"))), ",").AsEnumerable().Select(Function(model) model.Replace("'", "")).ToList()
+                Dim modelList As List(Of String) = Split(DataservUnescapeUriString(CStr(myRequest.QueryString("MODELLIST"))), ",").AsEnumerable().Select(Function(model) model.Replace("'", "")).ToList()
                 If Not BeltadorPlugin.PluginManager.Plugins.All(Function(MyPlugin) MyPlugin.PreUpdateMultipleModels(myTable.Database.Database, myRequest.QueryString.Item("RECIPENAME"), myRequest.QueryString.Item("DATASTREAM"), modelList, kvParameters)) Then Return
                 myTable.Database.UpdateManyRows(myTable, criteriaCollection, kvParameters)
                 If Not BeltadorPlugin.PluginManager.Plugins.All(Function(MyPlugin) MyPlugin.PostUpdateMultipleModels(myTable.Database.Database, myRequest.QueryString.Item("RECIPENAME"), myRequest.QueryString.Item("DATASTREAM"), modelList, kvParameters)) Then Return
@@ -289,18 +289,18 @@ Partial Module modResponse
                     RespondPlainXML(myRequest, "UpdateMultipleRows Successful")
                 Else
                     RespondBadCommand(myRequest, "Failed to write required revision notes.")
-                    AllBeltadorLog.AddLogItem("Failed to write revision notes while performing Update Multiple Models", LogItem.BeltadorEvents.DatabaseWriteFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem("Failed to write revision notes while performing Update Multiple Models", LogItem.DataservEvents.DatabaseWriteFailed, LogLevel.Info)
                 End If
             Catch ex As Exception
                 success = False
                 RespondBadCommand(myRequest, "Failed to write data: '" & ex.Message & "'")
-                AllBeltadorLog.AddLogItem("Failed to Update Multiple Models", LogItem.BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Failed to Update Multiple Models", LogItem.DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
         Else
             success = False
             RespondBadCommand(myRequest, "Failed to get Original Data for writing Model Revision History and Comments")
-            AllBeltadorLog.AddLogItem("Failed to Update Multiple Models, Could not retrieve existing model information.", LogItem.BeltadorEvents.DatabaseWriteFailed, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Failed to Update Multiple Models, Could not retrieve existing model information.", LogItem.DataservEvents.DatabaseWriteFailed, LogLevel.Info)
         End If
 
     End Sub

@@ -1,4 +1,4 @@
-Imports AlveZa.DataservData
+Imports DataservData
 Imports AlveZa.Components.Communications
 Imports System.Threading.Tasks
 Imports System.Threading
@@ -42,7 +42,7 @@ Partial Module modResponse
                 myString = Encoding.UTF8.GetString(MyPreviewArray)
                 If myputFile.FileBytes.Length > 100 Then myString += "..."
             Catch : End Try
-            AllDataservLog.AddLogItem("PutFile failed for file '" + IO.Path.Combine(savePath, myputFile.Name) + "'" + Environment.NewLine + Environment.NewLine + myString, EventLog.LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Error)
+            AllDataservLog.AddLogItem("PutFile failed for file '" + IO.Path.Combine(savePath, myputFile.Name) + "'" + Environment.NewLine + Environment.NewLine + myString, LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Error)
             RespondBadCommand(myRequest, ex.ToString)
             Exit Sub
         End Try
@@ -57,12 +57,12 @@ Partial Module modResponse
         Try
             Select Case myputFile.Name.ToUpper
                 Case "IDLOOKUPS.XML".ToUpper
-                    AllDataservLog.AddLogItem("Updating ID Lookups from Dashboard User Save", EventLog.LogItem.DataservEvents.OnTheFlyConfigAdjustmentAttempted, EventLog.LogLevel.Info)
+                    AllDataservLog.AddLogItem("Updating ID Lookups from Dashboard User Save", LogItem.DataservEvents.OnTheFlyConfigAdjustmentAttempted, LogLevel.Info)
                     LoadLookups()
                 Case "SNIFFERTESTS.XML"
                     AllDataservSnifferTests.Load()
                 Case "RULES.ENCRYPTED".ToUpper
-                    AllDataservLog.AddLogItem("Updating Notification Rules From Dashboard User Save.", EventLog.LogItem.DataservEvents.OnTheFlyConfigAdjustmentAttempted, EventLog.LogLevel.Info)
+                    AllDataservLog.AddLogItem("Updating Notification Rules From Dashboard User Save.", LogItem.DataservEvents.OnTheFlyConfigAdjustmentAttempted, LogLevel.Info)
                     If CBool(AllDataservEnvironmentItems.Item("EnableNotification").Value) Then
                         If DataservNotificationNestedHandler.Exists AndAlso DataSourceManager.Exists Then
                             Dim myDataset As New DataSet
@@ -200,7 +200,7 @@ Partial Module modResponse
             End Select
         Else
             RespondBadCommand(myRequest, "The Tag '" + tagName + "' Does Not Exist.")
-            AllDataservLog.AddLogItem("The Tag '" + tagName + "' Does Not Exist.", EventLog.LogItem.DataservEvents.PLCWriteFailed, LogLevel.Info)
+            AllDataservLog.AddLogItem("The Tag '" + tagName + "' Does Not Exist.", LogItem.DataservEvents.PLCWriteFailed, LogLevel.Info)
         End If
     End Sub
 

@@ -1,20 +1,20 @@
 Imports System.Collections.Concurrent
-Imports BeltadorComponents
-Imports BeltadorCustomizations
-Imports BeltadorCycle
+Imports DataservComponents
+Imports DataservCustomizations
+Imports DataservCycle
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Tags.Tag
 Imports AlveZa.Global
-Imports BeltadorEnvironment
-Imports BeltadorLog
-Imports BeltadorManualOperations
-Imports BeltadorNeighborhood
-Imports BeltadorOptionCodes
-Imports BeltadorPlugin
-Imports BeltadorTag
-Imports BeltadorTranslation
-Imports BeltadorWatchdog
+Imports DataservEnvironment
+Imports DataservLog
+Imports DataservManualOperations
+Imports DataservNeighborhood
+Imports DataservOptionCodes
+Imports DataservPlugin
+Imports DataservTag
+Imports DataservTranslation
+Imports DataservWatchdog
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Serialization
 Imports ParallelExtensionsExtras
@@ -27,7 +27,7 @@ Partial Module modResponse
 
 #Region "Watchdog"
     Function ParseExistsCriterion(ByVal dtEval As DataTable, ByVal watchdogCriterion As WatchdogCriterion, ByVal loc As Location, ByVal myScanItems As ScanItemCollection) As Boolean
-        Dim envLog As BeltadorEnvironmentItem = AllBeltadorEnvironmentItems("WatchdogEvaluationDebugLog")
+        Dim envLog As DataservEnvironmentItem = AllBeltadorEnvironmentItems("WatchdogEvaluationDebugLog")
         Dim doDebug As Boolean = (envLog IsNot Nothing AndAlso (envLog.Value = True OrElse envLog.Value = -1))
         Dim drEvals() As DataRow
         If watchdogCriterion.Criterion.ToUpper.StartsWith("EXISTS FIRST") OrElse watchdogCriterion.Criterion.ToUpper.StartsWith("NOTEXISTS FIRST") Then
@@ -73,7 +73,7 @@ Partial Module modResponse
                 sPValue = Mid(sPValue, 5, sPValue.Length - 5)
             End If
             If doDebug = True Then
-                AllBeltadorLog.AddLogItem("Evaluating " & sPSplit(0) & ", " & sPSplit(1), LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Evaluating " & sPSplit(0) & ", " & sPSplit(1), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
             End If
 
             For Each item As ScanItem In myScanItems
@@ -108,7 +108,7 @@ Partial Module modResponse
                     End Select
                     If tempFail = False Then
                         If doDebug = True Then
-                            AllBeltadorLog.AddLogItem("Failed Evaluating " & Parameter.Value.ToString & " " & Parameter.EvalOperator & " " & sThisP, LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Failed Evaluating " & Parameter.Value.ToString & " " & Parameter.EvalOperator & " " & sThisP, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     End If
                     If tempFail = True Then
@@ -139,7 +139,7 @@ Partial Module modResponse
                     Return (Double.Parse(sString1) > Double.Parse(sString2))
             End Select
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem("Could not parse " & sString1 & " or " & sString2, LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem("Could not parse " & sString1 & " or " & sString2, LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
             Return False
         End Try
         Return False
@@ -191,7 +191,7 @@ Partial Module modResponse
             Dim sRequest As String = "GET /SendDirect?Message=" & AlveZa.Global.Functions.SerializeToBase64(dsReturn)
             Dim postAsBytes() As Byte = Encoding.UTF8.GetBytes(sRequest)
             For Each hmiClient As Components.Communications.Client In lClients
-                AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & hmiClient.Socket.RemoteEndPoint.ToString & "'", LogItem.BeltadorEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & hmiClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                 AllBeltadorRequests.Add(New AlveZa.Components.Communications.Request(hmiClient, postAsBytes, AlveZa.Components.Communications.Request.PostContentTypes.IsGetNotPost), True)
             Next
         Else
@@ -246,16 +246,16 @@ Partial Module modResponse
                                 For Each scanCommand In sources
                                     ' sources should only have 1 item.
                                     If sources.Count > 1 Then
-                                        modMainProgram.AllBeltadorLog.AddLogItem("Invalid number of beltadorSRC provided for runtime variable.", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Normal)
+                                        modMainProgram.AllBeltadorLog.AddLogItem("Invalid number of beltadorSRC provided for runtime variable.", LogItem.DataservEvents.GenericLoggedError, LogLevel.Normal)
                                         Return False
                                     End If
                                     If Not scanCommand.ToUpper.StartsWith("VAR") Then
-                                        modMainProgram.AllBeltadorLog.AddLogItem("Invalid beltadorILVCYCLE source for runtime variable.", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Normal)
+                                        modMainProgram.AllBeltadorLog.AddLogItem("Invalid beltadorILVCYCLE source for runtime variable.", LogItem.DataservEvents.GenericLoggedError, LogLevel.Normal)
                                         Return False
                                     End If
                                     Dim sParts() As String = scanCommand.Split(",")
                                     If sParts.Length < 2 Then
-                                        modMainProgram.AllBeltadorLog.AddLogItem("Invalid beltadorILVCYCLE command for runtime variable.", LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Normal)
+                                        modMainProgram.AllBeltadorLog.AddLogItem("Invalid beltadorILVCYCLE command for runtime variable.", LogItem.DataservEvents.GenericLoggedError, LogLevel.Normal)
                                         Return False
                                     End If
                                     sVariableSources.Add(thisScanItem.VariableName)
@@ -271,7 +271,7 @@ Partial Module modResponse
 
                             If Cycle.AlertReadResult = True Then
                                 Cycle.AlertReadResult = False
-                                AllBeltadorLog.AddLogItem("Reading Result from first cycle after Reset for cycle: " & Cycle.Name, LogItem.BeltadorEvents.Checkpoint, Cycle.Machine.Name, Cycle.Name, LogLevel.Info)
+                                AllBeltadorLog.AddLogItem("Reading Result from first cycle after Reset for cycle: " & Cycle.Name, LogItem.DataservEvents.Checkpoint, Cycle.Machine.Name, Cycle.Name, LogLevel.Info)
                                 Cycle.Machine.FireStreams(Cycle)
                             Else
                                 If sVariableSources.Count > 0 Then
@@ -284,7 +284,7 @@ Partial Module modResponse
                                     Cycle.Machine.FireStreams(Cycle)
                                 End If
                             End If
-                            AllBeltadorLog.AddLogItem("Finished Continue for: " & Cycle.Name, LogItem.BeltadorEvents.Checkpoint, Cycle.Machine.Name, Cycle.Name, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem("Finished Continue for: " & Cycle.Name, LogItem.DataservEvents.Checkpoint, Cycle.Machine.Name, Cycle.Name, LogLevel.Info)
                             Return True
                         End Function)
     End Function
@@ -335,12 +335,12 @@ Partial Module modResponse
 
         If String.IsNullOrEmpty(sAnnotationName) Then
             bFailed = True
-            AllBeltadorLog.AddLogItem(String.Format("Requested Annotation is invalid. The Annotation Named '{0}' does not exist or query item was not supplied.", sAnnotationName), LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Requested Annotation is invalid. The Annotation Named '{0}' does not exist or query item was not supplied.", sAnnotationName), LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
         Else
-            Dim tableAnnotation As BeltadorData.TableAnnotation = AllBeltadorTableAnnotations.Item(sAnnotationName)
+            Dim tableAnnotation As DataservData.TableAnnotation = AllBeltadorTableAnnotations.Item(sAnnotationName)
             If tableAnnotation Is Nothing Then
                 bFailed = True
-                AllBeltadorLog.AddLogItem(String.Format("Requested Annotation is invalid. The Annotation Named '{0}' does not exist or query item was not supplied.", sAnnotationName), LogItem.BeltadorEvents.GenericLoggedError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem(String.Format("Requested Annotation is invalid. The Annotation Named '{0}' does not exist or query item was not supplied.", sAnnotationName), LogItem.DataservEvents.GenericLoggedError, LogLevel.Info)
             Else
                 IssueTableAnnotation(tableAnnotation, myRequest.Client)
                 RespondPlainXML(myRequest, "TableAnnotation Found, Issueing Request.")
@@ -382,17 +382,17 @@ Partial Module modResponse
                         End If
                     Next
                 Else
-                    AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' cannot be performed due to customization not being enabled.", myRequest.OriginalRequest), LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' cannot be performed due to customization not being enabled.", myRequest.OriginalRequest), LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     RespondBadCommand(myRequest, String.Format("Customization - '{0}' is not enabled, command cannot be performed.", myRequest.QueryString("CUSTOMIZATION")))
                 End If
             Else
-                AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' Command is Malformed. Missing 'CUSTOMIZATION' and/or 'COMMAND'", myRequest.OriginalRequest), LogItem.BeltadorEvents.CustomizationError, LogLevel.Info)
+                AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' Command is Malformed. Missing 'CUSTOMIZATION' and/or 'COMMAND'", myRequest.OriginalRequest), LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 RespondBadCommand(myRequest, String.Format("Customization - '{0}' is not enabled, command cannot be performed.", myRequest.QueryString("CUSTOMIZATION")))
             End If
 
 
         Catch ex As Exception
-            AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' Threw Exception While Executing.", myRequest.OriginalRequest), LogItem.BeltadorEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
+            AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' Threw Exception While Executing.", myRequest.OriginalRequest), LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             RespondBadCommand(myRequest, String.Format("Request - '{0}' Threw Exception While Executing.", myRequest.OriginalRequest))
         End Try
     End Sub
@@ -410,13 +410,13 @@ Partial Module modResponse
     ' /ACTION=GETUSER&USERNAME=Administrator [&SESSIONID=1.12]
     ' /ACTION=GETGROUPSFORUSER&USERNAME=Administrator [&SESSIONID=1.12]
     Private Sub RespondSecurityUserRequest(ByVal myRequest As AlveZa.Components.Communications.Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             ' Get User By Username
             Dim sUsername As String = CType(myRequest.QueryString("USERNAME"), String)
-            Dim dsUser As Global.BeltadorSecurity.BeltadorUser = BeltadorSecurity.SecurityManager.getInstance.GetUser(sUsername, "")
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & dsUser.GetType.ToString & " ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            Dim dsUser As DataservSecurity.DataservUser = BeltadorSecurity.SecurityManager.getInstance.GetUser(sUsername, "")
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & dsUser.GetType.ToString & " ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondSerializedObject(myRequest, AlveZa.Global.Functions.SerializeToBase64(dsUser), dsUser.GetType.ToString, "1", False)
         Else
@@ -424,13 +424,13 @@ Partial Module modResponse
         End If
     End Sub
     Private Sub RespondSecurityGetGroupsForUser(ByVal myRequest As AlveZa.Components.Communications.Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             ' Get User By Username
             Dim sUsername As String = CType(myRequest.QueryString("USERNAME"), String)
             Dim lsUserGroups As List(Of String) = BeltadorSecurity.SecurityManager.getInstance.GetUsersGroups(sUsername)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & lsUserGroups.GetType.ToString & " ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & lsUserGroups.GetType.ToString & " ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondSerializedObject(myRequest, AlveZa.Global.Functions.SerializeToBase64(lsUserGroups), lsUserGroups.GetType.ToString, "1", False)
         Else

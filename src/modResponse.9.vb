@@ -1,16 +1,16 @@
-Imports BeltadorCommunications
+Imports DataservCommunications
 Imports AlveZa.Components.Communications
 Imports AlveZa.[Global]
-Imports BeltadorLog
-Imports BeltadorSecurity
+Imports DataservLog
+Imports DataservSecurity
 
 Partial Module modResponse
     Private Sub RespondSecurityGetUserList(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
-            Dim q As List(Of BeltadorSecurity.BeltadorUser) = SecurityManager.getInstance.GetUserList
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            Dim q As List(Of DataservSecurity.DataservUser) = SecurityManager.getInstance.GetUserList
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondSerializedObject(myRequest, SerializeToBase64(q), q.GetType.ToString, "1", False)
         Else
@@ -19,11 +19,11 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityGetGroupList(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim q As List(Of String) = SecurityManager.getInstance.GetGroupList
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondSerializedObject(myRequest, SerializeToBase64(q), q.GetType.ToString, "1", False)
         Else
@@ -36,12 +36,12 @@ Partial Module modResponse
         RespondPlainXML(myRequest, q.ToString)
     End Sub
     Private Sub RespondSecurityGetPermissionsForUser(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
             Dim q As PermissionLevels = SecurityManager.getInstance.GetUserPermissions(username).Result
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondSerializedObject(myRequest, SerializeToBase64(q), q.GetType.ToString, "1", False)
         Else
@@ -50,12 +50,12 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityGetPermissionsForGroup(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim groupname As String = CStr(myRequest.QueryString.Item("GROUPNAME"))
             Dim q As PermissionLevels = SecurityManager.getInstance.GetGroupPermissions(groupname).Result
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with Object type: " & q.GetType.ToString & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondSerializedObject(myRequest, SerializeToBase64(q), q.GetType.ToString, "1", False)
         Else
@@ -64,7 +64,7 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityCreateUser(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
@@ -80,7 +80,7 @@ Partial Module modResponse
                 descriptor = CStr(myRequest.QueryString.Item("DESCRIPTOR"))
             End If
             Dim q As String = SecurityManager.getInstance.CreateNewUser(username, password, admin, descriptor)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -89,12 +89,12 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityRemoveUser(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
             Dim q As String = SecurityManager.getInstance.RemoveUser(username)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -103,14 +103,14 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityUpdateUserName(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim newname As String = CStr(myRequest.QueryString.Item("NEWUSERNAME"))
             Dim oldname As String = CStr(myRequest.QueryString.Item("OLDUSERNAME"))
 
             Dim q As String = SecurityManager.getInstance.UpdateUsername(oldname, newname)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -119,13 +119,13 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityUpdateUserDescriptor(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
             Dim descriptor As String = CStr(myRequest.QueryString.Item("DESCRIPTOR"))
             Dim q As String = SecurityManager.getInstance.UpdateUserDescriptor(username, descriptor)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -134,14 +134,14 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityUpdateUserAdmin(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
             Dim admin As Boolean = CBool(myRequest.QueryString.Item("ISADMIN"))
 
             Dim q As String = SecurityManager.getInstance.UpdateUserAdmin(username, admin)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -151,7 +151,7 @@ Partial Module modResponse
     End Sub
     Private Sub RespondSecurityUpdateUserPassword(ByVal myRequest As Request)
 
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
@@ -163,7 +163,7 @@ Partial Module modResponse
 
             End If
             Dim q As String = SecurityManager.getInstance.UpdateUserPassword(username, newpassword)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -172,13 +172,13 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityAddUserToGroup(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
             Dim groupname As String = CStr(myRequest.QueryString.Item("GROUPNAME"))
             Dim q As String = SecurityManager.getInstance.AddUserToGroup(username, groupname)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -187,14 +187,14 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityRemoveUserFromGroup(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
             Dim groupname As String = CStr(myRequest.QueryString.Item("GROUPNAME"))
 
             Dim q As String = SecurityManager.getInstance.RemoveUserFromGroup(username, groupname)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -203,12 +203,12 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityCreateNewGroup(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim groupname As String = CStr(myRequest.QueryString.Item("GROUPNAME"))
             Dim q As String = SecurityManager.getInstance.CreateNewGroup(groupname)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -217,13 +217,13 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityRemoveGroup(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim groupname As String = CStr(myRequest.QueryString.Item("GROUPNAME"))
 
             Dim q As String = SecurityManager.getInstance.RemoveGroup(groupname)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -232,7 +232,7 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityUpdateUserPermissions(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim username As String = CStr(myRequest.QueryString.Item("USERNAME"))
@@ -240,7 +240,7 @@ Partial Module modResponse
             Dim allowed As Boolean = CBool(myRequest.QueryString.Item("ALLOWED"))
 
             Dim q As String = SecurityManager.getInstance.ChangeUserPermission(username, permission, allowed)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else
@@ -249,12 +249,12 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityPermissionNotFound(ByVal myrequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myrequest.BeltadorCommand.ToString & ") (" & myrequest.GUID.ToString & ") ." & vbCrLf & myrequest.OriginalRequest & vbCrLf & " from: " & myrequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myrequest.BeltadorCommand.ToString & ") (" & myrequest.GUID.ToString & ") ." & vbCrLf & myrequest.OriginalRequest & vbCrLf & " from: " & myrequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myrequest) Then
             Dim permission As String = CStr(myrequest.QueryString.Item("PERMISSION"))
             Call SecurityManager.getInstance.PermissionWasNotPresent(permission)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myrequest.BeltadorCommand.ToString & ") (" & myrequest.GUID.ToString & ") with Attempted to Add ' " & permission & " ' to list of permissions. ." & vbCrLf & vbCrLf & " from: " & myrequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myrequest.BeltadorCommand.ToString & ") (" & myrequest.GUID.ToString & ") with Attempted to Add ' " & permission & " ' to list of permissions. ." & vbCrLf & vbCrLf & " from: " & myrequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myrequest, "Attempted to Add ' " & permission & " ' to list of permissions.")
         Else
@@ -263,7 +263,7 @@ Partial Module modResponse
 
     End Sub
     Private Sub RespondSecurityUpdateGroupPermissions(ByVal myRequest As Request)
-        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.Checkpoint, "", "", LogLevel.Info)
+        If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Processing Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") ." & vbCrLf & myRequest.OriginalRequest & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.Checkpoint, "", "", LogLevel.Info)
 
         If CheckSession(myRequest) Then
             Dim groupname As String = CStr(myRequest.QueryString.Item("GROUPNAME"))
@@ -271,7 +271,7 @@ Partial Module modResponse
             Dim allowed As Boolean = CBool(myRequest.QueryString.Item("ALLOWED"))
 
             Dim q As String = SecurityManager.getInstance.ChangeGroupPermission(groupname, permission, allowed)
-            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.BeltadorEvents.SecurityResponse, "", "", LogLevel.Info)
+            If IsVerboseLogging Then AllBeltadorLog.AddLogItem("Responding to Security Command (" & myRequest.BeltadorCommand.ToString & ") (" & myRequest.GUID.ToString & ") with " & q & " ." & vbCrLf & vbCrLf & " from: " & myRequest.Client.Socket.RemoteEndPoint.ToString, LogItem.DataservEvents.SecurityResponse, "", "", LogLevel.Info)
 
             RespondPlainXML(myRequest, q)
         Else

@@ -1,11 +1,11 @@
 Imports System.ComponentModel
-Imports AlveZa.BeltadorData
+Imports DataservData
 Imports AlveZa.Global.Objects
 Imports AlveZa.Components
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.PLC
 Imports AlveZa.Components.Customizations
-Imports AlveZa.BeltadorCycle
+Imports DataservCycle
 Imports AlveZa.Components.HybridUI
 Imports AlveZa.Components.DataManagement
 Imports System.Xml
@@ -33,17 +33,17 @@ Partial Module modResponse
                         Dim ReturnBool = refreshedTable.Database.SyncData(refreshedTable, incomingDataset)
                         If (ReturnBool) Then IsGood = True Else IsGood = False : outMsg = $"SyncTable '{requestedTable.Name}' Failed, see log for database failure."
                     Else
-                        AllBeltadorLog.AddLogItem($"SyncData - supplied SyncTable '{requestedTable.Name}' is not equal to '{refreshedTable.Name}', data cannot be applied.", BeltadorEvents.RequestHandleFailed, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem($"SyncData - supplied SyncTable '{requestedTable.Name}' is not equal to '{refreshedTable.Name}', data cannot be applied.", DataservEvents.RequestHandleFailed, LogLevel.Info)
                         IsGood = False
                         outMsg = $"SyncTable '{requestedTable.Name}' is not equal to '{refreshedTable.Name}', data cannot be applied."
                     End If
                 Else
-                    AllBeltadorLog.AddLogItem($"SyncData - There is no local table defined for this sync request.", BeltadorEvents.RequestHandleFailed, LogLevel.Info)
+                    AllBeltadorLog.AddLogItem($"SyncData - There is no local table defined for this sync request.", DataservEvents.RequestHandleFailed, LogLevel.Info)
                     IsGood = False
                     outMsg = $"There is no local table defined for this sync request."
                 End If
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem("SyncData - Failure", BeltadorEvents.RequestHandleFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem("SyncData - Failure", DataservEvents.RequestHandleFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                 IsGood = False
                 outMsg = "Issue Processing Command, check Engine Log for more information."
             End Try
@@ -184,7 +184,7 @@ Partial Module modResponse
                         End Select
                     Catch ex As Exception
                         sErrMsg = "Could not convert '" & newFieldVal & "' to type " & sciSetDataDataTable.Fields(ii).DataType.ToString & ", '" & sciSetDataDataTable.Fields(ii).Name & "'"
-                        AllBeltadorLog.AddLogItem(sErrMsg, BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                        AllBeltadorLog.AddLogItem(sErrMsg, DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                         IsGood = False
                         Exit For
                     End Try
@@ -286,7 +286,7 @@ Partial Module modResponse
                             End Select
                         Catch ex As Exception
                             sErrMsg = "Could not convert '" & oldFieldVal & "' to type " & sciSetDataDataTable.Fields(ii).DataType.ToString & ", '" & sciSetDataDataTable.Fields(ii).Name & "'"
-                            AllBeltadorLog.AddLogItem(sErrMsg, BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                            AllBeltadorLog.AddLogItem(sErrMsg, DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                             IsGood = False
                             Exit For
                         End Try
@@ -311,16 +311,16 @@ Partial Module modResponse
             Try
                 Select Case sciSetDataDataTable.Name
                     Case "LeakLocations"
-                        For Each lT As BeltadorData.Table In AllBeltadorTables
+                        For Each lT As DataservData.Table In AllBeltadorTables
                             'Replicate Master Data to Remote Databases if Applicable
                             If lT.Name.StartsWith("LeakLocations_Remote", StringComparison.CurrentCultureIgnoreCase) Then
                                 Dim ReturnBool = lT.Database.SetData(lT, If(bAffectInsert, Nothing, setDataOld), setDataChanges, Nothing)
-                                If Not ReturnBool Then AllBeltadorLog.AddLogItem($"Could Not Replicate '{sciSetDataDataTable.Name}' SetData to '{lT.Name}'.", BeltadorEvents.DatabaseWriteFailed, LogLevel.Info)
+                                If Not ReturnBool Then AllBeltadorLog.AddLogItem($"Could Not Replicate '{sciSetDataDataTable.Name}' SetData to '{lT.Name}'.", DataservEvents.DatabaseWriteFailed, LogLevel.Info)
                             End If
                         Next
                 End Select
             Catch ex As Exception
-                AllBeltadorLog.AddLogItem($"Could Not Replicate '{sciSetDataDataTable.Name}' SetData to one or more designated remotes.", BeltadorEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                AllBeltadorLog.AddLogItem($"Could Not Replicate '{sciSetDataDataTable.Name}' SetData to one or more designated remotes.", DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
             'End Special Case Handling for REPLICATION only for LeakLocations
 
