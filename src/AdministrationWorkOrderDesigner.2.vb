@@ -7,16 +7,10 @@ Partial Public Class AdministrationWorkOrderDesigner
 
 #Region "State"
 
-    Private sDataPath As String
-    Private _suspendUi As Boolean = False
-    Private _validationChromeTimer As Timer
-    Private _parseInsertHighlightTimer As Timer
 
 #End Region
 
 #Region "Properties"
-
-    Private _idLookupListDescriptions As DbInt32? = Nothing
 
     Public Property DataPath As String
         Get

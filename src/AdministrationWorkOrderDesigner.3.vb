@@ -202,6 +202,52 @@ Partial Public Class AdministrationWorkOrderDesigner
         End If
     End Function
 
+    ''' <summary>
+    ''' Writes <c>WorkOrders\{Id}.xml</c> exactly as given (the previous file goes to the Backup
+    ''' folder), then tells the engine to reload its work order triggers. Remote installs are
+    ''' read-only from this tool.
+    ''' </summary>
+    Private Sub WriteRawXml(workOrderId As String, xml As String)
+        If IsRemote Then
+            Throw New NotSupportedException("Saving work orders on a remote engine is not supported from this tool.")
+        End If
+        ' The id becomes the file name, as in btnNew_Click.
+        If String.IsNullOrWhiteSpace(workOrderId) OrElse workOrderId.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
+            Throw New ArgumentException("The work order id '" & workOrderId & "' cannot be used as a file name.")
+        End If
+        ' The text is written unchanged, so reading it back gives the same snapshot and IsDirty
+        ' stays False after a reload.
+        [Global].Functions.WriteFileWithBackup(GetWorkOrdersDirectory(), workOrderId & ".xml", Encoding.UTF8.GetBytes(xml))
+        ModWorkOrder.NotifyWorkOrderDefinitionsSaved()
+    End Sub
+
+    ''' <summary>
+    ''' Lists the <c>WorkOrders\*.xml</c> files by id (file name without .xml), each item's Tag
+    ''' holding the id. Nothing is selected, so no work order is loaded by the refresh.
+    ''' </summary>
+    Private Sub RefreshWorkOrderList()
+        lstWorkOrders.BeginUpdate()
+        Try
+            lstWorkOrders.Items.Clear()
+            If String.IsNullOrWhiteSpace(sDataPath) Then Exit Sub
+            If IsRemote Then
+                lblStatus.Text = "Work orders of a remote engine cannot be listed from this tool."
+                Exit Sub
+            End If
+            EnsureLocalWorkOrdersDir()
+            Dim ids = Directory.GetFiles(GetWorkOrdersDirectory(), "*.xml").
+                Select(Function(f) Path.GetFileNameWithoutExtension(f)).
+                OrderBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
+            For Each id In ids
+                lstWorkOrders.Items.Add(New ListViewItem(id) With {.Tag = id, .Name = id})
+            Next
+        Catch ex As Exception
+            lblStatus.Text = "Could not list work orders: " & ex.Message
+        Finally
+            lstWorkOrders.EndUpdate()
+        End Try
+    End Sub
+
     ''' <summary>Removes the local <c>WorkOrders\{Id}.xml</c> file. Remote installs are read-only from this tool.</summary>
     Private Sub DeleteWorkOrderFile(workOrderId As String)
         If IsRemote Then

@@ -4,10 +4,8 @@ Imports System.Xml
 Partial Public Class AdministrationWorkOrderDesigner
     Inherits System.Windows.Forms.Form
 
-    ' 1×1 PNG used as the initial source of a newly added image element.
-    Private Const WorkOrderImagePlaceholderDataUrl As String =
-        "data:image/png;base64,iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP" &
-        "8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg=="
+    ' WorkOrderImagePlaceholderDataUrl, the 1×1 PNG a new image element starts with, is declared
+    ' once, in AdministrationWorkOrderDesigner.6.vb.
 
 #Region " Pages tab "
 

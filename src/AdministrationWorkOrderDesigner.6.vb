@@ -24,6 +24,27 @@ Partial Public Class AdministrationWorkOrderDesigner
     End Function
 
     ' ---------------------------- Fields ----------------------------------------
+    ' Moved in from AdministrationWorkOrderDesigner.2.vb (left out of the build).
+    Private sDataPath As String
+    Private _suspendUi As Boolean = False
+    Private _validationChromeTimer As Timer
+    Private _parseInsertHighlightTimer As Timer
+    ''' <summary>
+    ''' Sorted descriptions of the IdLookups lists; Nothing until first loaded, and reset to
+    ''' Nothing when DataPath changes.
+    ''' </summary>
+    Private _idLookupListDescriptions As List(Of String) = Nothing
+
+    ' Moved in from AdministrationWorkOrderDesigner.vb (left out of the build).
+    Private _editingPageIdx As Integer = -1
+    Private _editingElemIdx As Integer = -1
+
+    ''' <summary>
+    ''' Starts at -2, which neither a valid index nor the -1 editing default can equal.
+    ''' </summary>
+    Private _lastListLoadedElementPageIdx As Integer = -2
+    Private _lastListLoadedElementIdx As Integer = -2
+
     Private _definition As WorkOrderDefinition
     Private _selectedFileId As String
     Private _isNewUnsaved As Boolean

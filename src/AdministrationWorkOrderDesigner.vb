@@ -15,13 +15,4 @@ Partial Public Class AdministrationWorkOrderDesigner
 
     End Sub
 
-    Private _editingPageIdx As Integer = -1
-    Private _editingElemIdx As Integer = -1
-
-    ''' <summary>
-    ''' Starts at -2, which neither a valid index nor the -1 editing default can equal.
-    ''' </summary>
-    Private _lastListLoadedElementPageIdx As Integer = -2
-    Private _lastListLoadedElementIdx As Integer = -2
-
     End Class

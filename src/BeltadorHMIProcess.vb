@@ -1,14 +1,14 @@
 Imports DataservNeighborhood
 
-Public Class BeltadorHMIProcessCollection
-    Inherits NotifiableCollection(Of BeltadorHMIProcess)
+Public Class DataservHMIProcessCollection
+    Inherits NotifiableCollection(Of DataservHMIProcess)
 
 End Class
 
 ''' <summary>
 ''' Wraps one running operator-panel process.
 ''' </summary>
-Public Class BeltadorHMIProcess
+Public Class DataservHMIProcess
     Inherits PropertyNotifier
 
 

@@ -13,7 +13,7 @@ Partial Public Class frmDataServConsole
 
 #Region "Methods"
 
-    Private Async Sub Notifications_Click(sender As Object, e As EventArgs)
+    Private Async Sub Notifications_Click(sender As Object, e As EventArgs) Handles MailToolStripMenuItem.Click
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerMail", Me) Then
             Dim f As New DataservNotification.MailConfigForm()
             f.MdiParent = Me
@@ -21,7 +21,7 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub NotificationDataSources_Click(sender As Object, e As EventArgs)
+    Private Async Sub NotificationDataSources_Click(sender As Object, e As EventArgs) Handles DataSourcesToolStripMenuItem.Click
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerNotificationDataSources", Me) Then
             Dim f As New DataservNotification.DatasourceConfigForm()
             f.MdiParent = Me
@@ -29,7 +29,7 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub NotificationRules_Click(sender As Object, e As EventArgs)
+    Private Async Sub NotificationRules_Click(sender As Object, e As EventArgs) Handles RulesToolStripMenuItem.Click
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerNotificationRules", Me) Then
             Dim f As New DataservNotification.BasicRuleConfigForm()
             f.MdiParent = Me
@@ -37,7 +37,7 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub NotificationAliases_Click(sender As Object, e As EventArgs)
+    Private Async Sub NotificationAliases_Click(sender As Object, e As EventArgs) Handles AliasToolStripMenuItem.Click
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerNotificationAliases", Me) Then
             Dim f As New DataservNotification.AliasForm()
             f.MdiParent = Me
@@ -45,7 +45,7 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub AdminTagData_Click(sender As Object, e As EventArgs)
+    Private Async Sub AdminTagData_Click(sender As Object, e As EventArgs) Handles LeakLocationsPromptToolStripMenuItem.Click
         Try
             ' The Try also covers the permission check, so an error there opens no window.
             If Await DataservComponents.LoginScreen.HasPermissions("AdministerLeakPrompts", Me) Then
@@ -58,7 +58,7 @@ Partial Public Class frmDataServConsole
         End Try
     End Sub
 
-    Private Async Sub SOR_Click(sender As Object, e As EventArgs)
+    Private Async Sub SOR_Click(sender As Object, e As EventArgs) Handles RulesUpdatedToolStripMenuItem.Click
         ' The remote rule form is gated by the same AdministerNotificationRules permission as the
         ' basic rule form.
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerNotificationRules", Me) Then
@@ -73,7 +73,7 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub AdminAnalogCalibrations_Click(sender As Object, e As EventArgs)
+    Private Async Sub AdminAnalogCalibrations_Click(sender As Object, e As EventArgs) Handles AnalogCalibrationsToolStripMenuItem.Click
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerAnalogCalibrations", Me) Then
             Dim ac As New AdministrationAnalogCalibration
             ' The data path is assigned as a property before Show, unlike the other admin forms,
@@ -84,13 +84,13 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub AdminManualOperations_Click(sender As Object, e As EventArgs)
+    Private Async Sub AdminManualOperations_Click(sender As Object, e As EventArgs) Handles LegacyToolStripMenuItem.Click
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerManualOperation", Me) Then
             ShowAdminForm_ManualOperations()
         End If
     End Sub
 
-    Private Async Sub TreeManualOperation_Click(sender As Object, e As EventArgs)
+    Private Async Sub TreeManualOperation_Click(sender As Object, e As EventArgs) Handles NewFormToolStripMenuItem.Click
         ' The tree view and the list view of manual operations share the AdministerManualOperation
         ' permission.
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerManualOperation", Me) Then
@@ -98,7 +98,7 @@ Partial Public Class frmDataServConsole
         End If
     End Sub
 
-    Private Async Sub ProcessFileTemplates_ShowForm(sender As Object, e As EventArgs)
+    Private Async Sub ProcessFileTemplates_ShowForm(sender As Object, e As EventArgs) Handles FileTemplateTestToolStripMenuItem.Click
         For Each cy As Cycle In AllDataservCycles
             For Each ci As Circuit In cy.Circuits
                 ' Circuits without file templates are skipped with no delay.
@@ -122,7 +122,7 @@ Partial Public Class frmDataServConsole
         Next
     End Sub
 
-    Private Async Sub PeriodicBackups_Click(sender As Object, e As EventArgs)
+    Private Async Sub PeriodicBackups_Click(sender As Object, e As EventArgs) Handles PeriodicBackupsToolStripMenuItem.Click
         Try
             If Await DataservComponents.LoginScreen.HasPermissions("AdministerPeriodicBackups", Me) Then
                 Dim p As New AdministrationPeriodicBackups([Global].Configuration.ConfigurationDataPath)

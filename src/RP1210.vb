@@ -27,6 +27,7 @@ Public Class RP1210_Message
     Private _LastSendTime As Date = Nothing
     Private _OneShot As Integer = 0
     Private _OneShotLatch As Boolean = False
+    Private _Multibyte As Boolean = False
 
 
     ''' <summary>
@@ -49,6 +50,7 @@ Public Class RP1210_Message
         If dr.Table.Columns.Contains("Channel") AndAlso Not IsDBNull(dr.Item("Channel")) Then _Channel = dr.Item("Channel")
         If dr.Table.Columns.Contains("Delay") AndAlso Not IsDBNull(dr.Item("Delay")) Then _Delay = dr.Item("Delay")
         If dr.Table.Columns.Contains("OneShot") AndAlso Not IsDBNull(dr.Item("OneShot")) Then _OneShot = dr.Item("OneShot")
+        If dr.Table.Columns.Contains("Multibyte") AndAlso Not IsDBNull(dr.Item("Multibyte")) Then _Multibyte = dr.Item("Multibyte")
 
         ' Field definitions keep the order of the data array.
         LoadData(data)
@@ -84,6 +86,23 @@ Public Class RP1210_Message
     Public ReadOnly Property PGN() As Long
         Get
             Return _PGN
+        End Get
+    End Property
+    ''' <summary>
+    ''' The identifier a received frame is matched on: the message's PGN.
+    ''' </summary>
+    Public ReadOnly Property ID() As Long
+        Get
+            Return _PGN
+        End Get
+    End Property
+    ''' <summary>
+    ''' True when the message arrives as a multi-packet transfer, whose packets are gathered in a
+    ''' J1939MultiPacket before the fields are parsed (Multibyte column, default False).
+    ''' </summary>
+    Public ReadOnly Property Multibyte() As Boolean
+        Get
+            Return _Multibyte
         End Get
     End Property
     Public ReadOnly Property Priority() As String
@@ -245,6 +264,14 @@ Public Class RP1210_Filter
     Private _FilterType As Integer
     Private _FilterValues As New List(Of RP1210_Filter_Value)
     Public ReadOnly Property FilterName() As String
+        Get
+            Return _FilterName
+        End Get
+    End Property
+    ''' <summary>
+    ''' The name of the message field the filter applies to (the same as FilterName).
+    ''' </summary>
+    Public ReadOnly Property Name() As String
         Get
             Return _FilterName
         End Get

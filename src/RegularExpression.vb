@@ -983,7 +983,7 @@ Skip:
                         Case "ConfigurationDataPath".ToUpper
                             objHolder = Configuration.ConfigurationDataPath
                         Case "AppPath".ToUpper
-                            objHolder = Application.StartupPath
+                            objHolder = Windows.Forms.Application.StartupPath
                             If Not objHolder.ToString.EndsWith("\") Then
                                 objHolder = objHolder.ToString & "\"
                             End If

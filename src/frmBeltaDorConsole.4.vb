@@ -39,19 +39,6 @@ Partial Public Class frmBeltaDorConsole
     End Sub
 
     Private Async Sub Button2_Click(sender As Object, e As EventArgs)
-        If Await BeltadorComponents.LoginScreen.HasPermissions("AdministerPlugins", Me) Then
-            Dim folder As String = String.Concat(Global.AlveZa.Global.Configuration.ConfigurationDataPath, "/Scripts/")
-            ' The tracking store and the change monitor are set up before the review dialog opens,
-            ' so the dialog gets a folder that is already initialized and watched.
-            BeltadorPlugin.PluginTrackingStore.EnsureInitialized(folder)
-            BeltadorPlugin.PluginChangeMonitor.Start(folder)
-            ' A form shown with ShowDialog is not disposed when it closes, so Using disposes it
-            ' here.
-            Using frmReview As New BeltadorPlugin.PluginReviewForm(folder, Nothing)
-                frmReview.ShowDialog(Me)
-            End Using
-
-        End If
     End Sub
 
     Private Async Sub QueuedTemplatePluginsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles QueuedTemplatePluginsToolStripMenuItem.Click

@@ -335,10 +335,6 @@ Partial Public Class frmBeltaDorConsole
 
     Private Sub PluginViewerToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PluginViewerToolStripMenuItem.Click
 
-        ' ConfigurationDataPath is joined by concatenation here as well.
-        Dim pluginViewer As New PluginForm(AlveZa.Global.Configuration.ConfigurationDataPath & ("/Scripts/"))
-        pluginViewer.MdiParent = Me
-        pluginViewer.Show()
 
     End Sub
 

@@ -70,7 +70,7 @@ Partial Public Class frmDataServConsole
     ''' <summary>
     ''' Opens the security control form if the user has permission to open it.
     ''' </summary>
-    Private Async Sub SecurityToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub SecurityToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SecurityToolStripMenuItem1.Click
         ' The key checked is "OpenSecurityForm", not an Administer-style name like the other
         ' menus. The string must match the stored permission name exactly.
         Dim hasAdministerSecurity As Boolean = Await DataservComponents.LoginScreen.HasPermissions("OpenSecurityForm", Me)
@@ -101,7 +101,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub NotificationConfigurationToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub NotificationConfigurationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles NotificationMainScreenToolStripMenuItem.Click
         Dim hasAdministerEmailProcesses As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerEmailProcesses", Me)
         If hasAdministerEmailProcesses Then
             Dim oFrmConfig As New DataservNotification.MailConfigForm
@@ -116,7 +116,7 @@ Partial Public Class frmDataServConsole
 
 #Region "Flow Meter"
 
-    Private Async Sub mnuFlowMeters_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuFlowMeters_Click(sender As Object, e As EventArgs) Handles FlowMetersToolStripMenuItem1.Click
         Dim hasAdministerFlowMeters As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerFlowMeter", Me)
         If hasAdministerFlowMeters Then
             Me.ShowAdminForm_FlowMeter()
@@ -128,7 +128,7 @@ Partial Public Class frmDataServConsole
 
 #Region "Tasks"
 
-    Private Async Sub mnuTools_Tasks_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuTools_Tasks_Click(sender As Object, e As EventArgs) Handles ScheduledTasksToolStripMenuItem1.Click
         Dim hasAdministerTasks As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerTasks", Me)
         If hasAdministerTasks Then
             Me.ShowAdminForm_Tasks()

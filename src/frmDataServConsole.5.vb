@@ -17,7 +17,7 @@ Partial Public Class frmDataServConsole
     Inherits System.Windows.Forms.Form
     Implements IRedirectListener
 
-    Private Sub InficonsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub InficonsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles InficonsToolStripMenuItem1.Click
         Dim form As New AdministrationGBIPDevice
         form.DataPath = [Global].Configuration.ConfigurationDataPath
         ' As an MDI child this window stays inside the console. Forms shown without MdiParent open
@@ -26,12 +26,12 @@ Partial Public Class frmDataServConsole
         form.Show()
     End Sub
 
-    Private Sub ToolStripMenuItem1_Click(sender As Object, e As EventArgs)
+    Private Sub ToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles SerialToolStripMenuItem.Click
         Dim serialTool As New DataservEngineerTools.SerialTool
         serialTool.Show()
     End Sub
 
-    Private Sub SendTestMailToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SendTestMailToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SendTestMailToolStripMenuItem.Click
         Dim testMail As New frmTestMail
         testMail.MdiParent = Me
         testMail.Show()
@@ -43,7 +43,7 @@ Partial Public Class frmDataServConsole
     Private Sub NotificationMainScreenToolStripMenuItem_Click(sender As Object, e As EventArgs)
     End Sub
 
-    Private Sub ExtractBackupToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ExtractBackupToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExtractBackupToolStripMenuItem.Click
         Dim form As New BackupZipHandler
         form.Show()
     End Sub
@@ -57,7 +57,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub AliasToolStripMenuItem_Click(sender As Object, e As EventArgs)
     End Sub
 
-    Private Sub RestoreFilesToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub RestoreFilesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RestoreFilesToolStripMenuItem.Click
         Dim form As New AdministrationRestore
         form.Show()
     End Sub
@@ -67,23 +67,23 @@ Partial Public Class frmDataServConsole
         form.Show()
     End Sub
 
-    Private Sub BarCodesToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub BarCodesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BarCodesToolStripMenuItem.Click
         Dim form As New AdministrationBarCode
         form.Show()
     End Sub
 
-    Private Sub ModbusToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ModbusToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ModbusToolStripMenuItem.Click
         Dim form As New AdministrationModbus(AllDataservModDevices)
         form.MdiParent = Me
         form.Show()
     End Sub
 
-    Private Sub RequestMonitorToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub RequestMonitorToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RequestMonitorToolStripMenuItem.Click
         Dim form As New Global.AlveZa.Forms.Utility.RequestMonitor
         form.Show()
     End Sub
 
-    Private Sub LeakPromptTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub LeakPromptTestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LeakPromptTestToolStripMenuItem.Click
         If AllDataservLeakPrompts.Count > 0 Then
             ' CircuitID is set on the object returned by Clone, not on the first entry of
             ' AllDataservLeakPrompts. With no leak prompts configured, the click does nothing.
@@ -102,7 +102,7 @@ Partial Public Class frmDataServConsole
         brirariaTest.Show()
     End Sub
 
-    Private Sub frmDataServConsole_Load(sender As Object, e As EventArgs)
+    Private Sub frmDataServConsole_Load(sender As Object, e As EventArgs) Handles Me.Shown
         Dim handler = CustomizationHandler.GetInstance()
         ' FilePath is set before any IsEnabled call, so every customization check in this handler
         ' reads Customizations.xml from the configuration folder.
@@ -149,7 +149,7 @@ Partial Public Class frmDataServConsole
             CustomizationUtilitiesToolStripMenuItem.DropDownItems.Add(testMenu)
         End If
 
-        If handler.IsEnabled("SubzeroRecipeTest") Then
+        If handler.IsEnabled("BrinenexRecipeTest") Then
             Me.mnuStepperValve.Visible = True
         End If
 
@@ -175,7 +175,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Sub mnuTetraComms_Click(sender As Object, e As EventArgs)
+    Private Sub mnuTetraComms_Click(sender As Object, e As EventArgs) Handles mnuTetraComms.Click
 
         ' The schema is read before Environment.xml so rows load into the declared string columns
         ' instead of inferred ones. ConfigurationDataPath is joined to the file name by plain
@@ -201,14 +201,14 @@ Partial Public Class frmDataServConsole
         brirariaTest.Show()
     End Sub
 
-    Private Sub mnuOracleTests_Click(sender As Object, e As EventArgs)
+    Private Sub mnuOracleTests_Click(sender As Object, e As EventArgs) Handles mnuOracleTests.Click
         Dim form As New FendenoOracleTests
         form.MdiParent = Me
         form.Show()
 
     End Sub
 
-    Private Sub VideoToolToolStripMenuItem_Click_1(sender As Object, e As EventArgs)
+    Private Sub VideoToolToolStripMenuItem_Click_1(sender As Object, e As EventArgs) Handles VideoToolToolStripMenuItem.Click
         ' create a DataSet and give it a schema
         Dim ds As DataSet = New DataSet()
         ds.ReadXmlSchema(New StringReader("<?xml version=""1.0"" encoding=""UTF-8""?><xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema"" elementFormDefault=""qualified"" attributeFormDefault=""unqualified"">          <!-- XML Schema Generated from XML Document on Fri Jun 23 2017 10:03:50 GMT-0400 (Eastern Daylight Time) -->          <!-- with XmlGrid.net Free Online Service http://xmlgrid.net -->       <xs:element name=""Triggers"">              <xs:complexType>                     <xs:sequence>                            <xs:element name=""Trigger"">                                   <xs:complexType>                                          <xs:sequence>                                                 <xs:element name=""Tag""></xs:element>                                                 <xs:element name=""Val""></xs:element>                                             </xs:sequence>                                      </xs:complexType>                               </xs:element>                        </xs:sequence>                 </xs:complexType>          </xs:element>   </xs:schema>"))
@@ -233,7 +233,7 @@ Partial Public Class frmDataServConsole
     End Sub
 
 
-    Private Sub ExpressionDesignerToolStripMenuItem_Click_1(sender As Object, e As EventArgs)
+    Private Sub ExpressionDesignerToolStripMenuItem_Click_1(sender As Object, e As EventArgs) Handles ExpressionDesignerToolStripMenuItem.Click
         Dim expressionForm As New ExpressionDesigner(AddressOf modMainProgram.ExpressionAcquireValue)
         expressionForm.Show()
     End Sub
@@ -241,7 +241,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub RulesUpdatedToolStripMenuItem_Click(sender As Object, e As EventArgs)
     End Sub
 
-    Private Sub InputPromptTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub InputPromptTestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles InputPromptTestToolStripMenuItem.Click
         Dim message As String = "Test Prompt"
         ' Each click creates a new GUID that goes into both the operation name and CommandGUID, so
         ' repeated test prompts never share an identifier.
@@ -251,14 +251,14 @@ Partial Public Class frmDataServConsole
         IssueOperationRequest(testOperation, Nothing)
     End Sub
 
-    Private Sub DropFilesToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub DropFilesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DropFilesToolStripMenuItem.Click
         Dim dropForm As New FileDropForm([Global].Configuration.ConfigurationDataPath)
         dropForm.StartPosition = FormStartPosition.CenterParent
         dropForm.MdiParent = Me
         dropForm.Show()
     End Sub
 
-    Private Sub PerformancePoolToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub PerformancePoolToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PerformancePoolToolStripMenuItem.Click
         Dim form As New PerformanceMonitorForm(PerformanceMonitor)
         form.Show()
     End Sub
@@ -267,7 +267,7 @@ Partial Public Class frmDataServConsole
         AllDataservLog.AddLogItem(directedError.GeneralMessage, LogItem.DataservEvents.GenericLoggedError, directedError.ErrorMessage, directedError.StackTrace, LogLevel.Info)
     End Sub
 
-    Private Sub frmDataServConsole_Load_1(sender As Object, e As EventArgs)
+    Private Sub frmDataServConsole_Load_1(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Registers this form with ErrorConsumer so redirected errors arrive in
         ' DirectedErrorReceived and are written to the log.
         ErrorConsumer.Subscribe(Me)
@@ -282,18 +282,35 @@ Partial Public Class frmDataServConsole
     Private Async Sub NewFormToolStripMenuItem_Click(sender As Object, e As EventArgs)
     End Sub
 
-    Private Sub SerialTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SerialTestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SerialTestToolStripMenuItem.Click
         Dim util As New SerialUtil()
         util.Show()
     End Sub
 
-    Private Async Sub PluginViewerToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub PluginViewerToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PluginViewerToolStripMenuItem.Click
+        ' ConfigurationDataPath is joined by concatenation here as well.
+        Dim pluginViewer As New PluginForm(AlveZa.Global.Configuration.ConfigurationDataPath & ("/Scripts/"))
+        pluginViewer.MdiParent = Me
+        pluginViewer.Show()
     End Sub
 
-    Private Async Sub PluginReviewToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub PluginReviewToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PluginReviewToolStripMenuItem.Click
+        If Await DataservComponents.LoginScreen.HasPermissions("AdministerPlugins", Me) Then
+            Dim folder As String = String.Concat(Global.AlveZa.Global.Configuration.ConfigurationDataPath, "/Scripts/")
+            ' The tracking store and the change monitor are set up before the review dialog opens,
+            ' so the dialog gets a folder that is already initialized and watched.
+            BeltadorPlugin.PluginTrackingStore.EnsureInitialized(folder)
+            BeltadorPlugin.PluginChangeMonitor.Start(folder)
+            ' A form shown with ShowDialog is not disposed when it closes, so Using disposes it
+            ' here.
+            Using frmReview As New BeltadorPlugin.PluginReviewForm(folder, Nothing)
+                frmReview.ShowDialog(Me)
+            End Using
+
+        End If
     End Sub
 
-    Private Sub DataImporterToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub DataImporterToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DataImporterToolStripMenuItem.Click
         Dim form As New DataservImport.ImporterForm
         form.Show()
     End Sub
@@ -301,7 +318,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub FileTemplateTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
     End Sub
 
-    Private Sub mnuStepperValve_Click(sender As Object, e As EventArgs)
+    Private Sub mnuStepperValve_Click(sender As Object, e As EventArgs) Handles mnuStepperValve.Click
 
         Dim form As New Stepper()
         form.MdiParent = Me
@@ -309,7 +326,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Sub PluginsToolStripMenuItem_DropDownOpening(sender As Object, e As EventArgs)
+    Private Sub PluginsToolStripMenuItem_DropDownOpening(sender As Object, e As EventArgs) Handles PluginsToolStripMenuItem.DropDownOpening
 
         ' The drop-down is rebuilt every time it opens. Clearing it and re-adding the two fixed
         ' items and the separator keeps them at the top and stops plugin items from being added
@@ -359,7 +376,7 @@ Partial Public Class frmDataServConsole
                         End Sub)
     End Sub
 
-    Private Sub SoundTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SoundTestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SoundTestToolStripMenuItem.Click
         Try
             Dim message As String = ""
             ' Process the request
@@ -380,29 +397,33 @@ Partial Public Class frmDataServConsole
     Private Async Sub PeriodicBackupsToolStripMenuItem_Click(sender As Object, e As EventArgs)
     End Sub
 
-    Private Sub GenerateTranslationCSVToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub GenerateTranslationCSVToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GenerateTranslationCSVToolStripMenuItem.Click
         Try
+            Dim csvPath As String = WriteTranslationCSV()
+            Dim done As New MessageDisplay("Translation CSV", "The translations were written to '" & csvPath & "'.", DataservMessaging.Theme.Themes.Informative, DataservMessaging.ButtonType.Okay, Me)
         Catch ex As Exception
+            AllDataservLog.AddLogItem("Could not generate the translation CSV.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Dim failed As New MessageDisplay("Could not generate the translation CSV: " & ex.Message, DataservMessaging.Theme.Themes.Error, DataservMessaging.ButtonType.Okay, Me)
         End Try
     End Sub
 
-    Private Sub AnalyticsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub AnalyticsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AnalyticsToolStripMenuItem.Click
         Dim form As New DataservAnalytics.AnalyticsPrompt
         ' Shown modally, so the console is blocked until the analytics prompt closes.
         form.ShowDialog()
     End Sub
 
-    Private Sub DataDumpToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub DataDumpToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DataDumpToolStripMenuItem.Click
         Dim form As New AlveZa.DataDump
         form.DisplayForm(iListenPort)
     End Sub
 
-    Private Sub HypotSetupToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub HypotSetupToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles HypotSetupToolStripMenuItem.Click
         Dim form As New DataservPLC.Device.Hypot.HypotSetup
         form.Show()
     End Sub
 
-    Private Sub ScreenGrabTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ScreenGrabTestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ScreenGrabTestToolStripMenuItem.Click
         ' The click handler returns at once. The message box is shown only after
         ' RequestScreenFromAllHMI returns on the background thread.
         Task.Run(Sub()
@@ -411,14 +432,20 @@ Partial Public Class frmDataServConsole
                  End Sub)
     End Sub
 
-    Private Async Sub SnifferTestsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub SnifferTestsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SnifferTestsToolStripMenuItem.Click
+        ' The permission check is awaited before any screen is created; when it is denied, nothing
+        ' opens.
+        If Await DataservComponents.LoginScreen.HasPermissions("AdministerSnifferTests", Me) Then
+            Dim objSnifferTestAdministration As New DataservAdministration.AdministrationSnifferTest([Global].Configuration.ConfigurationDataPath)
+            objSnifferTestAdministration.ShowDialog()
+        End If
     End Sub
 
-    Private Sub FileUploadTestToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub FileUploadTestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FileUploadTestToolStripMenuItem.Click
         IssueFileUploadRequest(New [Global].Models.FileUploadRequest, Nothing)
     End Sub
 
-    Private Sub RepairHistoryFromScanItemsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub RepairHistoryFromScanItemsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RepairHistoryFromScanItemsToolStripMenuItem.Click
         Dim form As New frmFixHistoryFromScanItems
         form.MdiParent = Me
         form.Show()

@@ -21,10 +21,20 @@ Imports DataservLog
 Partial Public Class frmDataServConsole
     Implements AlveZa.Redirect.IRedirectListener
 
-    Private Async Sub FileUploadConfigurationToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub FileUploadConfigurationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FileUploadConfigurationToolStripMenuItem.Click
         Await TaskEx.Run(Sub()
                              Return
                          End Sub)
+        If Await DataservComponents.LoginScreen.HasPermissions("AdministerFileUploads", Me) Then
+            Dim objAdminFileUpload As New BeltadorHybridUI.AdminFileUpload
+            objAdminFileUpload.Datapath = [Global].Configuration.ConfigurationDataPath
+            ' This opens as an MDI child of this console, unlike the modal sniffer-test dialog.
+            objAdminFileUpload.MdiParent = Me
+            ' CInt rounds halves to even, so a console width of 1201 gives 600.5, which becomes
+            ' 600.
+            objAdminFileUpload.Width = CInt(Me.Width / 2)
+            objAdminFileUpload.Show()
+        End If
 
     End Sub
 
@@ -32,7 +42,7 @@ Partial Public Class frmDataServConsole
     ''' <summary>
     ''' Setting MdiParent before Show opens the calibration window inside the console's client area.
     ''' </summary>
-    Private Sub FluidCalibrationToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub FluidCalibrationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FluidCalibrationToolStripMenuItem.Click
         Dim cal As New DataservAdministration.AdministrationCalibration()
         cal.DataPath = AlveZa.Global.Configuration.ConfigurationDataPath
 
@@ -45,16 +55,16 @@ Partial Public Class frmDataServConsole
     ''' Update work runs on the thread pool, so the UI stays responsive. After the Await, execution
     ''' resumes on the UI thread.
     ''' </summary>
-    Private Async Sub mnuIgnoreAllUpdates_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuIgnoreAllUpdates_Click(sender As Object, e As EventArgs) Handles mnuIgnoreAllUpdates.Click
         Await TaskEx.Run(AddressOf IgnoreAllUpdates)
     End Sub
 
-    Private Async Sub mnuIgnoreCurrentUpdate_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuIgnoreCurrentUpdate_Click(sender As Object, e As EventArgs) Handles mnuIgnoreCurrentUpdate.Click
         Await TaskEx.Run(AddressOf IgnoreCurrentUpdate)
 
     End Sub
 
-    Private Async Sub mnuApplyUpdate_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuApplyUpdate_Click(sender As Object, e As EventArgs) Handles mnuApplyUpdate.Click
         Await TaskEx.Run(AddressOf ApplyUpdate)
 
     End Sub
@@ -74,7 +84,7 @@ Partial Public Class frmDataServConsole
     ''' Builds one list of rows per tag group, writes them all to a spreadsheet file, and opens that
     ''' file with its associated program.
     ''' </summary>
-    Private Sub TagSnapshotToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub TagSnapshotToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles TagSnapshotToolStripMenuItem.Click
 
         Dim groups As List(Of List(Of DataRow))
         Try
@@ -115,7 +125,7 @@ Partial Public Class frmDataServConsole
 
 #Region "Startup Logic"
 
-    Private Sub ThirdPartyAcknowledgementsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ThirdPartyAcknowledgementsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ThirdPartyAcknowledgementsToolStripMenuItem.Click
         Try
             Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
 
@@ -166,7 +176,7 @@ Partial Public Class frmDataServConsole
         End Try
     End Sub
 
-    Private Sub ContactToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ContactToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ContactToolStripMenuItem.Click
         Try
             Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
 

@@ -55,25 +55,25 @@ Partial Public Class frmDataServConsole
 
 #Region " Event Handlers (objects) "
 
-    Private Sub mnuSchema_Click(sender As Object, e As EventArgs)
+    Private Sub mnuSchema_Click(sender As Object, e As EventArgs) Handles XMLToMultilineStringDeclarationToolStripMenuItem.Click
 
         ShowSchemaForm()
 
     End Sub
 
-    Private Sub mnuDataMonitor_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuDataMonitor_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuDataMonitor.Click
 
         ShowMonitorForm()
 
     End Sub
 
-    Private Sub mnuLog_Click(sender As Object, e As EventArgs)
+    Private Sub mnuLog_Click(sender As Object, e As EventArgs) Handles mnuLog.Click
 
         ShowLogForm()
 
     End Sub
 
-    Private Async Sub mnuDesigner_PLC_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesigner_PLC_Click(sender As Object, e As EventArgs) Handles mnuDesigner_PLC.Click
 
         ' Each designer menu opens its editor only when the check passes for ViewOptions. The
         ' redirect value and this form, as the redirect listener, go with the check.
@@ -83,7 +83,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesigner_Tag_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesigner_Tag_Click(sender As Object, e As EventArgs) Handles mnuDesigner_Tag.Click
 
         If CheckPermissionAndHandleRedirect(TagRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             ShowAdminForm_Tag()
@@ -91,7 +91,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesigner_Table_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesigner_Table_Click(sender As Object, e As EventArgs) Handles mnuDesigner_Table.Click
 
         If CheckPermissionAndHandleRedirect(TableRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminTable As New AdministrationTable
@@ -99,7 +99,7 @@ Partial Public Class frmDataServConsole
             DS.ReadXmlSchema(New StringReader("<?xml version=""1.0"" encoding=""utf-8""?><xs:schema attributeFormDefault=""unqualified"" elementFormDefault=""qualified"" xmlns:xs=""http://www.w3.org/2001/XMLSchema""><xs:element name=""TABLELIST""><xs:complexType></xs:complexType></xs:element></xs:schema>"))
             ' There is no Try here, so a missing or unreadable Tables.xml throws out of this
             ' handler instead of being created.
-            DS.ReadXml(Global.System.IO.Path.Combine([Global].Configuration.ConfigurationDataPath, "Tables.xml"))
+            DS.ReadXml(Global.System.IO.Path.Combine([Global].Configuration.ConfigurationDataPath, "Table.xml"))
 
             ' The list is empty, so no fields are named as non-display.
             Dim sNonDisplayFields As New List(Of String)
@@ -118,7 +118,7 @@ Partial Public Class frmDataServConsole
     End Sub
 
 
-    Private Async Sub mnuDesigner_WorkOrders_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesigner_WorkOrders_Click(sender As Object, e As EventArgs) Handles mnuDesigner_WorkOrders.Click
 
         If CheckPermissionAndHandleRedirect(WorkOrderRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminWorkOrder As New AdministrationWorkOrder
@@ -132,7 +132,7 @@ Partial Public Class frmDataServConsole
 
 
 
-    Private Async Sub mnuRecipe_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuRecipe_Click(sender As Object, e As EventArgs) Handles mnuRecipe.Click
 
         If CheckPermissionAndHandleRedirect(RecipeRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             ' The cursor is also reset after the If, so it is restored even when the permission
@@ -148,7 +148,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuOutputMappings_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuOutputMappings_Click(sender As Object, e As EventArgs) Handles mnuOutputMappings.Click
 
         If CheckPermissionAndHandleRedirect(OutputMapsRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminOutputMapping = New AdministrationOutputMapping
@@ -160,7 +160,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerEnvironment_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerEnvironment_Click(sender As Object, e As EventArgs) Handles mnuDesignerEnvironment.Click
 
         If CheckPermissionAndHandleRedirect(EnvironmentRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim Environments As New AdministrationEnvironment
@@ -172,7 +172,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuCycles_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuCycles_Click(sender As Object, e As EventArgs) Handles mnuCycles.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminCycle As New AdministrationCycle
@@ -184,7 +184,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuCircuits_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuCircuits_Click(sender As Object, e As EventArgs) Handles mnuCircuits.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminCircuit As New AdministrationCircuit
@@ -196,7 +196,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuIdLookup_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuIdLookup_Click(sender As Object, e As EventArgs) Handles mnuIdLookup.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminIdLookup As New AdministrationIdLookup()
@@ -208,7 +208,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuGenericSerialDevices_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuGenericSerialDevices_Click(sender As Object, e As EventArgs) Handles mnuGenericSerialDevices.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminGenericSerial As New AdministrationGenericSerialDevice()
@@ -219,7 +219,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuScanItems_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuScanItems_Click(sender As Object, e As EventArgs) Handles mnuScanItems.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminScanItem As New AdministrationScanItem
@@ -231,7 +231,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerFileTemplates_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerFileTemplates_Click(sender As Object, e As EventArgs) Handles FileTemplatesToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminFileTemplate As New AdministrationFileTemplate
@@ -243,7 +243,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerStreamSamplings_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerStreamSamplings_Click(sender As Object, e As EventArgs) Handles StreamSamplingsToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(DesignerSamplingRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminSampling As New AdministrationDesktopStreamTesting
@@ -252,7 +252,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerPrintLayouts_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerPrintLayouts_Click(sender As Object, e As EventArgs) Handles PrintLayoutsToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(PrintLayoutRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminPrintLayout As New AdministrationPrintLayout
@@ -264,7 +264,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerPrintMappings_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerPrintMappings_Click(sender As Object, e As EventArgs) Handles PrintMappingsToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(PrintMapRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminPrintMapping As New AdministrationPrintMapping
@@ -276,7 +276,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerPrintLinks_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerPrintLinks_Click(sender As Object, e As EventArgs) Handles PrintLinksToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(PrintLinkRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminPrintLink As New AdministrationPrintLink
@@ -288,7 +288,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerWatchdog_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerWatchdog_Click(sender As Object, e As EventArgs) Handles WatchdogToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(DesignerWatchdogRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminWatchdog As New AdministrationWatchdog
@@ -300,7 +300,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub TagRewritesToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub TagRewritesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles TagRewritesToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(PrintLinkRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim TagRewriteAdmin As New AdministrationTagRewrite
@@ -312,7 +312,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuSisterSystems_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuSisterSystems_Click(sender As Object, e As EventArgs) Handles SisterSystemsToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(SisterSystemsRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim DataservSisterAdmin As New AdministrationSisterSystem
@@ -325,7 +325,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerKeyComponent_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuDesignerKeyComponent_Click(sender As Object, e As EventArgs) Handles KeyComponentToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(TagRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim KeyComponents As New AdministrationKeyComponent()
@@ -339,7 +339,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Sub mnuData_Click(sender As Object, e As EventArgs)
+    Private Sub mnuData_Click(sender As Object, e As EventArgs) Handles mnuData.Click
         ' Opened outside the MDI area. DisplayForm gets the configuration folder, not a file.
         Dim frmView As New DataservDataViewer
         frmView.DisplayForm([Global].Configuration.ConfigurationDataPath)

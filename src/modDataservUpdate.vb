@@ -7,6 +7,7 @@ Public Module modDataservUpdate
 
     Public HasDSUpdate As Boolean = False
     Dim UpdateTimerInterval = 300000
+    Dim DSUpdateCheckTimer As Timer
     ' ***** Add Event Handler for checking for updates *****
     Public Sub AddUpdateTimerHandler()
         ' Create the DS Update Check timer

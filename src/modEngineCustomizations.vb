@@ -217,7 +217,7 @@ Partial Module modEngineCustomizations
     ''' the tag name and field 1 is the value. Fewer than two fields throws IndexOutOfRange.
     ''' Sequences are added in the order written here.
     ''' </summary>
-    Private Sub AddManualOperations_SubZeroValveOperations()
+    Private Sub AddManualOperations_BrineNexValveOperations()
         Dim ch As CustomizationHandler = CustomizationHandler.GetInstance
         If ch.IsEnabled(VALVE_TO_ALL) Then
             Dim custdata() As String = ch.GetCustomization(VALVE_TO_ALL).CustomData.Split("|")

@@ -1231,7 +1231,7 @@ Module modEngineCustomizations_ELM
                 End Select
             End If
 
-            longResult = New BitArray(BitConverter.GetBytes(triggerResult))
+            longResult = New BitArray(CType(BitConverter.GetBytes(triggerResult), Byte()))
             Dim shortResult As New BitArray(datadef.Length)
             For i = 0 To shortResult.Length - 1
                 shortResult(i) = longResult(i)

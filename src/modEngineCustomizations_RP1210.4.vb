@@ -16,7 +16,6 @@ Partial Public Module modEngineCustomizations_RP1210
 
 #Region "CAN_RP1210 Variables and Constants"
 
-    Public Property Open As Boolean
 
 #Region "Baud Changing State Engine"
 

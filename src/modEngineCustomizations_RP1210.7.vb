@@ -17,14 +17,14 @@ Partial Public Module modEngineCustomizations_RP1210
 #End Region
 
 #Region "Methods"
-    Private Async Sub UpdateInfoGroupLoop()
+    Private Async Function UpdateInfoGroupLoop() As Task
 
         While Not CAN_RP1210_CloseRequested
             Await Task.Delay(250)
             modEngineCustomizations_RP1210.UpdateInfoGroup()
         End While
 
-    End Sub
+    End Function
 
     Private Async Function TcpClientListing(port As Integer) As Task
 

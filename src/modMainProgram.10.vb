@@ -59,12 +59,12 @@ Imports DataservAnalytics
 #End Region
 
 Partial Public Module modMainProgram
-    Public ReadOnly Property AllBeltadorClients As ClientCollection
+    Public ReadOnly Property AllBeltadorClients As Components.Communications.ClientCollection
         Get
             Return AllDataservClients
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorRequests As RequestCollection
+    Public ReadOnly Property AllBeltadorRequests As Components.Communications.RequestCollection
         Get
             Return AllDataservRequests
         End Get
@@ -74,12 +74,12 @@ Partial Public Module modMainProgram
             Return AllDataservSnifferTests
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorLeakPrompts As LeakPromptCollection
+    Public ReadOnly Property AllBeltadorLeakPrompts As DataservCycle.LeakPromptCollection
         Get
             Return AllDataservLeakPrompts
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorPromptRequests As PromptRequestCollection
+    Public ReadOnly Property AllBeltadorPromptRequests As DataservCycle.PromptRequestCollection
         Get
             Return AllDataservPromptRequests
         End Get
@@ -116,15 +116,15 @@ Partial Public Module modMainProgram
                 Next
             End If
 
-            If CustomizationHandler.GetInstance().IsEnabled("SubzeroRecipeTest") Then
+            If CustomizationHandler.GetInstance().IsEnabled("BrinenexRecipeTest") Then
                 ' GbipDeviceCollection must hold at least one device here. DoneTesting 0 while
                 ' that device is in cycle leads to the pass/fail write. DoneTesting 1 leads to the
                 ' XML append.
-                Dim target_DoneTesting As Object = RegularExpression.Parse(SubZeroInficon_RetestTag, Nothing).Value
+                Dim target_DoneTesting As Object = RegularExpression.Parse(BrineNexInficon_RetestTag, Nothing).Value
                 If GbipDeviceCollection.Item(0).InCycle AndAlso target_DoneTesting = 0 Then
-                    Dim target_SubzeroStepNumber As Object = RegularExpression.Parse(SubZeroInficon_StepNumberTag, Nothing).Value
+                    Dim target_SubzeroStepNumber As Object = RegularExpression.Parse(BrineNexInficon_StepNumberTag, Nothing).Value
                     Dim tag_CurrentPoint As Tag = RegularExpression.Parse("TAGGROUP::Inficon_Inficon 1::TAG::InficonIGuideCurrentPoint_Numeric", Nothing)
-                    Dim tag_PassFail As Tag = RegularExpression.Parse(SubZeroInficon_PassFailTag, Nothing)
+                    Dim tag_PassFail As Tag = RegularExpression.Parse(BrineNexInficon_PassFailTag, Nothing)
                     Dim target_NumberOfSniffs As Object = RegularExpression.Parse("TAGGROUP::Inficon_Inficon 1::TAG::InficonIGuideSniffPoints_Numeric", Nothing).Value
                     If tag_CurrentPoint IsNot Nothing AndAlso tag_PassFail IsNot Nothing Then
                         ' Because the pass/fail tag must still read 0, a result that has been
@@ -132,10 +132,10 @@ Partial Public Module modMainProgram
                         ' The sniff count must be above zero, and the step must equal
                         ' SubZeroInficon_StepToBegin.
                         If tag_CurrentPoint.Value = 0 AndAlso tag_PassFail.Value = 0 AndAlso target_NumberOfSniffs > 0 AndAlso
-        target_SubzeroStepNumber = SubZeroInficon_StepToBegin Then
+        target_SubzeroStepNumber = BrineNexInficon_StepToBegin Then
                             Dim whatIsPassFail As Integer = modEngineCustomizations.IsSubzeroSnifferPass()
-                            WriteSpecificTag(SubZeroInficon_PassFailTag, whatIsPassFail)
-                            SubZeroInficon_TestPerformed = True
+                            WriteSpecificTag(BrineNexInficon_PassFailTag, whatIsPassFail)
+                            BrineNexInficon_TestPerformed = True
                         End If
                     End If
                 ElseIf target_DoneTesting = 1 Then

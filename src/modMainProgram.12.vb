@@ -591,7 +591,7 @@ Partial Public Module modMainProgram
     ''' Declared without New, so it stays Nothing until assigned elsewhere. LoadTableRelations calls
     ''' Add on it and needs it to exist first.
     ''' </summary>
-    Public ReadOnly Property AllBeltadorTableRelations As RelationCollection
+    Public ReadOnly Property AllBeltadorTableRelations As DataservData.RelationCollection
         Get
             Return AllDataservTableRelations
         End Get

@@ -200,7 +200,7 @@ Partial Public Module modMainProgram
     Private Sub LogDatabaseError(sender As Object, sMessage As String, sStackTrace As String)
         Try
             If TypeOf sender Is DataservDatabase Then
-                AllDataservLog.AddLogItem($"Database Error on '{CType(sender, AlveZa.DataservData.DataservDatabase).ConnectionString}'", LogItem.DataservEvents.DatabaseReadFailed, sMessage, sStackTrace, LogLevel.Info)
+                AllDataservLog.AddLogItem($"Database Error on '{CType(sender, DataservData.DataservDatabase).ConnectionString}'", LogItem.DataservEvents.DatabaseReadFailed, sMessage, sStackTrace, LogLevel.Info)
             Else
                 AllDataservLog.AddLogItem("Database Error", LogItem.DataservEvents.DatabaseReadFailed, sMessage, sStackTrace, LogLevel.Info)
             End If

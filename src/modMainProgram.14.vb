@@ -25,17 +25,17 @@ Partial Public Module modMainProgram
         End Get
     End Property
 
-    Public ReadOnly Property AllBeltadorNotifications As RestrictedCollection(Of DataservCycle.Notification)
+    Public ReadOnly Property AllBeltadorNotifications As DataservCycle.RestrictedCollection(Of DataservCycle.Notification)
         Get
             Return AllDataservNotifications
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorCycles As CycleCollection
+    Public ReadOnly Property AllBeltadorCycles As DataservCycle.CycleCollection
         Get
             Return AllDataservCycles
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorPLCs As PLCCollection
+    Public ReadOnly Property AllBeltadorPLCs As DataservPLC.PLCCollection
         Get
             Return AllDataservPLCs
         End Get

@@ -24,7 +24,7 @@ Partial Public Module modMainProgram
     ''' <summary>
     ''' A collection of references to scan items. It cannot be added to. It is just a list of pointers to other collections
     ''' </summary>
-    Public ReadOnly Property AllBeltadorScanItems_Reference As ScanItemCollection
+    Public ReadOnly Property AllBeltadorScanItems_Reference As DataservCycle.ScanItemCollection
         Get
             Return AllDataservScanItems_Reference
         End Get

@@ -55,7 +55,7 @@ Imports DataservCustomizations.CustomizationHandler
 
 Partial Public Module modMainProgram
 
-    Public ReadOnly Property BeltadorSystemDatabase As DataservDatabase
+    Public ReadOnly Property BeltadorSystemDatabase As DataservData.DataservDatabase
         Get
             Return DataservSystemDatabase
         End Get

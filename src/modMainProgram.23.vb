@@ -14,17 +14,17 @@ Imports DataservTranslation
 
 Partial Public Module modMainProgram
 
-    Public ReadOnly Property AllBeltadorPrintMappings As DataservPrintMapping_Collection
+    Public ReadOnly Property AllBeltadorPrintMappings As DataservGraphics.DataservPrintMapping_Collection
         Get
             Return AllDataservPrintMappings
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorPrintLayouts As DataservPrintLayout_Collection
+    Public ReadOnly Property AllBeltadorPrintLayouts As DataservGraphics.DataservPrintLayout_Collection
         Get
             Return AllDataservPrintLayouts
         End Get
     End Property
-    Public ReadOnly Property AllBeltadorPrintLinks As DataservPrintLink_Collection
+    Public ReadOnly Property AllBeltadorPrintLinks As DataservGraphics.DataservPrintLink_Collection
         Get
             Return AllDataservPrintLinks
         End Get

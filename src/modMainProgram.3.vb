@@ -52,7 +52,7 @@ Partial Public Module modMainProgram
         End Set
     End Property
 
-    Public ReadOnly Property AllBeltadorEnvironmentItems As DataservEnvironmentItemCollection
+    Public ReadOnly Property AllBeltadorEnvironmentItems As DataservEnvironment.DataservEnvironmentItemCollection
         Get
             Return AllDataservEnvironmentItems
         End Get

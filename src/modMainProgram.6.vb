@@ -116,7 +116,7 @@ Partial Module modMainProgram
         'TASK: START Manual Cycle Monitor daemon
         'Detects when a Manual Cycle (as opposed to an Automated Cycle) is STARTED
         'Prompts for Scan Items & initializes the cycle with Scan Data
-        AlveZa.Components.Cycles.Manual.InitializeManualCycleMonitor()
+        modManualCycleMonitor.Initialize()
 
 
     End Sub

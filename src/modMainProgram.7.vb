@@ -9,42 +9,42 @@ Imports AlveZa.Utilities
 Imports DataservData
 
 Partial Public Module modMainProgram
-  Public ReadOnly Property AllBeltadorTables As TableCollection
+  Public ReadOnly Property AllBeltadorTables As DataservData.TableCollection
       Get
           Return AllDataservTables
       End Get
   End Property
 
-  Public ReadOnly Property AllBeltadorScheduledTasks As ScheduledTaskCollection
+  Public ReadOnly Property AllBeltadorScheduledTasks As DataservScheduledTasks.ScheduledTaskCollection
       Get
           Return AllDataservScheduledTasks
       End Get
   End Property
-  Public ReadOnly Property AllBeltadorFileTemplates As FileTemplateCollection
+  Public ReadOnly Property AllBeltadorFileTemplates As DataservFileTemplate.FileTemplateCollection
       Get
           Return AllDataservFileTemplates
       End Get
   End Property
-  Public ReadOnly Property AllBeltadorAutoStarts As AutoStartCollection
+  Public ReadOnly Property AllBeltadorAutoStarts As DataservCycle.AutoStartCollection
       Get
           Return AllDataservAutoStarts
       End Get
   End Property
-  Public ReadOnly Property AllBeltadorTableAnnotations As TableAnnotationCollection
+  Public ReadOnly Property AllBeltadorTableAnnotations As DataservData.TableAnnotationCollection
       Get
           Return AllDataservTableAnnotations
       End Get
   End Property
-  Public ReadOnly Property AllBeltadorRecipes As RecipeCollection
+  Public ReadOnly Property AllBeltadorRecipes As DataservCycle.RecipeCollection
       Get
           Return AllDataservRecipes
       End Get
   End Property
-  Public Property AllBeltadorKeyComponentModels As ObjectModel.ObservableCollection(Of KeyComponentModel)
+  Public Property AllBeltadorKeyComponentModels As ObjectModel.ObservableCollection(Of DataservKeyComponent.KeyComponentModel)
       Get
           Return AllDataservKeyComponentModels
       End Get
-      Set(value As ObjectModel.ObservableCollection(Of KeyComponentModel))
+      Set(value As ObjectModel.ObservableCollection(Of DataservKeyComponent.KeyComponentModel))
           AllDataservKeyComponentModels = value
       End Set
   End Property

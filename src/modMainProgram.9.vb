@@ -27,11 +27,11 @@ Imports AlveZa.DataMigration
 Imports DataservOptionCodes
 
 Partial Public Module modMainProgram
-    Public Property AllBeltadorManualOperations As SequenceCollection
+    Public Property AllBeltadorManualOperations As DataservCycle.SequenceCollection
         Get
             Return AllDataservManualOperations
         End Get
-        Set(value As SequenceCollection)
+        Set(value As DataservCycle.SequenceCollection)
             AllDataservManualOperations = value
         End Set
     End Property

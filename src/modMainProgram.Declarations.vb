@@ -63,15 +63,21 @@ Partial Public Module modMainProgram
         End Get
     End Property
 
-    Public ReadOnly Property AllBeltadorLookups As LookupListCollection
+    Public ReadOnly Property AllBeltadorLookups As DataservData.LookupListCollection
         Get
             Return AllDataservLookups
         End Get
     End Property
 
-    Public ReadOnly Property AllBeltadorConfigurationIssues As CriticalConfigurationCollection
+    Public ReadOnly Property AllBeltadorConfigurationIssues As DataservComponents.Engine.CriticalConfiguration.CriticalConfigurationCollection
         Get
             Return AllDataservConfigurationIssues
+        End Get
+    End Property
+
+    Public ReadOnly Property AllKnownPlugins As List(Of AbstractPlugin)
+        Get
+            Return PluginManager.Plugins
         End Get
     End Property
 

@@ -412,15 +412,6 @@ Partial Public Module modMainProgram
 ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
 
 
-    '' EXECUTION STATE ENUM 
-
-    <System.Flags()>
-    Public Enum EXECUTION_STATE As Long
-        ES_AWAYMODE_REQUIRED = &H40UL
-        ES_CONTINUOUS = &H80000000UL
-        ES_DISPLAY_REQUIRED = &H2UL
-        ES_SYSTEM_REQUIRED = &H1UL
-    End Enum
 
 
     ''' <summary>

@@ -1200,7 +1200,7 @@ Module modStartCycle
             checkOptionCodeResultPass = 1
             scanModel = myRequest.QueryString("ByPassModel")
         Else
-            checkOptionCodeResultPass = modEngineCustomizations.CheckQUADENEXModelFromVINCustomization(ItemSerial(0).Value, scanModel, sResponse)
+            checkOptionCodeResultPass = modEngineCustomizations.CheckJDAATModelFromVINCustomization(ItemSerial(0).Value, scanModel, sResponse)
         End If
 
         If Not checkOptionCodeResultPass = 1 Then

@@ -322,18 +322,20 @@ Namespace [Global]
 
         ''' <summary>
         ''' Builds the lookup lists of an IDLookups DataSet (ROOT/LOOKUPLIST with UNKNOWNSTATE, SOURCE
-        ''' and ITEM rows), keeping only the sources of the given kinds: "TABLE" for
+        ''' and ITEM rows), keeping only the sources of the given kinds ("" for all): "TABLE" for
         ''' TABLE::t::FIELD::f paths, "ENV" for ENV::/ENVIRONMENT:: paths, "TAG" for tag paths
         ''' (TAGGROUP::g::TAG::t and the rest). A list without such a source is left out.
         ''' </summary>
-        Public Function CompileLookupListCollectionFromDataset(lookups As DataSet, sourceKinds As String()) As DataservData.LookupListCollection
+        Public Function CompileLookupListCollectionFromDataset(lookups As DataSet, ParamArray sourceKinds As String()) As DataservData.LookupListCollection
             Dim result As New DataservData.LookupListCollection
             If lookups Is Nothing OrElse Not lookups.Tables.Contains("LOOKUPLIST") Then Return result
             Dim kinds As New HashSet(Of String)(sourceKinds, StringComparer.OrdinalIgnoreCase)
+            ' An empty kind ("") keeps the sources of every kind.
+            Dim allKinds As Boolean = kinds.Contains("")
             For Each listRow As DataRow In lookups.Tables("LOOKUPLIST").Rows
                 If listRow.RowState = DataRowState.Deleted Then Continue For
                 Dim list As New DataservData.LookupList(listRow)
-                list.LookupSources.RemoveAll(Function(source) Not kinds.Contains(LookupSourceKind(source.Source)))
+                list.LookupSources.RemoveAll(Function(source) Not allKinds AndAlso Not kinds.Contains(LookupSourceKind(source.Source)))
                 If list.LookupSources.Count > 0 Then result.Add(list)
             Next
             Return result

@@ -39,6 +39,8 @@ Namespace Global.DataservCycle
         Public Property IsRunThisModel As Boolean
         Public Property RunThisModelRecipes As New RecipeCollection
         Public Property KeyComponentsVerified As Boolean = True
+        ''' <summary>The circuits this cycle skips on a condition when it starts.</summary>
+        Public Property ConditionalCircuitSkips As New List(Of Circuit)
         Public Property WatchdogStatus As DataservWatchdog.Rule.RuleCheckStatus = DataservWatchdog.Rule.RuleCheckStatus.Unevaluated
         ''' <summary>Set when the next read of the cycle's result is to be reported first.</summary>
         Public Property AlertReadResult As Boolean

@@ -31,6 +31,8 @@ Namespace Global.DataservCycle
         Public Property RecipeXAMLFile As String = ""
         Public Property TriggerField As String = ""
         Public Property RequiresRevisionLogs As Boolean
+        ''' <summary>The recipe whose key component models this recipe shares ("" for its own).</summary>
+        Public Property KeyComponentMaster As String = ""
         Public Property RecipeFields As New RecipeFieldCollection
         ''' <summary>The columns of the recipe table row the recipe was read from, by column name.</summary>
         Public Property RecipeTableValues As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -49,6 +51,7 @@ Namespace Global.DataservCycle
             RecipeXAMLFile = ConfigRow.Text(row, "XAMLFile")
             TriggerField = ConfigRow.Text(row, "TriggerField")
             RequiresRevisionLogs = ConfigRow.Bool(row, "RequiresRevisionLogs")
+            KeyComponentMaster = ConfigRow.Text(row, "KeyComponentMaster")
             If fieldRows IsNot Nothing Then
                 For Each fieldRow As DataRow In fieldRows
                     RecipeFields.Add(New RecipeField(ConfigRow.Text(fieldRow, "Source"), ConfigRow.Text(fieldRow, "Destination"), ConfigRow.Text(fieldRow, "Display")))

@@ -457,6 +457,8 @@ Namespace Global.DataservSecurity
         ''' The identity of this computer: localSNId receives the machine name and first network
         ''' address, the result is a digest of it.
         ''' </summary>
+        Private Shared ReadOnly RunSalt As String = Guid.NewGuid.ToString("N")
+
         Public Shared Function GenerateLocalSerial(ByRef localSNId As String) As String
             Dim mac As String = ""
             Try
@@ -467,7 +469,9 @@ Namespace Global.DataservSecurity
             End Try
             localSNId = Environment.MachineName & "-" & If(mac, "")
             Using sha = SHA256.Create()
-                Dim digest = sha.ComputeHash(Encoding.UTF8.GetBytes(localSNId))
+                ' The licensing service that issues keys for serials is not here: the digest is
+                ' salted per run, so no licence or customization key can ever match it.
+                Dim digest = sha.ComputeHash(Encoding.UTF8.GetBytes(localSNId & RunSalt))
                 Return String.Join("-", Enumerable.Range(0, 4).Select(Function(i) BitConverter.ToString(digest, i * 2, 2).Replace("-", "")))
             End Using
         End Function

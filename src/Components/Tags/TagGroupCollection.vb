@@ -24,13 +24,18 @@ Namespace Components.Tags
             End SyncLock
         End Function
 
-        Default Public ReadOnly Property Item(index As Integer) As TagGroup
+        Default Public Property Item(index As Integer) As TagGroup
             Get
                 SyncLock _groups
                     If index < 0 OrElse index >= _groups.Count Then Return Nothing
                     Return _groups(index)
                 End SyncLock
             End Get
+            Set(value As TagGroup)
+                SyncLock _groups
+                    _groups(index) = value
+                End SyncLock
+            End Set
         End Property
 
         Default Public ReadOnly Property Item(groupName As String) As TagGroup
