@@ -1,0 +1,122 @@
+Imports System.Net.Sockets
+Imports AlveZa
+Imports AlveZa.Components.Tags
+
+Public Class LicenceAndExitTests
+
+    Private Shared Function StartProcess(exe As String, arguments As String) As Process
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe) & """ " & arguments) With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Return Process.Start(info)
+    End Function
+
+    <Fact>
+    Public Sub WithoutALicenceTheProgramShowsItsWindowAndExitsWith12()
+        Dim dataPath = EngineFixture.CopySampleConfiguration()
+        Using engine = StartProcess("AlveZa.exe", "/CONFIGURATIONDATAPATH:" & dataPath & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19438")
+            ' The licence window is modal; closing it lets Main go on to its exit.
+            Using xdotool = Process.Start(New ProcessStartInfo("xdotool", "search --sync --name ""Invalid License"" windowfocus --sync key Escape") With {.UseShellExecute = False})
+                Assert.True(xdotool.WaitForExit(60000))
+            End Using
+            Assert.True(engine.WaitForExit(30000))
+            Assert.Equal(12, engine.ExitCode)
+        End Using
+        Assert.False(File.Exists(Path.Combine(dataPath, "CycleState.bin")))
+    End Sub
+
+    <Fact>
+    Public Sub TrayExitEndsTheEngine()
+        Dim dataPath = EngineFixture.CopySampleConfiguration()
+        Using engine = StartProcess("EngineHost.exe", "/CONFIGURATIONDATAPATH:" & dataPath & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19437")
+            Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
+            Using client As New TcpClient("127.0.0.1", 19437)
+            End Using
+            engine.StandardInput.WriteLine("exit")
+            Assert.True(engine.WaitForExit(30000))
+            Assert.Equal(0, engine.ExitCode)
+        End Using
+        Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", 19437).Dispose())
+    End Sub
+
+End Class
+
+<Collection("Engine")>
+Public Class StartTests
+
+    Private ReadOnly _engine As EngineFixture
+
+    Public Sub New(engine As EngineFixture)
+        _engine = engine
+    End Sub
+
+    <Fact>
+    Public Sub TheConfigurationLoadsAndTheConsoleStartsHidden()
+        Assert.Equal("SAMPLE-0001", CStr(modMainProgram.AllDataservEnvironmentItems("RENSANORSerial").Value))
+        Assert.NotNull(modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Station::TAG::SetPressure"))
+        Assert.NotNull(modMainProgram.AllDataservRecipes("SampleRecipe"))
+        Assert.NotNull(modMainProgram.AllDataservTables("SampleRecipes"))
+        Dim visible As Boolean = True
+        _engine.OnUi(Sub() visible = modMainProgram.DataservForm.Visible)
+        Assert.False(visible)
+    End Sub
+
+    <Fact>
+    Public Sub TrayShowShowsTheConsole()
+        _engine.OnUi(Sub() modMainProgram.myNotifier.ContextMenu.MenuItems("mnuShowHide").PerformClick())
+        Dim visible As Boolean = False
+        _engine.OnUi(Sub() visible = modMainProgram.DataservForm.Visible)
+        Assert.True(visible)
+        _engine.OnUi(Sub() modMainProgram.myNotifier.ContextMenu.MenuItems("mnuShowHide").PerformClick())
+    End Sub
+
+    <Fact>
+    Public Sub TheListenerAnswersLaunchHMI()
+        Dim answer = XDocument.Parse(_engine.Send("LaunchHMI?"))
+        Assert.Equal("1", answer...<ResponseStatus>.Value)
+        Assert.Equal("GET /LaunchHMI?", answer...<OriginalRequest>.Value)
+    End Sub
+
+    <Fact>
+    Public Sub TheTagTimerRunsTheTagPass()
+        Dim passDone = Function()
+                           Dim status = modMainProgram.AllDataservTaglist.Tag("TAGGROUP::SpecialStreams::TAG::Monitor_ParseBeltadorTags_Status")
+                           Return status IsNot Nothing AndAlso CInt(status.Value) = modMainProgram.MonitorValueParseDataserv.TimerStarted
+                       End Function
+        Assert.True(EngineFixture.WaitFor(passDone))
+    End Sub
+
+End Class
+
+Public Class CoreTests
+
+    <Fact>
+    Public Sub SettingATagsValueRaisesValueChanged()
+        Dim tag As New Tag("Pressure", "Line", "N/A", Tag.Tag_Type.Real, -1, "", 0)
+        Dim seen As TagEventArgs = Nothing
+        Dim handler As EventHandler = Sub(sender, e) If CType(e, TagEventArgs).Tag Is tag Then seen = CType(e, TagEventArgs)
+        AddHandler Tag.ValueChanged, handler
+        Try
+            tag.Value = "12.5"
+        Finally
+            RemoveHandler Tag.ValueChanged, handler
+        End Try
+        Assert.NotNull(seen)
+        Assert.Equal(12.5F, tag.Value)
+    End Sub
+
+End Class
+
+<Collection("Engine")>
+Public Class ParseTests
+
+    Public Sub New(engine As EngineFixture)
+    End Sub
+
+    <Fact>
+    Public Sub ParseReadsEnvironmentItemsAndRejectsAComparisonWithNothing()
+        Assert.Equal(True, RegularExpression.Parse("EQUALS(ENVIRONMENT::RENSANORSerial,LITERAL::SAMPLE-0001)"))
+        Dim ex = Assert.Throws(Of NullReferenceException)(Sub() RegularExpression.Parse("EQUALS(ENVIRONMENT::NoSuchItem,LITERAL::1)"))
+        Assert.Contains("ENVIRONMENT::NoSuchItem", ex.Message)
+    End Sub
+
+End Class
