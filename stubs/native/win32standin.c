@@ -1,4 +1,4 @@
-/* Stand-in for the Windows system DLLs the program imports (kernel32, user32), for hosts without them:
+/* Stand-in for the Windows system DLLs the program imports (kernel32, user32, iphlpapi), for hosts without them:
    mapped in by <dllmap> entries in AlveZa.exe.config. No Windows desktop exists here, so window calls find
    no window and change nothing. No system headers: only a C compiler is needed; long is pointer-sized on
    the Linux targets (LP64). Exported under the names Mono looks up for the program's declarations. */
@@ -34,4 +34,13 @@ long SendMessageW(void *hwnd, int msg, long wparam, long lparam)
 {
     (void)hwnd; (void)msg; (void)wparam; (void)lparam;
     return 0;
+}
+
+/* iphlpapi SendARP: no ARP request can be made through the stand-in; no bytes are written and
+   ERROR_NOT_FOUND (1168) is returned, so callers fall back to their own lookup. */
+unsigned int SendARP(unsigned int dest_ip, unsigned int src_ip, void *mac_addr, unsigned int *phy_addr_len)
+{
+    (void)dest_ip; (void)src_ip; (void)mac_addr;
+    if (phy_addr_len) *phy_addr_len = 0;
+    return 1168u;
 }
