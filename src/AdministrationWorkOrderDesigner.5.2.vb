@@ -19,6 +19,9 @@ Partial Public Class AdministrationWorkOrderDesigner
             Return
         End If
         _definition.Pages.Remove(pg)
+        ' The editor still shows an element of the removed page: no flush may write it into the
+        ' page that takes its place.
+        ClearEditingContext()
         RenumberPages()
         FillPagesList()
         ApplyEditorChromeFlushPending()
@@ -46,10 +49,10 @@ Partial Public Class AdministrationWorkOrderDesigner
         pages(j) = t
         _definition.Pages = pages
         RenumberPages()
+        ' The editor was flushed above and its page moved: the list refill below loads the first
+        ' page, whose element the editor then shows, before position j is selected.
+        ClearEditingContext()
         FillPagesList()
-        ' The editing context follows the moved page to its new position j before the list
-        ' selection is set.
-        _editingPageIdx = j
         lstPages.SelectedIndex = j
         ApplyEditorChromeFlushPending()
     End Sub
@@ -121,6 +124,9 @@ Partial Public Class AdministrationWorkOrderDesigner
         Dim idx As Integer = GetSelectedElementIndex()
         If pg?.Elements Is Nothing OrElse idx < 0 OrElse idx >= pg.Elements.Count Then Return
         pg.Elements.RemoveAt(idx)
+        ' The editor still shows the removed element: no later flush may write it into the element
+        ' that moved into its place.
+        ClearEditingContext()
         FillElementsList()
         If pg.Elements.Count > 0 Then
             ' The element that moved into the removed slot is selected, or the new last one;

@@ -121,7 +121,8 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuDesigner_WorkOrders_Click(sender As Object, e As EventArgs) Handles mnuDesigner_WorkOrders.Click
 
         If CheckPermissionAndHandleRedirect(WorkOrderRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminWorkOrder As New AdministrationWorkOrder
+            Dim AdminWorkOrder As New AdministrationWorkOrderDesigner
+            AdminWorkOrder.DataPath = [Global].Configuration.ConfigurationDataPath
             SetCursor(AdminWorkOrder.Cursor)
             AdminWorkOrder.MdiParent = Me
             AdminWorkOrder.Show()

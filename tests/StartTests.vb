@@ -24,14 +24,16 @@ Public Class LicenceAndExitTests
         Assert.False(File.Exists(Path.Combine(dataPath, "CycleState.bin")))
     End Sub
 
-    <Fact>
-    Public Sub TrayExitEndsTheEngine()
+    <Theory>
+    <InlineData("exit")>
+    <InlineData("file-exit")>
+    Public Sub TrayExitAndFileExitEndTheEngine(command As String)
         Dim dataPath = EngineFixture.CopySampleConfiguration()
         Using engine = StartProcess("EngineHost.exe", "/CONFIGURATIONDATAPATH:" & dataPath & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19437")
             Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
             Using client As New TcpClient("127.0.0.1", 19437)
             End Using
-            engine.StandardInput.WriteLine("exit")
+            engine.StandardInput.WriteLine(command)
             Assert.True(engine.WaitForExit(30000))
             Assert.Equal(0, engine.ExitCode)
         End Using

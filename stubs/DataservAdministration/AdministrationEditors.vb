@@ -20,24 +20,6 @@ Namespace Global.DataservAdministration
         End Property
     End Class
 
-    Public Class AdministrationWorkOrder
-        Inherits AdministrationDataForm
-
-        Public Sub New()
-            MyBase.New("Work Orders")
-        End Sub
-
-        ''' <summary>Lists the work order files of DataPath\WorkOrders.</summary>
-        Protected Overrides Sub OnLoad(e As EventArgs)
-            MyBase.OnLoad(e)
-            Dim folder As String = DataFile("WorkOrders")
-            If folder <> "" AndAlso Directory.Exists(folder) Then
-                ShowList("Work Orders", Directory.GetFiles(folder, "*.xml").Select(Function(f) New FileInfo(f)).
-                         Select(Function(f) New With {.Name = Path.GetFileNameWithoutExtension(f.Name), .Modified = f.LastWriteTime}).ToList)
-            End If
-        End Sub
-    End Class
-
     Public Class AdministrationRecipe
         Inherits AdministrationDataForm
 

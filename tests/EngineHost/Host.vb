@@ -3,7 +3,7 @@ Imports System.Threading
 ''' <summary>
 ''' Starts the engine behind the licence check (AlveZa.modMainProgram.StartEngine, then the
 ''' message loop, as Main does) and takes commands on standard input: "show" and "exit" click
-''' the tray icon's menu items.
+''' the tray icon's menu items, "file-exit" the console's File > Exit.
 ''' </summary>
 Module Host
 
@@ -21,7 +21,9 @@ Module Host
             Dim command = Console.ReadLine()
             If command Is Nothing Then Exit Do
             Dim item = AlveZa.modMainProgram.myNotifier.ContextMenu.MenuItems(If(command = "exit", 1, 0))
-            AlveZa.modMainProgram.DataservForm.Invoke(Sub() item.PerformClick())
+            Dim click As Action = AddressOf item.PerformClick
+            If command = "file-exit" Then click = AddressOf AlveZa.modMainProgram.DataservForm.mnuExit.PerformClick
+            AlveZa.modMainProgram.DataservForm.Invoke(click)
             Console.WriteLine("DONE " & command)
         Loop
     End Sub
