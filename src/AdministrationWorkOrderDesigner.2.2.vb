@@ -5,10 +5,10 @@ Imports DataservEngineerTools
 Imports DataservLog
 Imports DataservMessaging
 Imports DataservSecurity
-Imports DataservTag
+Imports BeltadorTag
 Imports DataservTranslation
 Imports DocumentFormat.OpenXml.Spreadsheet
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports System.Diagnostics.Eventing
 Imports Newtonsoft.Json
 Imports Microsoft.VisualBasic.CompilerServices

@@ -2,7 +2,7 @@ Option Explicit On
 Imports System.Data.SqlTypes
 Imports AlveZa.Global
 Imports DataservData
-Imports DataservManualOperations
+Imports AlveZa.BeltadorManualOperations
 Imports AlveZa.Components
 
 Module modBeltadorTags

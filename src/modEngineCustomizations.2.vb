@@ -11,7 +11,7 @@ Imports IPAddressUtility
 Imports System.IO
 Imports AlveZa.Authentication
 Imports System.Threading
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports AlveZa.Components.Cycle
 Imports AlveZa.Components.Tags.TagGroup
 Imports AlveZa.DataSources

@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.ServiceProcess
 Imports System.Data.OleDb
 Imports AlveZa.AutodiscoveryParse
-Imports DataservAutoDiscovery.Objects
+Imports BeltadorAutoDiscovery.Objects
 Imports System.IO.Ports
 Imports DataservMessaging
 Imports System.IO
@@ -10,10 +10,10 @@ Imports DataservPlugin
 Imports DataservSampling
 Imports DataservImport
 Imports DataservFileTemplate
-Imports DataservTag
-Imports DataservEngineerTools.OptionCodes
+Imports BeltadorTag
+Imports BeltadorEngineerTools.OptionCodes
 Imports Oracle.ManagedDataAccess.Client
-Imports DataservCustomizations.WebServiceCalls
+Imports BeltadorCustomizations.WebServiceCalls
 
 Partial Module modEngineCustomizations
 

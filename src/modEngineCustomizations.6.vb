@@ -5,10 +5,10 @@ Imports DataservCustomizations
 Imports DataservCustomizations.ISO_15765_DPA_5
 Imports DataservCustomizations.ISO_15765_DPA_5.m15765_Declarations
 Imports AlveZa.Components.Tags
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports DataservHybridUI
-Imports DataservScanning
-Imports DataservTag
+Imports BeltadorScanning
+Imports BeltadorTag
 Imports Newtonsoft.Json
 Imports ParallelExtensionsExtras
 

@@ -4,7 +4,7 @@ Imports DataservCustomizations.RP1210_DPA_5
 Imports DataservData
 Imports AlveZa.Components.Tags
 Imports AlveZa.modEngineCustomizations
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports System.Collections.Concurrent
 Imports System.Collections.ObjectModel
 Imports System.Runtime.ExceptionServices

@@ -1,9 +1,9 @@
 Imports System.IO
 Imports DataservCustomizations.RP1210_DPA_5
 Imports DataservData
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports DataservNeighborhood
-Imports DataservTag
+Imports BeltadorTag
 Imports Newtonsoft.Json
 Imports SerialPort
 Imports ParallelExtensionsExtras

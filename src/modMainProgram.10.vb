@@ -9,20 +9,20 @@ Imports System.Threading.Thread
 Imports System.Text.RegularExpressions
 Imports System.Security.Cryptography
 Imports System.Reflection
-Imports DataservComponents.IDeviceController
+Imports BeltadorComponents.IDeviceController
 Imports DataservPLC.Device
-Imports DataservPLC.SLC500
+Imports BeltadorPLC.SLC500
 Imports DataservCycle
 Imports AlveZa.Components.Communications.HTTP.Protocol
 Imports AlveZa.[Global].Functions
 Imports BeltadorCycle.Cycle
-Imports DataservCommunications.TetraCOMM
+Imports BeltadorCommunications.TetraCOMM
 Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Communications.HTTP
 Imports DataservComponents
 Imports AlveZa.Components.Communications
-Imports DataservEngerineerTools.BeltadorAdministration
-Imports DataservEngerineerTools.BeltadorScheduledTasks
+Imports BeltadorEngerineerTools.BeltadorAdministration
+Imports BeltadorEngerineerTools.BeltadorScheduledTasks
 Imports System.ServiceProcess
 Imports DataservPLC
 Imports System.Threading
@@ -32,27 +32,27 @@ Imports Oracle.ManagedDataAccess.Client
 Imports Newtonsoft.Json
 Imports DocumentFormat.OpenXml.Drawing
 Imports System.IO.Compression
-Imports DataservEngerineerTools.BeltadorDataTransfer.Directory
+Imports BeltadorEngerineerTools.BeltadorDataTransfer.Directory
 Imports DataservWatchdog
 Imports DataservOptionCodes
-Imports DataservTranslation.TranslationHandler
+Imports BeltadorTranslation.TranslationHandler
 
 
 Imports Timer = System.Timers.Timer
 Imports InputSimulatorEx
-Imports DataservEngerineerTools.BeltadorDataTransfer
+Imports BeltadorEngerineerTools.BeltadorDataTransfer
 Imports DataservLookup
-Imports DataservEngerineerTools.BeltadorDataTransfer.Components
+Imports BeltadorEngerineerTools.BeltadorDataTransfer.Components
 Imports DataservCommandLine
 Imports DataservKeyComponent
 Imports SerialPort = System.IO.Ports.SerialPort
 Imports DataservSecurity
 
-Imports DataservEngerineerTools.BeltadorDataTransfer.Transports.Ipc
+Imports BeltadorEngerineerTools.BeltadorDataTransfer.Transports.Ipc
 Imports Autodiscovery = BeltadorAutoDiscovery
 Imports DataservAutoDiscovery
 Imports DataservComponents.SnifferTests
-Imports DataservComponents.SnifferTests.Protocol.Data
+Imports BeltadorComponents.SnifferTests.Protocol.Data
 Imports DataservComponents.SnifferTests.Data
 Imports DataservAnalytics
 

@@ -5,7 +5,7 @@ Imports AlveZa.Components.Tags
 Imports AlveZa.Components.Communications
 Imports AlveZa.Components.Communications.Management
 Imports DataservData
-Imports DataservData.FileDataOperations
+Imports AlveZa.BeltadorData.FileDataOperations
 Imports System.Threading
 Imports System.Timers
 Imports DataservAdministration
@@ -18,17 +18,17 @@ Imports DataservCommunications
 Imports DataservLog
 Imports DataservSecurity
 Imports System.IO
-Imports DataservGlobal
+Imports BeltadorGlobal
 
 Imports DataservTranslation
 Imports DataservComponents
 Imports DataservSampling
 Imports System.Data.SqlTypes
-Imports DataservCycle.Requesting
+Imports BeltadorCycle.Requesting
 Imports System.Reflection
 Imports BeltadorData
 Imports DataservAutoDiscovery
-Imports DataservManualOperations
+Imports BeltadorManualOperations
 Imports DataservPLC
 Imports System.Runtime.Remoting
 Imports DataservGraphics

@@ -6,7 +6,7 @@ Imports AlveZa.Components.Graphics
 Imports AlveZa.Components.Tags
 Imports DataservImport
 Imports DataservKeyComponent
-Imports DataservManualOperations
+Imports BeltadorManualOperations
 Imports DataservOptionCodes
 Imports DataservPLC
 Imports DataservPLC.Transport

@@ -4,24 +4,24 @@ Imports System.Security.Cryptography
 Imports System.Xml.Serialization
 
 Imports DataservData
-Imports DataservData.PlcData
-Imports DataservData.DataHelper.Note
+Imports BeltadorData.PlcData
+Imports BeltadorData.DataHelper.Note
 Imports DataservLog
 Imports DataservLookup
-Imports DataservManualOperations
+Imports BeltadorManualOperations
 Imports System.ServiceProcess
 Imports System.Text.RegularExpressions
-Imports DataservEngineGModuleMisc
-Imports DataservData.XML_Helper
-Imports DataservData.FileTemplate
+Imports AlveZa.BeltadorEngineGModuleMisc
+Imports BeltadorData.XML_Helper
+Imports BeltadorData.FileTemplate
 Imports DataservSecurity
 Imports DataservCommandLine
 Imports DataservTranslation
 Imports DataservSampling
 Imports DataservNotification
 Imports DataservScheduledTasks
-Imports DataservLookup.Renderer
-Imports DataservData.XML_Helper.Configuration
+Imports BeltadorLookup.Renderer
+Imports BeltadorData.XML_Helper.Configuration
 Imports DataservGraphics
 Imports DataservNeighborhood
 Imports DataservKeyComponent
@@ -31,7 +31,7 @@ Imports AlveZa.Components.NoteList
 Imports AlveZa.Components.Graphics
 Imports AlveZa.Components.HardwareModules
 
-Imports DataservDesktopStream
+Imports BeltadorDesktopStream
 Imports DataservCommunications
 Imports DataservPLC.Device
 Imports DataservPLC.PLC

@@ -16,12 +16,12 @@ Imports AlveZa.Global
 Imports AlveZa.Shared.Log
 Imports DataservPLC
 Imports DataservPLC.PLC
-Imports DataservPLC.DeviceMap
-Imports DataservGraphics.Shared
+Imports BeltadorPLC.DeviceMap
+Imports BeltadorGraphics.Shared
 Imports DataservNotification
 Imports System.Data.SqlClient
 Imports System.IO
-Imports DataservData.CustomValidation
+Imports AlveZa.BeltadorData.CustomValidation
 Imports DataservLog
 Imports DataservFileTemplate
 Imports DataservFileTemplate.FileTemplate
@@ -32,25 +32,25 @@ Imports System.Drawing.Printing
 Imports DataservCycle
 Imports DataservCycle.Circuit
 Imports DataservWatchdog
-Imports DataservManualOperations.ManualSystemOperation
-Imports DataservData.ManualOperations
+Imports BeltadorManualOperations.ManualSystemOperation
+Imports AlveZa.BeltadorData.ManualOperations
 Imports System.Reflection
-Imports DataservData.DataPreProcessors
-Imports DataservData.DataPostProcessors
-Imports DataservData.ScheduledTasks
+Imports AlveZa.BeltadorData.DataPreProcessors
+Imports AlveZa.BeltadorData.DataPostProcessors
+Imports AlveZa.BeltadorData.ScheduledTasks
 Imports DataservData.CircuitActivationEventArgs
-Imports DataservData.ManualOperations.ManualSystemOperationTypes
-Imports DataservData.ManualOperations.ManualSystemOperations
+Imports AlveZa.BeltadorData.ManualOperations.ManualSystemOperationTypes
+Imports AlveZa.BeltadorData.ManualOperations.ManualSystemOperations
 Imports DataservLog.LogItem
-Imports DataservData.Shift
-Imports DataservData.Crew
+Imports AlveZa.BeltadorData.Shift
+Imports AlveZa.BeltadorData.Crew
 
 Imports DataservEngineerTools
-Imports DataservEngineerTools.EngineerToolsCore
+Imports BeltadorEngineerTools.EngineerToolsCore
 Imports DataservScheduledTasks
 Imports DataservMessaging
-Imports DataservParseEngine.RegularExpression
-Imports DataservSampling.Sampling
+Imports BeltadorParseEngine.RegularExpression
+Imports BeltadorSampling.Sampling
 Imports DataservCustomizations.CustomizationHandler
 
 Partial Public Module modMainProgram

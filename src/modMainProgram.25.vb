@@ -2,14 +2,14 @@ Imports DataservCommandLine
 Imports DataservCommunications
 Imports DataservCycle
 Imports DataservData
-Imports DataservData.Configuration
+Imports BeltadorData.Configuration
 Imports DataservEnvironment
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports DataservKeyComponent
 Imports DataservMessaging
 Imports DataservPLC.Device
 Imports DataservPlugin
-Imports DataservTag
+Imports BeltadorTag
 Imports System.Reflection
 Imports WindowsInput
 Imports DataservTranslation

@@ -1,11 +1,11 @@
 Imports DataservCustomizations
 Imports DataservCustomizations.BrineNex
-Imports DataservData.Components.Events
+Imports BeltadorData.Components.Events
 Imports AlveZa.Components.Operations
 Imports AlveZa.Components.Tags
-Imports DataservGlobal
-Imports DataservManualOperations.Components
-Imports DataservParseEngine.Components
+Imports BeltadorGlobal
+Imports BeltadorManualOperations.Components
+Imports BeltadorParseEngine.Components
 Imports DataservTetraCOMM
 Imports System.Threading
 

@@ -2,13 +2,13 @@ Imports DataservParseEngine.TagParsing
 Imports AlveZa.Components.Tags
 Imports DataservPLC.Device
 Imports DataservPLC.Comm
-Imports DataservClient
+Imports AlveZa.DataservClient
 Imports System.IO
 Imports System.ServiceProcess
 Imports DataservLog
 Imports AlveZa.DataservCore
 Imports DataservData
-Imports DataservNotifications
+Imports AlveZa.DataservNotifications
 Imports DataservCore.Operations.Admin
 Imports System.Data
 Imports System.Data.OleDb
@@ -49,7 +49,7 @@ Imports System.Net.Http
 Imports Oracle.ManagedDataAccess.Client
 Imports DataservCycle
 Imports DataservTranslation
-Imports DataservOperations
+Imports AlveZa.DataservOperations
 Imports DataservWatchdog
 Imports DataservManualOperations
 Imports DataservKeyComponent

@@ -14,8 +14,8 @@ Imports AlveZa.Components.Mathematics
 Imports DataservPLC
 Imports DataservPLC.Device
 Imports DataservPLC.Transport
-Imports DataservPLC.Transport.ModbusMaster
-Imports DataservPLC.Tags
+Imports BeltadorPLC.Transport.ModbusMaster
+Imports BeltadorPLC.Tags
 Imports AlveZa.Extensions
 Imports DataservCycle
 Imports System.Threading

@@ -2,7 +2,7 @@ Imports System.Threading
 Imports System.Threading.Tasks
 Imports System.Data.OleDb
 Imports DataservData
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports DataservComponents
 Imports System.IO
 Imports System.Data.SqlClient

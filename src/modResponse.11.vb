@@ -26,7 +26,7 @@ Imports DataservAnalytics
 Imports System.Data.SqlClient
 Imports DataservSampling
 Imports DataservCycle
-Imports DataservTag
+Imports BeltadorTag
 Imports System.Data.Common
 Imports DataservScheduledTasks
 Imports DataservSecurity
@@ -40,9 +40,9 @@ Imports DataservParseEngine
 Imports DataservNeighborhood
 Imports DataservTetraCOMM
 Imports DataservAutoDiscovery
-Imports DataservManualOperations
+Imports BeltadorManualOperations
 Imports System.Net.NetworkInformation
-Imports DataservDesktopStream
+Imports BeltadorDesktopStream
 Imports System.Security.Cryptography
 Imports DataservTranslation
 Imports System.ComponentModel

@@ -17,7 +17,7 @@ Imports AlveZa.Components.FileTemplates
 Imports AlveZa.Global
 Imports AlveZa.Components.WorkOrders.LookupProperty
 Imports DataservData
-Imports DataservGlobal
+Imports BeltadorGlobal
 Imports DataservCustomizations
 Imports DataservCycle
 

@@ -6,7 +6,7 @@ Imports AlveZa.Global
 Imports AlveZa.Components.Tags
 Imports DataservPLC
 Imports System.IO
-Imports DataservManualOperations
+Imports BeltadorManualOperations
 Imports DataservData
 Imports AlveZa.Components.Artemis
 

@@ -8,11 +8,11 @@ Imports AlveZa.Components.Tags.Tag
 Imports AlveZa.Global
 Imports DataservEnvironment
 Imports DataservLog
-Imports DataservManualOperations
+Imports BeltadorManualOperations
 Imports DataservNeighborhood
 Imports DataservOptionCodes
 Imports DataservPlugin
-Imports DataservTag
+Imports BeltadorTag
 Imports DataservTranslation
 Imports DataservWatchdog
 Imports Newtonsoft.Json
