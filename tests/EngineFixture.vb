@@ -15,6 +15,8 @@ Public Class EngineFixture
 
     Public Sub New()
         DataPath = CopySampleConfiguration()
+        ' Its own port, so an engine already on the default port is not asked to take over.
+        Args.Mappings("LISTENPORT") = "19439"
         Args.Mappings("NOLOCALUPDATE") = ""
         Args.Mappings("NODEFAULTPAGE") = ""
         Configuration.ConfigurationDataPath = DataPath
