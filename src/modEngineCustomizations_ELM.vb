@@ -1314,13 +1314,16 @@ Module modEngineCustomizations_ELM
         _CloseRequested = True
 
         If _udpServer IsNot Nothing Then
+            ' Closing completes the pending receive, whose callback starts another receive while
+            ' _udpServer is set, so it is cleared before the close.
+            Dim server As UdpClient = _udpServer
+            _udpServer = Nothing
             Try
-                _udpServer.Client.Shutdown(SocketShutdown.Both)
-                _udpServer.Close()
+                server.Client.Shutdown(SocketShutdown.Both)
+                server.Close()
             Catch ex As Exception
 
             End Try
-            _udpServer = Nothing
         End If
 
         If _udpClient IsNot Nothing Then

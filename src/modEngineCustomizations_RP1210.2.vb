@@ -264,11 +264,13 @@ Partial Public Module modEngineCustomizations_RP1210
                          End Try
                      End Function)
             ' Started whether or not the connection succeeded. It sleeps only after an exception,
-            ' so an empty poll loops straight back.
+            ' so an empty poll loops straight back. It ends when the link is closed
+            ' (CloseRequested), as the read timer of an adapter link does; the next start of
+            ' monitoring starts another.
             Task.Run(Async Function()
 
                          Try
-                             Do Until 1 = 2
+                             Do Until CAN_RP1210_IsClosed
 
                                  Try
                                      Dim pcanframes As List(Of PCAN_GATEWAY_CAN_FD_FRAME) = PCANGatewaySocketConnect.GetPCANFrames()

@@ -49,7 +49,7 @@ Imports System.ComponentModel
 
 Partial Module modResponse
 
-	Dim objSyncLock As Object
+	Dim objSyncLock As New Object
 
 #Region "Command Response"
 

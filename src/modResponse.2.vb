@@ -175,6 +175,40 @@ Partial Friend Module modResponse
 
     End Sub
     Private Sub RespondChildRowsAndDetails(ByVal myRequest As AlveZa.Components.Communications.Request)
+        ' TABLE names the parent table and every other parameter one of its fields (FIELD=value).
+        ' The answer holds the parent rows that match (their details) and, for each relation of
+        ' that table, the child rows related to them.
+        Dim parentTable As DataservData.Table = AllDataservTables(CStr(myRequest.QueryString("TABLE")))
+        If parentTable Is Nothing Then
+            RespondBadCommand(myRequest, "Table '" & CStr(myRequest.QueryString("TABLE")) & "' does not exist.")
+            Exit Sub
+        End If
+        Dim parentCriteria As New DataservData.CriterionCollection
+        For Each sKey As String In myRequest.GetCleanQueryString().Keys
+            If sKey.ToUpper <> "TABLE" Then parentCriteria.Add(New DataservData.Criterion(parentTable.Fields(sKey), DataservData.Criterion.CompareType.Equal, myRequest.QueryString(sKey)))
+        Next
+        Dim dsResult As New DataSet
+        Dim dtParent As DataTable = parentTable.Database.GetData(parentTable, parentCriteria, "", ComponentModel.ListSortDirection.Ascending)
+        dtParent.TableName = parentTable.Name
+        dsResult.Tables.Add(dtParent)
+        For Each myRelation As DataservData.Relation In AllDataservTableRelations
+            Dim childTable As DataservData.Table = AllDataservTables(myRelation.ChildTable)
+            If Not myRelation.ParentTable.Equals(parentTable.Name, StringComparison.OrdinalIgnoreCase) OrElse childTable Is Nothing Then Continue For
+            Dim dtChildren As DataTable = Nothing
+            For Each drParent As DataRow In dtParent.Rows
+                Dim childCriteria As New DataservData.CriterionCollection
+                For Each myField As DataservData.RelationField In myRelation.RelationFields
+                    childCriteria.Add(New DataservData.Criterion(childTable.Fields(myField.ChildField), DataservData.Criterion.CompareType.Equal, drParent(myField.ParentField)))
+                Next
+                Dim dtRows As DataTable = childTable.Database.GetData(childTable, childCriteria, "", ComponentModel.ListSortDirection.Ascending)
+                If dtChildren Is Nothing Then dtChildren = dtRows Else dtChildren.Merge(dtRows)
+            Next
+            If dtChildren IsNot Nothing AndAlso Not dsResult.Tables.Contains(childTable.Name) Then
+                dtChildren.TableName = childTable.Name
+                dsResult.Tables.Add(dtChildren)
+            End If
+        Next
+        RespondSerializedObject(myRequest, AlveZa.Global.Functions.SerializeToBase64(dsResult), dsResult.GetType.ToString, "1", False)
     End Sub
     Private Sub RespondRunThisModelComponents(ByVal myRequest As AlveZa.Components.Communications.Request)
         'This is sort of a combination of Respond All and Get All Lookups

@@ -91,6 +91,9 @@ Partial Friend Module modResponse
 
         barcodeImage.Save(myRequest.Client.ConnectionStream, Drawing.Imaging.ImageFormat.Bmp)
 
+        myRequest.Client.Socket.Shutdown(Net.Sockets.SocketShutdown.Both)
+        myRequest.Satisfied = True
+
     End Sub
 
     Private Sub RespondIgnoreDSVersionUpdate(ByVal myRequest As Request)

@@ -8,8 +8,8 @@ Partial Module modResponse
     ''' <summary>
     ''' Called by RequestController's loop for each request. The command is the request's path:
     ''' a handler's name without "Respond" (READ, STARTCYCLE, SECURITYGETUSERLIST...), a few
-    ''' names clients use for the same handlers, or the name of a manual operation. Anything else
-    ''' gets RespondBadCommand.
+    ''' names clients use for the same handlers, the name of a manual operation, or the path of a
+    ''' file, which RespondHTTPFile serves. Anything else gets RespondBadCommand.
     ''' </summary>
     Public Sub HandleRequest(ByVal myRequest As Request)
         Select Case myRequest.MainCommand.ToUpper
@@ -49,7 +49,6 @@ Partial Module modResponse
             Case "DIRECTORYINFO" : RespondDirectoryInfo(myRequest)
             Case "GETDRIVES" : RespondGetDrives(myRequest)
             Case "GETBACKUP" : RespondGetBackup(myRequest)
-            Case "HTTPFILE" : RespondHTTPFile(myRequest)
             Case "RESTART" : RespondRestart(myRequest)
             Case "ADDTOLOG" : RespondAddToLog(myRequest)
             Case "TOGGLEVISIBILITY" : RespondToggleVisibility(myRequest)
@@ -90,6 +89,8 @@ Partial Module modResponse
                 Dim myOperation As Operation = FindManualOperation(myRequest.MainCommand)
                 If myOperation IsNot Nothing Then
                     RespondManualOperation(myRequest, CType(Functions.Clone(myOperation), Operation))
+                ElseIf File.Exists(myRequest.MainCommand) Then
+                    RespondHTTPFile(myRequest)
                 Else
                     AllDataservLog.AddLogItem("Unrecognized request '" & myRequest.OriginalRequest & "'", LogItem.DataservEvents.RequestUnrecognized, LogLevel.Info)
                     RespondBadCommand(myRequest, "Unrecognized command '" & myRequest.MainCommand & "'")

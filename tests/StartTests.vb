@@ -15,10 +15,14 @@ Public Class LicenceAndExitTests
         Dim dataPath = EngineFixture.CopySampleConfiguration()
         Using engine = StartProcess("AlveZa.exe", "/CONFIGURATIONDATAPATH:" & dataPath & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19438")
             ' The licence window is modal; closing it lets Main go on to its exit.
-            Using xdotool = Process.Start(New ProcessStartInfo("xdotool", "search --sync --name ""Invalid License"" windowfocus --sync key Escape") With {.UseShellExecute = False})
-                Assert.True(xdotool.WaitForExit(60000))
-            End Using
-            Assert.True(engine.WaitForExit(30000))
+            Dim closing As New ProcessStartInfo("xdotool", "search --sync --name ""Invalid License"" windowfocus --sync key Escape") With {.UseShellExecute = False}
+            For attempt = 1 To 30
+                Using xdotool = Process.Start(closing)
+                    If Not xdotool.WaitForExit(10000) Then xdotool.Kill()
+                End Using
+                If engine.WaitForExit(1000) Then Exit For
+            Next
+            Assert.True(engine.HasExited)
             Assert.Equal(12, engine.ExitCode)
         End Using
         Assert.False(File.Exists(Path.Combine(dataPath, "CycleState.bin")))
@@ -76,6 +80,13 @@ Public Class StartTests
         Dim answer = XDocument.Parse(_engine.Send("LaunchHMI?"))
         Assert.Equal("1", answer...<ResponseStatus>.Value)
         Assert.Equal("GET /LaunchHMI?", answer...<OriginalRequest>.Value)
+        ' No HMI is installed here: the launch fails with the program's own message box.
+        Dim failure As Form = Nothing
+        Assert.True(EngineFixture.WaitFor(Function()
+                                              _engine.OnUi(Sub() failure = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Controls.Cast(Of Control).Any(Function(c) c.Text.StartsWith("Failure Launching HMI"))))
+                                              Return failure IsNot Nothing
+                                          End Function))
+        failure.Invoke(Sub() failure.Close())
     End Sub
 
     <Fact>

@@ -1,0 +1,262 @@
+Imports AlveZa
+Imports AlveZa.Components.Tags
+Imports AlveZa.Global
+Imports DataservSecurity
+
+''' <summary>
+''' Client requests sent to the engine's listener reach their handlers (modResponse*) and answer
+''' with what the handler computes from the request and the sample configuration.
+''' </summary>
+<Collection("Engine")>
+Public Class RequestTests
+
+    Private ReadOnly _engine As EngineFixture
+
+    Public Sub New(engine As EngineFixture)
+        _engine = engine
+    End Sub
+
+    ''' <summary>The Response rows of the answer: status, object class and object data.</summary>
+    Private Function Ask(request As String) As List(Of (Status As String, ObjectClass As String, Data As String))
+        Return XDocument.Parse(_engine.Send(request)).Root.Elements("Response").
+            Select(Function(r) (r.<ResponseStatus>.Value, r.<ObjectClass>.Value, r.<ObjectData>.Value)).ToList
+    End Function
+
+    ''' <summary>A one-row answer as "status:data".</summary>
+    Private Function Say(request As String) As String
+        Dim answer = Ask(request).Single
+        Return answer.Status & ":" & answer.Data
+    End Function
+
+    ''' <summary>The object a row of the answer carries.</summary>
+    Private Function Obj(Of T)(request As String, Optional row As Integer = 0) As T
+        Return CType(Functions.DeserializeFromBase64(Ask(request)(row).Data), T)
+    End Function
+
+    Private Shared Function Q(value As Object) As String
+        Return Uri.EscapeDataString(If(TypeOf value Is String, CStr(value), Functions.SerializeToBase64(value)))
+    End Function
+
+    ''' <summary>The SampleRecipes rows, as AllRecipeComponents sends them.</summary>
+    Private Function RecipeRows(model As String) As DataRow()
+        Return Obj(Of DataTable)("AllRecipeComponents?RECIPENAME=SampleRecipe", 1).Select("ModelNumber='" & model & "'")
+    End Function
+
+    <Fact>
+    Public Sub DataRequestsReadWriteSyncAndDeleteRows()
+        Assert.NotNull(Obj(Of DataservData.TableCollection)("AllTables?")("SampleRecipes"))
+
+        Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T8-DATA&TestPressure_NEW=42"))
+        Dim row = RecipeRows("T8-DATA").Single
+        Assert.Equal(42.0, CDbl(row("TestPressure")))
+
+        ' SyncData replaces the table's rows with the ones sent (here: the same, one value changed).
+        Dim rows = Obj(Of DataTable)("AllRecipeComponents?RECIPENAME=SampleRecipe", 1)
+        rows.Select("ModelNumber='T8-DATA'")(0)("TestPressure") = 44
+        Dim data As New DataSet
+        data.Tables.Add(rows)
+        Dim packed = Convert.ToBase64String(Functions.SerializeToMemoryStream(data).Compress(True))
+        Assert.Equal("1:Table Synced Successfully.", Say("SyncData?BeltadorTable=" & Q(modMainProgram.AllDataservTables("SampleRecipes")) & "&Dataset=" & Q(packed)))
+        Assert.Equal(44.0, CDbl(RecipeRows("T8-DATA").Single()("TestPressure")))
+        Assert.Single(RecipeRows("SAMPLE-MODEL"))
+        Assert.Equal(44.0, CDbl(Obj(Of DataSet)("ChildRowsAndDetails?TABLE=SampleRecipes&ModelNumber=T8-DATA").Tables("SampleRecipes").Rows.Cast(Of DataRow).Single()("TestPressure")))
+
+        Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&ID_OLD=" & CStr(row("ID")) & "&ModelNumber_OLD=T8-DATA"))
+        Assert.Empty(RecipeRows("T8-DATA"))
+
+        ' No sister systems are configured: replication has nobody to send to.
+        Assert.Equal("1:Success", Say("ReplicateTableData?TableToSync=SampleRecipes"))
+        Assert.Equal("0:Table 'Nope' does not exist.", Say("ReplicateTableData?TableToSync=Nope"))
+        Assert.Equal("1:Success", Say("ReplicateCommand?CommandToSend=" & Q(Functions.SerializeToBase64("GET /AllTables?"))))
+    End Sub
+
+    <Fact>
+    Public Sub RecipeRequestsDescribeAndUpdateModels()
+        Assert.NotNull(Obj(Of DataservCycle.RecipeCollection)("AllRecipes?")("SampleRecipe"))
+        Assert.Equal({"1", "DataservData.LookupListCollection"}, Ask("IDLookups?").Select(Function(a) {a.Status, a.ObjectClass}).Single)
+        Assert.Equal("SampleRecipe", Obj(Of DataservCycle.Recipe)("AllRecipeComponents?RECIPENAME=SampleRecipe", 2).Name)
+        Assert.Contains("DataservCycle.CycleCollection", Ask("RunThisModelComponents?").Select(Function(a) a.ObjectClass))
+
+        Dim sampleValue = CDbl(RecipeRows("SAMPLE-MODEL").Single()("TestPressure"))
+        Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T8-RECIPE&TestPressure_NEW=1"))
+        Assert.Equal("1:UpdateMultipleRows Successful", Say("UpdateMultipleModels?RECIPENAME=SampleRecipe&MODELLIST='T8-RECIPE'&TestPressure=2"))
+        Assert.Equal(2.0, CDbl(RecipeRows("T8-RECIPE").Single()("TestPressure")))
+        ' A global preset sets the field in every row; the sample model is given its own value.
+        Assert.Equal("1:All Records Updated", Say("SetGlobalPreset?RECIPENAME=SampleRecipe&RECIPEFIELD=TestPressure&NEWVALUE=" & sampleValue))
+        Assert.Equal(sampleValue, CDbl(RecipeRows("T8-RECIPE").Single()("TestPressure")))
+        Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&ModelNumber_OLD=T8-RECIPE"))
+
+        Assert.Equal("0:CYCLE is currently not a supported GETXAML object type.", Say("XAML?OBJECTTYPE=CYCLE&OBJECTNAME=SampleCycle"))
+        ' The sample cycle names no scanner-enabled and numeric-mode tags, so it cannot be run.
+        Assert.StartsWith("0:Cycle 'SampleCycle' has an invalid", Say("RunThisModel?CYCLE=SampleCycle&SCANITEMS=" & Q(modMainProgram.LoadScanItems())))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigurationRequestsReadAndUpdateTheConfiguration()
+        Dim items = Obj(Of DataTable)("AllEnvironmentComponents?", 1)
+        Assert.Equal("SAMPLE-0001", items.Select("Name='RENSANORSerial'")(0)("Value"))
+        Try
+            Assert.Equal("1:Environment Updated Successfully.", Say("UpdateEnvironmentItem?ITEMNAME=CurrentLanguage&ITEMVALUE=1"))
+            Assert.Equal(1, modMainProgram.AllDataservEnvironmentItems("CurrentLanguage").Value)
+            Assert.Equal("1", Obj(Of DataTable)("AllEnvironmentComponents?", 1).Select("Name='CurrentLanguage'")(0)("Value"))
+        Finally
+            Say("UpdateEnvironmentItem?ITEMNAME=CurrentLanguage&ITEMVALUE=0")
+        End Try
+        Assert.Equal("0:Environment Item 'Nope' Not Found", Say("UpdateEnvironmentItem?ITEMNAME=Nope&ITEMVALUE=1"))
+
+        Assert.Contains("DataservData.RelationCollection", Ask("AllOutputComponents?").Select(Function(a) a.ObjectClass))
+        Assert.Equal(AlveZa.[Global].Constants.MODBUS, _engine.Send("Schema?SCHEMA=MODBUS"))
+        Assert.Equal("0:Constant 'NOPE' does not exist.", Say("Schema?SCHEMA=NOPE"))
+        ' The engine's own mail configuration, sent back to it, is applied again.
+        Dim mail As New DataServFile(_engine.DataPath & "MailConfiguration.encrypted")
+        Assert.Equal("1:Updated Mail Configuration Applied Successfully and Previous Version Backed Up.", Say("UpdateMailConfiguration?File=" & Q(mail)))
+        Assert.EndsWith("CriticalConfigurationCollection", Ask("CriticalConfigurationIssues?").Single.ObjectClass)
+    End Sub
+
+    <Fact>
+    Public Sub TagRequestsReadTagsAndWriteThroughThePlc()
+        Assert.Equal("SetPressure", Obj(Of Tag)("Read?TAGSCOPE=TAG&TAGNAME=TAGGROUP::Station::TAG::SetPressure").Name)
+        Assert.Equal(3, Obj(Of TagGroup)("Read?TAGSCOPE=TAGGROUP&GROUPNAME=Press").Tags.Count)
+        Assert.NotNull(Obj(Of TagList)("Read?TAGSCOPE=TAGLIST").Tag("TAGGROUP::Press::TAG::Valves"))
+
+        ' The Press group is served by SamplePLC, which cannot be reached.
+        Assert.Equal("0:Failed Writing To PLC 'SamplePLC', Aborting Write", Say("Write?WRITESTYLE=KEYPAIR&TAGGROUP::Press::TAG::Pressure=5"))
+        Assert.Equal("0:Tag by Tag Write Failed.  Invalid Tag Supplied 'TAGGROUP::Press::TAG::Nope'", Say("WriteSpecificTags?TAGGROUP::Press::TAG::Nope=5"))
+        Assert.Equal("0:Taggroup 'Press' Failed to Write, Response Code -1", Say("WriteTagGroup?GROUPNAME=Press&VALUES=1,False,5"))
+        Assert.Equal("0:Tag/Value Length Mismatch: 1 values, 3 tags.", Say("Write?WRITESTYLE=CSV&GROUPNAME=Press&VALUES=1"))
+        Assert.Equal("1:Tag Write Success", Say("Write?WRITESTYLE=MOMENTARY&TOGGLETAG=TAGGROUP::Press::TAG::Horn"))
+        Assert.Equal("0:Invalid Write Style Supplied", Say("Write?WRITESTYLE=OTHER"))
+        Assert.StartsWith("0:Failed to Write Bit: 'PLC 'SamplePLC' at 127.0.0.1 is not connected", Say("WriteBit?TAG=TAGGROUP::Press::TAG::Valves&BITPOS=2&VALUE=1"))
+        Assert.Equal("0:The Type 'Real' Cannot be Written by Bit.", Say("WriteBit?TAG=TAGGROUP::Press::TAG::Pressure&BITPOS=2&VALUE=1"))
+        Assert.Equal("0:Could not locate Coil", Say("WriteFlowmeterCoil?FLOWMETER=Main&COIL=Valve&VALUE=True"))
+
+        Assert.Equal("1:" & _engine.DataPath, Say("SpecialTag?SPECIALTAG=ConfigurationDataPath"))
+        ' The barcode comes as a bitmap, and the engine ends the connection after it.
+        Dim bitmap = Task.Run(Function() _engine.Send("GetBarcode?SYMBOLOGY=1&BARCODETEXT=T8&LABELTEXT=T8&BARHEIGHT=40&UNITPIXELSIZE=2&FONTFAMILY=Arial&FONTSIZE=8&FONTSTYLE=0&FORECOLOR=-16777216&BACKCOLOR=-1&TEXTFORECOLOR=-16777216&TEXTBACKCOLOR=-1&TEXTLOCATION=0&CHECKDIGIT=False"))
+        Assert.True(bitmap.Wait(30000))
+        Assert.StartsWith("BM", bitmap.Result)
+    End Sub
+
+    <Fact>
+    Public Sub FileRequestsStoreSendListAndRemoveFiles()
+        Dim folder = _engine.DataPath & "t8files" & IO.Path.DirectorySeparatorChar
+        Dim note As New DataServFile With {.Name = "note.txt", .FileBytes = Text.Encoding.UTF8.GetBytes("hello")}
+        Assert.Equal("1:File note.txt saved to '" & folder & "'", Say("PutFile?Path=" & Q(folder) & "&File=" & Q(note)))
+        Assert.Equal("hello", Text.Encoding.UTF8.GetString(Obj(Of DataServFile)("File?PATH=" & Q(folder & "note.txt")).FileBytes))
+        Assert.Equal("note.txt", Obj(Of DataservFileCollection)("Directory?PATH=" & Q(folder)).Single.Name)
+        Assert.Equal({"note.txt"}, Obj(Of DataservDirectoryInfo)("DirectoryInfo?PATH=" & Q(folder)).Files)
+        Assert.Equal("hello", _engine.Send(Q(folder & "note.txt")))
+        Assert.Equal("1:File " & folder & "note.txt Removed.", Say("RemoveFile?PERMANENT=TRUE&PATH=" & Q(folder & "note.txt")))
+        Assert.Equal("0:File '" & folder & "note.txt' does not exist.", Say("File?PATH=" & Q(folder & "note.txt")))
+
+        Assert.Equal("1:File shot.png saved to '" & IO.Path.Combine(_engine.DataPath, "ScreenRequests", "Main") & "'",
+                     Say("RequestRespondScreenRequest?OriginalRequest=" & Q("Screens\Main") & "&File=" & Q(New DataServFile With {.Name = "shot.png"})))
+        Assert.Equal("1", Ask("GetDrives?").Single.Status)
+        Dim backup = Obj(Of DataServFile)("GetBackup?")
+        Assert.StartsWith("ConfigurationBackup_", backup.Name)
+        Assert.Contains("Config/Tag.xml", Text.Encoding.ASCII.GetString(backup.FileBytes))
+
+        Assert.Equal("1:Event added to log succesfully", Say("AddToLog?MESSAGE=t8-note"))
+        Assert.Contains(modMainProgram.AllDataservLog.Items.ToArray, Function(i) i.Message.StartsWith("t8-note Remote From '127.0.0.1:"))
+        ' The console starts hidden: the first toggle shows it, the second hides it again.
+        Dim visible = Function()
+                          Dim shown As Boolean
+                          _engine.OnUi(Sub() shown = modMainProgram.DataservForm.Visible)
+                          Return shown
+                      End Function
+        Assert.Equal("1:Visibility Toggled", Say("ToggleVisibility?"))
+        Assert.True(EngineFixture.WaitFor(visible))
+        Assert.Equal("1:Visibility Toggled", Say("ToggleVisibility?"))
+        Assert.True(EngineFixture.WaitFor(Function() Not visible()))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateRequestsIgnoreAndCancelUpdates()
+        Dim ignored = CStr(modMainProgram.AllDataservEnvironmentItems("IgnoreUpdates").Value)
+        Try
+            Assert.Equal("1:All Version Updates Ignored", Say("IgnoreDSVersionUpdate?Version=All"))
+            Assert.Equal("All", CStr(modMainProgram.AllDataservEnvironmentItems("IgnoreUpdates").Value))
+        Finally
+            Say("UpdateEnvironmentItem?ITEMNAME=IgnoreUpdates&ITEMVALUE=" & Q(ignored))
+        End Try
+        Assert.Equal("1:Error Ignoring Update", Say("IgnoreDSVersionUpdate?"))
+        modDataservUpdate.HasDSUpdate = True
+        Assert.Equal("1:OK", Say("CancelDSUpdateTimer?"))
+        Assert.False(modDataservUpdate.HasDSUpdate)
+    End Sub
+
+    <Fact>
+    Public Sub CycleRequestsStartResetAndRunOperations()
+        Dim start = Ask("StartCycle?").Single
+        Assert.Equal("System.String", start.ObjectClass)
+        Assert.DoesNotContain("Exception", start.Data)
+        Assert.Equal("1:Cycles Wiped", Say("ResetAllCycles?"))
+
+        ' Manual operations are requested by name (ManualOperation.xml, PressSequence).
+        Assert.Equal("0:Sequence of Operations 'PressSequence' failed at step 'PressurizeLine'.  Internal Error: Error Number '-1' Writing Tag Group 'Press'", Say("PressurizeLine?Pressure=5"))
+        Assert.Equal("1:Sequence of Operations 'PressSequence' Completed Successfully", Say("SettleDelay?"))
+        Assert.Equal("0:Sequence of Operations 'PressSequence' failed at step 'ReadRecipeDatabase'.  Internal Error: Database Reads not yet Implemented", Say("ReadRecipeDatabase?"))
+
+        Assert.Equal("0:Customization - 'Nope' is not enabled, command cannot be performed.", Say("PerformCustomization?CUSTOMIZATION=Nope&COMMAND=Any"))
+        Assert.Equal("0:Annotation Request Failed. See log for details.", Say("RequestTableAnnotationRun?AnnotationName=Nope"))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityRequestsSignInAndAdministerUsers()
+        ' Clients send passwords encrypted with the security library's cipher.
+        Dim encrypted = Function(plain As String)
+                            Dim cipher As New IO.MemoryStream
+                            GetType(SecurityManager).GetMethod("Encrypt", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
+                                Invoke(Nothing, {New IO.MemoryStream(Text.Encoding.UTF8.GetBytes(plain)), cipher})
+                            Return Q(Convert.ToBase64String(cipher.ToArray))
+                        End Function
+        Dim password = encrypted("t8-secret")
+        Dim user = "t8-" & Guid.NewGuid.ToString("N"), group = user & "-group"
+
+        Assert.Equal("1:The supplied session key is not valid.", Say("SecurityGetUserList?"))
+        Dim open = Say("StartSession?NONPERSISTENT=1")
+        Assert.StartsWith("1:VALID:", open)
+        Dim key = "SESSIONKEY=" & open.Substring(8)
+
+        Assert.Equal("1:Success", Say("SecurityCreateUser?" & key & "&USERNAME=" & user & "&ISADMIN=True&PASSWORD=" & password))
+        Assert.StartsWith("1:VALID:", Say("StartSession?USERNAME=" & user & "&PASSWORD=" & password))
+        Assert.Equal("1:INVALID: Session can not be started, username or password are incorrect.",
+                     Say("StartSession?USERNAME=" & user & "&PASSWORD=" & encrypted("wrong")))
+
+        Assert.Equal("1:Success", Say("SecurityCreateNewGroup?" & key & "&GROUPNAME=" & group))
+        Assert.Equal("1:Success", Say("SecurityAddUserToGroup?" & key & "&USERNAME=" & user & "&GROUPNAME=" & group))
+        Assert.Equal({group}, Obj(Of List(Of String))("SecurityGetGroupsForUser?" & key & "&USERNAME=" & user))
+        Assert.Equal("1:Success", Say("SecurityUpdateGroupPermissions?" & key & "&GROUPNAME=" & group & "&PERMISSION=CanRunT8&ALLOWED=True"))
+        Assert.True(Obj(Of PermissionLevels)("SecurityGetPermissionsForUser?" & key & "&USERNAME=" & user).Permissions("CanRunT8"))
+        Assert.Contains(user, Obj(Of List(Of DataservUser))("SecurityGetUserList?" & key).Select(Function(u) u.Name))
+
+        Assert.Equal("1:Success", Say("SecurityRemoveGroup?" & key & "&GROUPNAME=" & group))
+        Assert.Equal("1:Success", Say("SecurityRemoveUser?" & key & "&USERNAME=" & user))
+        Assert.Equal("1:Failed: user '" & user & "' does not exist.", Say("SecurityRemoveUser?" & key & "&USERNAME=" & user))
+    End Sub
+
+    <Fact>
+    Public Sub MobileServiceModeRequestsAreConfirmedOnlyWhenThePlcEntersServiceMode()
+        Const Answer = "1:MobileServiceModeResponse?"
+        Assert.Equal(Answer & "State:Idle", Say("MobileServiceMode?Type=status"))
+        Dim pending = Say("MobileServiceMode?Type=request")
+        Dim guid = pending.Split("&"c)(1).Substring("Guid:".Length)
+        ' The QR code names the PLC (SamplePLC's address) and the session.
+        Assert.StartsWith(Answer & "State:Pending&Guid:" & guid & "&QrPayload:127.0.0.1:" & guid & "&ExpiresAt:", pending)
+        Assert.StartsWith(Answer & "State:Pending&Guid:" & guid, Say("MobileServiceMode?Type=status"))
+        ' No HMI settings name a run-mode tag, so the PLC never reports service mode.
+        Assert.Equal(Answer & "Allowed:False&PlcTransitionOk:False&State:Error&Error:PLC did not transition to service mode.",
+                     Say("MobileServiceMode?Type=confirm&Guid=" & guid))
+        Assert.Equal(Answer & "State:Idle", Say("MobileServiceMode?Type=status"))
+        Assert.Equal("0:Missing required query parameter 'Type'.", Say("MobileServiceMode?"))
+    End Sub
+
+    <Fact>
+    Public Sub ARequestNamingNoHandlerGetsABadCommandAnswer()
+        Dim answer = XDocument.Parse(_engine.Send("NoSuchCommand?A=1"))
+        Assert.Equal("0", answer...<ResponseStatus>.Value)
+        Assert.Equal("GET /NoSuchCommand?A=1", answer...<OriginalRequest>.Value)
+        Assert.Equal("Unrecognized command 'NoSuchCommand'", answer...<ObjectData>.Value)
+    End Sub
+
+End Class
