@@ -361,7 +361,7 @@ Public Module GenericSerialDeviceManager
                             doit = sp.WipeValue.Equals(currentTag.Value.ToString)
                         End If
 
-                        WipeSerialDeviceTags(sp)
+                        If doit Then WipeSerialDeviceTags(sp)
                     Catch ex As Exception
                         AllBeltadorLog.AddLogItem($"GenericSerialDeviceManager - Wipe for Device {sp.Name} - Failed", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace)
                     End Try

@@ -68,7 +68,7 @@ Public Module modDataservUpdate
     Public Function GetRemoteVersion() As String
         Dim ReturnValue As String = ""
         ' Construct the URL for the version.txt file
-        Dim versionUrl = "https://softwareupdate.example/DSE%203.0%20Latest%20Binaries/version.txt"
+        Dim versionUrl = UpdateServerFolder() & "version.txt"
         Try
             Using client As New WebClient()
                 ' Download the version.txt content
@@ -80,6 +80,13 @@ Public Module modDataservUpdate
         End Try
         ' Trim any whitespace or newline characters from the version string
         Return ReturnValue.Trim()
+    End Function
+
+    ''' <summary>The update server's folder: /UPDATESERVER: on the command line, else the maker's server.</summary>
+    Private Function UpdateServerFolder() As String
+        Dim folder As String = Nothing
+        If Not [Global].Args.Mappings.TryGetValue("UPDATESERVER", folder) OrElse folder = "" Then folder = "https://softwareupdate.example/DSE%203.0%20Latest%20Binaries/"
+        Return folder.TrimEnd("/"c) & "/"
     End Function
 
     ' ***** Handler to See if software is outdated *****
@@ -163,7 +170,7 @@ Public Module modDataservUpdate
         If File.Exists(saveLoc) Then
             Return True
         End If
-        Dim downloadLoc = $"https://softwareupdate.example/DSE%203.0%20Latest%20Binaries/{executable}"
+        Dim downloadLoc = UpdateServerFolder() & executable
         Try
             Using client As New WebClient()
                 client.DownloadFile(downloadLoc, saveLoc)

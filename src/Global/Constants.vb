@@ -58,7 +58,7 @@ Namespace [Global]
             "<xs:element minOccurs=""0"" name=""WipeTag"" type=""xs:string"" />" &
             "<xs:element minOccurs=""0"" name=""WipeValue"" type=""xs:string"" />" &
             "<xs:element minOccurs=""0"" maxOccurs=""unbounded"" name=""RegexValidator""><xs:complexType><xs:sequence>" &
-            "<xs:element name=""Pattern"" type=""xs:string"" />" &
+            "<xs:element name=""TagName"" type=""xs:string"" /><xs:element name=""Regex"" type=""xs:string"" />" &
             "</xs:sequence></xs:complexType></xs:element>" &
             "<xs:element minOccurs=""0"" maxOccurs=""unbounded"" name=""AcceptedValues""><xs:complexType><xs:sequence>" &
             "<xs:element name=""Value"" type=""xs:string"" />" &
