@@ -1,7 +1,8 @@
 ' Stand-in for the maker's DataservData library (not available): the database interfaces.
 ' What each one connects to here:
 ' - DataservSQLiteInterface: the SQLite file its connection string names (Data Source; a relative
-'   path is taken in the configuration data path's Databases folder), through Mono.Data.Sqlite.
+'   path is taken in the configuration data path's Databases folder), through Mono.Data.Sqlite. The
+'   program's SQL, written in T-SQL's forms, is translated by TSqlTranslator.
 ' - DataservSQLInterface (SQL Server): no SQL Server runs here. The connection maps to the SQLite
 '   file Databases/<database>.sqlite, <database> being the connection string's Database or
 '   Initial Catalog (a string that names none is refused). The program's T-SQL is translated to
@@ -45,6 +46,10 @@ Namespace Global.DataservData
             Return b.ConnectionString
         End Function
 
+        Protected Overrides Function TranslateSql(sSql As String) As String
+            Return TSqlTranslator.ToSqlite(sSql)
+        End Function
+
         Protected Overrides Function OpenConnection() As DbConnection
             Dim conn As New SqliteConnection(SqliteConnectionString())
             Try
@@ -81,10 +86,6 @@ Namespace Global.DataservData
 
         Protected Overrides Function QuoteName(sName As String) As String
             Return MyBase.QuoteName(BareName(sName))
-        End Function
-
-        Protected Overrides Function TranslateSql(sSql As String) As String
-            Return TSqlTranslator.ToSqlite(sSql)
         End Function
 
         ''' <summary>Besides plain statements: "IF NOT EXISTS (... sys.columns ...) BEGIN ... END" and

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's DataservData library (not available): T-SQL to SQLite.
-' DataservSQLInterface runs the program's SQL Server statements on SQLite. Only the forms those
-' statements use are translated; text inside string literals is never touched:
+' DataservSQLInterface and DataservSQLiteInterface run the program's SQL Server statements on
+' SQLite. Only the forms those statements use are translated; text inside string literals is never
+' touched:
 '   [name] -> "name", dbo. / [db].dbo. prefixes dropped, N'text' -> 'text',
 '   GETDATE() -> local time, GETUTCDATE() -> UTC time, @@IDENTITY / SCOPE_IDENTITY() -> last_insert_rowid()
 '   (a missing ";" before it is added), SELECT TOP n ... -> SELECT ... LIMIT n,
