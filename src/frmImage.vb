@@ -54,7 +54,7 @@ Public Class frmImage
             original = System.Drawing.Image.FromFile(Me.sFile)
             Dim oFinfo As New System.IO.FileInfo(Me.sFile)
             ' Saved under the same fixed name in the source file's folder on every click.
-            original.Save(oFinfo.DirectoryName + "\NewIcon.ico", Imaging.ImageFormat.Icon)
+            original.Save(IO.Path.Combine(oFinfo.DirectoryName, "NewIcon.ico"), Imaging.ImageFormat.Icon)
 
             System.Diagnostics.Process.Start("""" & oFinfo.DirectoryName & """")
         End If
