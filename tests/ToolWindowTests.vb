@@ -52,8 +52,6 @@ Public Class ToolWindowTests
 
                 ' Set Value sends the write to the engine's listener; SamplePLC cannot be reached here, and the window shows the engine's answer.
                 Dim writer As DataservPLC.WriteSingleTag = Nothing
-                ' The write window awaits the answer on pool threads, which the engine's earlier work in this process can leave all busy.
-                Threading.ThreadPool.SetMinThreads(64, 64)
                 _engine.OnUi(Sub()
                                  row.Selected = True
                                  monitor.SetValueToolStripMenuItem.PerformClick()
