@@ -12,9 +12,14 @@ Public Class ToolWindowTests
         _engine = engine
     End Sub
 
-    ''' <summary>The text of a message box (Mono's MessageBox paints it from this field).</summary>
-    Private Shared Function Said(box As Form) As String
-        Return CStr(box.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+    ''' <summary>Closes the message box the window opened and returns its text (Mono's MessageBox paints it from a field).</summary>
+    Private Function AnswerMessageBox() As String
+        Dim text As String = Nothing
+        Answer(_engine, "AlveZa", Sub(box)
+                                      text = CStr(box.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+                                      box.Close()
+                                  End Sub)
+        Return text
     End Function
 
     Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
@@ -102,10 +107,7 @@ Public Class ToolWindowTests
                                  window.MessageTextBox.Text = "A test mail."
                                  ClickLater(AddressOf window.SendButton.PerformClick)
                              End Sub)
-                Answer(_engine, "AlveZa", Sub(box)
-                                              message = Said(box)
-                                              box.Close()
-                                          End Sub)
+                message = AnswerMessageBox()
             End Using
             Assert.Equal("Mail Successfuly Enqueued.", message)
             Assert.True(EngineFixture.WaitFor(Function() AllDataservLog.Items.Any(Function(i) i.Message = "Mail to '" & address & "' could not be sent.")))
@@ -126,21 +128,14 @@ Public Class ToolWindowTests
                              window.MessageTextBox.Text = "A test mail."
                              ClickLater(AddressOf window.SendButton.PerformClick)
                          End Sub)
-            Dim message As String = Nothing
-            Answer(_engine, "AlveZa", Sub(box)
-                                          message = Said(box)
-                                          box.Close()
-                                      End Sub)
+            Dim message As String = AnswerMessageBox()
             Assert.Equal("Invalid email address. Mail Failed To Enqueue.", message)
             _engine.OnUi(Sub()
                              window.ToTextBox.Text = "tester@example.com"
                              window.MessageTextBox.Text = ""
                              ClickLater(AddressOf window.SendButton.PerformClick)
                          End Sub)
-            Answer(_engine, "AlveZa", Sub(box)
-                                          message = Said(box)
-                                          box.Close()
-                                      End Sub)
+            message = AnswerMessageBox()
             Assert.Equal("Message is required. Mail Failed To Enqueue.", message)
             _engine.OnUi(AddressOf window.Close)
         End Using
