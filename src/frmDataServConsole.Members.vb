@@ -344,7 +344,7 @@ Partial Public Class frmDataServConsole
         mnuTetraComms.Visible = tetraEnabled
         mnuOracleTests.Visible = tetraEnabled
         seperatorTetraComms.Visible = tetraEnabled
-        mnuStepperValve.Visible = handler.IsEnabled("SubzeroRecipeTest")
+        mnuStepperValve.Visible = handler.IsEnabled("BrinenexRecipeTest")
     End Sub
 
     ''' <summary>

@@ -317,7 +317,7 @@ Partial Module modEngineCustomizations
 
 
             Dim seq As Sequence = New Sequence(OPEN_IPC3_COMMS & "_FAILED")
-            Dim mOperation As Operation = New Operation("Failed To Open COMM Port", Operation.OperationType.Prompt_OK, "The COMM Port Failed To Open", Operation.TriggerTypes.PLCValue, "TAGGROUP::BELTADORTAGS::TAG::CommOpenFail", "LITERAL::1", "The COMM Port Failed TypeOf Open", Prompt.PromptTypes.Critical, "")
+            Dim mOperation As Operation = New Operation("Failed To Open COMM Port", Operation.OperationType.Prompt_OK, "The COMM Port Failed To Open", Operation.TriggerTypes.PLCValue, "TAGGROUP::DATASERVTAGS::TAG::CommOpenFail", "LITERAL::1", "The COMM Port Failed TypeOf Open", Prompt.PromptTypes.Critical, "")
             seq.Operations.Add(mOperation)
             AllBeltadorManualOperations.Add(seq)
         End If

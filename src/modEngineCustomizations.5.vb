@@ -35,8 +35,8 @@ Partial Module modEngineCustomizations
         Dim UseOracle As Boolean = CBool(CType(RegularExpression.Parse("ENVIRONMENT::GetOPMFileNameFromOracle", Nothing), DataservEnvironmentItem).Value)
 
         'Make sure the failure tags exist so we dont have KeyNotFoundExceptions
-        Dim lastFailureTag As New Tag("LastOracleFailure", "BELTADORTAGS", "", Tag.Tag_Type.STR, 0, "", Nothing)
-        Dim failureCounter As New Tag("OracleFailureCounter", "BELTADORTAGS", "", Tag.Tag_Type.Real, 0, "", Nothing)
+        Dim lastFailureTag As New Tag("LastOracleFailure", "DATASERVTAGS", "", Tag.Tag_Type.STR, 0, "", Nothing)
+        Dim failureCounter As New Tag("OracleFailureCounter", "DATASERVTAGS", "", Tag.Tag_Type.Real, 0, "", Nothing)
 
         ' OracleFailure looks both tags up directly and expects them to exist, so they are created
         ' here before any Oracle call can fail. The Is Nothing check keeps an existing counter
@@ -267,8 +267,8 @@ Partial Module modEngineCustomizations
     ''' current local time as text and adds one to the counter.
     ''' </summary>
     Private Sub OracleFailure()
-        Dim lastFailureTag As Tag = AllBeltadorTaglist.Tag("BELTADORTAGS", "LastOracleFailure")
-        Dim failureCounter As Tag = AllBeltadorTaglist.Tag("BELTADORTAGS", "OracleFailureCounter")
+        Dim lastFailureTag As Tag = AllBeltadorTaglist.Tag("DATASERVTAGS", "LastOracleFailure")
+        Dim failureCounter As Tag = AllBeltadorTaglist.Tag("DATASERVTAGS", "OracleFailureCounter")
 
         lastFailureTag.Value = Date.Now.ToString
         failureCounter.Value += 1

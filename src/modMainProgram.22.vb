@@ -431,7 +431,7 @@ Partial Public Module modMainProgram
                 For Each tm As TemplateMapping In ft.FieldMappings
 
                     'Only really need tm.Value to be set here..., let everything else be resolved in the Scraping section above
-                    If tm.Source = "TAGGROUP::BELTADORTAGS::TAG::LEAKSTATUS" Then
+                    If tm.Source = "TAGGROUP::DATASERVTAGS::TAG::LEAKSTATUS" Then
                         ' DestinationIdentifier names the table, DestinationIndex the row and
                         ' Destination the column. The row must already exist in the template, or
                         ' the whole write is abandoned through the outer Catch.

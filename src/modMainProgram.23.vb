@@ -250,7 +250,7 @@ Partial Public Module modMainProgram
 
         ' Internal tags are written by resolving their full name, and the PLC, device, flowmeter
         ' and Modbus branches are skipped.
-        If tag.GroupName = "BELTADORTAGS" Then
+        If tag.GroupName = "DATASERVTAGS" Then
             Dim odst As Object = RegularExpression.Parse(tag.FullName, Nothing)
             If TypeOf (odst) Is AlveZa.Components.Tags.Tag Then
                 CType(odst, AlveZa.Components.Tags.Tag).Value = tag.Value
@@ -389,9 +389,9 @@ Partial Public Module modMainProgram
                 Next
             End If
 
-            ' The BELTADORTAGS check ignores case here, but the single-tag overload requires an
+            ' The DATASERVTAGS check ignores case here, but the single-tag overload requires an
             ' exact match.
-            If tgRef.GroupName.ToUpper = "BELTADORTAGS" Then
+            If tgRef.GroupName.ToUpper = "DATASERVTAGS" Then
                 For Each tag In tags
                     Dim odst As Object = RegularExpression.Parse(tag.FullName, Nothing)
                     If TypeOf (odst) Is AlveZa.Components.Tags.Tag Then

@@ -79,7 +79,7 @@ Partial Public Module modMainProgram
                     End If
 
                     If Args.Mappings.ContainsKey("DISPLAY") Then hmiArgs &= " /DISPLAY:" & Args.Mappings("DISPLAY")
-                    Dim newProc As New BeltadorHMIProcess(System.Diagnostics.Process.Start(Application.StartupPath & "\BeltadorHMI.exe", hmiArgs))
+                    Dim newProc As New BeltadorHMIProcess(System.Diagnostics.Process.Start(Application.StartupPath & "\DataservHMI.exe", hmiArgs))
                     ' The first launch adds the slot and a relaunch replaces it, keeping one
                     ' entry per slot.
                     If pHMI("0") Is Nothing Then
@@ -125,11 +125,11 @@ Partial Public Module modMainProgram
 
 
                                 ' Each additional HMI runs from its own copy,
-                                ' BeltadorHMI_n.exe, which is overwritten on every launch from
-                                ' BeltadorHMI.exe. If that file is still in use, File.Copy
+                                ' DataservHMI_n.exe, which is overwritten on every launch from
+                                ' DataservHMI.exe. If that file is still in use, File.Copy
                                 ' throws and the slot is logged as failed.
-                                File.Copy(Application.StartupPath & "\BeltadorHMI.exe", Application.StartupPath & "\BeltadorHMI_" & HMICount.ToString & ".exe", True)
-                                Dim newProc As New BeltadorHMIProcess(System.Diagnostics.Process.Start(Application.StartupPath & "\BeltadorHMI_" & HMICount.ToString & ".exe", HMIStartupString))
+                                File.Copy(Application.StartupPath & "\DataservHMI.exe", Application.StartupPath & "\DataservHMI_" & HMICount.ToString & ".exe", True)
+                                Dim newProc As New BeltadorHMIProcess(System.Diagnostics.Process.Start(Application.StartupPath & "\DataservHMI_" & HMICount.ToString & ".exe", HMIStartupString))
                                 If pHMI(HMICount.ToString) Is Nothing Then
                                     pHMI.Add(newProc)
                                 Else

@@ -14,10 +14,10 @@ Partial Public Module modMainProgram
         Dim arProcess() As Process = Process.GetProcesses()
 
         For Each p As Process In arProcess
-            ' Names containing "vhost" are skipped even though they contain "BeltadorHMI".
-            If p.ProcessName.Contains("BeltadorHMI") AndAlso Not p.ProcessName.Contains("vhost") Then
+            ' Names containing "vhost" are skipped even though they contain "DataservHMI".
+            If p.ProcessName.Contains("DataservHMI") AndAlso Not p.ProcessName.Contains("vhost") Then
                 ' Only processes started from this program's own folder are adopted. For example,
-                ' "C:\App\BeltadorHMI.exe" and the base directory "C:\App\" both reduce to
+                ' "C:\App\DataservHMI.exe" and the base directory "C:\App\" both reduce to
                 ' "C:\App", so they match, while an HMI from another install folder is not
                 ' tracked.
                 If System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(p.MainModule.FileName)) = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory)) Then
@@ -78,7 +78,7 @@ Partial Public Module modMainProgram
                                                                    sHmiArgs += " /DISPLAY:" & [Global].Args.Mappings("DISPLAY")
                                                                End If
 
-                                                               Dim phmi0 As New BeltadorHMIProcess(Process.Start(Application.StartupPath & "\BeltadorHMI.exe", sHmiArgs))
+                                                               Dim phmi0 As New BeltadorHMIProcess(Process.Start(Application.StartupPath & "\DataservHMI.exe", sHmiArgs))
 
                                                                If pHMI("0") Is Nothing Then
                                                                    pHMI.Add(phmi0)
@@ -126,12 +126,12 @@ Partial Public Module modMainProgram
                                                                            End If
 
                                                                            ' Each slot runs its own copy of the exe, named
-                                                                           ' BeltadorHMI_1.exe and so on. The copy overwrites
+                                                                           ' DataservHMI_1.exe and so on. The copy overwrites
                                                                            ' any previous one, and these names still contain
-                                                                           ' "BeltadorHMI", so the scan above picks them up.
-                                                                           System.IO.File.Copy(Application.StartupPath & "\BeltadorHMI.exe", Application.StartupPath & "\BeltadorHMI_" & i.ToString & ".exe", True)
+                                                                           ' "DataservHMI", so the scan above picks them up.
+                                                                           System.IO.File.Copy(Application.StartupPath & "\DataservHMI.exe", Application.StartupPath & "\DataservHMI_" & i.ToString & ".exe", True)
 
-                                                                           Dim phmii As New BeltadorHMIProcess(Process.Start(Application.StartupPath & "\BeltadorHMI_" & i.ToString & ".exe", sHmiArgs))
+                                                                           Dim phmii As New BeltadorHMIProcess(Process.Start(Application.StartupPath & "\DataservHMI_" & i.ToString & ".exe", sHmiArgs))
 
                                                                            ' Replacing the entry keeps the slot's key, so the
                                                                            ' next call finds the new process.

@@ -218,10 +218,10 @@ Partial Module modResponse
 			For Each tgInfo As Tag In tWrite.Values
 				Dim tgSource As TagGroup = AllBeltadorTaglist.TagGroups(tgInfo.GroupName)
 				Dim oMe As Object = RegularExpression.Parse(tgSource.GroupSource, Nothing)
-				' Groups named BELTADORTAGS, or groups whose source does not parse to an object,
+				' Groups named DATASERVTAGS, or groups whose source does not parse to an object,
 				' are updated in the in-memory tag list. They still pass through the write loop
 				' below, where result stays 0.
-				If tgInfo.GroupName.StartsWith("BELTADORTAGS") OrElse oMe Is Nothing Then
+				If tgInfo.GroupName.StartsWith("DATASERVTAGS") OrElse oMe Is Nothing Then
 					AllBeltadorTaglist.TagGroups(tgInfo.GroupName).Tags(tgInfo.Name).Value = tgInfo.Value
 				End If
 				' Individual tags are regrouped per group name, so each PLC gets one SetTagGroup

@@ -58,7 +58,8 @@ Partial Module modResponse
                 Dim myTable As DataservData.Table = AllDataservTables(myTableName)
                 If myTable IsNot Nothing Then
                     'Gather table data
-                    Dim myTableData As System.Data.DataTable = myTable.Database.GetData(myTable)
+                    Dim myTableData As New System.Data.DataSet
+                    myTableData.Tables.Add(myTable.Database.GetData(myTable))
                     Dim mySerializedTableData As String = Convert.ToBase64String(Compress(SerializeToMemoryStream(myTableData), False))
                     Dim myCommand As String = String.Format("GET /SyncData?DataservTable={0}&Dataset={1}", SerializeToBase64(myTable), mySerializedTableData)
 

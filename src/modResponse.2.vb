@@ -66,8 +66,7 @@ Partial Friend Module modResponse
                             Else
                                 Throw New Exception("Parse Failure")
                             End If
-                        Case "System.Double"
-                        Case "System.Decimal"
+                        Case "System.Double", "System.Decimal"
                             Dim myVal As Double
                             If Double.TryParse(TheString, myVal) Then
                                 mydatarow(myTable.Fields(x).Name) = myVal
@@ -334,7 +333,7 @@ Partial Friend Module modResponse
         modMainProgram.AllBeltadorLog.AddLogItem("Engine Restart Requested from: '" & myRequest.HostIP & "'", LogItem.DataservEvents.Checkpoint)
 
         If myRequest.QueryString("KillHMI") Then
-            For Each pros As Process In Process.GetProcessesByName("BeltadorHMI")
+            For Each pros As Process In Process.GetProcessesByName("DataservHMI")
                 Try
                     pros.Kill()
                     pros.WaitForExit()

@@ -22,9 +22,9 @@ Partial Module modResponse
         Dim refreshedTable As Table
         Dim incomingDataset As DataSet
 
-        If (myRequest.QueryString.Contains("BeltadorTable") AndAlso myRequest.QueryString.Contains("Dataset")) Then
+        If (myRequest.QueryString.Contains("DataservTable") AndAlso myRequest.QueryString.Contains("Dataset")) Then
             Try
-                requestedTable = DeserializeFromBase64(myRequest.QueryString("BeltadorTable"))
+                requestedTable = DeserializeFromBase64(myRequest.QueryString("DataservTable"))
                 refreshedTable = AllBeltadorTables(requestedTable.Name)
                 incomingDataset = DeserializeCompressedObjectFromBase64(myRequest.QueryString("Dataset"))
                 If (Not refreshedTable Is Nothing) Then
@@ -49,7 +49,7 @@ Partial Module modResponse
             End Try
         Else
             IsGood = False
-            outMsg = "Request malformed, check for 'BeltadorTable' and 'Dataset'."
+            outMsg = "Request malformed, check for 'DataservTable' and 'Dataset'."
         End If
 
         If (IsGood) Then

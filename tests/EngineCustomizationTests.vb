@@ -286,4 +286,38 @@ Public Class EngineCustomizationTests
         Assert.Equal("M100", model)
     End Sub
 
+    <Fact>
+    Public Sub OpenIpc3CommsWatchesTheInternalCommOpenFailTag()
+        Customize("OPEN IPC3 COMMS", "TAGGROUP::Station::TAG::Step|99|TAGGROUP::Station::TAG::Step|TAGGROUP::Station::TAG::Step")
+        Dim added = modMainProgram.AllDataservManualOperations.Count
+        modEngineCustomizations.AddManualOperations_MelremexFendenoTetraCOMMS()
+        Try
+            ' The failure prompt's trigger is the configuration's internal tag; the operations are checked every 300 ms.
+            Thread.Sleep(2000)
+            Assert.False(Logged("CommOpenFail' in manual operation"))
+        Finally
+            Do While modMainProgram.AllDataservManualOperations.Count > added
+                modMainProgram.AllDataservManualOperations.RemoveAt(added)
+            Loop
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheStepperValveItemFollowsTheBrinenexRecipeTest()
+        Dim shown = Function()
+                        Dim visible As Boolean
+                        _engine.OnUi(Sub()
+                                         modMainProgram.DataservForm.mnuAdmin.ShowDropDown()
+                                         visible = modMainProgram.DataservForm.mnuStepperValve.Available
+                                         modMainProgram.DataservForm.mnuAdmin.HideDropDown()
+                                     End Sub)
+                        Return visible
+                    End Function
+        Using console As New ShownConsole(_engine)
+            Assert.False(shown())
+            Customize("BrinenexRecipeTest", "")
+            Assert.True(shown())
+        End Using
+    End Sub
+
 End Class

@@ -56,7 +56,7 @@ Public Class RequestTests
         Dim data As New DataSet
         data.Tables.Add(rows)
         Dim packed = Convert.ToBase64String(Functions.SerializeToMemoryStream(data).Compress(True))
-        Assert.Equal("1:Table Synced Successfully.", Say("SyncData?BeltadorTable=" & Q(modMainProgram.AllDataservTables("SampleRecipes")) & "&Dataset=" & Q(packed)))
+        Assert.Equal("1:Table Synced Successfully.", Say("SyncData?DataservTable=" & Q(modMainProgram.AllDataservTables("SampleRecipes")) & "&Dataset=" & Q(packed)))
         Assert.Equal(44.0, CDbl(RecipeRows("T8-DATA").Single()("TestPressure")))
         Assert.Single(RecipeRows("SAMPLE-MODEL"))
         Assert.Equal(44.0, CDbl(Obj(Of DataSet)("ChildRowsAndDetails?TABLE=SampleRecipes&ModelNumber=T8-DATA").Tables("SampleRecipes").Rows.Cast(Of DataRow).Single()("TestPressure")))
@@ -68,6 +68,31 @@ Public Class RequestTests
         Assert.Equal("1:Success", Say("ReplicateTableData?TableToSync=SampleRecipes"))
         Assert.Equal("0:Table 'Nope' does not exist.", Say("ReplicateTableData?TableToSync=Nope"))
         Assert.Equal("1:Success", Say("ReplicateCommand?CommandToSend=" & Q(Functions.SerializeToBase64("GET /AllTables?"))))
+    End Sub
+
+    <Fact>
+    Public Sub ReplicateTableDataSyncsTheTableOnASisterSystem()
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EngineHost.exe") & """ /CONFIGURATIONDATAPATH:" & EngineFixture.CopySampleConfiguration() & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19440") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Dim systems As New DataTable("SYSTEM")
+        systems.Columns.AddRange({New DataColumn("Display"), New DataColumn("IP"), New DataColumn("ListenPort")})
+        Dim sister As New DataservNeighborhood.DataservSystem(systems.Rows.Add("Sister", "127.0.0.1", "19440"), False)
+        Using engine = Process.Start(info)
+            Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
+            modMainProgram.AllDataservSisterSystems.Add(sister)
+            Try
+                Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T20-SISTER&TestPressure_NEW=7"))
+                Assert.Equal("1:Success", Say("ReplicateTableData?TableToSync=SampleRecipes"))
+                Dim answer = XDocument.Parse(New Net.WebClient().DownloadString("http://127.0.0.1:19440/AllRecipeComponents?RECIPENAME=SampleRecipe"))
+                Dim theirs = CType(Functions.DeserializeFromBase64(answer.Root.Elements("Response")(1).<ObjectData>.Value), DataTable)
+                Assert.Equal(7.0, CDbl(theirs.Select("ModelNumber='T20-SISTER'").Single()("TestPressure")))
+            Finally
+                modMainProgram.AllDataservSisterSystems.Remove(sister)
+                Say("DeleteData?Table=SampleRecipes&ModelNumber_OLD=T20-SISTER")
+                engine.StandardInput.WriteLine("exit")
+                engine.WaitForExit(30000)
+            End Try
+        End Using
     End Sub
 
     <Fact>
@@ -135,6 +160,20 @@ Public Class RequestTests
         Dim bitmap = Task.Run(Function() _engine.Send("GetBarcode?SYMBOLOGY=1&BARCODETEXT=T8&LABELTEXT=T8&BARHEIGHT=40&UNITPIXELSIZE=2&FONTFAMILY=Arial&FONTSIZE=8&FONTSTYLE=0&FORECOLOR=-16777216&BACKCOLOR=-1&TEXTFORECOLOR=-16777216&TEXTBACKCOLOR=-1&TEXTLOCATION=0&CHECKDIGIT=False"))
         Assert.True(bitmap.Wait(30000))
         Assert.StartsWith("BM", bitmap.Result)
+    End Sub
+
+    <Fact>
+    Public Sub AMomentaryWriteTogglesAnInternalTag()
+        Dim internal = modMainProgram.AllDataservTaglist.Tag("TAGGROUP::DATASERVTAGS::TAG::Beacon")
+        Dim seen As New List(Of Boolean)
+        Dim handler As EventHandler = Sub(sender, e) If CType(e, TagEventArgs).Tag Is internal Then seen.Add(CBool(internal.Value))
+        AddHandler Tag.ValueChanged, handler
+        Try
+            Assert.Equal("1:Tag Write Success", Say("Write?WRITESTYLE=MOMENTARY&TOGGLETAG=TAGGROUP::DATASERVTAGS::TAG::Beacon"))
+        Finally
+            RemoveHandler Tag.ValueChanged, handler
+        End Try
+        Assert.Equal({True, False}, seen)
     End Sub
 
     <Fact>

@@ -35,12 +35,15 @@ Public Class LicenceAndExitTests
         Dim dataPath = EngineFixture.CopySampleConfiguration()
         Using engine = StartProcess("EngineHost.exe", "/CONFIGURATIONDATAPATH:" & dataPath & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19437")
             Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
-            Using client As New TcpClient("127.0.0.1", 19437)
+            Using client As New Net.WebClient
+                Assert.Contains("Attempted to launch HMI instance", client.DownloadString("http://127.0.0.1:19437/LaunchHMI?"))
             End Using
             engine.StandardInput.WriteLine(command)
             Assert.True(engine.WaitForExit(30000))
             Assert.Equal(0, engine.ExitCode)
         End Using
+        ' The HMI that the engine started outlives it.
+        Process.Start("pkill", "-f ""DataservHMI.exe /PORT:19437""").WaitForExit()
         Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", 19437).Dispose())
     End Sub
 
@@ -76,17 +79,22 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub TheListenerAnswersLaunchHMI()
+    Public Sub LaunchHMIStartsTheHmiAndHideAndShowEndsAndStartsItAgain()
         Dim answer = XDocument.Parse(_engine.Send("LaunchHMI?"))
         Assert.Equal("1", answer...<ResponseStatus>.Value)
         Assert.Equal("GET /LaunchHMI?", answer...<OriginalRequest>.Value)
-        ' No HMI is installed here: the launch fails with the program's own message box.
-        Dim failure As Form = Nothing
-        Assert.True(EngineFixture.WaitFor(Function()
-                                              _engine.OnUi(Sub() failure = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Controls.Cast(Of Control).Any(Function(c) c.Text.StartsWith("Failure Launching HMI"))))
-                                              Return failure IsNot Nothing
-                                          End Function))
-        failure.Invoke(Sub() failure.Close())
+        Dim running = Function() modMainProgram.pHMI.Where(Function(h) Not h.Process.HasExited).Select(Function(h) h.Process).ToArray
+        Try
+            Assert.True(EngineFixture.WaitFor(Function() running().Length = 1))
+            Dim first = running().Single
+            Assert.Equal("/PORT:" & modMainProgram.iListenPort & " /USEDIFF:2", first.StartInfo.Arguments)
+            _engine.OnUi(AddressOf modMainProgram.DataservForm.HideAndShowHMIToolStripMenuItem.PerformClick)
+            Assert.True(first.WaitForExit(15000))
+            _engine.OnUi(AddressOf modMainProgram.DataservForm.HideAndShowHMIToolStripMenuItem.PerformClick)
+            Assert.True(EngineFixture.WaitFor(Function() running().Length = 1 AndAlso running().Single IsNot first))
+        Finally
+            Array.ForEach(running(), Sub(p) p.Kill())
+        End Try
     End Sub
 
     <Fact>
