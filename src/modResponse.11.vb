@@ -147,7 +147,7 @@ Partial Module modResponse
 		AllBeltadorLog.AddLogItem("Write Tag Group Collection Compiled for Manual Operation, Length = " & tgWrite.Count & " There are " & tWrite.Count & " individual tags.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 		Dim sDesignator As String = ""
 		For Each OF1 As OperationField In myOperation.OperationFields
-			If OF1.Direction = OperationField.OperationFieldDirection.Output Then
+			If OF1.Direction = OperationField.OperationFieldDirection.Input Then
 				If OF1.Destination <> "" Then
 					Dim tPresent As Tag = Nothing
 					' Destinations resolve in a fixed order: tags inside the compiled tag groups

@@ -4,7 +4,7 @@ Imports AlveZa.Components.Tags
 
 ''' <summary>
 ''' The background work on the sample configuration: cycles started by requests, autostarts and
-''' timers, stepped by the Station tags (a group with no PLC, set here as the PLC would).
+''' timers, stepped by the Station tags (a group with no PLC) and the Press tags (served by SamplePLC), set here as the PLC would.
 ''' </summary>
 <Collection("Engine")>
 Public Class CycleTests
@@ -16,9 +16,15 @@ Public Class CycleTests
         _engine = engine
     End Sub
 
+    ''' <summary>A tag of the Station group, or of the PLC-served Press group (the circuit's step and final-data tags).</summary>
     Private Shared Function Station(name As String) As Tag
-        Return modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Station::TAG::" & name)
+        Return If(modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Station::TAG::" & name), modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Press::TAG::" & name))
     End Function
+
+    ''' <summary>Writes a Press tag through the listener, as a client writes it to the PLC.</summary>
+    Private Sub Write(name As String, value As Integer)
+        Assert.Equal("Tag by Tag Write Successful.", XDocument.Parse(_engine.Send("Write?WRITESTYLE=KEYPAIR&TAGGROUP::Press::TAG::" & name & "=" & value))...<ObjectData>.Value)
+    End Sub
 
     Private Function StartCycle(serial As String, model As String) As XDocument
         Return XDocument.Parse(_engine.Send("StartCycle?SerialNumber=" & serial & "&ModelNumber=" & model))
@@ -44,6 +50,8 @@ Public Class CycleTests
 
     <Fact>
     Public Sub AStartedCycleRunsItsCircuitAndWritesItsResult()
+        Dim report = _engine.DataPath & "SampleReport.xml"
+        File.Delete(report)
         Dim answer = StartCycle("SN-CYCLE", "SAMPLE-MODEL")
         Assert.Equal("Cycle Started Successfully!", answer...<ObjectData>.Value)
         Dim cycle = Running()
@@ -51,12 +59,12 @@ Public Class CycleTests
         Assert.Equal(125.0F, Station("SetPressure").Value)
         Assert.Equal(circuit.CircuitID, CLng(Station("CircuitID").Value))
 
-        Station("Step").Value = 1
+        Write("Step", 1)
         Assert.True(EngineFixture.WaitFor(Function() circuit.Started))
-        Station("Step").Value = 2
-        Station("CycleComplete").Value = 1
+        Write("Step", 2)
+        Write("CycleComplete", 1)
         Assert.True(EngineFixture.WaitFor(Function() circuit.FinalDataWritten))
-        Station("Step").Value = 0
+        Write("Step", 0)
         Assert.True(EngineFixture.WaitFor(Function() Running() Is Nothing))
 
         Dim sql = "SELECT CircuitID, TestPressure FROM SampleResults WHERE Serial = 'SN-CYCLE'"
@@ -64,6 +72,7 @@ Public Class CycleTests
         Dim result = Query("SampleResults", sql).Rows.Cast(Of DataRow).Single
         Assert.Equal(circuit.CircuitID, CLng(result("CircuitID")))
         Assert.Equal(125.0, CDbl(result("TestPressure")))
+        Assert.True(EngineFixture.WaitFor(Function() File.Exists(report)))
         Dim cycleRow = modMainProgram.DataservSystemDatabase.QuickQuery("SELECT CloseDate FROM Cycle WHERE Cycle_ID = " & cycle.CycleID).Tables(0).Rows(0)
         Assert.False(IsDBNull(cycleRow("CloseDate")))
     End Sub

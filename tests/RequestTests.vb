@@ -141,17 +141,25 @@ Public Class RequestTests
     <Fact>
     Public Sub TagRequestsReadTagsAndWriteThroughThePlc()
         Assert.Equal("SetPressure", Obj(Of Tag)("Read?TAGSCOPE=TAG&TAGNAME=TAGGROUP::Station::TAG::SetPressure").Name)
-        Assert.Equal(3, Obj(Of TagGroup)("Read?TAGSCOPE=TAGGROUP&GROUPNAME=Press").Tags.Count)
+        Assert.Equal(5, Obj(Of TagGroup)("Read?TAGSCOPE=TAGGROUP&GROUPNAME=Press").Tags.Count)
         Assert.NotNull(Obj(Of TagList)("Read?TAGSCOPE=TAGLIST").Tag("TAGGROUP::Press::TAG::Valves"))
 
-        ' The Press group is served by SamplePLC, which cannot be reached.
-        Assert.Equal("0:Failed Writing To PLC 'SamplePLC', Aborting Write", Say("Write?WRITESTYLE=KEYPAIR&TAGGROUP::Press::TAG::Pressure=5"))
+        ' The Press group is served by SamplePLC, simulated in memory: what is written is read back.
+        Dim press = Function(name As String) Obj(Of Tag)("Read?TAGSCOPE=TAG&TAGNAME=TAGGROUP::Press::TAG::" & name).Value
+        Assert.Equal("1:Tag by Tag Write Successful.", Say("Write?WRITESTYLE=KEYPAIR&TAGGROUP::Press::TAG::Pressure=12.5"))
+        Assert.Equal(12.5F, press("Pressure"))
+        Assert.Equal("0:Tag by Tag Write Failed.  Failed to assign value 'abc' to tag 'TAGGROUP::Press::TAG::Pressure'", Say("Write?WRITESTYLE=KEYPAIR&TAGGROUP::Press::TAG::Pressure=abc"))
         Assert.Equal("0:Tag by Tag Write Failed.  Invalid Tag Supplied 'TAGGROUP::Press::TAG::Nope'", Say("WriteSpecificTags?TAGGROUP::Press::TAG::Nope=5"))
-        Assert.Equal("0:Taggroup 'Press' Failed to Write, Response Code -1", Say("WriteTagGroup?GROUPNAME=Press&VALUES=1,False,5"))
-        Assert.Equal("0:Tag/Value Length Mismatch: 1 values, 3 tags.", Say("Write?WRITESTYLE=CSV&GROUPNAME=Press&VALUES=1"))
+        Assert.Equal("1:Taggroup 'Press' Written Successfully", Say("WriteTagGroup?GROUPNAME=Press&VALUES=1,False,5,0,0"))
+        Assert.Equal(5.0F, press("Pressure"))
+        Assert.Equal("0:Tag/Value Length Mismatch: 1 values, 5 tags.", Say("Write?WRITESTYLE=CSV&GROUPNAME=Press&VALUES=1"))
+        Assert.Equal("1:Tag Written Successfully", Say("WriteBit?TAG=TAGGROUP::Press::TAG::Horn&BITPOS=0&VALUE=True"))
+        Assert.Equal(True, press("Horn"))
         Assert.Equal("1:Tag Write Success", Say("Write?WRITESTYLE=MOMENTARY&TOGGLETAG=TAGGROUP::Press::TAG::Horn"))
+        Assert.Equal(True, press("Horn"))
+        Assert.Equal("Tag Written Successfully", _engine.Send("WriteBit?TAG=TAGGROUP::Press::TAG::Valves&BITPOS=2&VALUE=1"))
+        Assert.Equal(5S, press("Valves"))
         Assert.Equal("0:Invalid Write Style Supplied", Say("Write?WRITESTYLE=OTHER"))
-        Assert.StartsWith("0:Failed to Write Bit: 'PLC 'SamplePLC' at 127.0.0.1 is not connected", Say("WriteBit?TAG=TAGGROUP::Press::TAG::Valves&BITPOS=2&VALUE=1"))
         Assert.Equal("0:The Type 'Real' Cannot be Written by Bit.", Say("WriteBit?TAG=TAGGROUP::Press::TAG::Pressure&BITPOS=2&VALUE=1"))
         Assert.Equal("0:Could not locate Coil", Say("WriteFlowmeterCoil?FLOWMETER=Main&COIL=Valve&VALUE=True"))
 
@@ -232,7 +240,10 @@ Public Class RequestTests
         Assert.Equal("1:Cycles Wiped", Say("ResetAllCycles?"))
 
         ' Manual operations are requested by name (ManualOperation.xml, PressSequence).
-        Assert.Equal("0:Sequence of Operations 'PressSequence' failed at step 'PressurizeLine'.  Internal Error: Error Number '-1' Writing Tag Group 'Press'", Say("PressurizeLine?Pressure=5"))
+        Assert.Equal("1:Sequence of Operations 'PressSequence' Completed Successfully", Say("PressurizeLine?Pressure=55.5"))
+        Assert.Equal(55.5F, modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Press::TAG::Pressure").Value)
+        Assert.Equal("1:Sequence of Operations 'SampleSequence' Completed Successfully", Say("WritePressure?SetPressure=3"))
+        Assert.Equal(3.0F, modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Station::TAG::SetPressure").Value)
         Assert.Equal("1:Sequence of Operations 'PressSequence' Completed Successfully", Say("SettleDelay?"))
         Assert.Equal("0:Sequence of Operations 'PressSequence' failed at step 'ReadRecipeDatabase'.  Internal Error: Database Reads not yet Implemented", Say("ReadRecipeDatabase?"))
 

@@ -55,7 +55,7 @@ Public Class ToolWindowTests
                                                       Return text = "42.5"
                                                   End Function), "The monitor shows '" & text & "'.")
 
-                ' Set Value sends the write to the engine's listener; SamplePLC cannot be reached here, and the window shows the engine's answer.
+                ' Set Value sends the write to the engine's listener, which writes it to SamplePLC; the window shows the engine's answer.
                 Dim writer As DataservPLC.WriteSingleTag = Nothing
                 _engine.OnUi(Sub()
                                  row.Selected = True
@@ -68,6 +68,7 @@ Public Class ToolWindowTests
                                                       _engine.OnUi(Sub() answer = writer.Controls.OfType(Of Label).Last().Text)
                                                       Return answer.Contains("</DataServ_Response>")
                                                   End Function), "The write window shows '" & answer & "'.")
+                Assert.Equal(5.0F, pressure.Value)
                 _engine.OnUi(Sub()
                                  monitor.FullPathCopyToolStripMenuItem.PerformClick()
                                  copied = Clipboard.GetText()
@@ -82,7 +83,7 @@ Public Class ToolWindowTests
                          End Sub)
         End Try
         Assert.Contains("<OriginalRequest>GET /Write?WRITESTYLE=KEYPAIR&amp;TAGGROUP%3A%3APress%3A%3ATAG%3A%3APressure=5</OriginalRequest>", answer)
-        Assert.Contains("<ObjectData>Failed Writing To PLC 'SamplePLC', Aborting Write</ObjectData>", answer)
+        Assert.Contains("<ObjectData>Tag by Tag Write Successful.</ObjectData>", answer)
         Assert.Equal(pressure.FullName, copied)
     End Sub
 

@@ -1,12 +1,13 @@
-' Stand-in for the maker's DataservPLC library (not available): PLC configuration and the tag-group bridge. No PLC is reachable here, so reads and writes report "not connected".
+' Stand-in for the maker's DataservPLC library (not available): PLC configuration and the tag-group bridge. No PLC is reachable here: each controller is simulated in memory, keeping what is written to its tags.
 Imports System.Threading.Tasks
 
 Namespace Global.DataservPLC
 
     ''' <summary>
     ''' One controller from PLC.xml (PLCName, PLCType, DriverType, IP) and the tag groups it serves
-    ''' (those whose GroupSource is "PLC::" plus its name). There is no driver: the controller is
-    ''' never connected, Open gives False, a read throws and a write returns a failure code.
+    ''' (those whose GroupSource is "PLC::" plus its name), simulated in memory: there is no driver,
+    ''' network or protocol. Open succeeds, a write stores each tag's value in the same tag of the
+    ''' group the controller serves, and a read returns that group with the values last written.
     ''' </summary>
     Public Class PLC
 
@@ -19,8 +20,8 @@ Namespace Global.DataservPLC
             Native = 0
         End Enum
 
-        ''' <summary>Result of SetTagGroup when the controller cannot be reached (0 is success).</summary>
-        Private Const NotConnectedResult As Integer = -1
+        ''' <summary>Result of SetTagGroup when a tag is not served by this controller (0 is success).</summary>
+        Private Const UnknownTagResult As Integer = -1
 
         Public Event ReadComplete(sender As Object, tg As Global.AlveZa.Components.Tags.TagGroup)
 
@@ -30,6 +31,7 @@ Namespace Global.DataservPLC
         Public Property DriverType As PLC_DriverType
         Public Property TagList As New Global.AlveZa.Components.Tags.TagList
         Public Property LastReadTimeExceeded As Boolean
+        Private _connected As Boolean
 
         Public Sub New(row As DataRow)
             Name = CStr(row("PLCName"))
@@ -40,25 +42,21 @@ Namespace Global.DataservPLC
 
         Public ReadOnly Property IsConnected As Boolean
             Get
-                Return False
+                Return _connected
             End Get
         End Property
 
-        Private ReadOnly Property NotConnectedMessage As String
-            Get
-                Return $"PLC '{Name}' at {IPAddress} is not connected (no PLC driver is available)."
-            End Get
-        End Property
-
-        ''' <summary>Tries to connect; there is no driver, so the result is False.</summary>
+        ''' <summary>Connects to the simulated controller, which always answers.</summary>
         Public Function Open() As Task(Of Boolean)
-            Return Task.FromResult(False)
+            _connected = True
+            Return Task.FromResult(True)
         End Function
 
         Public Sub Close()
+            _connected = False
         End Sub
 
-        ''' <summary>Starts polling the served tag groups; nothing is polled while not connected.</summary>
+        ''' <summary>Starts polling the served tag groups; the simulated controller's values change only when written.</summary>
         Public Sub BeginReading()
         End Sub
 
@@ -75,14 +73,19 @@ Namespace Global.DataservPLC
             Return Nothing
         End Function
 
-        ''' <summary>Reads a group from the controller; throws because the controller is not connected.</summary>
+        ''' <summary>Reads a served group: its tags hold the values last written (a tag never written keeps its configured default).</summary>
         Public Function ReadTagGroup(groupName As String, forceRead As Boolean) As Global.AlveZa.Components.Tags.TagGroup
-            Throw New InvalidOperationException(NotConnectedMessage & " Tag group '" & groupName & "' was not read.")
+            Return GetTagGroup(groupName)
         End Function
 
-        ''' <summary>Writes the group's tags to the controller. Returns 0 on success, a nonzero code otherwise.</summary>
+        ''' <summary>Writes each tag's value to the same tag of a served group. Returns 0 on success, a nonzero code when a tag is not served.</summary>
         Public Function SetTagGroup(tg As Global.AlveZa.Components.Tags.TagGroup) As Integer
-            Return NotConnectedResult
+            For Each written As Global.AlveZa.Components.Tags.Tag In tg.Tags.Values
+                Dim served = TagList.Tag(written.GroupName, written.Name)
+                If served Is Nothing Then Return UnknownTagResult
+                served.Value = written.Value
+            Next
+            Return 0
         End Function
 
         Public Overrides Function ToString() As String
