@@ -73,6 +73,8 @@ Public Class CycleTests
         Assert.Equal(circuit.CircuitID, CLng(result("CircuitID")))
         Assert.Equal(125.0, CDbl(result("TestPressure")))
         Assert.True(EngineFixture.WaitFor(Function() File.Exists(report)))
+        ' The sample cycle's watchdog rule recorded its result, which the start gave the cycle's id.
+        Assert.Equal(cycle.CycleID, CLng(modMainProgram.DataservSystemDatabase.QuickQuery("SELECT Cycle_ID FROM WatchdogResults WHERE Cycle_GUID = '" & cycle.GUID & "'").Tables(0).Rows(0)(0)))
         Dim cycleRow = modMainProgram.DataservSystemDatabase.QuickQuery("SELECT CloseDate FROM Cycle WHERE Cycle_ID = " & cycle.CycleID).Tables(0).Rows(0)
         Assert.False(IsDBNull(cycleRow("CloseDate")))
     End Sub

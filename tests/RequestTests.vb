@@ -63,6 +63,11 @@ Public Class RequestTests
 
         Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&ID_OLD=" & CStr(row("ID")) & "&ModelNumber_OLD=T8-DATA"))
         Assert.Empty(RecipeRows("T8-DATA"))
+        ' A row is deleted by a Double field's value too; a value that is no number is refused.
+        Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T21-DOUBLE&TestPressure_NEW=12.75"))
+        Assert.Equal("0:Failed to Write Data: Could not convert 'abc' to type System.Double, 'TestPressure'", Say("DeleteData?Table=SampleRecipes&TestPressure_OLD=abc"))
+        Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&TestPressure_OLD=12.75"))
+        Assert.Empty(RecipeRows("T21-DOUBLE"))
 
         ' No sister systems are configured: replication has nobody to send to.
         Assert.Equal("1:Success", Say("ReplicateTableData?TableToSync=SampleRecipes"))
@@ -98,7 +103,8 @@ Public Class RequestTests
     <Fact>
     Public Sub RecipeRequestsDescribeAndUpdateModels()
         Assert.NotNull(Obj(Of DataservCycle.RecipeCollection)("AllRecipes?")("SampleRecipe"))
-        Assert.Equal({"1", "DataservData.LookupListCollection"}, Ask("IDLookups?").Select(Function(a) {a.Status, a.ObjectClass}).Single)
+        ' Every list of IDLookups.xml, also those with no source (the engine's default lists have none).
+        Assert.Equal(XDocument.Load(_engine.DataPath & "IDLookups.xml").Root.Elements("LOOKUPLIST").Count, Obj(Of DataservData.LookupListCollection)("IDLookups?").Count)
         Assert.Equal("SampleRecipe", Obj(Of DataservCycle.Recipe)("AllRecipeComponents?RECIPENAME=SampleRecipe", 2).Name)
         Assert.Contains("DataservCycle.CycleCollection", Ask("RunThisModelComponents?").Select(Function(a) a.ObjectClass))
 
@@ -193,6 +199,10 @@ Public Class RequestTests
         Assert.Equal("note.txt", Obj(Of DataservFileCollection)("Directory?PATH=" & Q(folder)).Single.Name)
         Assert.Equal({"note.txt"}, Obj(Of DataservDirectoryInfo)("DirectoryInfo?PATH=" & Q(folder)).Files)
         Assert.Equal("hello", _engine.Send(Q(folder & "note.txt")))
+        ' A name may hold a folder that does not exist yet.
+        Dim inFolder As New DataServFile With {.Name = "t21\note.txt", .FileBytes = note.FileBytes}
+        Assert.Equal("1:File t21\note.txt saved to '" & folder & "'", Say("PutFile?Path=" & Q(folder) & "&File=" & Q(inFolder)))
+        Assert.Equal("hello", File.ReadAllText(Path.Combine(folder, "t21", "note.txt")))
         Assert.Equal("1:File " & folder & "note.txt Removed.", Say("RemoveFile?PERMANENT=TRUE&PATH=" & Q(folder & "note.txt")))
         Assert.Equal("0:File '" & folder & "note.txt' does not exist.", Say("File?PATH=" & Q(folder & "note.txt")))
 
@@ -202,6 +212,9 @@ Public Class RequestTests
         Dim backup = Obj(Of DataServFile)("GetBackup?")
         Assert.StartsWith("ConfigurationBackup_", backup.Name)
         Assert.Contains("Config/Tag.xml", Text.Encoding.ASCII.GetString(backup.FileBytes))
+        Using zip As New IO.Compression.ZipArchive(New MemoryStream(Obj(Of DataServFile)("GetBackup?SYSTEMDB=TRUE").FileBytes))
+            Assert.Contains(zip.Entries, Function(e) e.FullName.Replace("/", "\") = "dbBackup\DataservDatabase.Bak" AndAlso e.Length > 0)
+        End Using
 
         Assert.Equal("1:Event added to log succesfully", Say("AddToLog?MESSAGE=t8-note"))
         Assert.Contains(modMainProgram.AllDataservLog.Items.ToArray, Function(i) i.Message.StartsWith("t8-note Remote From '127.0.0.1:"))

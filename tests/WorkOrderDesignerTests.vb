@@ -112,6 +112,8 @@ Public Class WorkOrderDesignerTests
         Dim def As New WorkOrderDefinition With {.Id = id, .Title = "Pump check"}
         def.Pages.Add(New WorkOrderPage With {.Number = 1, .Title = "Measure"})
         def.Pages(0).Elements.Add(New InputElement With {.Id = "Pressure", .Label = "Pressure", .InputType = "number", .Required = "true"})
+        ' A list of IDLookups.xml with no source, as the designer offers it.
+        def.Pages(0).Elements.Add(New SelectElement With {.Id = "Step", .Label = "Step", .LookupList = "Generic Step Numbers"})
         def.Pages.Add(New WorkOrderPage With {.Number = 2, .Title = "Confirm"})
         def.Pages(1).Elements.Add(New CheckboxElement With {.Id = "Done", .Label = "Checked", .RequireAckToProceed = "true"})
         Directory.CreateDirectory(Path.GetDirectoryName(WorkOrderFile(id)))
@@ -122,6 +124,7 @@ Public Class WorkOrderDesignerTests
             Dim first = _engine.Send("WorkOrder?Action=Page&WorkOrder=" & id)
             Assert.Contains("<h2>Page 1 of 2 - Measure</h2>", first)
             Assert.Contains("<input type=""number"" id=""Pressure"" name=""Pressure"" required=""required"" />", first)
+            Assert.Contains("<option value=""98"">Error Hold Step</option>", first)
             Assert.Contains("<input type=""hidden"" name=""Page"" value=""2"" />", first)
             Assert.Contains("<button type=""submit"">Next</button>", first)
 

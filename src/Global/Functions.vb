@@ -130,8 +130,9 @@ Namespace [Global]
         ''' the Backup folder.
         ''' </summary>
         Public Sub WriteFileWithBackup(folder As String, fileName As String, bytes As Byte())
-            Directory.CreateDirectory(folder)
             Dim target As String = Path.Combine(folder, fileName)
+            ' The file's own folder: the name may hold folders ("WorkOrders\WO-1.xml").
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(target)))
             If File.Exists(target) Then File.Copy(target, BackupFileName(fileName), True)
             File.WriteAllBytes(target, bytes)
         End Sub
@@ -335,8 +336,10 @@ Namespace [Global]
             For Each listRow As DataRow In lookups.Tables("LOOKUPLIST").Rows
                 If listRow.RowState = DataRowState.Deleted Then Continue For
                 Dim list As New DataservData.LookupList(listRow)
+                ' A list with no source (items only) is of no kind and is kept for every kind.
+                Dim hasSources As Boolean = list.LookupSources.Count > 0
                 list.LookupSources.RemoveAll(Function(source) Not allKinds AndAlso Not kinds.Contains(LookupSourceKind(source.Source)))
-                If list.LookupSources.Count > 0 Then result.Add(list)
+                If Not hasSources OrElse list.LookupSources.Count > 0 Then result.Add(list)
             Next
             Return result
         End Function

@@ -100,9 +100,15 @@ Namespace Global.DataservData
                 End If
                 Dim backup As Match = TSqlTranslator.BackupTarget(sSql)
                 If backup.Success Then
+                    ' The copy is moved with the framework's file calls, so it lands where the program's own
+                    ' calls find the same path string (a Windows path, mapped by Mono's MONO_IOMAP).
                     Dim target As String = backup.Groups("file").Value.Replace("''", "'")
-                    If IO.File.Exists(target) Then IO.File.Delete(target)
-                    Return Execute("VACUUM INTO @file", New Dictionary(Of String, Object) From {{"@file", target}})
+                    Dim copy As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".bak")
+                    Execute("VACUUM INTO @file", New Dictionary(Of String, Object) From {{"@file", copy}})
+                    IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(target)))
+                    IO.File.Copy(copy, target, True)
+                    IO.File.Delete(copy)
+                    Return 0
                 End If
                 Return Execute(TranslateSql(sSql), Nothing)
             Catch ex As Exception

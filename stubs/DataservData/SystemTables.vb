@@ -45,10 +45,12 @@ Namespace Global.DataservData
                                  {"KFactorNew", "System.Decimal"}, {"Operator", "System.String"}, {"Comment", "System.String"})
         End Function
 
+        ''' <summary>The definition, and the table in the system database: the program writes watchdog
+        ''' results only to a table that exists there, and creates none itself.</summary>
         Public Shared Function AddWatchdogResultDefinitionToTableDataset(ds As DataSet) As Boolean
             Return AddDefinition(ds, "WatchdogResults", "", {"Cycle_GUID", "System.String"}, {"Cycle_ID", "System.Int64"}, {"Cycle_Name", "System.String"},
                                  {"RunDate", "System.DateTime"}, {"RuleName", "System.String"}, {"RuleResult", "System.String"}, {"RuleMessage", "System.String"},
-                                 {"BypassedBy", "System.String"})
+                                 {"BypassedBy", "System.String"}) AndAlso CreateInDatabase(ds, "WatchdogResults")
         End Function
 
         Public Shared Function AddFieldMappingDefinitionToTableDataset(ds As DataSet) As Boolean
@@ -66,6 +68,19 @@ Namespace Global.DataservData
 
         Public Shared Function AddBeltadorTableAnnotationToTableDataset(ds As DataSet) As Boolean
             Return IsDefined(ds, "TableAnnotation")
+        End Function
+
+        ''' <summary>Creates the defined table in the database its definition names (SQL Server or MySQL,
+        ''' as the system database) unless it is there; False when that database cannot take it.</summary>
+        Private Shared Function CreateInDatabase(ds As DataSet, sName As String) As Boolean
+            Try
+                Dim dr As DataRow = ds.Tables("Table").Select("Name = '" & sName & "'")(0)
+                Dim t As New Table(dr, ds.Tables("Field").Select("Table_Id = " & dr("Table_Id")), Nothing)
+                Dim db As DataservDatabase = If(t.StorageType = DataStoreType.MySQL, New DataservDatabase_MySQL(t.ConnectionString), New DataservSQLInterface(t.ConnectionString))
+                Return db.TableExists(t) OrElse db.CreateTable(t)
+            Catch ex As Exception
+                Return False
+            End Try
         End Function
 
         Private Shared Function IsDefined(ds As DataSet, sName As String) As Boolean
