@@ -10,7 +10,7 @@ Partial Public Class frmDataServConsole
     Implements IRedirectListener
 
 
-    Private Async Sub mnuPrintPrintLayouts_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuPrintPrintLayouts_Click(sender As Object, e As EventArgs) Handles PrintLayoutsToolStripMenuItem.Click
 
         ' The Await keeps the UI thread free during the permission check, and the handler resumes
         ' on that thread, so the form can be opened right after. Without the permission nothing
@@ -22,7 +22,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuPrintPrintMappings_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuPrintPrintMappings_Click(sender As Object, e As EventArgs) Handles PrintMappingsToolStripMenuItem.Click
         Dim hasAdministerPrintMapping As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerPrintMappings", Me)
         If hasAdministerPrintMapping Then
             Me.ShowAdminForm_PrintMappings()
@@ -30,14 +30,14 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuPrintPrintLinks_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuPrintPrintLinks_Click(sender As Object, e As EventArgs) Handles PrintLinksToolStripMenuItem.Click
         Dim hasAdministerPrintLink As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerPrintLinks", Me)
         If hasAdministerPrintLink Then
             Me.ShowAdminForm_PrintLinks()
         End If
     End Sub
 
-    Private Async Sub WatchDogToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Async Sub WatchDogToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles WatchdogToolStripMenuItem.Click
         Dim hasAdministerWatchdog As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerWatchdog", Me)
         If hasAdministerWatchdog Then
             Me.ShowAdminForm_Watchdog()
@@ -47,7 +47,7 @@ Partial Public Class frmDataServConsole
 
 #Region "Sister Systems"
 
-    Private Async Sub mnuToolSisterSystems_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuToolSisterSystems_Click(sender As Object, e As EventArgs) Handles SisterSystemsToolStripMenuItem.Click
         Dim hasAdminSisterSystems As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerSisterSystems", Me)
         If hasAdminSisterSystems Then
             Me.ShowAdminForm_SisterSystems()
@@ -58,7 +58,7 @@ Partial Public Class frmDataServConsole
 
 #Region "Key Components"
 
-    Private Async Sub mnuKeyComponents_Click(sender As Object, e As EventArgs)
+    Private Async Sub mnuKeyComponents_Click(sender As Object, e As EventArgs) Handles KeyComponentToolStripMenuItem.Click
         Dim hasAdminKeyComponents As Boolean = Await DataservComponents.LoginScreen.HasPermissions("AdministerKeyComponent", Me)
         If hasAdminKeyComponents Then
             Me.ShowAdminForm_KeyComponent()

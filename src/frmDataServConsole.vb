@@ -138,12 +138,7 @@ Partial Public Class frmDataServConsole
         If CheckPermissionAndHandleRedirect(RecipeRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             ' The cursor is also reset after the If, so it is restored even when the permission
             ' check fails.
-            Dim AdminRecipe As New AdministrationRecipe
-
-            SetCursor(AdminRecipe.Cursor)
-            AdminRecipe.MdiParent = Me
-            AdminRecipe.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_Recipe()
         End If
         SetCursor(Cursors.Default)
 
@@ -152,11 +147,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuOutputMappings_Click(sender As Object, e As EventArgs) Handles mnuOutputMappings.Click
 
         If CheckPermissionAndHandleRedirect(OutputMapsRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminOutputMapping = New AdministrationOutputMapping
-            SetCursor(AdminOutputMapping.Cursor)
-            AdminOutputMapping.MdiParent = Me
-            AdminOutputMapping.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_OutputMapping()
         End If
 
     End Sub
@@ -164,11 +155,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuDesignerEnvironment_Click(sender As Object, e As EventArgs) Handles mnuDesignerEnvironment.Click
 
         If CheckPermissionAndHandleRedirect(EnvironmentRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim Environments As New AdministrationEnvironment
-            SetCursor(Environments.Cursor)
-            Environments.MdiParent = Me
-            Environments.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_Environment()
         End If
 
     End Sub
@@ -176,11 +163,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuCycles_Click(sender As Object, e As EventArgs) Handles mnuCycles.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminCycle As New AdministrationCycle
-            SetCursor(AdminCycle.Cursor)
-            AdminCycle.MdiParent = Me
-            AdminCycle.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_Cycles()
         End If
 
     End Sub
@@ -188,11 +171,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuCircuits_Click(sender As Object, e As EventArgs) Handles mnuCircuits.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminCircuit As New AdministrationCircuit
-            SetCursor(AdminCircuit.Cursor)
-            AdminCircuit.MdiParent = Me
-            AdminCircuit.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_Circuits()
         End If
 
     End Sub
@@ -200,11 +179,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuIdLookup_Click(sender As Object, e As EventArgs) Handles mnuIdLookup.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminIdLookup As New AdministrationIdLookup()
-            AdminIdLookup.MdiParent = Me
-            AdminIdLookup.Show()
-            ' Brings the new child in front of the MDI children already open.
-            AdminIdLookup.BringToFront()
+            ShowAdminForm_IDLookups()
         End If
 
     End Sub
@@ -212,10 +187,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuGenericSerialDevices_Click(sender As Object, e As EventArgs) Handles mnuGenericSerialDevices.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminGenericSerial As New AdministrationGenericSerialDevice()
-            AdminGenericSerial.MdiParent = Me
-            AdminGenericSerial.Show()
-            AdminGenericSerial.BringToFront()
+            GenericSerialDeviceManager.ShowAdminForm_GenericSerialDeviceEditor()
         End If
 
     End Sub
@@ -223,11 +195,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuScanItems_Click(sender As Object, e As EventArgs) Handles mnuScanItems.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminScanItem As New AdministrationScanItem
-            SetCursor(AdminScanItem.Cursor)
-            AdminScanItem.MdiParent = Me
-            AdminScanItem.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_ScanItems()
         End If
 
     End Sub
@@ -235,11 +203,7 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuDesignerFileTemplates_Click(sender As Object, e As EventArgs) Handles FileTemplatesToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(CycleRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminFileTemplate As New AdministrationFileTemplate
-            SetCursor(AdminFileTemplate.Cursor)
-            AdminFileTemplate.MdiParent = Me
-            AdminFileTemplate.Show()
-            SetCursor(Cursors.Default)
+            ShowAdminForm_FileTemplates()
         End If
 
     End Sub
@@ -247,13 +211,12 @@ Partial Public Class frmDataServConsole
     Private Async Sub mnuDesignerStreamSamplings_Click(sender As Object, e As EventArgs) Handles StreamSamplingsToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(DesignerSamplingRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim AdminSampling As New AdministrationDesktopStreamTesting
-            SetUpAdminDesktopStreamTesting(AdminSampling)
+            ShowAdminForm_StreamSamplings()
         End If
 
     End Sub
 
-    Private Async Sub mnuDesignerPrintLayouts_Click(sender As Object, e As EventArgs) Handles PrintLayoutsToolStripMenuItem.Click
+    Private Async Sub mnuDesignerPrintLayouts_Click(sender As Object, e As EventArgs)
 
         If CheckPermissionAndHandleRedirect(PrintLayoutRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminPrintLayout As New AdministrationPrintLayout
@@ -265,7 +228,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerPrintMappings_Click(sender As Object, e As EventArgs) Handles PrintMappingsToolStripMenuItem.Click
+    Private Async Sub mnuDesignerPrintMappings_Click(sender As Object, e As EventArgs)
 
         If CheckPermissionAndHandleRedirect(PrintMapRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminPrintMapping As New AdministrationPrintMapping
@@ -277,7 +240,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerPrintLinks_Click(sender As Object, e As EventArgs) Handles PrintLinksToolStripMenuItem.Click
+    Private Async Sub mnuDesignerPrintLinks_Click(sender As Object, e As EventArgs)
 
         If CheckPermissionAndHandleRedirect(PrintLinkRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminPrintLink As New AdministrationPrintLink
@@ -289,7 +252,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerWatchdog_Click(sender As Object, e As EventArgs) Handles WatchdogToolStripMenuItem.Click
+    Private Async Sub mnuDesignerWatchdog_Click(sender As Object, e As EventArgs)
 
         If CheckPermissionAndHandleRedirect(DesignerWatchdogRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminWatchdog As New AdministrationWatchdog
@@ -313,7 +276,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuSisterSystems_Click(sender As Object, e As EventArgs) Handles SisterSystemsToolStripMenuItem.Click
+    Private Async Sub mnuSisterSystems_Click(sender As Object, e As EventArgs)
 
         If CheckPermissionAndHandleRedirect(SisterSystemsRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim DataservSisterAdmin As New AdministrationSisterSystem
@@ -326,7 +289,7 @@ Partial Public Class frmDataServConsole
 
     End Sub
 
-    Private Async Sub mnuDesignerKeyComponent_Click(sender As Object, e As EventArgs) Handles KeyComponentToolStripMenuItem.Click
+    Private Async Sub mnuDesignerKeyComponent_Click(sender As Object, e As EventArgs)
 
         If CheckPermissionAndHandleRedirect(TagRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim KeyComponents As New AdministrationKeyComponent()

@@ -7,10 +7,12 @@ Friend NotInheritable Class SignedInUser
 
     Public ReadOnly Name As String = "test-" & Guid.NewGuid.ToString("N")
 
-    Public Sub New(permission As String)
+    Public Sub New(ParamArray permissions As String())
         Dim security = SecurityManager.getInstance()
         Assert.Equal("Success", security.CreateNewUser(Name, "secret", False, ""))
-        If permission IsNot Nothing Then Assert.Equal("Success", security.ChangeUserPermission(Name, permission, True))
+        For Each permission In If(permissions, New String() {})
+            Assert.Equal("Success", security.ChangeUserPermission(Name, permission, True))
+        Next
         Assert.True(security.BlockingAttemptStaticLogin(Name, "secret"))
     End Sub
 
@@ -84,6 +86,79 @@ Public Class ConsoleMenuTests
                          End Sub)
             Assert.Equal(_engine.DataPath, Assert.Single(designers).DataPath)
         End Using
+    End Sub
+
+    ''' <summary>Clicks the console's menu item and returns the window it opened among the console's MDI children.</summary>
+    Private Function Opened(item As ToolStripMenuItem) As DataservAdministration.AdministrationDataForm
+        Dim before As Form() = Nothing
+        _engine.OnUi(Sub()
+                         before = DataservForm.MdiChildren
+                         item.PerformClick()
+                     End Sub)
+        Dim designer As Form = Nothing
+        Assert.True(EngineFixture.WaitFor(Function()
+                                              _engine.OnUi(Sub() designer = DataservForm.MdiChildren.Except(before).FirstOrDefault)
+                                              Return designer IsNot Nothing
+                                          End Function), item.Text & " opened no window.")
+        Return Assert.IsAssignableFrom(Of DataservAdministration.AdministrationDataForm)(designer)
+    End Function
+
+    ''' <summary>The tables the designer's grids show.</summary>
+    Private Shared Function Tables(designer As Form) As DataTable()
+        Return designer.Controls.OfType(Of TabControl).SelectMany(Function(tabs) tabs.TabPages.Cast(Of TabPage)).
+            SelectMany(Function(page) page.Controls.OfType(Of DataGridView)).Select(Function(grid) DirectCast(grid.DataSource, DataTable)).ToArray
+    End Function
+
+    ''' <summary>Opens the designer of the menu item and returns the values of the column in the rows it shows, then closes it.</summary>
+    Private Function Shown(item As ToolStripMenuItem, column As String) As String()
+        Dim designer = Opened(item)
+        Dim values As String() = Nothing
+        _engine.OnUi(Sub()
+                         values = Tables(designer).Where(Function(t) t.Columns.Contains(column)).SelectMany(Function(t) t.Rows.Cast(Of DataRow)).Select(Function(r) CStr(r(column))).ToArray
+                         designer.Close()
+                     End Sub)
+        Assert.Equal(_engine.DataPath, designer.DataPath)
+        Return values
+    End Function
+
+    <Fact>
+    Public Sub TheDesignersOpenOnTheConfigurationTheirLoadersRead()
+        Using user As New SignedInUser("ViewOptions", "AdministerPrintLayout", "AdministerPrintMappings", "AdministerPrintLinks",
+                                       "AdministerWatchdog", "AdministerSisterSystems", "AdministerKeyComponent")
+            ' What a test runs: recipes, cycles, circuits.
+            Assert.Contains("SampleRecipe", Shown(DataservForm.mnuRecipe, "Name"))
+            Assert.Contains("SampleCycle", Shown(DataservForm.mnuCycles, "Name"))
+            Assert.Contains("SampleCircuit", Shown(DataservForm.mnuCircuits, "Name"))
+            ' What the engine reads and writes around it.
+            Assert.Contains("RENSANORSerial", Shown(DataservForm.mnuDesignerEnvironment, "Name"))
+            Assert.Contains("SampleResult", Shown(DataservForm.mnuOutputMappings, "Name"))
+            Assert.Contains("SerialNumber", Shown(DataservForm.mnuScanItems, "Name"))
+            Assert.Contains("SampleStream", Shown(DataservForm.StreamSamplingsToolStripMenuItem, "Name"))
+            Assert.Contains("SampleReport", Shown(DataservForm.FileTemplatesToolStripMenuItem, "Description"))
+            ' The sample holds none of these: each opens on the configuration folder with no rows.
+            For Each item In {DataservForm.mnuIdLookup, DataservForm.mnuGenericSerialDevices, DataservForm.PrintLayoutsToolStripMenuItem,
+                              DataservForm.PrintMappingsToolStripMenuItem, DataservForm.PrintLinksToolStripMenuItem, DataservForm.WatchdogToolStripMenuItem,
+                              DataservForm.SisterSystemsToolStripMenuItem, DataservForm.KeyComponentToolStripMenuItem}
+                Assert.Empty(Shown(item, "Name"))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavingInTheEnvironmentDesignerReloadsTheEnvironment()
+        Try
+            Using user As New SignedInUser("ViewOptions"), shown As New ShownConsole(_engine)
+                Dim designer = Opened(DataservForm.mnuDesignerEnvironment)
+                _engine.OnUi(Sub()
+                                 Tables(designer).Single.Select("Name = 'RENSANORSerial'").Single()("Value") = "SAVED-0002"
+                                 designer.Controls.OfType(Of FlowLayoutPanel).Single.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
+                                 designer.Close()
+                             End Sub)
+            End Using
+            Assert.Equal("SAVED-0002", CStr(AllDataservTaglist.Tag("Dataserv Environment Items", "RENSANORSerial").Value))
+        Finally
+            _engine.Send("UpdateEnvironmentItem?ITEMNAME=RENSANORSerial&ITEMVALUE=SAMPLE-0001")
+        End Try
     End Sub
 
     <Fact>
