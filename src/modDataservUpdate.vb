@@ -61,7 +61,7 @@ Public Module modDataservUpdate
             End If
         End If
 
-        DataservForm.mnuUpdateDS.Visible = True
+        DataservForm.mnuUpdateDS.Visible = HasDSUpdate
     End Sub
 
     ' ***** Handler to check for the remote version *****

@@ -82,7 +82,7 @@ Partial Public Module modMainProgram
 
             ' When no file exists, an empty document is written first so the read below always has
             ' a file to open.
-            If Not IO.File.Exists(IO.Path.Combine([Global].Configuration.ConfigurationDataPath, "FLOWMETER.xml")) Then
+            If Not IO.File.Exists(IO.Path.Combine([Global].Configuration.ConfigurationDataPath, "Flowmeter.xml")) Then
                 ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
             End If
 

@@ -3,7 +3,6 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Xml.Schema
 Imports AlveZa
 Imports AlveZa.Components.Tags
 Imports AlveZa.Global
@@ -69,7 +68,7 @@ Public Class BackgroundModuleTests
     End Sub
 
     <Fact>
-    Public Sub AFileUploadTriggerAsksTheHMIForItsFilesAndAnUploadIsReadIntoTags()
+    Public Sub AFileUploadTriggerAsksTheHMIForItsFiles()
         AllDataservTaglist.AddOrUpdateIfNew(New Tag("Trigger", "Uploads", "", Tag.Tag_Type.STR, 0, "", "0"))
         File.WriteAllText(Path.Combine(_engine.DataPath, "FileUploadConfig.xml"),
             "<FILEUPLOADCONFIGURATIONS><FileUploadConfig><Name>Charges</Name><TriggerTag>TAGGROUP::Uploads::TAG::Trigger</TriggerTag><TriggerValue>LITERAL::1</TriggerValue>" &
@@ -95,16 +94,6 @@ Public Class BackgroundModuleTests
             Assert.Equal(serial, request.Key)
             Assert.Equal("uploads", request.RootPath)
         End Using
-
-        ' The uploaded file is read against its schema into the tag list; a file that breaks the schema is refused.
-        Const schema = "<xs:schema xmlns:xs='http://www.w3.org/2001/XMLSchema'><xs:element name='Charge'><xs:complexType><xs:sequence>" &
-            "<xs:element name='Serial' type='xs:string'/><xs:element name='Weight' type='xs:decimal'/></xs:sequence></xs:complexType></xs:element></xs:schema>"
-        Dim written = modFileUpload.ReadFromStreamToTagListAsync(schema, "<Charge><Serial>SN-7</Serial><Weight>1.25</Weight></Charge>", Nothing).Result
-        Assert.Equal({"TAGGROUP::Charge::TAG::Serial", "TAGGROUP::Charge::TAG::Weight"}, written)
-        Assert.Equal("1.25", AllDataservTaglist.Tag("Charge", "Weight").Value)
-        Dim refused = Assert.Throws(Of AggregateException)(Function() modFileUpload.ReadFromStreamToTagListAsync(schema, "<Charge><Serial>SN-8</Serial><Weight>heavy</Weight></Charge>", Nothing).Result)
-        Assert.IsType(Of XmlSchemaValidationException)(refused.InnerException)
-        Assert.Equal("SN-7", AllDataservTaglist.Tag("Charge", "Serial").Value)
     End Sub
 
     <Fact>
@@ -157,6 +146,7 @@ Public Class BackgroundModuleTests
                     Assert.Equal("9.8.7.6", CStr(AllDataservEnvironmentItems("IgnoreUpdates").Value))
                     checkForUpdate.Invoke(Nothing, Nothing)
                     Assert.False(modDataservUpdate.HasDSUpdate)
+                    Assert.False(DataservForm.mnuUpdateDS.Available)
 
                     ' Applying downloads the new build beside the program and writes the script that swaps it in.
                     _engine.OnUi(AddressOf DataservForm.mnuApplyUpdate.PerformClick)

@@ -47,6 +47,23 @@ Public Class LicenceAndExitTests
         Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", 19437).Dispose())
     End Sub
 
+    <Fact>
+    Public Sub TheConfiguredFlowmetersAreKeptAtTheStart()
+        Dim dataPath = EngineFixture.CopySampleConfiguration()
+        Dim meter = Function(name As String) <FLOWMETER><Display><%= name %></Display><NodeAddress>1</NodeAddress><CommPort>9</CommPort><BaudRate>9600</BaudRate>
+                                                 <StopBits>1</StopBits><DataBits>8</DataBits><Parity>0</Parity><TagPrefix><%= name %></TagPrefix></FLOWMETER>
+        Call New XElement("FLOWMETERS", meter("MeterA"), meter("MeterB")).Save(dataPath & "Flowmeter.xml")
+        Using engine = StartProcess("EngineHost.exe", "/CONFIGURATIONDATAPATH:" & dataPath & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19442")
+            Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
+            Using client As New Net.WebClient
+                Assert.Contains("Flowmeter Write Request Submitted", client.DownloadString("http://127.0.0.1:19442/WriteFlowmeterCoil?FLOWMETER=MeterB&COIL=Reset%20Totals&VALUE=True"))
+            End Using
+            engine.StandardInput.WriteLine("exit")
+            Assert.True(engine.WaitForExit(30000))
+        End Using
+        Assert.Equal({"MeterA", "MeterB"}, XDocument.Load(dataPath & "Flowmeter.xml")...<Display>.Select(Function(d) d.Value))
+    End Sub
+
 End Class
 
 <Collection("Engine")>
