@@ -77,14 +77,6 @@ Partial Public Class frmDataServConsole
         KeyComponents.Show()
     End Sub
 
-    Private Sub SetUpAdminDesktopStreamTesting(AdminSampling As AdministrationDesktopStreamTesting)
-        SetCursor(AdminSampling.Cursor)
-        AdminSampling.DataPath = [Global].Configuration.ConfigurationDataPath
-        AdminSampling.MdiParent = Me
-        AdminSampling.Show()
-        SetCursor(Cursors.Default)
-    End Sub
-
     Private Async Sub AutoStartsToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles AutoStartsToolStripMenuItem1.Click
         If CheckPermissionAndHandleRedirect(AutoStartRedirect, DataservLookup.Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
             Dim AdminAutoStart As New AdministrationAutoStart

@@ -77,12 +77,10 @@ Public Class RequestTests
 
     <Fact>
     Public Sub ReplicateTableDataSyncsTheTableOnASisterSystem()
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EngineHost.exe") & """ /CONFIGURATIONDATAPATH:" & EngineFixture.CopySampleConfiguration() & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19440") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         Dim systems As New DataTable("SYSTEM")
         systems.Columns.AddRange({New DataColumn("Display"), New DataColumn("IP"), New DataColumn("ListenPort")})
         Dim sister As New DataservNeighborhood.DataservSystem(systems.Rows.Add("Sister", "127.0.0.1", "19440"), False)
-        Using engine = Process.Start(info)
+        Using engine = LicenceAndExitTests.StartProcess("EngineHost.exe", "/CONFIGURATIONDATAPATH:" & EngineFixture.CopySampleConfiguration() & " /NOLOCALUPDATE /NODEFAULTPAGE /LISTENPORT:19440")
             Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
             modMainProgram.AllDataservSisterSystems.Add(sister)
             Try

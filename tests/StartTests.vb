@@ -4,7 +4,8 @@ Imports AlveZa.Components.Tags
 
 Public Class LicenceAndExitTests
 
-    Private Shared Function StartProcess(exe As String, arguments As String) As Process
+    ''' <summary>Starts the program (or the test host) under Mono with its standard input and output redirected.</summary>
+    Friend Shared Function StartProcess(exe As String, arguments As String) As Process
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe) & """ " & arguments) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         Return Process.Start(info)

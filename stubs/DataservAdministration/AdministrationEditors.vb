@@ -138,14 +138,6 @@ Namespace Global.DataservAdministration
         End Property
     End Class
 
-    Public Class AdministrationIdLookup
-        Inherits AdministrationDataForm
-
-        Public Sub New()
-            MyBase.New("ID Lookup", "IdLookups.xml")
-        End Sub
-    End Class
-
     Public Class AdministrationScannerConfiguration
         Inherits AdministrationDataForm
 
@@ -167,27 +159,11 @@ Namespace Global.DataservAdministration
         End Property
     End Class
 
-    Public Class AdministrationScanItem
-        Inherits AdministrationDataForm
-
-        Public Sub New()
-            MyBase.New("Scan Items", "ScannerConfig.xml")
-        End Sub
-    End Class
-
     Public Class AdministrationGenericSerialDevice
         Inherits AdministrationDataForm
 
         Public Sub New()
             MyBase.New("Generic Serial Devices", "GenericSerialDevices.xml")
-        End Sub
-    End Class
-
-    Public Class AdministrationDesktopStreamTesting
-        Inherits AdministrationDataForm
-
-        Public Sub New()
-            MyBase.New("Desktop Stream Testing")
         End Sub
     End Class
 
