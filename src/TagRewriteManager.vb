@@ -20,6 +20,8 @@ Public Module TagRewriteManager
                 ds.ReadXml(filePath)
                 If ds.Tables.Contains("TAGREWRITE") Then
                     For Each row As DataRow In ds.Tables("TAGREWRITE").Rows
+                        ' A row left blank in the editor names no rewrite.
+                        If row.IsNull("SourceTag") OrElse row.IsNull("DestinationTag") Then Continue For
                         _rewrites(CStr(row("SourceTag"))) = CStr(row("DestinationTag"))
                     Next
                 End If

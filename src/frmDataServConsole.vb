@@ -267,7 +267,8 @@ Partial Public Class frmDataServConsole
     Private Async Sub TagRewritesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles TagRewritesToolStripMenuItem.Click
 
         If CheckPermissionAndHandleRedirect(PrintLinkRedirect, Lookup.LookupPrivilege.UserPrivileges.ViewOptions, Me) Then
-            Dim TagRewriteAdmin As New AdministrationTagRewrite
+            Dim TagRewriteAdmin As New AdministrationTagRewrite([Global].Configuration.ConfigurationDataPath)
+            AddHandler TagRewriteAdmin.TagRewritesSaved, AddressOf TagRewriteManager.Reload
             SetCursor(TagRewriteAdmin.Cursor)
             TagRewriteAdmin.MDIParent = Me
             TagRewriteAdmin.Show()

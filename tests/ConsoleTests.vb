@@ -121,10 +121,27 @@ Public Class ConsoleMenuTests
         Return values
     End Function
 
+    ''' <summary>Writes TagRewrites.xml in the configuration with a rewrite per pair of source and destination tags.</summary>
+    Private Sub WriteTagRewrites(ParamArray pairs As String())
+        File.WriteAllText(Path.Combine(_engine.DataPath, "TagRewrites.xml"), "<TAGREWRITES>" & String.Concat(Enumerable.Range(0, pairs.Length \ 2).Select(
+            Function(i) $"<TAGREWRITE><SourceTag>{pairs(2 * i)}</SourceTag><DestinationTag>{pairs(2 * i + 1)}</DestinationTag></TAGREWRITE>")) & "</TAGREWRITES>")
+    End Sub
+
     <Fact>
     Public Sub TheDesignersOpenOnTheConfigurationTheirLoadersRead()
         Using user As New SignedInUser("ViewOptions", "AdministerPrintLayout", "AdministerPrintMappings", "AdministerPrintLinks",
-                                       "AdministerWatchdog", "AdministerSisterSystems", "AdministerKeyComponent")
+                                       "AdministerWatchdog", "AdministerSisterSystems", "AdministerKeyComponent"), console As New ShownConsole(_engine)
+            ' Watchdog rules and tag rewrites, two each.
+            Dim watchdog = Path.Combine(_engine.DataPath, "Watchdog.xml")
+            File.WriteAllText(watchdog, "<WATCHDOG><RULE><Name>RuleA</Name></RULE><RULE><Name>RuleB</Name></RULE></WATCHDOG>")
+            WriteTagRewrites("TAGGROUP::Station::TAG::A", "TAGGROUP::Station::TAG::B", "TAGGROUP::Station::TAG::C", "TAGGROUP::Station::TAG::D")
+            Try
+                Assert.Equal({"RuleA", "RuleB"}, Shown(DataservForm.WatchdogToolStripMenuItem, "Name"))
+                Assert.Equal({"TAGGROUP::Station::TAG::A", "TAGGROUP::Station::TAG::C"}, Shown(DataservForm.TagRewritesToolStripMenuItem, "SourceTag"))
+            Finally
+                File.Delete(watchdog)
+                File.Delete(Path.Combine(_engine.DataPath, "TagRewrites.xml"))
+            End Try
             ' What a test runs: recipes, cycles, circuits.
             Assert.Contains("SampleRecipe", Shown(DataservForm.mnuRecipe, "Name"))
             Assert.Contains("SampleCycle", Shown(DataservForm.mnuCycles, "Name"))
@@ -137,7 +154,7 @@ Public Class ConsoleMenuTests
             Assert.Contains("SampleReport", Shown(DataservForm.FileTemplatesToolStripMenuItem, "Description"))
             ' The sample holds none of these: each opens on the configuration folder with no rows.
             For Each item In {DataservForm.mnuIdLookup, DataservForm.mnuGenericSerialDevices, DataservForm.PrintLayoutsToolStripMenuItem,
-                              DataservForm.PrintMappingsToolStripMenuItem, DataservForm.PrintLinksToolStripMenuItem, DataservForm.WatchdogToolStripMenuItem,
+                              DataservForm.PrintMappingsToolStripMenuItem, DataservForm.PrintLinksToolStripMenuItem,
                               DataservForm.SisterSystemsToolStripMenuItem, DataservForm.KeyComponentToolStripMenuItem}
                 Assert.Empty(Shown(item, "Name"))
             Next
@@ -158,6 +175,28 @@ Public Class ConsoleMenuTests
             Assert.Equal("SAVED-0002", CStr(AllDataservTaglist.Tag("Dataserv Environment Items", "RENSANORSerial").Value))
         Finally
             _engine.Send("UpdateEnvironmentItem?ITEMNAME=RENSANORSerial&ITEMVALUE=SAMPLE-0001")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SavingInTheTagRewritesDesignerReloadsTheRewrites()
+        Dim pressure = "TAGGROUP::Press::TAG::Pressure", setPressure = "TAGGROUP::Station::TAG::SetPressure"
+        WriteTagRewrites("TAGGROUP::Station::TAG::A", "TAGGROUP::Station::TAG::B")
+        Try
+            Using user As New SignedInUser("ViewOptions"), shown As New ShownConsole(_engine)
+                Dim designer = Opened(DataservForm.TagRewritesToolStripMenuItem)
+                _engine.OnUi(Sub()
+                                 Tables(designer).Single.Rows.Add(pressure, setPressure)
+                                 Tables(designer).Single.Rows.Add() ' a row left blank
+                                 designer.Controls.OfType(Of FlowLayoutPanel).Single.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
+                                 designer.Close()
+                             End Sub)
+            End Using
+            Assert.Contains("Success", _engine.Send("Write?WRITESTYLE=KEYPAIR&" & pressure & "=31.5"))
+            Assert.Equal(31.5F, AllDataservTaglist.Tag(setPressure).Value)
+        Finally
+            File.Delete(Path.Combine(_engine.DataPath, "TagRewrites.xml"))
+            TagRewriteManager.Load()
         End Try
     End Sub
 

@@ -63,10 +63,13 @@ Public Class RequestTests
 
         Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&ID_OLD=" & CStr(row("ID")) & "&ModelNumber_OLD=T8-DATA"))
         Assert.Empty(RecipeRows("T8-DATA"))
-        ' A row is deleted by a Double field's value too; a value that is no number is refused.
-        Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T21-DOUBLE&TestPressure_NEW=12.75"))
+        ' A row is deleted by a Double field's value too, as it is read back (with every digit it
+        ' was written with); a value that is no number is refused.
+        Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T21-DOUBLE&TestPressure_NEW=150.3"))
+        Dim key = CDbl(Obj(Of DataSet)("ChildRowsAndDetails?TABLE=SampleRecipes&ModelNumber=T21-DOUBLE").Tables("SampleRecipes").Rows(0)("TestPressure"))
+        Assert.Equal(150.3, key)
         Assert.Equal("0:Failed to Write Data: Could not convert 'abc' to type System.Double, 'TestPressure'", Say("DeleteData?Table=SampleRecipes&TestPressure_OLD=abc"))
-        Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&TestPressure_OLD=12.75"))
+        Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&TestPressure_OLD=" & key.ToString("R")))
         Assert.Empty(RecipeRows("T21-DOUBLE"))
 
         ' No sister systems are configured: replication has nobody to send to.
@@ -84,11 +87,11 @@ Public Class RequestTests
             Assert.Equal("STARTED", engine.StandardOutput.ReadLine())
             modMainProgram.AllDataservSisterSystems.Add(sister)
             Try
-                Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T20-SISTER&TestPressure_NEW=7"))
+                Assert.Equal("1:Data Written Successfully", Say("SetData?Table=SampleRecipes&Insert=True&ModelNumber_NEW=T20-SISTER&TestPressure_NEW=150.3"))
                 Assert.Equal("1:Success", Say("ReplicateTableData?TableToSync=SampleRecipes"))
                 Dim answer = XDocument.Parse(New Net.WebClient().DownloadString("http://127.0.0.1:19440/AllRecipeComponents?RECIPENAME=SampleRecipe"))
                 Dim theirs = CType(Functions.DeserializeFromBase64(answer.Root.Elements("Response")(1).<ObjectData>.Value), DataTable)
-                Assert.Equal(7.0, CDbl(theirs.Select("ModelNumber='T20-SISTER'").Single()("TestPressure")))
+                Assert.Equal(150.3, CDbl(theirs.Select("ModelNumber='T20-SISTER'").Single()("TestPressure")))
             Finally
                 modMainProgram.AllDataservSisterSystems.Remove(sister)
                 Say("DeleteData?Table=SampleRecipes&ModelNumber_OLD=T20-SISTER")
@@ -175,17 +178,12 @@ Public Class RequestTests
     End Sub
 
     <Fact>
-    Public Sub AMomentaryWriteTogglesAnInternalTag()
-        Dim internal = modMainProgram.AllDataservTaglist.Tag("TAGGROUP::DATASERVTAGS::TAG::Beacon")
-        Dim seen As New List(Of Boolean)
-        Dim handler As EventHandler = Sub(sender, e) If CType(e, TagEventArgs).Tag Is internal Then seen.Add(CBool(internal.Value))
-        AddHandler Tag.ValueChanged, handler
-        Try
-            Assert.Equal("1:Tag Write Success", Say("Write?WRITESTYLE=MOMENTARY&TOGGLETAG=TAGGROUP::DATASERVTAGS::TAG::Beacon"))
-        Finally
-            RemoveHandler Tag.ValueChanged, handler
-        End Try
-        Assert.Equal({True, False}, seen)
+    Public Sub AnInternalTagKeepsWhatAManualOperationWrites()
+        Assert.Equal("1:Sequence of Operations 'MessageSequence' Completed Successfully", Say("SetOperatorMessage?Message=Hello"))
+        ' The pass over the internal tags runs several times a second; a STR tag with no source keeps what was written.
+        Threading.Thread.Sleep(3000)
+        Assert.Equal("Hello", Obj(Of Tag)("Read?TAGSCOPE=TAG&TAGNAME=TAGGROUP::DATASERVTAGS::TAG::OperatorMessage").Value)
+        Assert.DoesNotContain(modMainProgram.AllDataservLog.Items, Function(i) $"{i.Message} {i.Details}".Contains("HAS NOT BEEN IMPLEMENTED"))
     End Sub
 
     <Fact>

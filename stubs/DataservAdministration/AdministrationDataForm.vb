@@ -60,8 +60,9 @@ Namespace Global.DataservAdministration
             If ds Is Nothing Then Return
             _shown = True
             For Each table As DataTable In ds.Tables
+                ' Rows are added with Add Row: Mono's grid throws when a row typed into its new-row line is committed.
                 Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = table, .ReadOnly = Not _editable,
-                                                   .AllowUserToAddRows = _editable, .AllowUserToDeleteRows = _editable}
+                                                   .AllowUserToAddRows = False, .AllowUserToDeleteRows = _editable}
                 Dim page As New TabPage(table.TableName)
                 page.Controls.Add(grid)
                 _tabs.TabPages.Add(page)
@@ -86,6 +87,7 @@ Namespace Global.DataservAdministration
         ''' </summary>
         Protected Sub AddSave(saved As Action)
             _editable = True
+            AddButton("Add Row", Sub() If _tabs.SelectedTab IsNot Nothing Then _tabs.SelectedTab.Controls.OfType(Of DataGridView).Single.DataSource.Rows.Add())
             AddButton("Save", Sub()
                                   Try
                                       For Each page As TabPage In _tabs.TabPages

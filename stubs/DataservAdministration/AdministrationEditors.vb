@@ -171,16 +171,20 @@ Namespace Global.DataservAdministration
         Inherits AdministrationDataForm
 
         Public Sub New()
-            MyBase.New("Watchdog")
+            MyBase.New("Watchdog", "Watchdog.xml")
         End Sub
     End Class
 
     Public Class AdministrationTagRewrite
         Inherits AdministrationDataForm
 
+        ''' <summary>Raised after Save has written TagRewrites.xml to DataPath.</summary>
+        Public Event TagRewritesSaved(sender As Object, e As EventArgs)
+
         Public Sub New(Optional dataPath As String = Nothing)
-            MyBase.New("Tag Rewrites")
+            MyBase.New("Tag Rewrites", "TagRewrites.xml")
             Me.DataPath = dataPath
+            AddSave(Sub() RaiseEvent TagRewritesSaved(Me, EventArgs.Empty))
         End Sub
     End Class
 

@@ -494,6 +494,8 @@ Namespace Global.DataservData
                 Else
                     Try
                         colType = reader.GetFieldType(i)
+                        ' Mono.Data.Sqlite gives a column declared REAL as Single; SQLite stores a double.
+                        If colType Is GetType(Single) Then colType = GetType(Double)
                     Catch ex As Exception
                     End Try
                 End If
@@ -514,7 +516,7 @@ Namespace Global.DataservData
             If reader.IsDBNull(i) Then Return DBNull.Value
             Dim v As Object
             Try
-                v = reader.GetValue(i)
+                v = If(reader.GetFieldType(i) Is GetType(Single), reader.GetDouble(i), reader.GetValue(i))
             Catch ex As Exception
                 v = reader.GetString(i)
             End Try
