@@ -181,7 +181,7 @@ Namespace Global.DataservAdministration
         ''' <summary>Raised after Save has written TagRewrites.xml to DataPath.</summary>
         Public Event TagRewritesSaved(sender As Object, e As EventArgs)
 
-        Public Sub New(Optional dataPath As String = Nothing)
+        Public Sub New(dataPath As String)
             MyBase.New("Tag Rewrites", "TagRewrites.xml")
             Me.DataPath = dataPath
             AddSave(Sub() RaiseEvent TagRewritesSaved(Me, EventArgs.Empty))
