@@ -280,7 +280,10 @@ Partial Public Class AdministrationWorkOrderDesigner
         Const sMsg As String = "Save changes before closing?"
         Dim dlg = MessageBox.Show(sMsg, "Save?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
         If dlg = System.Windows.Forms.DialogResult.Cancel Then e.Cancel = True : Return
-        If dlg = System.Windows.Forms.DialogResult.Yes Then btnSave_Click(Nothing, EventArgs.Empty)
+        If dlg = System.Windows.Forms.DialogResult.Yes Then
+            btnSave_Click(Nothing, EventArgs.Empty)
+            If IsDirty() Then e.Cancel = True
+        End If
     End Sub
 
     Private Sub AdministrationWorkOrderDesigner_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
