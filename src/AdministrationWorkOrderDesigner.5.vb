@@ -280,6 +280,8 @@ Partial Public Class AdministrationWorkOrderDesigner
         If r = DialogResult.Cancel Then e.Cancel = True
         If r = DialogResult.Yes Then
             btnSave_Click(Nothing, EventArgs.Empty)
+            ' A save that did not complete keeps the form open.
+            If IsDirty() Then e.Cancel = True
         End If
     End Sub
 
