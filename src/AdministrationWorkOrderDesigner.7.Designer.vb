@@ -665,7 +665,7 @@ Partial Class AdministrationWorkOrderDesigner
         'bottomSplit.Panel2
         '
         Me.bottomSplit.Panel2.Controls.Add(Me.pnlProps)
-        Me.bottomSplit.Panel2MinSize = ParseInsertHighlightDebounceMs
+        Me.bottomSplit.Panel2MinSize = 280
         Me.bottomSplit.Size = New System.Drawing.Size(787, 251)
         Me.bottomSplit.SplitterDistance = 300
         Me.bottomSplit.TabIndex = 0
