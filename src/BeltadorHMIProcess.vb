@@ -24,7 +24,7 @@ Public Class DataservHMIProcess
                 'ex: BeltadorHMI_2.exe
                 Dim strSplitter() As String = Split(strTemp, "_")
                 Dim strSplitter2() As String = Split(strSplitter(1), ".")
-                Return strSplitter(CInt(strSplitter2(0)))
+                Return strSplitter2(0)
 
             Else    'Try to handle a later version of the HMI which slightly changed the setup
                 Dim strSplitter() As String = Split(strTemp, "_")
