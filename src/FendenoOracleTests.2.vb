@@ -158,9 +158,9 @@ Public Class FendenoOracleTests
                 ' sErrMsg starts as Nothing, so the label stays blank unless the insert fills it.
                 Me.lblInsertResult.Text = sErrMsg
             Catch ex As Exception
-                ' Insert failures are only logged. The label stays blank because it was cleared at
-                ' the start of the click.
+                ' Insert failures are logged and shown in the result label.
                 AllBeltadorLog.AddLogItem("DB Write Error: " & sErrMsg, LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                Me.lblInsertResult.Text = "DB Write Error: " & ex.Message
             End Try
 
         Else

@@ -158,9 +158,9 @@ Public Class FendenoOracleTests
                 clsTable.Database.InsertOutputRow(ds, clsTable, bInsertResult)
                 lblInsertResult.Text = bInsertResult
             Catch ex As Exception
-                ' A failed write is only logged, so the label stays blank from the clear at the
-                ' start.
+                ' A failed write is logged and shown in the result label.
                 AllBeltadorLog.AddLogItem("DB Write Error: " & bInsertResult, LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+                lblInsertResult.Text = "DB Write Error: " & ex.Message
             End Try
 
         Else
