@@ -52,7 +52,7 @@ Public Class RequestMonitor
 
                                                                                    Dim reqList As List(Of Request) = req.ToList()
 
-                                                                                   Dim lvi As New System.Windows.Forms.ListViewItem(New String() {req.Key, "True", reqList.Count})
+                                                                                   Dim lvi As New System.Windows.Forms.ListViewItem(New String() {req.Key, reqList.All(Function(x) x.Satisfied).ToString(), reqList.Count})
                                                                                    lvi.Tag = req
                                                                                    lvi.BackColor = Color.LightBlue
 
