@@ -32,7 +32,7 @@ Public Class RequestMonitor
                 .GroupBy(Function(r) r.OriginalRequest) _
                 .ToList().ForEach(Sub(req)
                                       Dim l = req.ToList()
-                                      Dim item = New Windows.Forms.ListViewItem(New String() {req.Key, "True", l.Count})
+                                      Dim item = New Windows.Forms.ListViewItem(New String() {req.Key, l.All(Function(x) x.Satisfied).ToString(), l.Count})
                                       item.Tag = req
                                       item.BackColor = Drawing.Color.LightBlue
                                       ListView1.Items.Add(item)
