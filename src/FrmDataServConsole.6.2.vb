@@ -54,6 +54,7 @@ Partial Public Class frmDataServConsole
                 o.Show()
             End If
         Catch ex As Exception
+            Dim md As New MessageDisplay(ex.Message, Theme.Themes.Error, ButtonType.Okay, Nothing)
 
         End Try
     End Sub
@@ -130,6 +131,7 @@ Partial Public Class frmDataServConsole
                 p.Show()
             End If
         Catch ex As Exception
+            Dim md As New MessageDisplay(ex.Message, Theme.Themes.Error, ButtonType.Okay, Nothing)
 
         End Try
     End Sub
