@@ -230,7 +230,9 @@ Public Class ISO_15765_TestForm
     Private Sub btnSession_Click(sender As Object, e As EventArgs) Handles btnSession.Click
 
 
-        ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request("10 40", "50 40", "7F 10", 1000, Guid.NewGuid.ToString, "StartSession"))
+        SyncLock objTrafficLock
+            ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request("10 40", "50 40", "7F 10", 1000, Guid.NewGuid.ToString, "StartSession"))
+        End SyncLock
 
 
     End Sub
@@ -280,7 +282,7 @@ Public Class ISO_15765_TestForm
                         Dim msg() As Byte = BeltadorCustomizations.ISO_15765_DPA_5.m15765_Declarations.GetBytesFromString("18 DA 0B F9 " & s.Request)
                         If msg Is Nothing Then
                             If Me.InvokeRequired Then
-                                Me.Invoke(Sub()
+                                Me.BeginInvoke(Sub()
                                               Me.ErrorLabel.Text = String.Format("{0} is invalid.", s.Request)
                                               Me.ErrorLabel.Visible = True
                                           End Sub)
@@ -315,9 +317,9 @@ Public Class ISO_15765_TestForm
                             LastSendTime = Now
                             s.Successful = sent
                             If sent Then
-                                Me.Invoke(Sub() DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & s.Request)
+                                Me.BeginInvoke(Sub() DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & s.Request)
                             Else
-                                Me.Invoke(Sub() DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & s.Request & " - Failed")
+                                Me.BeginInvoke(Sub() DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & s.Request & " - Failed")
                             End If
                         End If
 
@@ -374,6 +376,7 @@ Public Class ISO_15765_TestForm
 
             Me.Invoke(Sub() Me.DPAMessageRXLabel.Text = "Rx: " & Replace(msgData, "18 DA F9 0B", "[18 DA F9 0B] "))
 
+            SyncLock objTrafficLock
             For Each s As BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request In ISORequests
 
                 ' Matched by prefix, so every pending request whose expected reply starts the data
@@ -431,6 +434,7 @@ Public Class ISO_15765_TestForm
                 BeginSendingKeepAlive = True
 
             End If
+            End SyncLock
 
         End If
 
@@ -460,13 +464,14 @@ Public Class ISO_15765_TestForm
 
         ' Walks backwards so RemoveAt does not skip the next entry. This runs on its own timer
         ' thread alongside the 25 ms tick.
+        SyncLock objTrafficLock
         For i As Integer = ISORequests.Count - 1 To 0 Step -1
 
             Dim r As BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request = ISORequests(i)
             If r.Sent AndAlso Not r.Successful Then
 
                 If Me.InvokeRequired Then
-                    Me.Invoke(Sub()
+                    Me.BeginInvoke(Sub()
                                   Me.ErrorLabel.Text = String.Format("{0} - {1}", r.Command, "Bad")
 
                               End Sub)
@@ -485,7 +490,7 @@ Public Class ISO_15765_TestForm
 
 
                 If Me.InvokeRequired Then
-                    Me.Invoke(Sub()
+                    Me.BeginInvoke(Sub()
                                   Me.ErrorLabel.Text = String.Format("{0} - {1}", r.Command, "Bad")
 
                               End Sub)
@@ -500,6 +505,7 @@ Public Class ISO_15765_TestForm
 
             End If
         Next
+        End SyncLock
 
     End Sub
 
@@ -511,7 +517,9 @@ Public Class ISO_15765_TestForm
             ' is selected.
             Dim request As String = lvCommand.SelectedItems(0).SubItems(1).Text
 
-            ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request(request, "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send - {0}", request)))
+            SyncLock objTrafficLock
+                ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request(request, "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send - {0}", request)))
+            End SyncLock
 
         End If
 
@@ -523,13 +531,19 @@ Public Class ISO_15765_TestForm
         ' The text is queued exactly as typed. Cancelling the box gives an empty string.
         Dim request As String = InputBox("Raw Byte String:")
 
-        ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request(request, "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send Raw - {0}", request)))
+        SyncLock objTrafficLock
+            ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request(request, "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send Raw - {0}", request)))
+        End SyncLock
 
 
     End Sub
 
-    Private Sub Me_Closing(sender As Object, e As System.EventArgs) Handles Me.Closing
+    Private Sub Me_Closing(sender As Object, e As System.EventArgs) Handles Me.FormClosed
 
+
+        TagUpdateTimer.Stop()
+        TagUpdateTimer.Dispose()
+        DisableDPA()
 
         ' Releases the adapter library when the form closes, whether or not Open succeeded.
         BeltadorCustomizations.ISO_15765_DPA_5.m15765_Declarations.FreeLibraryAndFunctions()
@@ -538,16 +552,24 @@ Public Class ISO_15765_TestForm
 
     Private Sub cmdPurgeCycle_Click(sender As Object, e As EventArgs) Handles cmdPurgeCycle.Click
 
-        ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request("2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00")))
+        SyncLock objTrafficLock
+            ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request("2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00")))
+        End SyncLock
 
-        ' These sleeps run on the UI thread, so the form does not respond for about 55 s (10 s
-        ' plus 30 × 1.5 s). The queued requests are sent meanwhile by the 25 ms timer thread.
-        System.Threading.Thread.Sleep(10000)
-        For i As Integer = 1 To 30
+        ' These sleeps run on a background thread for about 55 s (10 s plus 30 × 1.5 s), so the
+        ' form stays responsive. The queued requests are sent meanwhile by the 25 ms timer thread.
+        Dim purgeThread As New System.Threading.Thread(Sub()
+            System.Threading.Thread.Sleep(10000)
+            For i As Integer = 1 To 30
 
-            ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request("2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00")))
-            System.Threading.Thread.Sleep(1500)
-        Next
+                SyncLock objTrafficLock
+                    ISORequests.Add(New BeltadorCustomizations.ISO_15765_DPA_5.ISO15765Request("2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, Guid.NewGuid.ToString, String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00")))
+                End SyncLock
+                System.Threading.Thread.Sleep(1500)
+            Next
+        End Sub)
+        purgeThread.IsBackground = True
+        purgeThread.Start()
 
 
     End Sub
