@@ -215,7 +215,9 @@ Public Class ISO_15765_TestForm
     End Sub
     Private Sub btnSession_Click(sender As Object, e As EventArgs) Handles btnSession.Click
 
-        ISORequests.Add(New ISO_15765_DPA_5.ISO15765Request("10 40", "50 40", "7F 10", 1000, System.Guid.NewGuid.ToString, "StartSession"))
+        SyncLock objTrafficLock
+            ISORequests.Add(New ISO_15765_DPA_5.ISO15765Request("10 40", "50 40", "7F 10", 1000, System.Guid.NewGuid.ToString, "StartSession"))
+        End SyncLock
 
     End Sub
 
@@ -279,7 +281,7 @@ Public Class ISO_15765_TestForm
 
                         If NewBytes Is Nothing Then
                             If Me.InvokeRequired Then
-                                Invoke(New MethodInvoker(Sub()
+                                BeginInvoke(New MethodInvoker(Sub()
                                                              Me.ErrorLabel.Text = String.Format("{0} is invalid.", R.Request)
                                                              Me.ErrorLabel.Visible = True
                                                          End Sub))
@@ -314,9 +316,9 @@ Public Class ISO_15765_TestForm
                             R.Successful = SendSuccess
 
                             If SendSuccess Then
-                                Me.Invoke(New MethodInvoker(Sub() Me.DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & R.Request))
+                                Me.BeginInvoke(New MethodInvoker(Sub() Me.DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & R.Request))
                             Else
-                                Me.Invoke(New MethodInvoker(Sub() Me.DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & R.Request & " - Failed"))
+                                Me.BeginInvoke(New MethodInvoker(Sub() Me.DPAMessageTXLabel.Text = "Tx: [18 DA 0B F9] " & R.Request & " - Failed"))
                             End If
 
                         End If
@@ -378,6 +380,7 @@ Public Class ISO_15765_TestForm
                                          End Sub))
 
                 ' get to the mesage being sent
+                SyncLock objTrafficLock
                 For Each R As ISO15765Request In ISORequests
 
                     ' A reply matches by prefix. A positive prefix is the request's first byte
@@ -437,6 +440,7 @@ Public Class ISO_15765_TestForm
                     BeginSendingKeepAlive = True
 
                 End If
+                End SyncLock
             End If
         End If
 
@@ -472,6 +476,7 @@ Public Class ISO_15765_TestForm
 
 
         ' Check for failed messages
+        SyncLock objTrafficLock
         For I As Integer = ISORequests.Count - 1 To 0 Step -1
 
             ' if sent
@@ -481,7 +486,7 @@ Public Class ISO_15765_TestForm
             If R.Sent AndAlso R.Successful = False Then
                 ' This one failed.  Remove it from our list and update the error
                 If Me.InvokeRequired Then
-                    Invoke(New MethodInvoker(Sub() Me.ErrorLabel.Text = String.Format("{0} - {1}", R.Command, "Bad")))
+                    BeginInvoke(New MethodInvoker(Sub() Me.ErrorLabel.Text = String.Format("{0} - {1}", R.Command, "Bad")))
                 Else
                     Me.ErrorLabel.Text = String.Format("{0} - {1}", R.Command, "Bad")
                 End If
@@ -500,7 +505,7 @@ Public Class ISO_15765_TestForm
                 ' This one failed.  Remove it from our list and update the error
 
                 If Me.InvokeRequired Then
-                    Invoke(New MethodInvoker(Sub() Me.ErrorLabel.Text = String.Format("{0} - {1}", R.Command, "Bad")))
+                    BeginInvoke(New MethodInvoker(Sub() Me.ErrorLabel.Text = String.Format("{0} - {1}", R.Command, "Bad")))
                 Else
                     Me.ErrorLabel.Text = String.Format("{0} - {1}", R.Command, "Bad")
                 End If
@@ -510,6 +515,7 @@ Public Class ISO_15765_TestForm
                 End SyncLock
             End If
         Next
+        End SyncLock
 
     End Sub
 
@@ -525,7 +531,9 @@ Public Class ISO_15765_TestForm
         Dim SelectedCommand As String = lvCommand.SelectedItems(0).SubItems(1).Text
 
         ' run it to the data stream
-        ISORequests.Add(New ISO15765Request(SelectedCommand, "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString, String.Format("Send - {0}", SelectedCommand)))
+        SyncLock objTrafficLock
+            ISORequests.Add(New ISO15765Request(SelectedCommand, "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString, String.Format("Send - {0}", SelectedCommand)))
+        End SyncLock
 
     End Sub
 
@@ -533,32 +541,43 @@ Public Class ISO_15765_TestForm
         Dim SelectedCommand As String = InputBox("Raw Byte String:")
 
         ' run it to the data stream
-        ISORequests.Add(New ISO15765Request(SelectedCommand, "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString, String.Format("Send Raw - {0}", SelectedCommand)))
+        SyncLock objTrafficLock
+            ISORequests.Add(New ISO15765Request(SelectedCommand, "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString, String.Format("Send Raw - {0}", SelectedCommand)))
+        End SyncLock
 
     End Sub
 
-    Private Sub Me_Closing(ByVal sender As Object, e As EventArgs) Handles MyBase.Closing
+    Private Sub Me_Closing(ByVal sender As Object, e As EventArgs) Handles MyBase.FormClosed
+        TagUpdateTimer.Stop()
+        TagUpdateTimer.Dispose()
+        DisableDPA()
         FreeLibraryAndFunctions()
     End Sub
 
     ''' <summary>
-    ''' Runs on the UI thread, so the window is unresponsive for 10 s plus 30 × 1.5 s, about 55 s in
-    ''' all.
+    ''' Runs on a pool thread for 10 s plus 30 × 1.5 s, about 55 s in all, so the window stays
+    ''' responsive.
     ''' </summary>
     Private Sub cmdPurgeCycle_Click(sender As Object, e As EventArgs) Handles cmdPurgeCycle.Click
 
-        ' 1. Create the message
-        ISORequests.Add(New ISO15765Request("2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString,
-                                            String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00")))
+        Threading.ThreadPool.QueueUserWorkItem(Sub(state)
+            ' 1. Create the message
+            SyncLock objTrafficLock
+                ISORequests.Add(New ISO15765Request("2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString,
+                                                    String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 87 E4 00 00 00 00 00 00 00 00")))
+            End SyncLock
 
-        ' Sleep for some time
-        Threading.Thread.Sleep(10000)
+            ' Sleep for some time
+            Threading.Thread.Sleep(10000)
 
-        For I As Integer = 1 To 30
-            ISORequests.Add(New ISO15765Request("2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString,
-                                                String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00")))
-            Threading.Thread.Sleep(1500)
-        Next
+            For I As Integer = 1 To 30
+                SyncLock objTrafficLock
+                    ISORequests.Add(New ISO15765Request("2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00", "6F 00 02 03", "7F 2F", 1000, System.Guid.NewGuid.ToString,
+                                                        String.Format("Send Raw - {0}", "2F 00 02 03 50 AA 80 C8 00 00 00 00 00 00 00 00")))
+                End SyncLock
+                Threading.Thread.Sleep(1500)
+            Next
+        End Sub)
 
     End Sub
 
