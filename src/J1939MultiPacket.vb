@@ -44,15 +44,15 @@ Public Class J1939MultiPacket
         Return Complete
     End Function
     ''' <summary>
-    ''' Order is unchecked. Skips byte 0, plus byte 1 of the first packet: Length 20, 8-byte packets
-    ''' give 6, 13, 20. Always returns False.
+    ''' Order is unchecked. Skips byte 0, plus byte 1 of the first packet, and keeps at most Length
+    ''' bytes: Length 20, 8-byte packets give 6, 13, 20. Always returns False.
     ''' </summary>
     Public Function AppendData(newdata() As Byte)
         Dim VALUE As Boolean = False
         Dim startindex As Integer = 1
         If _Data.Count = 0 Then startindex = 2
         For i = startindex To newdata.Length - 1
-            _Data.Add(newdata(i))
+            If _Data.Count < _Length Then _Data.Add(newdata(i))
         Next
         ' Passing 255 throws OverflowException under default checking.
         _SequenceID += 1
