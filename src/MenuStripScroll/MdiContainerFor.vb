@@ -56,8 +56,8 @@ Public Class MdiContainerFor
 
 #Region "IDisposable Support"
     ''' <summary>
-    ''' The class holds no resources of its own. This flag only turns repeated Dispose calls into
-    ''' no-ops.
+    ''' Dispose detaches from the container's MdiChildActivate. This flag turns repeated Dispose
+    ''' calls into no-ops.
     ''' </summary>
     Private disposedValue As Boolean ' To detect redundant calls
 
@@ -65,6 +65,7 @@ Public Class MdiContainerFor
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Me.MdiContainer = Nothing
             End If
         End If
         Me.disposedValue = True
