@@ -39,7 +39,7 @@ Public Class MenuStripScroll
 
     ''' <summary>
     ''' The ItemClicked delegate is kept here so a rebuild can detach it and attach it again.
-    ''' MenuStrip_ItemClicked clears it to Nothing.
+    ''' MenuStrip_ItemClicked clears it while ContentChanged runs and restores it afterwards.
     ''' </summary>
     Private saveSelectedToolStripEventHandler As ToolStripItemClickedEventHandler
 
@@ -161,16 +161,22 @@ Public Class MenuStripScroll
 #Region "ItemClicked event handler logic"
 
     ''' <summary>
-    ''' Detaches itself and clears the saved delegate before raising ContentChanged. It therefore
-    ''' fires at most once until it is attached again.
+    ''' Detaches itself and clears the saved delegate before raising ContentChanged, then
+    ''' attaches the same delegate again afterwards.
     ''' </summary>
     Private Sub MenuStrip_ItemClicked(ByVal sender As Object, _
       ByVal e As System.Windows.Forms.ToolStripItemClickedEventArgs)
         ' see if the selection requires the number of columns to change
+        Dim clickHandler As ToolStripItemClickedEventHandler = Me.saveSelectedToolStripEventHandler
         RemoveHandler Me.MenuStripForScroll.ItemClicked, Me.saveSelectedToolStripEventHandler
         Me.saveSelectedToolStripEventHandler = Nothing
 
         RaiseEvent ContentChanged(Me, e)
+
+        If Me.saveSelectedToolStripEventHandler Is Nothing Then
+            Me.saveSelectedToolStripEventHandler = clickHandler
+            AddHandler Me.MenuStripForScroll.ItemClicked, clickHandler
+        End If
     End Sub
 
 #End Region
