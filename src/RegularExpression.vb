@@ -49,8 +49,12 @@ Module RegularExpression
                     sFormatted = String.Format(sThisFormat, CType(oThisVal, Tag).Value)
                 Case GetType(String)
                     sFormatted = String.Format(sThisFormat, oThisVal)
-                Case GetType(Int64), GetType(Int32), GetType(Int16), GetType(Single), GetType(Double)
+                Case GetType(Int64), GetType(Int32), GetType(Int16), GetType(Single), GetType(Double), GetType(Decimal), GetType(DateTime), GetType(Boolean)
                     sFormatted = String.Format(sThisFormat, oThisVal)
+                Case GetType(DataservEnvironmentItem)
+                    sFormatted = String.Format(sThisFormat, CType(oThisVal, DataservEnvironmentItem).Value)
+                Case GetType(ScanItem)
+                    sFormatted = String.Format(sThisFormat, CType(oThisVal, ScanItem).Value)
             End Select
             If sFormatted IsNot Nothing Then
                 If escapeQuotes Then sFormatted = sFormatted.Replace("'", "''")
@@ -458,7 +462,7 @@ Skip:
 
     Private Function runString(fun As String, sArgs() As String) As Object
         Dim retVal As Object = Nothing
-        Select Case fun.ToUpper()
+        Select Case fun.ToUpper().Trim()
             Case "BINARYCONCAT"
                 Dim retVal1 As String = ""
                 For Each oArg As String In sArgs
@@ -608,7 +612,7 @@ Skip:
             exp2 = CType(exp2, Boolean)
         Catch ex As Exception
         End Try
-        Select Case op
+        Select Case op.ToUpper.Trim()
             Case "AND"
                 retVal = exp1 And exp2
             Case "OR"
@@ -945,8 +949,9 @@ Skip:
                         Case "CircuitStartTime".ToUpper
                             If objHolder Is Nothing Then
                                 AllDataservLog.AddLogItem("objHolder is NOTHING, won't be able to return CircuitStartTime for '" & val & "'", LogItem.DataservEvents.ParseValueException, LogLevel.Info)
+                            Else
+                                objHolder = CType(objHolder, Circuit).CircuitStartTime
                             End If
-                            objHolder = CType(objHolder, Circuit).CircuitStartTime
                         Case "CycleID".ToUpper
                             objHolder = CType(objHolder, Cycle).CycleID
                         Case "CircuitElapsed".ToUpper
