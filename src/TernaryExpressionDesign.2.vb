@@ -9,6 +9,7 @@ Public Class TernaryExpressionDesign
     Private Sub HandleElementTypeChanged(ByVal sender As Object, ByVal e As TernaryElement) Handles BaseExpression.ElementTypeChanged
         ' Any element that is not Element2 takes the Element3 path.
         If e Is DirectCast(sender, TernaryExpressionPanel).TernaryExpression.Element2 Then
+            RemovePanels(DirectCast(sender, TernaryExpressionPanel).Name & "_Element2")
             If TypeOf e.Content Is TernaryExpression Then
                 Dim pnl As New TernaryExpressionPanel()
                 pnl.Name = DirectCast(sender, TernaryExpressionPanel).Name & "_Element2"
@@ -23,6 +24,7 @@ Public Class TernaryExpressionDesign
 
             End If
         Else
+            RemovePanels(DirectCast(sender, TernaryExpressionPanel).Name & "_Element3")
             If TypeOf e.Content Is TernaryExpression Then
                 Dim pnl As New TernaryExpressionPanel()
                 pnl.Name = DirectCast(sender, TernaryExpressionPanel).Name & "_Element3"
@@ -95,4 +97,14 @@ Public Class TernaryExpressionDesign
         Return parentLocation
 
     End Function
+
+    Private Sub RemovePanels(name As String)
+        For i = pnlPreview.Controls.Count - 1 To 0 Step -1
+            Dim ctl = pnlPreview.Controls(i)
+            If ctl.Name = name OrElse ctl.Name.StartsWith(name & "_") Then
+                pnlPreview.Controls.Remove(ctl)
+                ctl.Dispose()
+            End If
+        Next
+    End Sub
 End Class

@@ -8,6 +8,7 @@ Public Class TernaryExpressionDesign
 
         ' Any element that is not Element2 takes the Element3 branch.
         If e Is expressionChanged.TernaryExpression.Element2 Then
+            RemovePanels(expressionChanged.Name & "_Element2")
             If TypeOf (e.Content) Is BeltadorHybridUI.TernaryExpression Then
                 Dim pnl = New BeltadorHybridUI.TernaryExpressionPanel()
 
@@ -23,6 +24,7 @@ Public Class TernaryExpressionDesign
             Else
             End If
         Else
+            RemovePanels(expressionChanged.Name & "_Element3")
             If TypeOf (e.Content) Is BeltadorHybridUI.TernaryExpression Then
                 Dim pnl = New BeltadorHybridUI.TernaryExpressionPanel()
 
@@ -74,4 +76,14 @@ Public Class TernaryExpressionDesign
 
         Return elementLocation
     End Function
+
+    Private Sub RemovePanels(name As String)
+        For i = pnlPreview.Controls.Count - 1 To 0 Step -1
+            Dim ctl = pnlPreview.Controls(i)
+            If ctl.Name = name OrElse ctl.Name.StartsWith(name & "_") Then
+                pnlPreview.Controls.Remove(ctl)
+                ctl.Dispose()
+            End If
+        Next
+    End Sub
 End Class
