@@ -105,7 +105,10 @@ Partial Public Class frmBeltaDorConsole
             If Global.BeltadorSecurity.SecurityManager.getInstance.GetIsUsingCached() Then
                 Dim usingCachedSecurityResult As MsgBoxResult = MsgBox("The current instance of Security is using a cached security database, any changes will not persist once the proper security database connection can be established." & vbNewLine & "Would you like to conintue loading the security form?", MsgBoxStyle.YesNo)
                 ' Answering No leaves before Show, so the form built above is never displayed.
-                If usingCachedSecurityResult = MsgBoxResult.No Then Exit Sub
+                If usingCachedSecurityResult = MsgBoxResult.No Then
+                    securityConfigurationForm.Dispose()
+                    Exit Sub
+                End If
             End If
             securityConfigurationForm.Show()
         End If
