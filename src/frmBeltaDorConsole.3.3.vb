@@ -24,6 +24,7 @@ Private Async Sub miAdminSnifferTest_Click(ByVal sender As Object, ByVal e As Sy
     Dim FormAdmin = New AdministrationSnifferTest([Global].Configuration.ConfigurationDataPath)
     ' Modal, unlike the uploader, which leaves the console usable.
     FormAdmin.ShowDialog()
+    FormAdmin.Dispose()
   End If
 End Sub
 

@@ -438,6 +438,7 @@ Partial Public Class frmDataServConsole
         If Await DataservComponents.LoginScreen.HasPermissions("AdministerSnifferTests", Me) Then
             Dim objSnifferTestAdministration As New DataservAdministration.AdministrationSnifferTest([Global].Configuration.ConfigurationDataPath)
             objSnifferTestAdministration.ShowDialog()
+            objSnifferTestAdministration.Dispose()
         End If
     End Sub
 
