@@ -86,7 +86,7 @@ Partial Public Class frmBeltaDorConsole
     Private Async Sub AdministerLeakNotificationFormsToolStripMenuItem_Click(sender As Object, e As EventArgs)
 
         ' The Try also covers the awaited permission check, so a failure there or while building
-        ' the form is ignored and no screen opens.
+        ' the form is reported and no screen opens.
         Try
             If Await LoginScreen.HasPermissions("AdministerLeakPrompts", Me) Then
                 Dim oLeakPrompts As AdministrationLeakPrompts
@@ -96,7 +96,7 @@ Partial Public Class frmBeltaDorConsole
                 oLeakPrompts.Show()
             End If
         Catch ex As Exception
-            ' do nothing
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -185,7 +185,8 @@ Partial Public Class frmBeltaDorConsole
             modBeltadorUpdate.UpdateSoftware()
 
         Catch ex As Exception
-            '  do nothing, just wanted to try and execute the software update process
+            '  the software update process could not complete
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
