@@ -72,16 +72,17 @@ Partial Public Class frmBeltaDorConsole
                 EnginePeriodicBackups.Show()
             End If
         Catch ex As Exception
-
+            Dim mdisp As New BeltadorMessaging.MessageDisplay(ex.Message, BeltadorMessaging.Theme.Themes.Error, BeltadorMessaging.ButtonType.Okay, Nothing)
         End Try
 
     End Sub
 
     Private Async Sub SnifferTestsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SnifferTestsToolStripMenuItem.Click
         If Await BeltadorComponents.LoginScreen.HasPermissions("AdministerSnifferTests", Me) Then
-            Dim SnifferTest As New AdministrationSnifferTest(Global.AlveZa.Global.Configuration.ConfigurationDataPath)
-            ' The dialog is modal, so this handler waits until the sniffer test screen is closed.
-            SnifferTest.ShowDialog()
+            Using SnifferTest As New AdministrationSnifferTest(Global.AlveZa.Global.Configuration.ConfigurationDataPath)
+                ' The dialog is modal, so this handler waits until the sniffer test screen is closed.
+                SnifferTest.ShowDialog()
+            End Using
         End If
 
     End Sub
