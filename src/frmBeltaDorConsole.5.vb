@@ -95,6 +95,7 @@ Public Class frmBeltaDorConsole
                                                Try
                                                    Return modBeltadorUpdate.UpdateSoftware()
                                                Catch ex As Exception
+                                                   AllBeltadorLog.AddLogItem("Software update failed: " & ex.ToString(), LogItem.BeltadorEvents.DSUpdateRemoteConnectionError, LogLevel.Info)
                                                    Return False
                                                End Try
                                            End Function)

@@ -207,6 +207,7 @@ Partial Public Class frmDataServConsole
             Catch ex As Exception
                 ' Any exception from UpdateSoftware becomes a False result, so FinishUpdate still
                 ' runs and the status form is still closed.
+                AllDataservLog.AddLogItem("Software update failed: " & ex.ToString(), LogItem.DataservEvents.DSUpdateRemoteConnectionError, LogLevel.Info)
                 success = False
             End Try
 
