@@ -169,7 +169,6 @@ Partial Public Class frmBeltaDorConsole
             If (BeltadorCustomizations.CustomizationHandler.GetInstance().IsEnabled("RP1210_DPA_5")) Then
 
                 Dim monitorThread As Task = Task.Run(Sub() modEngineCustomizations_RP1210.BeginRP1210Monitoring())
-                modEngineCustomizations_RP1210.BeginRP1210Monitoring()
 
             End If
 
@@ -498,6 +497,7 @@ Partial Public Class frmBeltaDorConsole
 
         ' The schema is read from the process working directory, not the configuration path. The
         ' result therefore depends on where the engine was started.
+        Try
         Dim s = Directory.GetCurrentDirectory
 
         Dim scm As String
@@ -526,6 +526,12 @@ Partial Public Class frmBeltaDorConsole
             End Using
 
         End Using
+
+        Catch ex As Exception
+
+            AllBeltadorLog.AddLogItem("Could not read file upload configuration.", LogItem.BeltadorEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+
+        End Try
 
     End Sub
 
