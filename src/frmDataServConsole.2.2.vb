@@ -89,14 +89,15 @@ Partial Public Class frmDataServConsole
             ' Any exception from the read lands in the catch, not only a missing file. That
             ' includes XML that will not parse, text that will not convert to a typed column (such
             ' as a non-integer WATCHDOGRULE Action), and two CYCLE rows with the same Name
-            ' breaking Constraint2. The write then replaces whatever is at that path with what the
-            ' dataset holds at that moment.
+            ' breaking Constraint2. If the file exists, the exception goes to the outer handler and
+            ' the file is kept; only a missing file is written with what the dataset holds.
             Try
                 ' ConfigurationDataPath is joined with no separator, so it must already end in
                 ' one. A value of "Config\" gives "Config\Cycle.xml", while "Config" would give
                 ' "ConfigCycle.xml". The same rule holds for every file opened in this region.
                 dsCycles.ReadXml([Global].Configuration.ConfigurationDataPath & "Cycle.xml")
             Catch ex As Exception
+                If File.Exists([Global].Configuration.ConfigurationDataPath & "Cycle.xml") Then Throw
                 ' If this write also fails, for example because the folder does not exist, the
                 ' outer Try shows the message with its stack trace and the editor is not opened.
                 dsCycles.WriteXml([Global].Configuration.ConfigurationDataPath + "Cycle.xml") 'doesnt exist yet. make a new one.
@@ -207,6 +208,7 @@ Partial Public Class frmDataServConsole
             dsCircuit.ReadXml([Global].Configuration.ConfigurationDataPath + "Circuit.xml")
 
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath + "Circuit.xml") Then MsgBox(ex.Message) : Exit Sub
             ' Nothing here catches a failed write, so an exception from it reaches the caller and
             ' the circuit editor is never shown.
             dsCircuit.WriteXml([Global].Configuration.ConfigurationDataPath + "Circuit.xml") 'doesnt exist yet. make a new one.
@@ -273,11 +275,12 @@ Partial Public Class frmDataServConsole
                                                     " </xs:element>" + _
                                                     "</xs:schema>"))
         ' A value attribute that is not a decimal (for example "2.5" loads, "two" does not) or a
-        ' color that is not an integer fails the whole read. The catch then overwrites the file.
+        ' color that is not an integer fails the whole read. The catch then reports it and keeps the file.
         Try
             dsIDLookups.ReadXml([Global].Configuration.ConfigurationDataPath + "IdLookups.xml")
 
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath + "IdLookups.xml") Then MsgBox(ex.Message) : Exit Sub
             dsIDLookups.WriteXml([Global].Configuration.ConfigurationDataPath + "IdLookups.xml") 'doesnt exist yet. make a new one.
         End Try
         fIDLookups.DataPath = [Global].Configuration.ConfigurationDataPath
@@ -359,11 +362,12 @@ Partial Public Class frmDataServConsole
                                                     "    </xs:complexType> " + " </xs:element>" +
                                                     "</xs:schema>"))
         Try
-            ' Any read failure, not only a missing file, leads to the write below, which replaces
-            ' the file. A failed write is not caught and reaches the caller.
+            ' Only a missing file leads to the write below; any other read failure is reported and
+            ' the file is kept. A failed write is not caught and reaches the caller.
             dsScanItems.ReadXml([Global].Configuration.ConfigurationDataPath + "ScannerConfig.xml")
 
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath + "ScannerConfig.xml") Then MsgBox(ex.Message) : Exit Sub
             dsScanItems.WriteXml([Global].Configuration.ConfigurationDataPath + "ScannerConfig.xml") 'doesnt exist yet. make a new one.
         End Try
         fScanItems.DataPath = [Global].Configuration.ConfigurationDataPath
@@ -530,12 +534,13 @@ Partial Public Class frmDataServConsole
                                                     "              <xs:field xpath=""Name"" />" & vbNewLine &
                                                     "              </xs:unique>  </xs:element>" +
                                                     "</xs:schema>"))
-        ' A duplicate operation Name or a bad integer sends the read here, and the write then
-        ' replaces ManualOperation.xml. A failed write is not caught.
+        ' A duplicate operation Name or a bad integer sends the read here; the error is reported
+        ' and ManualOperation.xml is kept. A failed write is not caught.
         Try
             dsOperations.ReadXml([Global].Configuration.ConfigurationDataPath + "ManualOperation.xml")
 
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath + "ManualOperation.xml") Then MsgBox(ex.Message) : Exit Sub
             dsOperations.WriteXml([Global].Configuration.ConfigurationDataPath + "ManualOperation.xml") 'doesnt exist yet. make a new one.
         End Try
         fOperations.DataPath = [Global].Configuration.ConfigurationDataPath
@@ -583,11 +588,12 @@ Partial Public Class frmDataServConsole
                                                     "    </xs:complexType> " + " </xs:element>" + _
                                                     "</xs:schema>"))
         Try
-            ' As with the other files, any read failure leads to the write below, and an exception
+            ' As with the other files, only a missing file leads to the write below, and an exception
             ' from that write reaches the caller.
             dsStreamSamples.ReadXml([Global].Configuration.ConfigurationDataPath + "StreamSampling.xml")
 
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath + "StreamSampling.xml") Then MsgBox(ex.Message) : Exit Sub
             dsStreamSamples.WriteXml([Global].Configuration.ConfigurationDataPath + "StreamSampling.xml") 'doesnt exist yet. make a new one.
         End Try
 
@@ -668,10 +674,11 @@ Partial Public Class frmDataServConsole
                                             "               </xs:element>             </xs:schema>"))
         Try
             ' A read failure, such as a TemplateType or DestinationIndex that is not an integer,
-            ' leads to the write below replacing FileTemplate.xml.
+            ' is reported and FileTemplate.xml is kept.
             dsTemplate.ReadXml([Global].Configuration.ConfigurationDataPath + "FileTemplate.xml")
 
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath + "FileTemplate.xml") Then MsgBox(ex.Message) : Exit Sub
             dsTemplate.WriteXml([Global].Configuration.ConfigurationDataPath + "FileTemplate.xml") 'doesnt exist yet. make a new one.
         End Try
         frmFileTemplates.DataPath = [Global].Configuration.ConfigurationDataPath
