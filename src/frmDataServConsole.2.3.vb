@@ -61,8 +61,8 @@ Partial Public Class frmDataServConsole
             myFlowMeterDataset.ReadXml(AlveZa.Global.Configuration.ConfigurationDataPath & "Flowmeter.xml")
         Catch ex As Exception
             ' Any read failure lands here, not only a missing file, and the dataset is written
-            ' over this path as it stands.
-            myFlowMeterDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "Flowmeter.xml")
+            ' only when no file exists at this path.
+            If Not IO.File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "Flowmeter.xml") Then myFlowMeterDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "Flowmeter.xml")
         End Try
         myForm.FlowMeterDataSet = myFlowMeterDataset
         myForm.DataPath = AlveZa.Global.Configuration.ConfigurationDataPath
@@ -83,8 +83,8 @@ Partial Public Class frmDataServConsole
             myTaskDataset.ReadXml(AlveZa.Global.Configuration.ConfigurationDataPath & "ScheduledTask.xml")
         Catch ex As Exception
             ' Same rule as the other editors: a read failure writes the current dataset to
-            ' ScheduledTask.xml.
-            myTaskDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "ScheduledTask.xml")
+            ' ScheduledTask.xml only when that file does not exist.
+            If Not IO.File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "ScheduledTask.xml") Then myTaskDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "ScheduledTask.xml")
         End Try
         myForm.TaskDataSet = myTaskDataset
         myForm.DataPath = AlveZa.Global.Configuration.ConfigurationDataPath
@@ -121,8 +121,8 @@ Partial Public Class frmDataServConsole
         Try
             myPlcDataset.ReadXml(AlveZa.Global.Configuration.ConfigurationDataPath & "PLC.XML")
         Catch ex As Exception
-            ' A read failure writes the current dataset to PLC.XML.
-            myPlcDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "PLC.XML")
+            ' A read failure writes the current dataset to PLC.XML only when that file does not exist.
+            If Not IO.File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "PLC.XML") Then myPlcDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "PLC.XML")
         End Try
         myForm.PLCDataset = myPlcDataset
         myForm.DataPath = AlveZa.Global.Configuration.ConfigurationDataPath
@@ -138,8 +138,8 @@ Partial Public Class frmDataServConsole
         Try
             myTagGroupDataset.ReadXml(AlveZa.Global.Configuration.ConfigurationDataPath & "TagGroup.XML")
         Catch ex As Exception
-            ' A read failure writes the current dataset to TagGroup.XML.
-            myTagGroupDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "TagGroup.XML")
+            ' A read failure writes the current dataset to TagGroup.XML only when that file does not exist.
+            If Not IO.File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "TagGroup.XML") Then myTagGroupDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "TagGroup.XML")
         End Try
 
         ' Groups and tags are separate files, read into separate datasets, and handed to the
@@ -152,7 +152,7 @@ Partial Public Class frmDataServConsole
             myTaglistDataset.ReadXml(AlveZa.Global.Configuration.ConfigurationDataPath & "Tag.XML")
         Catch ex As Exception
             ' Same fallback as the group file; failure in one file does not affect the other.
-            myTaglistDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "Tag.XML")
+            If Not IO.File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "Tag.XML") Then myTaglistDataset.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "Tag.XML")
         End Try
 
         ' The handler is attached to this form instance only; each editor opened gets its own
