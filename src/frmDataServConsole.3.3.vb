@@ -59,9 +59,11 @@ Partial Public Class frmDataServConsole
             ' The message box appears before the file is written, so it also shows on the first
             ' run, when the file simply does not exist yet.
             MsgBox(ex.Message)
-            ' Writes whatever the dataset holds at this point. On a missing file that is an empty
-            ' TABLES document, which the editor can then fill.
-            dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
+            ' Writes the dataset only when the file does not exist yet, as an empty TABLES
+            ' document which the editor can then fill.
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Table.xml") Then
+                dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
+            End If
         End Try
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
         frmNew.TableDataset = dsNew
@@ -87,7 +89,7 @@ Partial Public Class frmDataServConsole
             ' Unlike the table editor, a failed load is logged at Info level rather than shown to
             ' the user.
             AllDataservLog.AddLogItem("Failed to load Recipe.xml, new will be created", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
-            dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Recipe.xml") Then dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
         End Try
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
         frmNew.RecipeDataset = dsNew
@@ -109,9 +111,12 @@ Partial Public Class frmDataServConsole
         Try
             dsOutputMapping.ReadXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
         Catch ex As Exception
-            ' No message or log entry here; a read failure silently leads to the file being
-            ' written from the current dataset.
-            dsOutputMapping.WriteXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
+            ' A read failure is logged; the file is written from the current dataset only when it
+            ' does not exist yet.
+            AllDataservLog.AddLogItem("Failed to load OutputMapping.xml", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml") Then
+                dsOutputMapping.WriteXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
+            End If
         End Try
 
         Dim dsEnvironment As New DataSet
@@ -122,10 +127,10 @@ Partial Public Class frmDataServConsole
             dsEnvironment.ReadXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
         Catch ex As Exception
             ' On failure the schema-loaded dataset is replaced by the one GetDefaultEnvironment
-            ' returns, so the file written below takes its structure and rows from that method,
-            ' not from the schema above.
+            ' returns, so a file written below, when none exists yet, takes its structure and rows
+            ' from that method, not from the schema above.
             dsEnvironment = DataservEnvironmentItem.GetDefaultEnvironment
-            dsEnvironment.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Environment.xml") Then dsEnvironment.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
         End Try
 
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
@@ -147,10 +152,10 @@ Partial Public Class frmDataServConsole
         Try
             dsEnvironment.ReadXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
         Catch ex As Exception
-            ' GetDefaultEnvironment supplies the dataset that is written out. An unreadable file
-            ' is therefore rewritten with the default items.
+            ' GetDefaultEnvironment supplies the dataset that is written out when the file does
+            ' not exist yet. An unreadable file is kept.
             dsEnvironment = DataservEnvironmentItem.GetDefaultEnvironment
-            dsEnvironment.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Environment.xml") Then dsEnvironment.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
         End Try
 
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
@@ -179,7 +184,7 @@ Partial Public Class frmDataServConsole
             Try
                 dsNew.ReadXml([Global].Configuration.ConfigurationDataPath & "Cycle.xml")
             Catch ex As Exception
-                dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Cycle.xml")
+                If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Cycle.xml") Then dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Cycle.xml")
             End Try
             frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
             frmNew.CycleDataset = dsNew
@@ -206,7 +211,10 @@ Partial Public Class frmDataServConsole
         Try
             dsNew.ReadXml([Global].Configuration.ConfigurationDataPath & "Circuit.xml")
         Catch ex As Exception
-            dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Circuit.xml")
+            AllDataservLog.AddLogItem("Failed to load Circuit.xml", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Circuit.xml") Then
+                dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "Circuit.xml")
+            End If
         End Try
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
         frmNew.CircuitDataset = dsNew
@@ -229,7 +237,7 @@ Partial Public Class frmDataServConsole
         Try
             dsNew.ReadXml([Global].Configuration.ConfigurationDataPath & "IdLookups.xml")
         Catch ex As Exception
-            dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "IdLookups.xml")
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "IdLookups.xml") Then dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "IdLookups.xml")
         End Try
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
         frmNew.IDLookupDataset = dsNew
@@ -276,7 +284,7 @@ Partial Public Class frmDataServConsole
         Try
             dsNew.ReadXml([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml")
         Catch ex As Exception
-            dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml")
+            If Not System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml") Then dsNew.WriteXml([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml")
         End Try
         frmNew.DataPath = [Global].Configuration.ConfigurationDataPath
         frmNew.ScannerDataset = dsNew

@@ -346,9 +346,9 @@ Partial Public Class frmDataServConsole
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
         Catch ex As Exception
             ' Any read failure lands here, not only a missing file: malformed XML or a value that
-            ' does not fit its column type. The same path is then overwritten with what the
+            ' does not fit its column type. Only a missing file is then written with what the
             ' DataSet holds, normally just the empty structure. A failed write is not caught.
-            ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml") Then ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
         End Try
 
         AdminFlowMeter.FlowMeterDataSet = ds
@@ -373,9 +373,9 @@ Partial Public Class frmDataServConsole
             ' name is appended directly.
             TaskDs.ReadXml([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml")
         Catch ex As Exception
-            ' Any read failure, including a malformed file, replaces ScheduledTask.xml with the
-            ' current DataSet content.
-            TaskDs.WriteXml([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml")
+            ' A missing ScheduledTask.xml is written with the current DataSet content; a malformed
+            ' file is kept.
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml") Then TaskDs.WriteXml([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml")
         End Try
 
         AdminTask.TaskDataSet = TaskDs
@@ -422,9 +422,9 @@ Partial Public Class frmDataServConsole
             PLCDs.ReadXml([Global].Configuration.ConfigurationDataPath & "PLC.XML")
         Catch ex As Exception
 
-            ' Reached on any read failure, not only a missing file. The existing PLC.XML is then
-            ' overwritten with the DataSet content.
-            PLCDs.WriteXml([Global].Configuration.ConfigurationDataPath & "PLC.XML")
+            ' Reached on any read failure, not only a missing file. Only a missing PLC.XML is
+            ' written with the DataSet content.
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "PLC.XML") Then PLCDs.WriteXml([Global].Configuration.ConfigurationDataPath & "PLC.XML")
         End Try
 
         AdminPLC.PLCDataset = PLCDs
@@ -442,11 +442,11 @@ Partial Public Class frmDataServConsole
         ' Tag groups and tags are read into two separate DataSets. PollFrequency is a long.
         TagGroupDs.ReadXmlSchema(New StringReader("<?xml version=""1.0"" encoding=""utf-8""?><xs:schema attributeFormDefault=""unqualified"" elementFormDefault=""qualified"" xmlns:xs=""http://www.w3.org/2001/XMLSchema"">  <xs:element name=""TAGGROUPS"">    <xs:complexType>      <xs:sequence>        <xs:element name=""TAGGROUP"">          <xs:complexType>            <xs:sequence>              <xs:element name=""GroupName"" type=""xs:string"" />              <xs:element name=""GroupSource"" type=""xs:string"" />              <xs:element name=""PollFrequency"" type=""xs:long"" />              <xs:element name=""Designator"" type=""xs:string"" />            </xs:sequence>          </xs:complexType>        </xs:element>      </xs:sequence>    </xs:complexType>  </xs:element></xs:schema>"))
         Try
-            ' A read failure here rewrites TagGroup.XML but still goes on to load Tag.XML.
+            ' A read failure here writes a missing TagGroup.XML and still goes on to load Tag.XML.
             TagGroupDs.ReadXml([Global].Configuration.ConfigurationDataPath & "TagGroup.XML")
         Catch ex As Exception
 
-            TagGroupDs.WriteXml([Global].Configuration.ConfigurationDataPath & "TagGroup.XML")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "TagGroup.XML") Then TagGroupDs.WriteXml([Global].Configuration.ConfigurationDataPath & "TagGroup.XML")
         End Try
 
         Dim TagDs As New DataSet
@@ -457,8 +457,8 @@ Partial Public Class frmDataServConsole
             TagDs.ReadXml([Global].Configuration.ConfigurationDataPath & "Tag.XML")
         Catch ex As Exception
 
-            ' Any failure to read Tag.XML overwrites it with the current DataSet content.
-            TagDs.WriteXml([Global].Configuration.ConfigurationDataPath & "Tag.XML")
+            ' A missing Tag.XML is written with the current DataSet content.
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Tag.XML") Then TagDs.WriteXml([Global].Configuration.ConfigurationDataPath & "Tag.XML")
         End Try
 
 
