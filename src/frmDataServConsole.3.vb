@@ -30,7 +30,8 @@ Partial Public Class frmDataServConsole
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
         Catch ex As Exception
             MsgBox(ex.Message)
-            ' If the file fails to load, it is overwritten with whatever the dataset holds at that
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Table.xml") Then Exit Sub
+            ' If the file is missing, it is created with whatever the dataset holds at that
             ' point, so the editor always has a file to save back to.
             ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
         End Try
@@ -70,8 +71,12 @@ Partial Public Class frmDataServConsole
         Try
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
         Catch ex As Exception
-            ' A failed load is only logged here, with no message box, before Recipe.xml is
-            ' replaced.
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Recipe.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
+            ' A missing file is only logged here, with no message box, before Recipe.xml is
+            ' created.
             AllDataservLog.AddLogItem("Failed to load Recipe.xml, new will be created",
                                       LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
@@ -99,6 +104,10 @@ Partial Public Class frmDataServConsole
         Try
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
         Catch ex As Exception
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             ds.WriteXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
         End Try
 
@@ -138,6 +147,10 @@ Partial Public Class frmDataServConsole
 
         Catch ex As Exception
 
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Environment.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             envds = DataservEnvironmentItem.GetDefaultEnvironment()
             envds.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
 
@@ -169,6 +182,10 @@ Partial Public Class frmDataServConsole
             Try
                 ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Cycle.xml")
             Catch ex As Exception
+                If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Cycle.xml") Then
+                    MsgBox(ex.Message)
+                    Exit Sub
+                End If
                 ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Cycle.xml")
             End Try
 
@@ -192,6 +209,10 @@ Partial Public Class frmDataServConsole
         Try
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Circuit.xml")
         Catch ex As Exception
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Circuit.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Circuit.xml")
         End Try
 
@@ -210,6 +231,10 @@ Partial Public Class frmDataServConsole
         Try
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "IdLookups.xml")
         Catch ex As Exception
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "IdLookups.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             ds.WriteXml([Global].Configuration.ConfigurationDataPath & "IdLookups.xml")
         End Try
 
