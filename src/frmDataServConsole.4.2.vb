@@ -23,6 +23,10 @@ Partial Public Class frmDataServConsole
         Try
             ManualOperationsDataset.ReadXml([Global].Configuration.ConfigurationDataPath & "ManualOperation.xml")
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & "ManualOperation.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             ManualOperationsDataset.WriteXml([Global].Configuration.ConfigurationDataPath & "ManualOperation.xml")
         End Try
 
@@ -41,6 +45,10 @@ Partial Public Class frmDataServConsole
         Try
             StreamSampleDataset.ReadXml([Global].Configuration.ConfigurationDataPath & "StreamSampling.xml")
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & "StreamSampling.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             StreamSampleDataset.WriteXml([Global].Configuration.ConfigurationDataPath & "StreamSampling.xml")
         End Try
 
@@ -59,6 +67,10 @@ Partial Public Class frmDataServConsole
         Try
             FileTemplateDataset.ReadXml([Global].Configuration.ConfigurationDataPath & "FileTemplate.xml")
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & "FileTemplate.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             FileTemplateDataset.WriteXml([Global].Configuration.ConfigurationDataPath & "FileTemplate.xml")
         End Try
 
@@ -81,6 +93,10 @@ Partial Public Class frmDataServConsole
         Try
             PrintLayoutDataset.ReadXml([Global].Configuration.ConfigurationDataPath & "PrintLayout.xml")
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & "PrintLayout.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             PrintLayoutDataset.WriteXml([Global].Configuration.ConfigurationDataPath & "PrintLayout.xml")
 
         End Try
@@ -120,6 +136,10 @@ Partial Public Class frmDataServConsole
         Try
             PrintMappingDataset.ReadXml([Global].Configuration.ConfigurationDataPath & "PrintMapping.xml")
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & "PrintMapping.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             PrintMappingDataset.WriteXml([Global].Configuration.ConfigurationDataPath & "PrintMapping.xml")
         End Try
 
@@ -139,6 +159,10 @@ Partial Public Class frmDataServConsole
         Try
             PrintLinkDataset.ReadXml([Global].Configuration.ConfigurationDataPath & "PrintLink.xml")
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & "PrintLink.xml") Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             PrintLinkDataset.WriteXml([Global].Configuration.ConfigurationDataPath & "PrintLink.xml")
         End Try
 
@@ -158,6 +182,10 @@ Partial Public Class frmDataServConsole
         Try
             SisterSystemDataset.ReadXml([Global].Configuration.ConfigurationDataPath & XMLFileName)
         Catch ex As Exception
+            If File.Exists([Global].Configuration.ConfigurationDataPath & XMLFileName) Then
+                MsgBox(ex.Message)
+                Exit Sub
+            End If
             SisterSystemDataset.WriteXml([Global].Configuration.ConfigurationDataPath & XMLFileName)
         End Try
 
