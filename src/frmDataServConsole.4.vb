@@ -57,14 +57,19 @@ Partial Public Class frmDataServConsole
         ' instead of inferring a layout from the file.
         objClientConfiguration.ReadXmlSchema(New IO.StringReader(sSchemaString))
         ' Any failure to load lands in the catch, whether the file is missing or the XML is
-        ' malformed. The catch writes whatever the DataSet holds at that point over the file, so
-        ' an existing file that fails to load is replaced, not only a missing one created.
+        ' malformed. The catch writes a new file only when none exists; an existing file that
+        ' fails to load is left untouched and the editor is not opened.
         Try
             ' ConfigurationDataPath is joined without a separator, so it must end in one. A value
             ' of Config\ gives Config\ScannerConfig.xml, while Config gives
             ' ConfigScannerConfig.xml.
             objClientConfiguration.ReadXml([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml")
         Catch ex As Exception
+            If IO.File.Exists([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml") Then
+                MsgBox(ex.Message)
+                objForm.Dispose()
+                Exit Sub
+            End If
             'this will pick up if the xml file does not exist or it is not valid, for now we will just write out a schema
             objClientConfiguration.WriteXml([Global].Configuration.ConfigurationDataPath & "ScannerConfig.xml")
         End Try
