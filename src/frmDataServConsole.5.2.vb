@@ -92,6 +92,7 @@ Partial Public Class frmDataServConsole
 
                 ' Leaving here means the form is created but never shown, so nothing opens.
                 If result = MsgBoxResult.No Then
+                    oSecurityForm.Dispose()
                     Exit Sub
                 End If
             End If
