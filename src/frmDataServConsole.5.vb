@@ -218,10 +218,14 @@ Partial Public Class frmDataServConsole
         Try
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Video.xml")
         Catch ex As Exception
-            ' Any read failure, such as a missing or malformed Video.xml, writes the still-empty
-            ' DataSet back to that path. The viewer then opens with no triggers, and a bad file is
-            ' replaced by an empty one.
-            ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Video.xml")
+            ' A missing Video.xml is created from the still-empty DataSet. Any other read failure
+            ' is logged and the existing file is left in place. The viewer then opens with no
+            ' triggers.
+            If System.IO.File.Exists([Global].Configuration.ConfigurationDataPath & "Video.xml") Then
+                AllDataservLog.AddLogItem("Could not read Video.xml.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+            Else
+                ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Video.xml")
+            End If
         End Try
 
         recViewer = New RecordingViewer([Global].Configuration.ConfigurationDataPath, ds)
@@ -357,7 +361,8 @@ Partial Public Class frmDataServConsole
                                     AddHandler menuItem.Click, Sub()
                                                                    Try ' The plugin-writer may throw anything, ensure safety here...
                                                                        plugin.OnUserExecute()
-                                                                   Catch
+                                                                   Catch ex As Exception
+                                                                       AllDataservLog.AddLogItem($"Plugin user action failed - {pluginDataAttr.Name}", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
                                                                    Finally
 
                                                                    End Try
