@@ -81,10 +81,12 @@ Partial Public Class frmDataServConsole
             ' because file names are appended directly, e.g. "C:\Cfg\" & "Flowmeter.xml".
             DS.ReadXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
         Catch ex As Exception
-            ' Any read failure, whether the file is missing or unreadable, ends with the file
-            ' rewritten from the dataset as it stands. At this point the dataset holds only the
+            ' A missing file is created from the dataset as it stands; an existing file that
+            ' fails to read is left untouched. At this point the dataset holds only the
             ' empty tables built from the schema.
-            DS.WriteXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml") Then
+                DS.WriteXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
+            End If
         End Try
 
         FlowmeterAdminForm.FlowMeterDataSet = DS
@@ -109,7 +111,9 @@ Partial Public Class frmDataServConsole
         Try
             DS.ReadXml([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml")
         Catch ex As Exception
-            DS.WriteXml([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml") Then
+                DS.WriteXml([Global].Configuration.ConfigurationDataPath & "ScheduledTask.xml")
+            End If
         End Try
 
         TaskAdminForm.TaskDataSet = DS
@@ -148,7 +152,9 @@ Partial Public Class frmDataServConsole
         Try
             DS.ReadXml([Global].Configuration.ConfigurationDataPath & "PLC.XML")
         Catch ex As Exception
-            DS.WriteXml([Global].Configuration.ConfigurationDataPath & "PLC.XML")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "PLC.XML") Then
+                DS.WriteXml([Global].Configuration.ConfigurationDataPath & "PLC.XML")
+            End If
         End Try
 
         PLCAdminForm.PLCDataset = DS
@@ -172,7 +178,9 @@ Partial Public Class frmDataServConsole
             TaggroupDS.ReadXml([Global].Configuration.ConfigurationDataPath & "TagGroup.XML")
         Catch ex As Exception
 
-            TaggroupDS.WriteXml([Global].Configuration.ConfigurationDataPath & "TagGroup.XML")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "TagGroup.XML") Then
+                TaggroupDS.WriteXml([Global].Configuration.ConfigurationDataPath & "TagGroup.XML")
+            End If
         End Try
 
         TagDS = New DataSet
@@ -183,7 +191,9 @@ Partial Public Class frmDataServConsole
         Try
             TagDS.ReadXml([Global].Configuration.ConfigurationDataPath & "Tag.XML")
         Catch ex As Exception
-            TagDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Tag.XML")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Tag.XML") Then
+                TagDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Tag.XML")
+            End If
         End Try
 
         ' The handler is attached to this editor instance only. Every tag editor opened adds its
@@ -227,10 +237,12 @@ Partial Public Class frmDataServConsole
         Try
             TableDS.ReadXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
         Catch ex As Exception
-            ' Unlike the other editors, a failed table load is shown to the user before Table.xml
-            ' is rewritten.
+            ' Unlike the other editors, a failed table load is shown to the user before a missing
+            ' Table.xml is created.
             MsgBox(ex.Message)
-            TableDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Table.xml") Then
+                TableDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Table.xml")
+            End If
         End Try
 
 
@@ -272,10 +284,12 @@ Partial Public Class frmDataServConsole
         Try
             RecipeDS.ReadXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
         Catch ex As Exception
-            ' A failed recipe load is logged at Info level as LoadConfigFailed before Recipe.xml
-            ' is rewritten.
+            ' A failed recipe load is logged at Info level as LoadConfigFailed before a missing
+            ' Recipe.xml is created.
             AllDataservLog.AddLogItem("Failed to load Recipe.xml, new will be created", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
-            RecipeDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Recipe.xml") Then
+                RecipeDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Recipe.xml")
+            End If
         End Try
 
 
@@ -301,7 +315,9 @@ Partial Public Class frmDataServConsole
         Try
             OutputMappingDS.ReadXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
         Catch ex As Exception
-            OutputMappingDS.WriteXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml") Then
+                OutputMappingDS.WriteXml([Global].Configuration.ConfigurationDataPath & "OutputMapping.xml")
+            End If
         End Try
 
         Dim EnvironmentDS As New DataSet
@@ -310,14 +326,16 @@ Partial Public Class frmDataServConsole
         Dim stringReaderEnvironment As New StringReader("<?xml version=""1.0"" encoding=""utf-8""?><xs:schema attributeFormDefault=""unqualified"" elementFormDefault=""qualified"" targetNamespace=""http://tempuri.org/DataEngineEnvironment.xsd"" xmlns:xs=""http://www.w3.org/2001/XMLSchema"">  <xs:element name=""ENVIRONMENT"">    <xs:complexType>      <xs:sequence>        <xs:element maxOccurs=""unbounded"" name=""ENVIRONMENTITEM"">          <xs:complexType>            <xs:sequence>              <xs:element name=""Name"" type=""xs:string"" />              <xs:element name=""Value"" type=""xs:string"" />              <xs:element name=""Display"" type=""xs:string"" />              <xs:element name=""DataType"" type=""xs:string"" />              <xs:element minOccurs=""0"" name=""Location"" type=""xs:string"" />              <xs:element minOccurs=""0"" name=""RangeValidationMin"" type=""xs:string"" />              <xs:element minOccurs=""0"" name=""RangeValidationMax"" type=""xs:string"" />            </xs:sequence>          </xs:complexType>        </xs:element>      </xs:sequence>    </xs:complexType>  </xs:element></xs:schema>")
         EnvironmentDS.ReadXmlSchema(stringReaderEnvironment)
         Try
-            ' Besides loading, this step replaces a missing or unreadable Environment.xml with the
-            ' default environment before the mapping editor opens.
+            ' Besides loading, this step writes the default environment when Environment.xml is
+            ' missing, before the mapping editor opens.
             EnvironmentDS.ReadXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
         Catch ex As Exception
             ' GetDefaultEnvironment replaces the whole dataset, so after a failed read the schema
             ' of the returned dataset applies, not the one read above.
             EnvironmentDS = DataservEnvironmentItem.GetDefaultEnvironment
-            EnvironmentDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Environment.xml") Then
+                EnvironmentDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
+            End If
         End Try
 
 
@@ -341,9 +359,11 @@ Partial Public Class frmDataServConsole
             AdminDS.ReadXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
         Catch ex As Exception
             ' As in the output mapping editor, a failed read swaps in the default environment
-            ' dataset and writes it out. The editor then works on that dataset's schema.
+            ' dataset and writes it out if the file is missing. The editor then works on that dataset's schema.
             AdminDS = DataservEnvironmentItem.GetDefaultEnvironment
-            AdminDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
+            If Not File.Exists([Global].Configuration.ConfigurationDataPath & "Environment.xml") Then
+                AdminDS.WriteXml([Global].Configuration.ConfigurationDataPath & "Environment.xml")
+            End If
         End Try
 
 
