@@ -2,11 +2,10 @@ Public Class frmDeleteMeBrirariaTest
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Dim serial As String = TextBox1.Text
         Dim model As String = TextBox2.Text
-        ' Single.Parse and Integer.Parse throw on blank or non-numeric text, which is not caught
-        ' here; decimals follow the current culture.
-        Dim charge1 As Single = Single.Parse(TextBox3.Text)
-        Dim charge2 As Single = Single.Parse(TextBox4.Text)
-        Dim fill As Integer = Integer.Parse(TextBox5.Text)
+        ' Blank or non-numeric text in the charge or fill boxes leaves the handler without a
+        ' lookup; decimals follow the current culture.
+        Dim charge1 As Single, charge2 As Single, fill As Integer
+        If Not Single.TryParse(TextBox3.Text, charge1) OrElse Not Single.TryParse(TextBox4.Text, charge2) OrElse Not Integer.TryParse(TextBox5.Text, fill) Then Return
         Dim results As String = CStr(AlveZa.modEngineCustomizations.GetChargeInfo(serial, model, charge1, charge2, fill, ConnectionString.Text))
         TextBox2.Text = model
         TextBox6.Text = results
