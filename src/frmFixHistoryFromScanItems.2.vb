@@ -17,7 +17,7 @@ Public Class frmFixHistoryFromScanItems
 
     ''' <summary>
     ''' Bound controls must be updated on the UI thread, so the event is marshalled through the
-    ''' parent when called from the worker task.
+    ''' parent, or through the form itself when it has none, when called from the worker task.
     ''' </summary>
     Private Sub InvokePropertyChanged(ByVal prop As String)
         If Not Me.Parent Is Nothing Then
@@ -26,6 +26,8 @@ Public Class frmFixHistoryFromScanItems
             Else
                 NotifyPropertyChanged(prop)
             End If
+        ElseIf Me.InvokeRequired Then
+            Me.Invoke(New Action(Sub() NotifyPropertyChanged(prop)))
         Else
             NotifyPropertyChanged(prop)
         End If
@@ -132,7 +134,7 @@ Public Class frmFixHistoryFromScanItems
         For Each cyclemapRow As DataRow In cyclemapsDS.Tables(0).Rows
 
             Dim ckds As DataSet = AllBeltadorTables("Cycle").Database.QuickQuery($"SELECT ScanItems FROM [Cycle] WHERE [Cycle_ID] = {cyclemapRow("Cycle_ID")}")
-            Dim siss As ScanItemCollection = DeserializeFromBase64(ckds.Tables(0)(0)("ScanItems"))
+            Dim siss As ScanItemCollection = DeserializeFromBase64(ckds.Tables(0).Rows(0)("ScanItems"))
 
             Dim odic As List(Of KeyValuePair(Of String, String)) = GetScanItemColumnMappings(rel)
             Dim sel As String = "SELECT"
@@ -156,8 +158,9 @@ Public Class frmFixHistoryFromScanItems
             If needUpdate Then
                 Dim upd As String = String.Format("UPDATE [{0}] SET", rel.ParentTable)
                 Dim setCount As Integer = 0
+                Dim setColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For i As Integer = 0 To odic.Count - 1
-                    If Not siss.Item(odic(i).Key) Is Nothing Then
+                    If Not siss.Item(odic(i).Key) Is Nothing AndAlso setColumns.Add(odic(i).Value) Then
                         ' Commas go only between column-value pairs. Values are written as quoted
                         ' strings with single quotes doubled.
                         If setCount > 0 Then
