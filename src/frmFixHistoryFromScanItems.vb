@@ -71,10 +71,13 @@ Public Class frmFixHistoryFromScanItems
             Dim dsCycle As DataSet = modMainProgram.AllBeltadorTables("Cycle").Database.QuickQuery($"SELECT ScanItems FROM [Cycle] WHERE [Cycle_ID] = {drChild("Cycle_ID")}")
             ' The ScanItems column holds a Base64 serialized ScanItemCollection, and only the
             ' first returned row is read.
-            Dim siColl As ScanItemCollection = DirectCast([Global].Functions.DeserializeFromBase64(CStr(dsCycle.Tables(0).AsEnumerable().ElementAtOrDefault(0)("ScanItems"))), ScanItemCollection)
+            Dim drCycle As DataRow = dsCycle.Tables(0).AsEnumerable().ElementAtOrDefault(0)
+            If drCycle Is Nothing OrElse IsDBNull(drCycle("ScanItems")) Then Continue For
+            Dim siColl As ScanItemCollection = DirectCast([Global].Functions.DeserializeFromBase64(CStr(drCycle("ScanItems"))), ScanItemCollection)
 
             'Loop thru mapping to create a query with all the values
             Dim mappings As List(Of KeyValuePair(Of String, String)) = GetScanItemColumnMappings(rel)
+            If mappings.Count = 0 Then Continue For
             Dim scanItemField As String = "SELECT"
             scanItemField = $"{scanItemField} {String.Join(",", mappings.Select(Function(kvp) kvp.Value).ToArray)}"
             scanItemField = $"{scanItemField} FROM [{rel.ParentTable}] WHERE [{rel.RelationFields(0).ParentField}] = {cid}"
@@ -98,10 +101,11 @@ Public Class frmFixHistoryFromScanItems
             If IsUpdated Then
                 Dim updateStatement As String = $"UPDATE [{rel.ParentTable}] SET"
                 Dim hasField As Boolean = False
+                Dim setColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For idx As Integer = 0 To mappings.Count - 1
                     ' Scan items absent from the collection are left out of both the comparison
                     ' and the SET list, so those columns keep their stored values.
-                    If siColl(mappings(idx).Key) IsNot Nothing Then
+                    If siColl(mappings(idx).Key) IsNot Nothing AndAlso setColumns.Add(mappings(idx).Value) Then
                         If hasField Then
                             updateStatement = $"{updateStatement},"
                         End If
@@ -196,13 +200,15 @@ Public Class frmFixHistoryFromScanItems
     End Sub
 
     Private Sub InvokePropertyChanged(prop As String)
-        ' With no Parent, PropertyChanged is raised on the calling thread.
+        ' With no Parent, PropertyChanged is raised on the form's own thread.
         If Parent IsNot Nothing Then
             If Parent.InvokeRequired Then
                 Parent.Invoke(Sub() NotifyPropertyChanged(prop))
             Else
                 NotifyPropertyChanged(prop)
             End If
+        ElseIf Me.InvokeRequired Then
+            Me.Invoke(Sub() NotifyPropertyChanged(prop))
         Else
             NotifyPropertyChanged(prop)
         End If
