@@ -37,12 +37,13 @@ Public Class frmImage
                     TextBox1.Text = newThing
                     Return
                 End If
-                Dim i As Image = Image.FromFile(dlg.FileName)
+                Using i As Image = Image.FromFile(dlg.FileName)
                 Dim ms As New IO.MemoryStream
                 ' Re-encode as PNG whatever the source format, so the Base64 is always PNG bytes.
                 i.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
                 Dim sImage As String = Convert.ToBase64String(ms.ToArray)
                 TextBox1.Text = sImage
+                End Using
             Catch ex As Exception
                 Dim msg As New MessageDisplay(String.Format("Error Encapsulating Image: '{0}'", ex.Message), Theme.Themes.Error, ButtonType.Okay, Nothing)
             End Try
@@ -50,10 +51,22 @@ Public Class frmImage
     End Sub
 
     Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles Button2.Click
+        If String.IsNullOrEmpty(sFile) Then Return
         Dim img As System.Drawing.Image = Drawing.Image.FromFile(sFile)
 
         Dim it As New IO.FileInfo(sFile)
-        img.Save(it.DirectoryName & "\NewIcon.ico", Drawing.Imaging.ImageFormat.Icon)
+        Using ms As New IO.MemoryStream, fs As New IO.FileStream(it.DirectoryName & "\NewIcon.ico", IO.FileMode.Create), bw As New IO.BinaryWriter(fs)
+            img.Save(ms, Drawing.Imaging.ImageFormat.Png)
+            ' Icon header and a single directory entry holding the PNG-encoded image.
+            bw.Write(0S) : bw.Write(1S) : bw.Write(1S)
+            bw.Write(CByte(If(img.Width >= 256, 0, img.Width)))
+            bw.Write(CByte(If(img.Height >= 256, 0, img.Height)))
+            bw.Write(CByte(0)) : bw.Write(CByte(0))
+            bw.Write(1S) : bw.Write(32S)
+            bw.Write(CInt(ms.Length)) : bw.Write(22)
+            bw.Write(ms.ToArray())
+        End Using
+        img.Dispose()
 
         ' Quotes keep a folder path with spaces as one argument.
         System.Diagnostics.Process.Start("""" & it.DirectoryName & """")

@@ -30,7 +30,7 @@ Public Class frmImage
 
                 Else
                     'Convert File to base 64
-                    Dim oImage As Image = Image.FromFile(oFD.FileName)
+                    Using oImage As Image = Image.FromFile(oFD.FileName)
 
                     Dim ms = New System.IO.MemoryStream()
                     ' Always re-encoded as PNG, so the base64 holds PNG bytes whatever the source
@@ -39,6 +39,7 @@ Public Class frmImage
                     Dim [sByte]() As Byte = ms.ToArray()
                     Dim sString = Convert.ToBase64String([sByte])
                     TextBox1.Text = sString
+                    End Using
                 End If
 
             Catch ex As Exception
@@ -55,6 +56,7 @@ Public Class frmImage
             Dim oFinfo As New System.IO.FileInfo(Me.sFile)
             ' Saved under the same fixed name in the source file's folder on every click.
             original.Save(IO.Path.Combine(oFinfo.DirectoryName, "NewIcon.ico"), Imaging.ImageFormat.Icon)
+            original.Dispose()
 
             System.Diagnostics.Process.Start("""" & oFinfo.DirectoryName & """")
         End If
