@@ -122,7 +122,7 @@ Module modDataAccess
                                                                                    Group By VarSort = ar.Field(Of Object)(Annotation.AnnotationLookupField) Into GroupResults = Group
                                                                                    Select (From r In GroupResults
                                                                                            Order By r.Field(Of Object)(Annotation.AnnotationSortField) Descending).FirstOrDefault)
-                                                 On dataRowsSource.Field(Of Object)(Annotation.SourceLookupField).ToString Equals dataRowsAnnotation.Field(Of Object)(Annotation.AnnotationLookupField).ToString Into lj = Group
+                                                 On Convert.ToString(dataRowsSource.Field(Of Object)(Annotation.SourceLookupField)) Equals Convert.ToString(dataRowsAnnotation.Field(Of Object)(Annotation.AnnotationLookupField)) Into lj = Group
                                                  From r In lj.DefaultIfEmpty
                                                  Select dtDataWithAnnotation.LoadDataRow(dataRowsSource.ItemArray.Concat(If(r Is Nothing, New Object() {String.Empty}, New Object() {r(Annotation.AnnotationField)})).ToArray, True)).ToArray
 
@@ -228,7 +228,7 @@ Module modDataAccess
                 ' TABLE::Batches::FIELD::StatusID, must match the key used for LookupValue below.
                 If list.ServicesField("TABLE::" & myTable.Name & "::FIELD::" & myColumn.ColumnName) Then
                     Dim sNewColumnName As String = myColumn.ColumnName & "_IDLookupText"
-                    colLookups.Add(myColumn.ColumnName)
+                    If colLookups.Contains(myColumn.ColumnName) = False Then colLookups.Add(myColumn.ColumnName)
                     ' Without this check, a second list servicing the same field would fail when
                     ' it tries to add the same column again.
                     If dtDataCloned.Columns.Contains(sNewColumnName) = False Then
