@@ -250,6 +250,7 @@ Partial Module modEngineCustomizations
             Dim Message As String = String.Format("Melremex Database - Failed to open attributes - {0}", ex.Message)
             AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             NotifyAllClients(Message)
+            cn.Close()
             Return "0 0"
         End Try
 
@@ -264,6 +265,7 @@ Partial Module modEngineCustomizations
                 Dim Message As String = String.Format("Melremex Database - Failed to translate parameter model. - {0}", ex.Message)
                 AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
                 NotifyAllClients(Message)
+                cn.Close()
                 Return "0 0"
             End Try
         End If
@@ -274,6 +276,7 @@ Partial Module modEngineCustomizations
             Dim Message As String = String.Format("Melremex Database - Failed to open charge amounts - {0}", ex.Message)
             AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             NotifyAllClients(Message)
+            cn.Close()
             Return "0 0"
         End Try
 

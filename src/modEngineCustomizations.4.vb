@@ -169,10 +169,11 @@ Partial Module modEngineCustomizations
 
         Dim da As New OracleDataAdapter
         Dim ds As New DataSet
+        Try
         da.SelectCommand = cmd
         da.Fill(ds)
 
-        ' The caller's connection is left open. Only the adapter is disposed at the end.
+        ' The caller's connection is left open. The adapter and command are disposed at the end.
         sngCharge1 = 0
         sngCharge2 = 0
         If ds.Tables(0).Rows.Count > 0 Then
@@ -188,7 +189,10 @@ Partial Module modEngineCustomizations
             sngCharge1 = CSng(ds.Tables(0).Rows(0)("CHARGE_1_WEIGHT"))
             sngCharge2 = CSng(ds.Tables(0).Rows(0)("CHARGE_2_WEIGHT"))
         End If
-        da.Dispose()
+        Finally
+            da.Dispose()
+            cmd.Dispose()
+        End Try
 
     End Sub
 
@@ -200,6 +204,7 @@ Partial Module modEngineCustomizations
         ' This method opens its own connection from the connection string and closes it after the
         ' call.
         Dim cn As OracleConnection = OpenBrirariaConnection(ConnectionString)
+        Try
         Dim sValue As String
         If bPassed Then
             sValue = "C"
@@ -215,8 +220,10 @@ Partial Module modEngineCustomizations
         cmd.Parameters.Add("in_Value", OracleDbType.Varchar2, 250).Value = sValue
         cmd.ExecuteNonQuery()
         cmd.Dispose()
-        cn.Close()
-        cn.Dispose()
+        Finally
+            cn.Close()
+            cn.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -405,7 +412,7 @@ Partial Module modEngineCustomizations
 
     End Sub
     Dim fendenoscanner As OpenNETCF.IO.Ports.SerialPort
-    Dim seriallock As Object
+    Dim seriallock As New Object
     ''' <summary>
     ''' Types scanner data into whichever window has focus. Each event reads only the bytes
     ''' available at that moment, so a scan that arrives in pieces is sent in pieces.
