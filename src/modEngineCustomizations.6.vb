@@ -227,7 +227,7 @@ Partial Module modEngineCustomizations
                     End If
                 End If
 
-                If Not CANABS_SessionStarted Then
+                If CANABS_WasEnabled AndAlso Not CANABS_SessionStarted Then
                     CANABS_SessionStarted = CANABS_BeginSession()
                 End If
 
@@ -306,7 +306,7 @@ Partial Module modEngineCustomizations
                             '   So we lose the opportunity to match the response to the request... to overcome this, the log
                             '   file Beltador Link object will take note of CAN traffic to match the incoming to the outgoing.
                             '   We'll just log here.
-                            Dim responseSuccess = CANABS_GetResponse(isoRequest, CANABS_ExtensiveLogging)
+                            Dim responseSuccess = CANABS_GetResponse(isoRequest, False)
                             KeepAliveSuccess = responseSuccess
                         End If
                         ' A missing or negative keep-alive reply tears the link down. Clearing
@@ -415,7 +415,7 @@ Partial Module modEngineCustomizations
         Dim SendResult = CANABS_SendMessage(isoRequest)
         Dim SessionSuccessfullyBegun As Boolean = False
         If SendResult Then
-            SessionSuccessfullyBegun = CANABS_GetResponse(isoRequest, CANABS_ExtensiveLogging)
+            SessionSuccessfullyBegun = CANABS_GetResponse(isoRequest, False)
         End If
 
 
@@ -427,7 +427,7 @@ Partial Module modEngineCustomizations
             Dim SeedRequestResult As Boolean = CANABS_SendMessage(isoSeedRequest)
             Dim SeedResponseSuccess As Boolean = False
             If SeedRequestResult Then
-                SeedResponseSuccess = CANABS_GetResponse(isoSeedRequest, CANABS_ExtensiveLogging)
+                SeedResponseSuccess = CANABS_GetResponse(isoSeedRequest, False)
             End If
             ret = SeedResponseSuccess
         Else
@@ -442,6 +442,7 @@ Partial Module modEngineCustomizations
         Dim msg = m15765_Declarations.GetBytesFromString($"{CANABS_RequestIdentifier} {request.Request}")
         If msg Is Nothing Then
             CANABS_ReportCommandFailure($"'{CANABS_RequestIdentifier} {request.Request}' could not be processed.")
+            Return False
         End If
         ' Stamped before sending, so failed attempts also hold off the keep-alive.
         CANABS_LastSendTime = Now
@@ -695,6 +696,10 @@ Partial Module modEngineCustomizations
         ' Finds the first FA byte. When 0B follows it, the service byte sits three bytes past FA,
         ' and the byte two beyond the service byte is compared with 0x78.
         Dim ResponseHeaderIndex = Array.IndexOf(args.ResponseBuffer, Header)
+
+        If ResponseHeaderIndex < 0 OrElse ResponseHeaderIndex + 5 >= args.ResponseBuffer.Length Then
+            Return
+        End If
 
         If args.ResponseBuffer(ResponseHeaderIndex + 1) = Addressing Then
             ResponseHeaderIndex = ResponseHeaderIndex + 3
