@@ -853,6 +853,8 @@ Module modEngineCustomizations_ELM
             Return Convert.ToUInt32(value.Substring(2), 16)
         ElseIf value.StartsWith("b") Then 'convert binary string to uint32
             Return Convert.ToUInt32(value.Substring(1), 2)
+        Else 'convert decimal string to uint32
+            Return Convert.ToUInt32(value)
         End If
     End Function
 
@@ -885,7 +887,7 @@ Module modEngineCustomizations_ELM
             Case 1 'Identify ECU
                 serviceResponse = ProcessServiceRequest_01(RequestMessage)
             Case 2 'Init ECU
-                serviceResponse = ProcessServiceRequest_01(RequestMessage)
+                serviceResponse = ProcessServiceRequest_2(RequestMessage)
             Case 32 'Assign VIN
                 serviceResponse = ProcessServiceRequest_32(RequestMessage)
             Case 33 'Read VIN
@@ -1128,7 +1130,8 @@ Module modEngineCustomizations_ELM
                 End If
             End If
         Catch ex As Exception
-
+            statusBits(0) = True
+            AllBeltadorLog.AddLogItem("Customization ELM - DAS IDT - Failure Reading EStop State.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         Dim errorByte As Byte = 0
@@ -1187,7 +1190,7 @@ Module modEngineCustomizations_ELM
                     AllBeltadorLog.AddLogItem($"Customization ELM - DAS IDT - Databits would exceed data length {dataConfig.Name}.", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                 End If
             Next
-        Else
+        ElseIf _DataResponses.ContainsKey("Generic") Then
             For Each dataConfig In _DataResponses("Generic").DataDefs
                 Dim retrievedBits As BitArray = GetBitsfromDataDef(dataConfig)
 
