@@ -584,7 +584,7 @@ Public Module modEngineCustomizations_MISATIX
                 SegmentRes.EquipmentActual = Activator.CreateInstance(tEquipmentActual, New String() {EquipActualValues(0), EquipActualValues(1), EquipActualValues(2), EquipActualValues(3), EquipActualValues(4)})
 
                 Dim productionDatas As DataRow() = MISATIX_DefinitionDS.Tables("SegmentResponseProductionData").Select(String.Format("SegmentResponse_Id='{0}'", SegResponseID))
-                If EquipmentActuals.Count <= 0 Then
+                If productionDatas.Count <= 0 Then
                     iReturn = 67
                     sResponse = String.Format("Customization - MISATIX - Failure Sending Production Response. Incorrect number of SegmentResponseProductionData defined for '{0}'.", FinishedCircuit.Name)
                     Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
@@ -784,8 +784,8 @@ Public Module modEngineCustomizations_MISATIX
             Return iReturn
         Else
             Try
-                ' The DataSet is assigned before ReadXml, so a read that throws leaves it in
-                ' place, and later calls do not read the file again.
+                ' The DataSet is assigned before ReadXml. A read that throws clears it again,
+                ' so the next call reads the file again.
                 If MISATIX_DefinitionDS Is Nothing Then
                     MISATIX_DefinitionDS = New DataSet
                     MISATIX_DefinitionDS.ReadXml(DefinitionXMLPath)
@@ -793,6 +793,7 @@ Public Module modEngineCustomizations_MISATIX
                     'Cached, don't need to reload.
                 End If
             Catch ex As Exception
+                MISATIX_DefinitionDS = Nothing
                 iReturn = 54
                 Response = String.Format("Customization - MISATIX - Interface Definition XML Could Not be Loaded. '{0}' with message '{1}'.", DefinitionXMLPath, ex.Message)
                 Log.GetInstance().AddLogItem(Response, LogItem.DataservEvents.RecipeConfigurationInvalid, LogLevel.Info)
@@ -1033,7 +1034,7 @@ Public Module modEngineCustomizations_MISATIX
 
                 Dim taskCloseResult As Integer = MISATIX_ExecuteTaskClose(ChassisKey, employeeNo, empSegmentID)
 
-                If taskCloseResult <= 0 Then
+                If taskCloseResult <> Intellisense.DONE Then
                     iReturn = 65
                     sResponse = String.Format("Customization - MISATIX - Task Close for '{0}' Failed.", ChassisKey)
                     Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
@@ -1150,7 +1151,7 @@ Public Module modEngineCustomizations_MISATIX
 
                 Dim taskCloseResult As Integer = MISATIX_ExecuteTaskDefect(ChassisKey, employeeNo, empSegmentID, locText)
 
-                If taskCloseResult <= 0 Then
+                If taskCloseResult <> Intellisense.DONE Then
                     iReturn = 65
                     sResponse = String.Format("Customization - MISATIX - Task Defect for '{0}' Failed.", ChassisKey)
                     Log.GetInstance().AddLogItem(sResponse, LogItem.DataservEvents.CustomizationError, LogLevel.Info)
@@ -1442,7 +1443,7 @@ Public Module modEngineCustomizations_MISATIX
                 Next temp_FIFOPassCode
 
                 _FIFO_HistoryTable = config(7)
-                _FIFO_StationNameForDefect = config(8)
+                If config.Length > 8 Then _FIFO_StationNameForDefect = config(8)
 
                 _FIFO_CustomItem = cItem
                 MISATIX_FIFO_Setup()
@@ -1838,7 +1839,7 @@ Public Module modEngineCustomizations_MISATIX
                     Exit For
                 Next
             End If
-            hadFailure = hadFail
+            hadFailure = hadFailure OrElse hadFail
             RemoveTasks.Add(dt)
         Next
         Return New MISATIX_FIFO_ChassisHistoryResult(hadRecord, hadFailure)
