@@ -46,7 +46,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
             If AllBeltadorTaglist.Tag(CAN_INFO_VersionTagFullName) Is Nothing Then
                 Dim TE = New Tag("Version", CAN_RP1210_InfoTaggroup, "", Tag.Tag_Type.STR)
-                TE.Value = False
+                TE.Value = String.Empty
                 AllBeltadorTaglist.AddOrUpdateIfNew(TE)
             Else
                 AllBeltadorTaglist.Tag(CAN_INFO_VersionTagFullName).Value = String.Empty
@@ -54,7 +54,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
             If AllBeltadorTaglist.Tag(CAN_INFO_DetailVersionTagFullName) Is Nothing Then
                 Dim TE = New Tag("DetailVersion", CAN_RP1210_InfoTaggroup, "", Tag.Tag_Type.STR)
-                TE.Value = False
+                TE.Value = String.Empty
                 AllBeltadorTaglist.AddOrUpdateIfNew(TE)
             Else
                 AllBeltadorTaglist.Tag(CAN_INFO_DetailVersionTagFullName).Value = String.Empty
@@ -63,7 +63,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
             If AllBeltadorTaglist.Tag(CAN_INFO_HardwareTagFullName) Is Nothing Then
                 Dim TE = New Tag("Hardware", CAN_RP1210_InfoTaggroup, "", Tag.Tag_Type.STR)
-                TE.Value = False
+                TE.Value = String.Empty
                 AllBeltadorTaglist.AddOrUpdateIfNew(TE)
             Else
                 AllBeltadorTaglist.Tag(CAN_INFO_HardwareTagFullName).Value = String.Empty
@@ -218,10 +218,14 @@ Partial Public Module modEngineCustomizations_RP1210
                     Thread.Sleep(6000)
                     CleanupRP1210()
                     Return
+                Catch ex As Exception
+                    CAN_RP1210_ReportComFailure($"RP1210 - InitializeRP1210 - Library Load Failure - {ex.Message}")
+                    CleanupRP1210()
+                    Return
                 End Try
 
             Else
-                If (CAN_RP1210 Is Nothing) Then CAN_RP1210 = New RP1210_Class
+                Return
             End If
         Catch ex As Exception
         Finally
@@ -310,8 +314,9 @@ Partial Public Module modEngineCustomizations_RP1210
                 .nChannel = packet.Channel
                 .ulTimeStamp = packet.TimeStampLow
                 .ucSourceAddress = j1939.SourceID
-                ' Every gateway frame is recorded as sent to 255, the J1939 global address.
-                .ucDestAddress = 255
+                ' PDU1 frames keep the destination from the PS byte; PDU2 frames are recorded as sent
+                ' to 255, the J1939 global address.
+                .ucDestAddress = If(j1939.PDUFormat < 240, CByte(j1939.PDUSpecific And &HFF), CByte(255))
 
                 .ucPriority = j1939.Priority
                 .sHow = "CAN"
