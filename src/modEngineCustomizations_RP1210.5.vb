@@ -53,7 +53,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 CAN_RP1210_ReportComFailure("RP1210 - Hardware Not Responding On Read.")
                 ChangeBaud(ClientID)
 
-            ElseIf BytesRead = -603 OrElse BytesRead = CAN_RP1210.ERR_CANNOT_SET_CAN_BAUDRATE Then
+            ElseIf BytesRead = -603 OrElse BytesRead = (-1) * CAN_RP1210.ERR_CANNOT_SET_CAN_BAUDRATE Then
 
                 ''Error code 603 is returned on a failed transmission if the wrong baud rate is set. 
                 ChangeBaud(ClientID)
@@ -294,6 +294,7 @@ Partial Public Module modEngineCustomizations_RP1210
                                     '' Clean Up
                                     _CMTP_ActiveControl = Nothing
                                     _CMTP_ActiveSID = 0
+                                    .Clear()
 
                                 End If
 
@@ -305,9 +306,10 @@ Partial Public Module modEngineCustomizations_RP1210
 
                 End If
             Catch ex As Exception
+                AllBeltadorLog.AddLogItem("RP1210 - CM-DT Message Processing Failed.", LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
 
-            For Each MessageDef In RP1210_Messages.Where(Function(msg) msg.Multibyte = True).ToArray
+            For Each MessageDef In RP1210_Messages.Where(Function(msg) msg.Multibyte = True AndAlso message.ulPGN = msg.ID).ToArray
                 Try
                     If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Received MultiByte PGN : {CAN_RP1210.J1939RxMessageToString(message)}", LogItem.DataservEvents.CustomizationCheckpoint, LogLevel.Info)
 
