@@ -874,7 +874,7 @@ Module modEngineCustomizations_ELM
             Return tempBitArray
         ElseIf value.StartsWith("b") Then 'convert binary string to uint32
             Dim dec32 = Convert.ToUInt32(value.Substring(1), 2)
-            Dim intConvert As BitArray = New BitArray(New Integer() {dec32})
+            Dim intConvert As BitArray = New BitArray(New Integer() {BitConverter.ToInt32(BitConverter.GetBytes(dec32), 0)})
             Return intConvert
         End If
     End Function
@@ -1267,7 +1267,7 @@ Module modEngineCustomizations_ELM
             ElseIf datadef.ValueDef.StartsWith("b") Then
                 'convert binary string to bitarray
                 Dim dec32 = Convert.ToUInt32(datadef.ValueDef.Substring(1), 2)
-                Dim intConvert As BitArray = New BitArray(New Integer() {dec32})
+                Dim intConvert As BitArray = New BitArray(New Integer() {BitConverter.ToInt32(BitConverter.GetBytes(dec32), 0)})
                 longResult = intConvert
             End If
         End If

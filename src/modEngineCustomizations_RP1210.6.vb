@@ -149,7 +149,7 @@ Partial Public Module modEngineCustomizations_RP1210
         ElseIf value.StartsWith("b") Then
             Dim number As UInteger = Convert.ToUInt32(value.Substring(1), 2)
             ' A binary value always yields 32 bits.
-            Dim bits As New BitArray(New Integer() {CInt(number)})
+            Dim bits As New BitArray(New Integer() {BitConverter.ToInt32(BitConverter.GetBytes(number), 0)})
             Return bits
         End If
     End Function
