@@ -38,10 +38,14 @@ Partial Public Module modEngineCustomizations_RP1210
         listener.Bind(localEndPoint)
         listener.Listen(100)
 
-        While Not CAN_RP1210_CloseRequested
-            Dim s As Socket = Await listener.AcceptAsync()
-            Task.Run(Sub() TcpClientListeningSocket(s, localEndPoint, port))
-        End While
+        Try
+            While Not CAN_RP1210_CloseRequested
+                Dim s As Socket = Await listener.AcceptAsync()
+                Task.Run(Sub() TcpClientListeningSocket(s, localEndPoint, port))
+            End While
+        Finally
+            listener.Close()
+        End Try
 
     End Function
 
@@ -63,7 +67,7 @@ Partial Public Module modEngineCustomizations_RP1210
                                     If pcan.DLC <= 8 Then
                                         Dim buffer As New ArraySegment(Of Byte)(pcan.GetBytes())
 
-                                        Dim bytes = clientSocket.SendAsync(buffer, SocketFlags.None)
+                                        Dim bytes = Await clientSocket.SendAsync(buffer, SocketFlags.None)
                                     Else ' Fast Packet
                                         Try
 
@@ -92,7 +96,7 @@ Partial Public Module modEngineCustomizations_RP1210
                                             For Each canMsg In canMessages
                                                 Dim buffer As New ArraySegment(Of Byte)(canMsg)
 
-                                                Dim bytes = clientSocket.SendAsync(buffer, SocketFlags.None)
+                                                Dim bytes = Await clientSocket.SendAsync(buffer, SocketFlags.None)
                                                 Await Task.Delay(50) ' Slight delay to ensure the processing order
                                             Next
 
@@ -137,6 +141,7 @@ Partial Public Module modEngineCustomizations_RP1210
     Private Sub TcpClientListeningSocket(s As Socket, localEndPoint As IPEndPoint, port As Integer)
         Dim existBuffer() As Byte = Nothing
 
+        Try
         While Not CAN_RP1210_CloseRequested AndAlso s.Connected
             Dim hdrBuffer(1) As Byte
             Dim dataBuffer(512) As Byte
@@ -144,9 +149,9 @@ Partial Public Module modEngineCustomizations_RP1210
             Dim length As Integer = 0
             Try
 
-                Dim byteCount As Integer = s.Receive(hdrBuffer, SocketFlags.None)
+                Dim byteCount As Integer = ReceiveExact(s, hdrBuffer)
 
-                If byteCount > 0 Then
+                If byteCount = hdrBuffer.Length Then
                     Array.Reverse(hdrBuffer)
                     length = BitConverter.ToUInt16(hdrBuffer, 0)
                     Array.Reverse(hdrBuffer)
@@ -160,19 +165,24 @@ Partial Public Module modEngineCustomizations_RP1210
 
                 ReDim dataBuffer(length - hdrBuffer.Length - 1)
 
-                Receive = s.Receive(dataBuffer, SocketFlags.None)
-
+                Receive = ReceiveExact(s, dataBuffer)
+                If Receive < dataBuffer.Length Then
+                    Exit While
+                End If
 
             Catch ex As SocketException
+                Exit While
             End Try
 
             Dim readBuffer(length - 1) As Byte
 
             If existBuffer IsNot Nothing AndAlso existBuffer.Length > 0 Then
                 ' There is an existing buffer
-                ReDim readBuffer(existBuffer.Length + Receive - 1)
+                ReDim readBuffer(existBuffer.Length + hdrBuffer.Length + Receive - 1)
                 Array.Copy(existBuffer, readBuffer, existBuffer.Length)
-                Array.Copy(dataBuffer, 0, readBuffer, existBuffer.Length, Receive)
+                Array.Copy(hdrBuffer, 0, readBuffer, existBuffer.Length, hdrBuffer.Length)
+                Array.Copy(dataBuffer, 0, readBuffer, existBuffer.Length + hdrBuffer.Length, Receive)
+                existBuffer = Nothing
 
             Else
                 ' no existing bufffer
@@ -220,8 +230,21 @@ Partial Public Module modEngineCustomizations_RP1210
             End While
 
         End While
+        Finally
+            s.Close()
+        End Try
 
     End Sub
+
+    Private Function ReceiveExact(s As Socket, buffer() As Byte) As Integer
+        Dim total As Integer = 0
+        While total < buffer.Length
+            Dim n As Integer = s.Receive(buffer, total, buffer.Length - total, SocketFlags.None)
+            If n <= 0 Then Exit While
+            total += n
+        End While
+        Return total
+    End Function
 
 
 #End Region
