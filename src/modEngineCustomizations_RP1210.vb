@@ -120,7 +120,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
 	Public ReadOnly Property WasCloseRequested As Boolean
 		Get
-			Return CAN_RP1210_IsClosed
+			Return CAN_RP1210_CloseRequested
 		End Get
 	End Property
 	Public ReadOnly Property IsRP1210Alive As Boolean
@@ -172,7 +172,7 @@ Partial Public Module modEngineCustomizations_RP1210
 		If (DateTime.Now - _LastBeginMonitorTime).TotalMilliseconds < 1000 Then
 			Exit Sub
 		End If
-		If CAN_RP1210 IsNot Nothing AndAlso CAN_RP1210_DebugLoging Then
+		If CAN_RP1210 IsNot Nothing AndAlso Not CAN_RP1210_IsClosed Then
 			Exit Sub
 		End If
 		_LastBeginMonitorTime = DateTime.Now
@@ -279,6 +279,7 @@ Partial Public Module modEngineCustomizations_RP1210
 				' Ports map to channels 1, 2, ... in list order, so ports 4000 and 4001 give
 				' {4000→1, 4001→2}. A malformed entry or a repeated port throws before the counter
 				' moves on, so it is skipped without using up a channel number.
+				_ChannelMap.Clear()
 				For Each item In allChannelStringList
 					Try
 						Dim vals = item.Split({":"c}, StringSplitOptions.RemoveEmptyEntries)
