@@ -47,7 +47,7 @@ Public Module modFileUpload
         Protected Overridable Sub Dispose(disposing As Boolean)
             If Not Me.disposedValue Then
                 If disposing Then
-                    _cts.Cancel()
+                    cts.Cancel()
                     _monitorTask.Dispose()
                     _monitorTask = Nothing
                 End If
@@ -107,6 +107,11 @@ Public Module modFileUpload
                     ConfigMonitors.Add(item.Name, New FileUploadConfigMonitor(item, _cts))
                 Next item
             Case Specialized.NotifyCollectionChangedAction.Remove
+            Case Specialized.NotifyCollectionChangedAction.Reset
+                For Each monitor As FileUploadConfigMonitor In ConfigMonitors.Values
+                    monitor.Dispose()
+                Next monitor
+                ConfigMonitors.Clear()
         End Select
     End Sub
 
