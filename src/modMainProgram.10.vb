@@ -140,7 +140,6 @@ Partial Public Module modMainProgram
                     End If
                 ElseIf target_DoneTesting = 1 Then
                     modEngineCustomizations.AppendTestToSubzeroXml()
-                    Task.Run(AddressOf modEngineCustomizations.AppendTestToSubzeroXml)
                 End If
 
 
@@ -440,7 +439,7 @@ Partial Public Module modMainProgram
             Dim seq As Sequence = New Sequence("Prompt " & Now.Ticks.ToString & " for original request " & op.CommandGUID)
             Dim operationFieldResult = New OperationField("Result", "Result", OperationField.OperationFieldDirection.Output, "", "Result", True, "Result", GetType(Integer))
             op.OperationFields.Add(operationFieldResult)
-            Dim operationFieldUser = New OperationField("User", "User", OperationField.OperationFieldDirection.Output, "", "User", True, "User", GetType(Integer))
+            Dim operationFieldUser = New OperationField("User", "User", OperationField.OperationFieldDirection.Output, "", "User", True, "User", GetType(String))
             op.OperationFields.Add(operationFieldUser)
 
             op.OnTheFly = True
