@@ -160,8 +160,12 @@ Public Module modFileUpload
 
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(GETString)
         For Each c As Client In clients
-            AllDataservLog.AddLogItem($"Sending FileUpload Request To '{c.Socket.RemoteEndPoint.ToString}'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-            AllDataservRequests.Add(New Request(c, bytes, Request.PostContentTypes.IsGetNotPost), True)
+            Try
+                AllDataservLog.AddLogItem($"Sending FileUpload Request To '{c.Socket.RemoteEndPoint.ToString}'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                AllDataservRequests.Add(New Request(c, bytes, Request.PostContentTypes.IsGetNotPost), True)
+            Catch ex As ObjectDisposedException
+                ' A client whose socket is already disposed is skipped.
+            End Try
         Next
 
     End Sub

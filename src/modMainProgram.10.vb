@@ -417,9 +417,13 @@ Partial Public Module modMainProgram
         Dim sData As String = "GET /SendDirect?Message=" & SerializeToBase64(Message)
         Dim bData As Byte() = System.Text.Encoding.UTF8.GetBytes(sData)
         For Each c In Clients
-            AllBeltadorLog.AddLogItem("Sending LeakPrompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-            ' One queued request per client, all carrying the same bytes.
-            AllBeltadorRequests.Add(New Components.Communications.Request(c, bData, Request.PostContentTypes.IsGetNotPost), True)
+            Try
+                AllBeltadorLog.AddLogItem("Sending LeakPrompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                ' One queued request per client, all carrying the same bytes.
+                AllBeltadorRequests.Add(New Components.Communications.Request(c, bData, Request.PostContentTypes.IsGetNotPost), True)
+            Catch ex As ObjectDisposedException
+                ' A client whose socket is already disposed is skipped.
+            End Try
         Next
     End Sub
 
@@ -506,8 +510,12 @@ Partial Public Module modMainProgram
         Dim bData As Byte() = System.Text.Encoding.UTF8.GetBytes(sData)
 
         For Each c In Clients
-            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-            AllBeltadorRequests.Add(New Components.Communications.Request(c, bData, Request.PostContentTypes.IsGetNotPost), True)
+            Try
+                AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                AllBeltadorRequests.Add(New Components.Communications.Request(c, bData, Request.PostContentTypes.IsGetNotPost), True)
+            Catch ex As ObjectDisposedException
+                ' A client whose socket is already disposed is skipped.
+            End Try
         Next
     End Sub
 

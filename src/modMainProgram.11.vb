@@ -66,8 +66,12 @@ Partial Public Module modMainProgram
         Dim ByteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(GetString)
 
         For Each CurrentClient As Client In ClientTargetList
-            AllDataservLog.AddLogItem("Sending TableAnnotation Request To '" & CurrentClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-            AllDataservRequests.Add(New Request(CurrentClient, ByteArray, Request.PostContentTypes.IsGetNotPost), True)
+            Try
+                AllDataservLog.AddLogItem("Sending TableAnnotation Request To '" & CurrentClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                AllDataservRequests.Add(New Request(CurrentClient, ByteArray, Request.PostContentTypes.IsGetNotPost), True)
+            Catch ex As ObjectDisposedException
+                ' A client whose socket is already disposed is skipped.
+            End Try
         Next
 
     End Sub
@@ -132,8 +136,12 @@ Partial Public Module modMainProgram
         Dim ByteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(GetString)
 
         For Each CurrentClient As Client In ClientTargetList
-            AllDataservLog.AddLogItem("Sending TableAnnotation Request To '" & CurrentClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-            AllDataservRequests.Add(New Request(CurrentClient, ByteArray, Request.PostContentTypes.IsGetNotPost), True)
+            Try
+                AllDataservLog.AddLogItem("Sending TableAnnotation Request To '" & CurrentClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                AllDataservRequests.Add(New Request(CurrentClient, ByteArray, Request.PostContentTypes.IsGetNotPost), True)
+            Catch ex As ObjectDisposedException
+                ' A client whose socket is already disposed is skipped.
+            End Try
         Next
 
     End Sub

@@ -92,8 +92,12 @@ Partial Public Module modMainProgram
 
 
     For Each hmiClient As Client In AllHMIClients
-      AllBeltadorLog.AddLogItem(String.Format("Sending Operation Prompt Request To '{0}'", hmiClient.Socket.RemoteEndPoint.ToString), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-      AllBeltadorRequests.Add(New Components.Communications.Request(hmiClient, HTTPData, Request.PostContentTypes.IsGetNotPost), True)
+      Try
+        AllBeltadorLog.AddLogItem(String.Format("Sending Operation Prompt Request To '{0}'", hmiClient.Socket.RemoteEndPoint.ToString), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorRequests.Add(New Components.Communications.Request(hmiClient, HTTPData, Request.PostContentTypes.IsGetNotPost), True)
+      Catch ex As ObjectDisposedException
+        ' A client whose socket is already disposed is skipped.
+      End Try
     Next
   End Sub
   Private Sub ProcessAutoStarts(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)

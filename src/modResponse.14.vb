@@ -628,8 +628,12 @@ Partial Module modResponse
                         Dim msg As Byte() = System.Text.Encoding.UTF8.GetBytes(strMsg)
 
                         For Each c As Client In clients
-                            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-                            AllBeltadorRequests.Add(New Request(c, msg, Request.PostContentTypes.IsGetNotPost), True)
+                            Try
+                                AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorRequests.Add(New Request(c, msg, Request.PostContentTypes.IsGetNotPost), True)
+                            Catch ex As ObjectDisposedException
+                                ' A client whose socket is already disposed is skipped.
+                            End Try
                         Next
 
                     Else
@@ -661,8 +665,12 @@ Partial Module modResponse
                         Dim msg As Byte() = System.Text.Encoding.UTF8.GetBytes(strMsg)
 
                         For Each c As Client In clients
-                            AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-                            AllBeltadorRequests.Add(New Request(c, msg, Request.PostContentTypes.IsGetNotPost), True)
+                            Try
+                                AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & c.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                                AllBeltadorRequests.Add(New Request(c, msg, Request.PostContentTypes.IsGetNotPost), True)
+                            Catch ex As ObjectDisposedException
+                                ' A client whose socket is already disposed is skipped.
+                            End Try
                         Next
 
                     Else

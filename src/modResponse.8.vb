@@ -191,8 +191,12 @@ Partial Module modResponse
             Dim sRequest As String = "GET /SendDirect?Message=" & AlveZa.Global.Functions.SerializeToBase64(dsReturn)
             Dim postAsBytes() As Byte = Encoding.UTF8.GetBytes(sRequest)
             For Each hmiClient As Components.Communications.Client In lClients
-                AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & hmiClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-                AllBeltadorRequests.Add(New AlveZa.Components.Communications.Request(hmiClient, postAsBytes, AlveZa.Components.Communications.Request.PostContentTypes.IsGetNotPost), True)
+                Try
+                    AllBeltadorLog.AddLogItem("Sending Operation Prompt Request To '" & hmiClient.Socket.RemoteEndPoint.ToString & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                    AllBeltadorRequests.Add(New AlveZa.Components.Communications.Request(hmiClient, postAsBytes, AlveZa.Components.Communications.Request.PostContentTypes.IsGetNotPost), True)
+                Catch ex As ObjectDisposedException
+                    ' A client whose socket is already disposed is skipped.
+                End Try
             Next
         Else
             RespondSerializedObject(myRequest, AlveZa.Global.Functions.SerializeToBase64(mo), mo.GetType.ToString, "1.0", False)
