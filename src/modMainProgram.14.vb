@@ -87,6 +87,7 @@ Partial Public Module modMainProgram
                     NewTag = newTaglist.TagGroups(DefaultRowResult("GroupName")).Tags(g)
                     With NewTag
 
+                        If OldValues.Tag(.FullName) IsNot Nothing Then
                         With OldValues.Tag(.FullName)
                             ' A previous value is carried over only when it is not Nothing and
                             ' differs from the new tag's value. A previous Nothing clears whatever
@@ -104,6 +105,7 @@ Partial Public Module modMainProgram
                                 NewTag.Value = Nothing
                             End If
                         End With
+                        End If
 
                     End With
                 Next
@@ -263,7 +265,7 @@ Partial Public Module modMainProgram
         Dim emptyScanitems() As DataRow = ReadInXML.Tables("ScanItem").Select("Display=''")
 
         If emptyScanitems.Count > 0 Then
-            Dim ReadInXMLBACKUP As DataSet = ReadInXML.Clone
+            Dim ReadInXMLBACKUP As DataSet = ReadInXML.Copy
             For Each emptyItem In emptyScanitems
                 emptyItem.SetField(Of Object)("Display", emptyItem("Name"))
             Next
