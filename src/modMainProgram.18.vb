@@ -25,9 +25,9 @@ Partial Public Module modMainProgram
 
         Try
             Dim SpecialTags As TagGroup
-            ' On the first run the group is created and added without looking for an existing one.
+            ' The group is created and added when it does not exist yet.
             ' Later passes reuse it, or recreate it if it has been removed.
-            If IsFirstRun OrElse AllBeltadorTaglist.TagGroups("SpecialStreams") Is Nothing Then
+            If AllBeltadorTaglist.TagGroups("SpecialStreams") Is Nothing Then
                 SpecialTags = New TagGroup("SpecialStreams", "N/A")
                 AllBeltadorTaglist.TagGroups.Add(SpecialTags)
             Else
@@ -40,9 +40,8 @@ Partial Public Module modMainProgram
                 For Each IteratingScanItem As ScanItem In AllBeltadorScanItems_Reference
                     Monitor_ParseBeltadorTags_Status(101)
                     Dim TagName As String = "TAGGROUP::SpecialStreams::TAG::RunningCycle." & IteratingCycle.Name & ".SCANITEM." & IteratingScanItem.Name
-                    ' On the first run every cycle/scan-item tag is added unconditionally. Later
-                    ' passes add only the ones that are missing.
-                    If IsFirstRun OrElse AllBeltadorTaglist.Tag(TagName) Is Nothing Then
+                    ' Every pass adds only the cycle/scan-item tags that are missing.
+                    If AllBeltadorTaglist.Tag(TagName) Is Nothing Then
                         SpecialTags.Tags.Add(New Tag("RunningCycle." & IteratingCycle.Name & ".SCANITEM." & IteratingScanItem.Name, "SpecialStreams", "N/A"))
                     End If
                     'Populate the cycle vars
@@ -52,7 +51,9 @@ Partial Public Module modMainProgram
                             ' Copies the live scan-item value of the running cycle into the mirror
                             ' tag, so the tag refreshes on every pass.
                             Dim CycleScanItemTag As ScanItem = RegularExpression.Parse("RUNNINGCYCLE::" & IteratingCycle.Name & "::SCANITEM::" & IteratingScanItem.Name)
-                            CycleTag.Value = CycleScanItemTag.Value
+                            If CycleScanItemTag IsNot Nothing Then
+                                CycleTag.Value = CycleScanItemTag.Value
+                            End If
                         End If
                     Else
                         ' A cycle that is defined but not running has all its scan-item tags reset
@@ -64,15 +65,14 @@ Partial Public Module modMainProgram
                     End If
                     Monitor_ParseBeltadorTags_Status(102)
                 Next
-
-                ' Sits inside the cycle loop, so on the first run it is called once per defined
-                ' cycle with the same group.
-                If IsFirstRun Then
-                    Monitor_ParseBeltadorTags_Status(103)
-                    CreateKeyComponentTags(SpecialTags)
-                    Monitor_ParseBeltadorTags_Status(104)
-                End If
             Next
+
+            ' Sits after the cycle loop, so on the first run it is called once with the group.
+            If IsFirstRun Then
+                Monitor_ParseBeltadorTags_Status(103)
+                CreateKeyComponentTags(SpecialTags)
+                Monitor_ParseBeltadorTags_Status(104)
+            End If
             ' The upper bound is evaluated once. The idx check below skips indexes that no longer
             ' exist if AllRunningCycles shrinks during the loop.
             For idx As Integer = 0 To AllRunningCycles.Count - 1
