@@ -114,7 +114,7 @@ Partial Public Module modMainProgram
             ' This runs before the removal, because the Sniffers list is reached through the
             ' running cycle entry.
             For Each sni In AllRunningCycles.Item(ThisCircuit.Cycle).Sniffers
-                GbipDeviceCollection.Item(sni).InCycle = True
+                GbipDeviceCollection.Item(sni).InCycle = False
             Next
 
             AllRunningCycles.Remove(AllRunningCycles.Item(ThisCircuit.Cycle))
