@@ -230,9 +230,13 @@ Partial Public Module modMainProgram
                     AllBeltadorLog.AddLogItem("Customization failed to write XML file! ", DataservEvents.OutputDataWriteFailed, exCustomXML.Message, exCustomXML.StackTrace, LogLevel.Info)
                 End Try
 
-                ' This call is not inside a Try, so a plugin exception leaves the method
-                ' before the writeback, the FinalDataWritten flag and the close.
-                BeltadorPlugin.PluginManager.Plugins.ForEach(Sub(p) p.CircuitCompleted(circuit.CircuitActivation))
+                ' A plugin exception is logged, and the writeback, the FinalDataWritten flag
+                ' and the close still run.
+                Try
+                    BeltadorPlugin.PluginManager.Plugins.ForEach(Sub(p) p.CircuitCompleted(circuit.CircuitActivation))
+                Catch ex As Exception
+                    AllBeltadorLog.AddLogItem($"Circuit '{circuit.Name}' failed executing plugin circuit completed handlers.", DataservEvents.CircuitProcessError, ex.Message, ex.StackTrace, LogLevel.Info)
+                End Try
 
                 Try
                     ' The sound plays on its own task so it does not hold up the remaining
