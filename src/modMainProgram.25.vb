@@ -28,10 +28,10 @@ Friend Async Sub RunPLCConnectionMonitor_Main()
     Do
         Try
             RunPLCConnectionMonitor_Execute()
-            Await Task.Delay(2000)
         Catch ex As Exception
-
+            System.Diagnostics.Trace.WriteLine(ex.ToString())
         End Try
+        Await Task.Delay(2000)
 
     Loop While Not _CancelationTokenSource.IsCancellationRequested
 End Sub
