@@ -37,6 +37,7 @@ Partial Public Module modMainProgram
                 Case "ValveToOpenAll"
                     Try
                         Dim valveToOpenAll As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("ValveToOpenAll")
+                        stepperResponseTag = valveToOpenAll.CustomData.Split("|")(responseTagCustomDataIndex)
                         ' Valve layout: 2 = position or tag path, 3 = response tag, 4 = delay in
                         ' ms, 5 = retries (optional), 6 = readback tag (optional). The string is
                         ' converted to Integer implicitly, so a non-numeric field throws into the
@@ -84,13 +85,14 @@ Partial Public Module modMainProgram
                     Catch ex As Exception
                         ' An exception also reports 2, the same code as a missing acknowledge, so
                         ' the PLC cannot tell the two apart.
-                        WriteSpecificTag(stepperResponseTag, 2)
+                        If stepperResponseTag IsNot Nothing Then WriteSpecificTag(stepperResponseTag, 2)
                         AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "ValveToPositionOne"
                     Try
                         Dim valveToPositionOne As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("ValveToPositionOne")
+                        stepperResponseTag = valveToPositionOne.CustomData.Split("|")(responseTagCustomDataIndex)
                         scanInterval = valveToPositionOne.CustomData.Split("|")(4)
                         If valveToPositionOne.CustomData.Split("|").Length >= 6 Then
                             retries = Integer.Parse(valveToPositionOne.CustomData.Split("|")(5))
@@ -119,13 +121,14 @@ Partial Public Module modMainProgram
                             AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
-                        WriteSpecificTag(stepperResponseTag, 2)
+                        If stepperResponseTag IsNot Nothing Then WriteSpecificTag(stepperResponseTag, 2)
                         AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "ValveToPositionTwo"
                     Try
                         Dim valveToPositionTwo As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("ValveToPositionTwo")
+                        stepperResponseTag = valveToPositionTwo.CustomData.Split("|")(responseTagCustomDataIndex)
                         scanInterval = valveToPositionTwo.CustomData.Split("|")(4)
                         If valveToPositionTwo.CustomData.Split("|").Length >= 6 Then
                             retries = Integer.Parse(valveToPositionTwo.CustomData.Split("|")(5))
@@ -154,13 +157,14 @@ Partial Public Module modMainProgram
                             AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
-                        WriteSpecificTag(stepperResponseTag, 2)
+                        If stepperResponseTag IsNot Nothing Then WriteSpecificTag(stepperResponseTag, 2)
                         AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "ValveToPositionThree"
                     Try
                         Dim valveToPositionThree As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("ValveToPositionThree")
+                        stepperResponseTag = valveToPositionThree.CustomData.Split("|")(responseTagCustomDataIndex)
                         scanInterval = valveToPositionThree.CustomData.Split("|")(4)
                         If valveToPositionThree.CustomData.Split("|").Length >= 6 Then
                             retries = Integer.Parse(valveToPositionThree.CustomData.Split("|")(5))
@@ -189,13 +193,14 @@ Partial Public Module modMainProgram
                             AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         End If
                     Catch ex As Exception
-                        WriteSpecificTag(stepperResponseTag, 2)
+                        If stepperResponseTag IsNot Nothing Then WriteSpecificTag(stepperResponseTag, 2)
                         AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "BumpCompressor1"
                     Try
                         Dim bumpComp1 As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("BumpCompressor1")
+                        stepperResponseTag = bumpComp1.CustomData.Split("|")(responseTagCustomDataIndex)
                         scanInterval = bumpComp1.CustomData.Split("|")(4)
                         ' Compressor layout: 3 = response tag, 4 = delay in ms, 5 = retries
                         ' (optional). There is no position or readback tag.
@@ -210,13 +215,14 @@ Partial Public Module modMainProgram
                         WriteSpecificTag(stepperResponseTag, nAckTagValue)
                         AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Catch ex As Exception
-                        WriteSpecificTag(stepperResponseTag, 2)
+                        If stepperResponseTag IsNot Nothing Then WriteSpecificTag(stepperResponseTag, 2)
                         AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
                 Case "BumpCompressor2"
                     Try
                         Dim bumpComp2 As CustomizationItem = CustomizationHandler.GetInstance.GetCustomization("BumpCompressor2")
+                        stepperResponseTag = bumpComp2.CustomData.Split("|")(responseTagCustomDataIndex)
                         scanInterval = bumpComp2.CustomData.Split("|")(4)
                         If bumpComp2.CustomData.Split("|").Length >= 6 Then retries = Integer.Parse(bumpComp2.CustomData.Split("|")(5))
                         AllBeltadorLog.AddLogItem("Bumping compressor 2.", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
@@ -228,7 +234,7 @@ Partial Public Module modMainProgram
                         WriteSpecificTag(stepperResponseTag, nAckTagValue)
                         AllBeltadorLog.AddLogItem("Wrote " & nAckTagValue & " to " & stepperResponseTag, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     Catch ex As Exception
-                        WriteSpecificTag(stepperResponseTag, 2)
+                        If stepperResponseTag IsNot Nothing Then WriteSpecificTag(stepperResponseTag, 2)
                         AllBeltadorLog.AddLogItem("Error in SZ PerformCustomAction: " & ex.Message, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                     End Try
 
@@ -301,7 +307,8 @@ Partial Public Module modMainProgram
                     lBytes.Add(&HFC)
                     lBytes.Add(&HE6)
                     'Then the byte array
-                    lBytes.AddRange(SpeedBytes)
+                    lBytes.Add(SpeedBytes(1))
+                    lBytes.Add(SpeedBytes(0))
 
                     Dim iCount As Integer = 1
 
