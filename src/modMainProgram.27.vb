@@ -126,7 +126,7 @@ Partial Public Module modMainProgram
                          Dim pc = AllBeltadorEnvironmentItems("EndOfCircuitSound_PassCodes")
                          ' StringSplitOptions.None keeps empty entries, so "1,,3" yields "1",
                          ' "", "3". Codes match by exact string, so "01" does not match 1.
-                         If pc IsNot Nothing Then passCodes = pc.Value.ToString().Split({","c}, StringSplitOptions.None)
+                         If pc IsNot Nothing AndAlso Not String.IsNullOrEmpty(pc.Value.ToString()) Then passCodes = pc.Value.ToString().Split({","c}, StringSplitOptions.None)
 
                          For Each obj As OutputMapping In cycleCircuit.OutputMappings
                              ' Only mappings with a code field count, and only the field
