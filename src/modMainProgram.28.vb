@@ -119,12 +119,16 @@ Partial Public Module modMainProgram
                         Sub()
                             ' Print only when no error was stored in aum. A failed save is only
                             ' logged, so it does not stop printing.
-                            If auk.Printed AndAlso aum Is Nothing Then
-                                ' The parsed condition must read TRUE, in any letter case.
-                                If RegularExpression.Parse(auk.PrintConditional, Nothing).ToString().ToUpper() = "TRUE" Then
-                                    doc.PrintOut()
+                            Try
+                                If auk.Printed AndAlso aum Is Nothing Then
+                                    ' The parsed condition must read TRUE, in any letter case.
+                                    If RegularExpression.Parse(auk.PrintConditional, Nothing).ToString().ToUpper() = "TRUE" Then
+                                        doc.PrintOut()
+                                    End If
                                 End If
-                            End If
+                            Catch ex As Exception
+                                AllDataservLog.AddLogItem("Failed to print word document: '" & ex.Message & "'", LogItem.DataservEvents.OutputDataWriteFailed, LogLevel.Info)
+                            End Try
 
                             Dim closed As Boolean
                             closed = False
@@ -161,9 +165,16 @@ Partial Public Module modMainProgram
                             Next
                         End Sub)
                 End Try
-                File.Delete(tempPath)
+                Try
+                    File.Delete(tempPath)
+                Catch
+                End Try
             Catch ex As Exception
-                File.WriteAllText("c:\rensanor\templateerror.txt", ex.Message & vbCrLf & ex.StackTrace)
+                aum = ex
+                Try
+                    File.WriteAllText("c:\rensanor\templateerror.txt", ex.Message & vbCrLf & ex.StackTrace)
+                Catch
+                End Try
             End Try
         End Sub
     End Class
