@@ -20,9 +20,13 @@ Partial Public Module modMainProgram
                 ' "C:\App\DataservHMI.exe" and the base directory "C:\App\" both reduce to
                 ' "C:\App", so they match, while an HMI from another install folder is not
                 ' tracked.
-                If System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(p.MainModule.FileName)) = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory)) Then
-                    pHMI.Add(New BeltadorHMIProcess(p))
-                End If
+                Try
+                    If System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(p.MainModule.FileName)) = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory)) Then
+                        pHMI.Add(New BeltadorHMIProcess(p))
+                    End If
+                Catch ex As Exception
+                    ' A process whose module path cannot be read is not tracked.
+                End Try
             End If
         Next
 
