@@ -80,7 +80,7 @@ Partial Public Module modMainProgram
         Try
           .ReadXml([Global].Configuration.ConfigurationDataPath & "AutoStart.xml")
         Catch ex As Exception
-          .WriteXml([Global].Configuration.ConfigurationDataPath & "AutoStart.xml")
+          Throw
         End Try
       Else
         .WriteXml([Global].Configuration.ConfigurationDataPath & "AutoStart.xml")
@@ -102,7 +102,7 @@ Partial Public Module modMainProgram
         Try
           .ReadXml([Global].Configuration.ConfigurationDataPath & "FileTemplate.xml")
         Catch ex As Exception
-          .WriteXml([Global].Configuration.ConfigurationDataPath & "FileTemplate.xml")
+          Throw
         End Try
       Else
         .WriteXml([Global].Configuration.ConfigurationDataPath & "FileTemplate.xml")

@@ -113,10 +113,8 @@ Partial Public Module modMainProgram
             Try
                 temp.ReadXml(Global.AlveZa.Global.Configuration.ConfigurationDataPath & "PrintLink.xml")
             Catch ex As Exception
-                ' When the file fails to read, it is overwritten with the dataset's content at
-                ' that point, laid out by the schema above. Loading then continues with whatever
-                ' rows were read.
-                temp.WriteXml(Path.Combine(Global.AlveZa.Global.Configuration.ConfigurationDataPath, "PrintLink.xml"))
+                ' A file that fails to read is kept as it is, and the caller logs the failure.
+                Throw
             End Try
         End If
         Dim count As Integer
@@ -161,9 +159,8 @@ Partial Public Module modMainProgram
             Try
                 temp.ReadXml(Global.AlveZa.Global.Configuration.ConfigurationDataPath & "PrintMapping.xml")
             Catch ex As Exception
-                ' When the file fails to read, it is overwritten with the dataset's content at
-                ' that point. The mappings built below come from the same rows.
-                temp.WriteXml(Path.Combine(Global.AlveZa.Global.Configuration.ConfigurationDataPath, "PrintMapping.xml"))
+                ' A file that fails to read is kept as it is, and the caller logs the failure.
+                Throw
             End Try
         End If
         Dim count As Integer
@@ -272,9 +269,8 @@ Partial Public Module modMainProgram
             Try
                 temp.ReadXml(Global.AlveZa.Global.Configuration.ConfigurationDataPath & "PrintLayout.xml")
             Catch ex As Exception
-                ' When the file fails to read, it is overwritten with the dataset's content at
-                ' that point. The clean-up below still runs on those rows.
-                temp.WriteXml(Path.Combine(Global.AlveZa.Global.Configuration.ConfigurationDataPath, "PrintLayout.xml"))
+                ' A file that fails to read is kept as it is, and the caller logs the failure.
+                Throw
             End Try
             ' This flag is set only when a row is changed, so an unchanged layout file is not
             ' rewritten by this step.
