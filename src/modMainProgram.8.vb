@@ -292,6 +292,7 @@ Partial Public Module modMainProgram
                 If Not imagerow("source").ToString.StartsWith("H4sI") Then
                     Dim tempimage As Image = GraphicsGlobal.GetBitmapFromSource(CType(imagerow("sourcetype"), GraphicsGlobal.ImageSourceTypes), CStr(imagerow("source")), CInt(imagerow("width")), CInt(imagerow("height")), CInt(imagerow("rotation")))
                     Dim bitmapstring As String = GraphicsGlobal.GetCompressedBitmap(tempimage, False)
+                    tempimage.Dispose()
                     imagerow("source") = bitmapstring
                     saveFile = True
                 End If
@@ -557,6 +558,8 @@ Partial Public Module modMainProgram
                 sn = New InficonP3000(temprow)
             ElseIf infDevice = DeviceType.E3000 Then
                 sn = New InficonE3000(temprow)
+            Else
+                Continue For
             End If
 
             ' Port, read, write and general errors go to the event log, and timeouts go to
