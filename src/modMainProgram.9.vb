@@ -91,9 +91,8 @@ Partial Public Module modMainProgram
             ds.ReadXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
 
         Catch ex As Exception
-            ' A file that fails to parse is overwritten with whatever the dataset holds at that
-            ' point, so a malformed configuration is replaced rather than kept.
-            ds.WriteXml([Global].Configuration.ConfigurationDataPath & "Flowmeter.xml")
+            ' A file that fails to parse is logged and kept on disk as it is.
+            AllBeltadorLog.AddLogItem("Failed to read flowmeter configuration.", DataservEvents.Checkpoint, ex.Message, ex.StackTrace, LogLevel.Info)
         End Try
 
         ' The schema always creates the FLOWMETER table, so an empty file gives zero rows rather
