@@ -255,10 +255,13 @@ Module modOutputData
 
 				Catch ex As Exception
 
-					' A failed assignment is logged and the field is set to DBNull so the row
-					' can still be written.
-					AllDataservLog.AddLogItem(String.Format("Failed To Insert '{0}' of type '{1}' into Output Cache for field '{2}' of type '{3}', assigning 'NULL'", item, item.GetType(), strDestination, drOutputRow.Table.Columns(strDestination).DataType), LogItem.DataservEvents.OutputCacheProcessingFailed, LogLevel.Info)
-					drOutputRow.Item(strDestination) = System.DBNull.Value
+					' A failed assignment is logged and, when the column exists and the failed
+					' value was not already DBNull, the field is set to DBNull so the row can
+					' still be written.
+					AllDataservLog.AddLogItem(String.Format("Failed To Insert '{0}' of type '{1}' into Output Cache for field '{2}' of type '{3}', assigning 'NULL'", item, If(item Is Nothing, Nothing, item.GetType()), strDestination, If(drOutputRow.Table.Columns.Contains(strDestination), drOutputRow.Table.Columns(strDestination).DataType, Nothing)), LogItem.DataservEvents.OutputCacheProcessingFailed, LogLevel.Info)
+					If item IsNot Nothing AndAlso drOutputRow.Table.Columns.Contains(strDestination) Then
+						drOutputRow.Item(strDestination) = System.DBNull.Value
+					End If
 				End Try
 
 				' Only the column named by the table's CodeField counts, and only when its
@@ -303,12 +306,16 @@ Module modOutputData
 					' Output_<Cycle>_<Circuit>_<Serial>_<Model>_<year>_<month>_<day>_<hour>_<minute>_<second>_<ms>_<guid>.xml.
 					' Date parts are not zero-padded and Now is read once per part, so the
 					' GUID is what keeps names unique.
-					strFilename = "Output_" & circuit.Cycle & "_" & circuit.Name &
-								  "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & circuit.Cycle & "::SCANITEM::Serial", Nothing), ScanItem).Value &
-								  "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & circuit.Cycle & "::SCANITEM::Model", Nothing), ScanItem).Value &
-								  "_" & Now.Year & "_" & Now.Month & "_" & Now.Day &
-								  "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Second & "_" & Now.Millisecond &
-								  "_" & Guid.NewGuid().ToString() & ".xml"
+					Try
+						strFilename = "Output_" & circuit.Cycle & "_" & circuit.Name &
+									  "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & circuit.Cycle & "::SCANITEM::Serial", Nothing), ScanItem).Value &
+									  "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & circuit.Cycle & "::SCANITEM::Model", Nothing), ScanItem).Value &
+									  "_" & Now.Year & "_" & Now.Month & "_" & Now.Day &
+									  "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Second & "_" & Now.Millisecond &
+									  "_" & Guid.NewGuid().ToString() & ".xml"
+					Catch ex As Exception
+						strFilename = String.Format("Output_{0}_{1}_{2}_{3}.xml", circuit.Cycle, circuit.Name, DateTime.UtcNow.ToString("s", System.Globalization.CultureInfo.InvariantCulture), Guid.NewGuid.ToString())
+					End Try
 				Else
 					Dim tmpSample As DataservSampling.DataservSample
 
@@ -640,8 +647,10 @@ Module modOutputData
 
 				Catch ex As Exception
 
-					AllDataservLog.AddLogItem(String.Format("Failed To Insert '{0}' of type '{1}' into Output Cache for field '{2}' of type '{3}', assigning 'NULL'", item, item.GetType(), strDestination, drOutputRow.Table.Columns(strDestination).DataType), LogItem.DataservEvents.OutputCacheProcessingFailed, LogLevel.Info)
-					drOutputRow.Item(strDestination) = System.DBNull.Value
+					AllDataservLog.AddLogItem(String.Format("Failed To Insert '{0}' of type '{1}' into Output Cache for field '{2}' of type '{3}', assigning 'NULL'", item, If(item Is Nothing, Nothing, item.GetType()), strDestination, If(drOutputRow.Table.Columns.Contains(strDestination), drOutputRow.Table.Columns(strDestination).DataType, Nothing)), LogItem.DataservEvents.OutputCacheProcessingFailed, LogLevel.Info)
+					If item IsNot Nothing AndAlso drOutputRow.Table.Columns.Contains(strDestination) Then
+						drOutputRow.Item(strDestination) = System.DBNull.Value
+					End If
 				End Try
 
 				If IsCircuit AndAlso CurrentOutputMapping.DestinationTable.CodeField = strDestination Then
@@ -763,7 +772,7 @@ Module modOutputData
 			Catch ex As Exception
 				' Used when the Serial or Model scan item cannot be read. The UTC time in "s"
 				' format contains colons, which the stripping below removes.
-				strFilename = String.Format("Output_{0}_{1}_{2}_{3}", tmpCircuitJJJ.Cycle, tmpCircuitJJJ.Name, DateTime.UtcNow.ToString("s", System.Globalization.CultureInfo.InvariantCulture), Guid.NewGuid.ToString())
+				strFilename = String.Format("Output_{0}_{1}_{2}_{3}.xml", tmpCircuitJJJ.Cycle, tmpCircuitJJJ.Name, DateTime.UtcNow.ToString("s", System.Globalization.CultureInfo.InvariantCulture), Guid.NewGuid.ToString())
 			End Try
 
 		Else
