@@ -51,7 +51,11 @@ Public Module modPeriodicBackups
 
     Private Sub CheckLoop()
         If _bEnabled Then
-            ProcessConfiguration()
+            Try
+                ProcessConfiguration()
+            Catch ex As Exception
+                AllBeltadorLog.AddLogItem("Error while reading periodic backup configuration.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
+            End Try
             For Each Task In _ActiveTasks
                 Try
                     Dim lTask = Task
@@ -200,12 +204,12 @@ Public Module modPeriodicBackups
                 End If
                 'See if the date has passed for this backup:
                 Dim dtLast As Date = ds.Tables(0).Rows(0).Item("ExecutionDateTime")
-                ' Fractional days since the last run. With a 7-day period, a run 7.5 days ago is
-                ' due, but one exactly 7.0 days ago is not.
-                Dim iSpan As Double = (DateTime.Now - dtLast).TotalDays
+                ' Whole calendar days since the last run. With a 7-day period, a run made on the
+                ' calendar day seven days ago is due.
+                Dim iSpan As Double = (DateTime.Now.Date - dtLast.Date).TotalDays
                 ' "1" is the status UpdateLog writes after a successful backup, so any other
                 ' status forces a retry.
-                If Not ds.Tables(0).Rows(0).Item("ExecutionStatus").Equals("1") OrElse iSpan > _iPeriodDays Then
+                If Not ds.Tables(0).Rows(0).Item("ExecutionStatus").Equals("1") OrElse iSpan >= _iPeriodDays Then
                     'The backup was either not last successful, or it has exceeded the defined backup period for this task
                     Return True
                 End If
@@ -241,10 +245,12 @@ Public Module modPeriodicBackups
                 Dim stemp As String = Path.GetTempFileName()
                 ds.WriteXml(stemp)
                 File.Copy(stemp, spath, True)
+                bSuccess = True
                 File.Delete(stemp)
             Catch ex As Exception
-
+                AllBeltadorLog.AddLogItem("Error while updating backup execution log.", LogItem.DataservEvents.GenericLoggedError, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
+            Return bSuccess
         End Function
     End Class
 End Module
