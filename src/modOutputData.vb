@@ -370,9 +370,11 @@ Module modOutputData
 				Catch ex As Exception
 					AllDataservLog.AddLogItem("Failed to write output cache file '" + strFullFilename + strFilename + "'", LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
 					' ConfigurationDataPath is joined by plain concatenation, so it is
-					' expected to end with a separator. This write is outside any Try; if it
-					' fails, the exception leaves the method.
-					dsOut.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath + "FailedWrite_" + strFilename, XmlWriteMode.WriteSchema)
+					' expected to end with a separator. A failure of this write is ignored.
+					Try
+						dsOut.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath + "FailedWrite_" + strFilename, XmlWriteMode.WriteSchema)
+					Catch
+					End Try
 				End Try
 
 			Else
@@ -821,9 +823,11 @@ Module modOutputData
 
 		Catch ex As Exception
 			AllDataservLog.AddLogItem("Failed to write output cache file '" + strFullFilename + strFilename + "'", LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
-			' As in ProcessOutgoingData, an exception from this fallback write leaves the
-			' function.
-			dsOut.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath + "FailedWrite_" + strFilename, XmlWriteMode.WriteSchema)
+			' As in ProcessOutgoingData, a failure of this fallback write is ignored.
+			Try
+				dsOut.WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath + "FailedWrite_" + strFilename, XmlWriteMode.WriteSchema)
+			Catch
+			End Try
 		End Try
 
 		Return (retBoolean)

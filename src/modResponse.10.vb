@@ -283,7 +283,7 @@ Partial Module modResponse
             'CAUTION, for now this will work, because we're waiting for everythign to finish before reporting sequence completion, once we change that,
             'we'll need to change this
             mySpawn.GUID = myRequest.GUID
-            myRequest.GUID = New Guid
+            myRequest.GUID = Guid.NewGuid()
             AllBeltadorRequests.Add(mySpawn, True)
             'now we just add it to the request collection, we have already set the from sequence flag to true, so it will run after the 
             'current request has completed
@@ -423,7 +423,7 @@ Partial Module modResponse
             End Try
         Next
 
-        If bValid Then
+        If bValid AndAlso ods IsNot Nothing Then
             'now write it
             For i As Integer = 0 To ods.Length - 1
                 Dim sNewName As String = "Output" & "_" & myOperation.Name & "_" & Now.Year & "_" & Now.Month & "_" & Now.Day & "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Second & "_" & Now.Millisecond & "_" & System.Guid.NewGuid().ToString & ".xml"
@@ -434,7 +434,10 @@ Partial Module modResponse
                     ods(i).WriteXml(sWritePath & sNewName, XmlWriteMode.WriteSchema)
                 Catch ex As Exception
                     'cant unlock the file for access elsewhere for some reason, clean it up
-                    ods(i).WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "FailedManualOperationWrite_" & sNewName, XmlWriteMode.WriteSchema)
+                    Try
+                        ods(i).WriteXml(AlveZa.Global.Configuration.ConfigurationDataPath & "FailedManualOperationWrite_" & sNewName, XmlWriteMode.WriteSchema)
+                    Catch
+                    End Try
                     sMessage &= "Failed to write output cache file '" & sWritePath & "'"
                     bValid = False
                 End Try
