@@ -241,6 +241,7 @@ Partial Module modResponse
 					' GBIP devices take tags one at a time.
 					For Each t As Tag In tgw.Tags.Values
 						result = CType(oEntity, BeltadorPLC.Device.AbstractGbipDevice).WriteTag(t)
+						If result <> 0 Then Exit For
 					Next
 				End If
 				If result <> 0 Then
@@ -368,7 +369,9 @@ Partial Module modResponse
 			Parallel.ForEach(tl.TagGroups.Cast(Of TagGroup)(),
 				Sub(tg As TagGroup)
 					Dim tgTempWrite As TagGroup = GetDifferentialTaggroup(tg, tlPrevious(tg.GroupName))
-					tlWriteFilter.Add(tgTempWrite)
+					SyncLock tlWriteFilter
+						tlWriteFilter.Add(tgTempWrite)
+					End SyncLock
 				End Sub)
 		End If
 		Return tlWriteFilter
