@@ -8,7 +8,7 @@ Partial Module modResponse
     ''' </summary>
     Private Async Function PerformWatchdogCheck(ByVal myScanItems As ScanItemCollection, ByVal myCycle As Cycle, ByVal sMessage As String, ByVal myRequest As Components.Communications.Request) As Threading.Tasks.Task(Of SpecialResult)
         Dim bCanStart As Boolean = True
-        ' Keeps the most recent failure text. It is not cleared between locations or rules.
+        ' Keeps the most recent failure text. It is cleared at the start of each rule, not between locations.
         Dim sMessageForPrompt As String = ""
         ' Shared across all rules and never reset. When a rule fails with action Ignore, the
         ' status stays whatever an earlier rule left, or Unevaluated.
@@ -16,6 +16,7 @@ Partial Module modResponse
         Dim bPromptVisible As Boolean = False
         For Each myWatchdogRule As BeltadorWatchdog.Rule In myCycle.WatchdogRules
             Dim bPass As Boolean = False
+            sMessageForPrompt = ""
             If myWatchdogRule.Active Then
                 ' Locations are alternatives. The rule passes as soon as one location passes, and
                 ' the remaining locations are skipped.
@@ -137,10 +138,11 @@ Partial Module modResponse
             End If
             If bPass Then
                 bResult = BeltadorWatchdog.Rule.RuleCheckStatus.Pass
+                sMessage = ""
             End If
             Dim myPrompt As PromptRequest = Nothing
             'Do we need to prompt to cancel startup? This is for FAIL and PROMPT actions.
-            If bPass = False AndAlso myWatchdogRule.Action <> BeltadorWatchdog.Rule.RuleActions.Ignore Then
+            If bPass = False AndAlso myWatchdogRule.Active AndAlso myWatchdogRule.Action <> BeltadorWatchdog.Rule.RuleActions.Ignore Then
                 bResult = BeltadorWatchdog.Rule.RuleCheckStatus.Fail
                 If myWatchdogRule.Action = BeltadorWatchdog.Rule.RuleActions.Fail Then
                     bCanStart = False
