@@ -148,10 +148,12 @@ Partial Module modResponse
             'create revision stamp, for ever model in table stamp
             If queueItem.RequiresRevisionLogs Then
                 dtPrevious = myTable.Database.GetData(myTable, "", System.ComponentModel.ListSortDirection.Ascending)
-                SetRecipeRevisionNotesFromGlobalUpdate(myRequest, dtPrevious, queueItem, sFieldName, sNewValue)
             End If
 
-            myTable.Database.UpdateAllRows(myTable, sFieldName, sNewValue)
+            success = myTable.Database.UpdateAllRows(myTable, sFieldName, sNewValue)
+            If success AndAlso queueItem.RequiresRevisionLogs Then
+                SetRecipeRevisionNotesFromGlobalUpdate(myRequest, dtPrevious, queueItem, sFieldName, sNewValue)
+            End If
 
         Catch ex As Exception
             AllBeltadorLog.AddLogItem("Failed to perform Global Preset Update.", LogItem.DataservEvents.DatabaseWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
@@ -204,7 +206,7 @@ Partial Module modResponse
 
 
             'Add entry into RecipeRevision
-            Dim param1 = modMainProgram.BeltadorSystemDatabase.QuickQuery("INSERT INTO RecipeRevision (RecipeName, RevModel, RevUser, RevDate, RevNum, RevAction, Comment) Values('" & EscapeSqlText(sRecipeName) & "', '" & EscapeSqlText(oldVariable) & "', '" & EscapeSqlText(sRevUser) & "', '" & CType(DateTimeOffset.Parse(sRevDate).DateTime(), String) & "', '" & sRevNum & "', " & sActionNum & ", '" & EscapeSqlText(sRevComment) & "')" & " Select @@IDENTITY")
+            Dim param1 = modMainProgram.BeltadorSystemDatabase.QuickQuery("INSERT INTO RecipeRevision (RecipeName, RevModel, RevUser, RevDate, RevNum, RevAction, Comment) Values('" & EscapeSqlText(sRecipeName) & "', '" & EscapeSqlText(oldVariable) & "', '" & EscapeSqlText(sRevUser) & "', '" & DateTimeOffset.Parse(sRevDate).DateTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "', '" & sRevNum & "', " & sActionNum & ", '" & EscapeSqlText(sRevComment) & "')" & " Select @@IDENTITY")
             Dim revID As Int64 = CType(param1.Tables(0).Rows(0).Item(0), Int64)
 
             lRecipeRevision_ID.Add(revID)
@@ -279,13 +281,18 @@ Partial Module modResponse
             Next
             Try
                 Dim modelList As List(Of String) = Split(DataservUnescapeUriString(CStr(myRequest.QueryString("MODELLIST"))), ",").AsEnumerable().Select(Function(model) model.Replace("'", "")).ToList()
-                If Not BeltadorPlugin.PluginManager.Plugins.All(Function(MyPlugin) MyPlugin.PreUpdateMultipleModels(myTable.Database.Database, myRequest.QueryString.Item("RECIPENAME"), myRequest.QueryString.Item("DATASTREAM"), modelList, kvParameters)) Then Return
-                myTable.Database.UpdateManyRows(myTable, criteriaCollection, kvParameters)
-                If Not BeltadorPlugin.PluginManager.Plugins.All(Function(MyPlugin) MyPlugin.PostUpdateMultipleModels(myTable.Database.Database, myRequest.QueryString.Item("RECIPENAME"), myRequest.QueryString.Item("DATASTREAM"), modelList, kvParameters)) Then Return
+                If Not BeltadorPlugin.PluginManager.Plugins.All(Function(MyPlugin) MyPlugin.PreUpdateMultipleModels(myTable.Database.Database, myRequest.QueryString.Item("RECIPENAME"), myRequest.QueryString.Item("DATASTREAM"), modelList, kvParameters)) Then
+                    RespondBadCommand(myRequest, "Update Multiple Models was rejected by a plugin.")
+                    Return
+                End If
+                If Not myTable.Database.UpdateManyRows(myTable, criteriaCollection, kvParameters) Then Throw New Exception("Update of the models failed.")
+                Dim postUpdateOk As Boolean = BeltadorPlugin.PluginManager.Plugins.All(Function(MyPlugin) MyPlugin.PostUpdateMultipleModels(myTable.Database.Database, myRequest.QueryString.Item("RECIPENAME"), myRequest.QueryString.Item("DATASTREAM"), modelList, kvParameters))
                 If Not myRequest.QueryString.Item("RecipeRevisionRecipeName") Is Nothing Then
                     success = SetRecipeRevisionNotesFromMultipleWrite(myRequest, myTable, dtPrevious, kvParameters, myRecipe)
                 End If
-                If success Then
+                If Not postUpdateOk Then
+                    RespondBadCommand(myRequest, "Records were updated, but a plugin post-update step failed.")
+                ElseIf success Then
                     RespondPlainXML(myRequest, "UpdateMultipleRows Successful")
                 Else
                     RespondBadCommand(myRequest, "Failed to write required revision notes.")
@@ -355,7 +362,7 @@ Partial Module modResponse
 
 
                 'Add entry into RecipeRevision
-                Dim param1 = modMainProgram.BeltadorSystemDatabase.QuickQuery("INSERT INTO RecipeRevision (RecipeName, RevModel, RevUser, RevDate, RevNum, RevAction, Comment) Values('" & EscapeSqlText(sRecipeName) & "', '" & EscapeSqlText(variable) & "', '" & EscapeSqlText(sRevUser) & "', '" & CType(DateTimeOffset.Parse(sRevDate).DateTime(), String) & "', '" & sRevNum & "', " & sActionNum & ", '" & EscapeSqlText(sRevComment) & "')" & " Select @@IDENTITY")
+                Dim param1 = modMainProgram.BeltadorSystemDatabase.QuickQuery("INSERT INTO RecipeRevision (RecipeName, RevModel, RevUser, RevDate, RevNum, RevAction, Comment) Values('" & EscapeSqlText(sRecipeName) & "', '" & EscapeSqlText(variable) & "', '" & EscapeSqlText(sRevUser) & "', '" & DateTimeOffset.Parse(sRevDate).DateTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "', '" & sRevNum & "', " & sActionNum & ", '" & EscapeSqlText(sRevComment) & "')" & " Select @@IDENTITY")
                 Dim revID As Int64 = CType(param1.Tables(0).Rows(0).Item(0), Int64)
 
                 lRecipeRevision_ID.Add(revID)
