@@ -90,6 +90,8 @@ Partial Friend Module modResponse
         myRequest.Client.ConnectionStream.Write(bHeader, 0, bHeader.Length)
 
         barcodeImage.Save(myRequest.Client.ConnectionStream, Drawing.Imaging.ImageFormat.Bmp)
+        barcodeImage.Dispose()
+        fFont.Dispose()
 
         myRequest.Client.Socket.Shutdown(Net.Sockets.SocketShutdown.Both)
         myRequest.Satisfied = True
@@ -275,14 +277,12 @@ Partial Friend Module modResponse
 
                     Dim iReturnCode As Integer = tgGbipDevice.WriteTag(scTmpTag)
                     If iReturnCode = 0 Then
-                        bSuccess = True
-                        RespondPlainXML(myRequest, "Tag by Tag Write Successful.")
+                        Continue For
                     Else
-                        RespondBadCommand(myRequest, "Tag by Tag Write Failed.  " & sErrorMessage)
+                        sErrorMessage = "Failed Writing Tag '" & scTmpTag.ToString & "'"
                         bSuccess = False
-                        AllDataservLog.AddLogItem("Tag by Tag Write Failed.  " & sErrorMessage, LogItem.DataservEvents.TagValueAssignmentFailed, LogLevel.Info)
+                        Exit For
                     End If
-                    Exit Sub
                 ElseIf TypeOf oSource Is Transport.Flowmeter Then
                     Dim fFlowmeter As Transport.Flowmeter = CType(oSource, Transport.Flowmeter)
                     Dim fTmpExistingFlowmeters = (From fltmp As Transport.Flowmeter In fFlowmeters Where fltmp = fFlowmeter)
@@ -347,10 +347,14 @@ Partial Friend Module modResponse
                 iResponseCode = plcTmpPLCs(iTagFor).SetTagGroup(tgTmpPLCTagGroups(iTagFor))
                 If iResponseCode <> 0 Then
                     bSuccess = False
-                    RespondBadCommand(myRequest, "Failed Writing To PLC '" & plcTmpPLCs(iTagFor).Name & "', Aborting Write")
+                    sErrorMessage = "Failed Writing To PLC '" & plcTmpPLCs(iTagFor).Name & "', Aborting Write"
                     Exit For
                 End If
             Next
+
+        End If
+
+        If bSuccess Then
 
             For iGbipFor As Integer = 0 To gdTmpGbipDevices.Count - 1
                 For Each taggbip As Tags.Tag In tgTmpGbipTagGroups(iGbipFor).Tags.Values
