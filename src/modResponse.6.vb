@@ -21,7 +21,7 @@ Partial Module modResponse
         Dim myputFile = DirectCast(DeserializeFromBase64(myRequest.QueryString("File")), DataServFile)
 
         Dim savePath As String = Configuration.ConfigurationDataPath
-        Dim originalpath = "%%SPECIAL::CONFGURATIONDATAPATH%%"
+        Dim originalpath = "%%SPECIAL::CONFIGURATIONDATAPATH%%"
 
         If myRequest.QueryString.Contains("Path") Then savePath = myRequest.QueryString("Path")
 
@@ -73,7 +73,7 @@ Partial Module modResponse
                     End If
             End Select
         Catch ex As Exception
-            AllDataservLog.AddLogItem($"Could not update running configuration from PutFile request: {myRequest}", LogItem.DataservEvents.FileOperationFailed, LogLevel.Info)
+            AllDataservLog.AddLogItem($"Could not update running configuration from PutFile request: {myRequest}", LogItem.DataservEvents.FileOperationFailed, ex.Message, ex.StackTrace, LogLevel.Error)
         End Try
 
     End Sub
@@ -103,12 +103,19 @@ Partial Module modResponse
     Private Sub CheckForLiveUpdateFile(ByVal myFileName As String)
         Static KeyComponentUpdateInProgress As Boolean = False
         Static IDLookupsUpdateInProgress As Boolean = False
+        Static KeyComponentUpdateLock As New Object
 
         Select Case myFileName.ToUpper
             Case "KEYCOMPONENT.XML"
-                If Not KeyComponentUpdateInProgress Then
+                Dim startUpdate As Boolean = False
+                SyncLock KeyComponentUpdateLock
+                    If Not KeyComponentUpdateInProgress Then
+                        KeyComponentUpdateInProgress = True
+                        startUpdate = True
+                    End If
+                End SyncLock
+                If startUpdate Then
                     AllDataservLog.AddLogItem("Updating Key Component from Remote ", LogItem.DataservEvents.KeyComponentFileLiveUpdated, LogLevel.Info)
-                    KeyComponentUpdateInProgress = True
                     Do Until AllRunningCycles.Count = 0
                         Thread.Sleep(50)
                     Loop
@@ -264,6 +271,7 @@ Partial Module modResponse
         Dim myZipPath As String = IO.Path.GetTempFileName()
 
         Dim myZipArchive As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(myZipPath, IO.Compression.ZipArchiveMode.Update)
+        Try
 
         AddFilesToZipArchive(myZipArchive, configPath, "Config\", False)
 
@@ -348,10 +356,13 @@ Partial Module modResponse
             RespondSerializedObject(myRequest, SerializeToBase64(myBackupFile), myBackupFile.GetType.ToString, "1", False)
         End Using
 
-        Try
-            System.IO.File.Delete(myZipPath)
-        Catch ex As Exception
-            'This failure is not customer-facing and has no impact on the program.
+        Finally
+            myZipArchive.Dispose()
+            Try
+                System.IO.File.Delete(myZipPath)
+            Catch ex As Exception
+                'This failure is not customer-facing and has no impact on the program.
+            End Try
         End Try
 
         GC.Collect() 'Attempt to clear up file locks.
