@@ -207,7 +207,7 @@ Partial Module modResponse
         sContent &= "Content-Type: text/xml" & vbCrLf
         sContent &= "Accept-Ranges: none" & vbCrLf
         sContent &= "Connection: close" & vbCrLf
-        sContent &= "Content-Length: " & sResponse.Length & vbCrLf
+        sContent &= "Content-Length: " & System.Text.Encoding.UTF8.GetByteCount(sResponse) & vbCrLf
         sContent &= "Access-Control-Allow-Origin: *" & vbCrLf
         sContent &= "Access-Control-Allow-Headers: *" & vbCrLf
         sContent &= vbCrLf

@@ -42,6 +42,7 @@ Partial Module modResponse
         bytesRemaining = 0
 
 
+        Try
         While bytesRemaining < myFileInfo.Length
             Dim Bytes As Integer = myFileStream.Read(myBuffer, 0, myBuffer.Length)
             myDataStream.Write(myBuffer, 0, Bytes)
@@ -62,8 +63,10 @@ Partial Module modResponse
 
         myDataStream.Flush()
 
+        Finally
         myFileStream.Close()
         Reader.Close()
+        End Try
 
         myRequest.Client.Socket.Shutdown(SocketShutdown.Both)
         myRequest.Satisfied = True
@@ -98,7 +101,7 @@ Partial Module modResponse
         myHead = myHead & "Content-Type: " & GetMimeType(".xsd") & vbCrLf
         myHead = myHead & "Accept-Ranges: none" & vbCrLf
         myHead = myHead & "Connection: close" & vbCrLf
-        myHead = myHead & "Content-Length: " & mySchema.Length & vbCrLf
+        myHead = myHead & "Content-Length: " & System.Text.Encoding.UTF8.GetByteCount(mySchema) & vbCrLf
         myHead = myHead & vbCrLf
 
         Dim myHeadBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(myHead)
@@ -117,7 +120,7 @@ Partial Module modResponse
         Dim SchemaReader As New System.IO.BinaryReader(mySchemaStream)
         myTotal = 0
 
-        While myTotal < mySchema.Length
+        While myTotal < mySchemaStream.Length
             myRead = mySchemaStream.Read(myBuffer, 0, myBuffer.Length)
             DataStream.Write(myBuffer, 0, myRead)
             myTotal = myTotal + myRead
@@ -354,7 +357,7 @@ Partial Module modResponse
 
                                      For Each cir As DataservCycle.Circuit In cyc.Circuits
 
-                                         If Not StepNumberTagsByKey.ContainsKey($"{cyc.Name}:{cir.Name}") AndAlso
+                                         If StepNumberTagsByKey.ContainsKey($"{cyc.Name}:{cir.Name}") AndAlso
                                              Not String.IsNullOrWhiteSpace(cir.StepNumberTag) Then
 
                                              Dim thisTag As Tag = AllDataservTaglist.Tag(cir.StepNumberTag)
@@ -362,7 +365,7 @@ Partial Module modResponse
                                              If thisTag IsNot Nothing Then
                                                  thisTag = DirectCast(Functions.Clone(thisTag), Tag)
                                                  thisTag.Value = 0
-                                                 WriteSpecificTag(thisTag)
+                                                 If WriteSpecificTag(thisTag) = 0 Then StepNumberTagsByKey.Remove($"{cyc.Name}:{cir.Name}")
                                              End If
 
                                          End If
