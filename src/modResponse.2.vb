@@ -66,9 +66,16 @@ Partial Friend Module modResponse
                             Else
                                 Throw New Exception("Parse Failure")
                             End If
-                        Case "System.Double", "System.Decimal"
+                        Case "System.Double"
                             Dim myVal As Double
                             If Double.TryParse(TheString, myVal) Then
+                                mydatarow(myTable.Fields(x).Name) = myVal
+                            Else
+                                Throw New Exception("Parse Failure")
+                            End If
+                        Case "System.Decimal"
+                            Dim myVal As Decimal
+                            If Decimal.TryParse(TheString, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.CurrentCulture, myVal) Then
                                 mydatarow(myTable.Fields(x).Name) = myVal
                             Else
                                 Throw New Exception("Parse Failure")
@@ -142,7 +149,7 @@ Partial Friend Module modResponse
 
         'Create New Recipe Revision Record
         Dim NewID_Get As DataSet = BeltadorSystemDatabase.QuickQuery("INSERT INTO RecipeRevision (RecipeName, RevModel, RevUser, RevDate, RevNum, RevAction, Comment) " &
-                                                                      "Values('" & Replace(recipeName, "'", "''") & "', '" & Replace(recipeLookupFieldValue, "'", "''") & "', '" & Replace(revUser, "'", "''") & "', '" & DateTimeOffset.Parse(revDate).DateTime & "', '" & Replace(revNum, "'", "''") & "', " & revisionActionValue & ", '" & Replace(revComment, "'", "''") & "') Select @@IDENTITY")
+                                                                      "Values('" & Replace(recipeName, "'", "''") & "', '" & Replace(recipeLookupFieldValue, "'", "''") & "', '" & Replace(revUser, "'", "''") & "', '" & DateTimeOffset.Parse(revDate).DateTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Replace(revNum, "'", "''") & "', " & revisionActionValue & ", '" & Replace(revComment, "'", "''") & "') Select @@IDENTITY")
 
         'Check Return of on Response Table 
         If NewID_Get Is Nothing Then

@@ -63,6 +63,10 @@ Partial Module modResponse
         Dim IsGood As Boolean = True
         Dim sErrMsg As String = ""
         Dim sciSetDataDataTable As Table = AllBeltadorTables(myRequest.QueryString("Table"))
+        If sciSetDataDataTable Is Nothing Then
+            RespondBadCommand(myRequest, "Failed to Write Data: Table not found")
+            Return
+        End If
         Dim bAffectInsert As Boolean = myRequest.QueryString("Insert")
         Dim setDataOld As DataRow, setDataChanges As DataRow
         Dim dtTemp As DataTable = New DataTable(sciSetDataDataTable.DatabaseName)
@@ -147,11 +151,19 @@ Partial Module modResponse
                                 Else
                                     Throw New Exception("Parse Failure")
                                 End If
-                            Case "System.Double", "System.Decimal"
+                            Case "System.Double"
                                 Dim dblTemp As Double
 
                                 If (Double.TryParse(newFieldVal, dblTemp)) Then
                                     setDataChanges(sciSetDataDataTable.Fields(ii).Name) = dblTemp
+                                Else
+                                    Throw New Exception("Parse Failure")
+                                End If
+                            Case "System.Decimal"
+                                Dim decTemp As Decimal
+
+                                If (Decimal.TryParse(newFieldVal, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.CurrentCulture, decTemp)) Then
+                                    setDataChanges(sciSetDataDataTable.Fields(ii).Name) = decTemp
                                 Else
                                     Throw New Exception("Parse Failure")
                                 End If
@@ -249,11 +261,19 @@ Partial Module modResponse
                                     Else
                                         Throw New Exception("Parse Failure")
                                     End If
-                                Case "System.Double", "System.Decimal"
+                                Case "System.Double"
                                     Dim dblTemp As Double
 
                                     If (Double.TryParse(oldFieldVal, dblTemp)) Then
                                         setDataOld(sciSetDataDataTable.Fields(ii).Name) = dblTemp
+                                    Else
+                                        Throw New Exception("Parse Failure")
+                                    End If
+                                Case "System.Decimal"
+                                    Dim decTemp As Decimal
+
+                                    If (Decimal.TryParse(oldFieldVal, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.CurrentCulture, decTemp)) Then
+                                        setDataOld(sciSetDataDataTable.Fields(ii).Name) = decTemp
                                     Else
                                         Throw New Exception("Parse Failure")
                                     End If
@@ -298,12 +318,14 @@ Partial Module modResponse
         If IsGood Then
             'Pre-set Data Plugins are allowed to transform the Request'
             If Not PluginManager.Plugins.All(Function(p) p.OnTableChanging(sciSetDataDataTable, If(bAffectInsert, Nothing, setDataOld), setDataChanges)) Then
+                RespondBadCommand(myRequest, "Failed to Write Data")
                 Return
             End If
             'Actually do the work by handing it to the database'
             IsGood = sciSetDataDataTable.Database.SetData(sciSetDataDataTable, If(bAffectInsert, Nothing, setDataOld), setDataChanges, dataDiff)
             'Post-set Data Plugins'
             If Not PluginManager.Plugins.All(Function(p) p.OnTableChanged(sciSetDataDataTable, If(bAffectInsert, Nothing, setDataOld), setDataChanges)) Then
+                RespondBadCommand(myRequest, "Failed to Write Data")
                 Return
             End If
 
@@ -367,7 +389,7 @@ Partial Module modResponse
         End If
 
         Dim sStatement As String = "INSERT INTO RecipeRevision (RecipeName, RevModel, RevUser, RevDate, RevNum, RevAction, Comment) " _
-                                                & "Values('" & SqlText(sRecipeName) & "', '" & SqlText(sRevModel) & "', '" & SqlText(sRevUser) & "', '" & DateTimeOffset.Parse(sRevDate).DateTime & "', '" & SqlText(sRevNumber) & "', " & sRevActions & ", '" & SqlText(sRevComment) & "') " _
+                                                & "Values('" & SqlText(sRecipeName) & "', '" & SqlText(sRevModel) & "', '" & SqlText(sRevUser) & "', '" & DateTimeOffset.Parse(sRevDate).DateTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "', '" & SqlText(sRevNumber) & "', " & sRevActions & ", '" & SqlText(sRevComment) & "') " _
                                                 & "Select @@IDENTITY"
         Dim recipeRevisionIdDs As DataSet = BeltadorSystemDatabase.QuickQuery(sStatement)
         Dim revisionID As Long = recipeRevisionIdDs.Tables(0).Rows(0)(0)
