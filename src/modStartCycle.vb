@@ -77,6 +77,8 @@ Module modStartCycle
                     End If
                 Catch ex As Exception
                     AllDataservLog.AddLogItem("Failed to write recipe for Circuit '" & k.Name & "'", LogItem.DataservEvents.RecipeWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                    RespondPlainXML(myRequest, "Failed to write recipe for Circuit '" & k.Name & "'")
+                    Exit Sub
                 End Try
             Next
             If .RunningCircuits.Count = 0 Then
@@ -277,16 +279,20 @@ Module modStartCycle
             'Next write all the recipes for the cycle to the database
             .RunningCircuits = tmpCircuits
             AllDataservLog.AddLogItem("Running Circuits Added to Cycle", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+            Dim bKeyComponentsValidated As Boolean
+            Dim KeyComponentsMessage As String = ""
+            Dim bKeyComponentsChecked As Boolean = False
             For Each k As DataservCycle.Circuit In .RunningCircuits
                 Try
                     Dim dsCircuitID = DataservSystemDatabase.QuickQuery("INSERT INTO Circuit (Cycle_Id, Recipe, CircuitName,InsertDate) VALUES(" & .CycleID.ToString & ", '" & SerializeToBase64(k.ActiveRecipe) & "','" & Replace(k.Name, "'", "''") & "',GetDate()); SELECT @@IDENTITY")
                     If dsCircuitID IsNot Nothing Then
                         k.CircuitID = CLng(dsCircuitID.Tables(0).Rows(0).Item(0))
 
-                        Dim bKeyComponentsValidated As Boolean
-                        Dim KeyComponentsMessage As String = ""
-                        bKeyComponentsValidated = KeyComponentsValidated(myScanItems, currentcycle, KeyComponentsMessage)
-                        AllDataservLog.AddLogItem("Keycomponent Passed = " & bKeyComponentsValidated.ToString & vbNewLine & vbNewLine & KeyComponentsMessage, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                        If Not bKeyComponentsChecked Then
+                            bKeyComponentsValidated = KeyComponentsValidated(myScanItems, currentcycle, KeyComponentsMessage)
+                            AllDataservLog.AddLogItem("Keycomponent Passed = " & bKeyComponentsValidated.ToString & vbNewLine & vbNewLine & KeyComponentsMessage, LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                            bKeyComponentsChecked = True
+                        End If
 
                         If bKeyComponentsValidated Then
                             'this is the default condition.
@@ -294,6 +300,7 @@ Module modStartCycle
                                 If WriteRecipe(k, myScanItems, ErrorResponse) = False Then
                                     'Kill the entire cycle here: stop execution and return the error message.
                                     ResponseMessage = ErrorResponse
+                                    ResponseIsBad = True
                                     AllDataservLog.AddLogItem("Recipe Write failed for Circuit '" & k.Name & "', Response was '" & ErrorResponse & "'", LogItem.DataservEvents.RecipeWriteFailed, LogLevel.Info)
                                     Exit Sub
                                 End If
@@ -459,6 +466,7 @@ Module modStartCycle
         End If
         'Now we need to put in the Key Component Validation as all "modcontinuecycle" commands run through here.
         Dim RecipeList As New List(Of String)
+        Dim RecipeMessages As New Dictionary(Of String, String)
         'start keycomponents at true (valid) becuase if no Key Component file or no component found matching the recipe, we actually do not invalidate the start command.
         Dim KeyComponentsAreValid As Boolean = True
         Dim model As String = ScanItems("Model").Value
@@ -565,6 +573,9 @@ Module modStartCycle
                 Catch ex As Exception
                     AllDataservLog.AddLogItem("Key Component Message Update Throw an Exception.", LogItem.DataservEvents.KeyComponentLoadFailed, ex.Message, ex.StackTrace)
                 End Try
+                RecipeMessages(thisRecipe) = thisKeyComponentMessages
+            Else
+                thisKeyComponentMessages = RecipeMessages(thisRecipe)
             End If
 
             If thisKeyComponentMessages = "" Then thisKeyComponentMessages = "Key Components Verified" Else thisKeyComponentMessages = Left(thisKeyComponentMessages, thisKeyComponentMessages.Length - 2)
@@ -595,7 +606,7 @@ Module modStartCycle
             If AllDataservTaglist.TagGroups("SpecialStreams").Tags.Get(tagNameForeColor) Is Nothing Then AllDataservTaglist.TagGroups("SpecialStreams").Tags.Add(New Tag(tagNameForeColor, "SpecialStreams", "N/A", Tag.Tag_Type.Special))
             If AllDataservTaglist.TagGroups("SpecialStreams").Tags.Get(tagNameBackColor) Is Nothing Then AllDataservTaglist.TagGroups("SpecialStreams").Tags.Add(New Tag(tagNameBackColor, "SpecialStreams", "N/A", Tag.Tag_Type.Special))
 
-            For i = 1 To 9
+            For i = 1 To 10
                 tagNameBase = sCycleName & "_" & sCircuitName & "_" & sRecipeName & "_KeyComponentResult_" & i.ToString
                 tagNameForeColor = tagNameBase & "_ForegroundColor"
                 tagNameBackColor = tagNameBase & "_BackgroundColor"
@@ -1388,6 +1399,8 @@ Module modStartCycle
                 Models = Sniffer.GetModels(CStr(AllDataservEnvironmentItems("XmlFile").Value))
             Catch ex As Exception
                 AllDataservLog.AddLogItem("Check configuration for data and settings file. Unable to read.", LogItem.DataservEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                sResponse = "Check configuration for data and settings file. Unable to read."
+                Return Nothing
             End Try
 
             Dim SerialValue As String = (From Itm As ScanItem In myScanItems
@@ -1413,6 +1426,8 @@ Module modStartCycle
             Dim InficonPresent As Object = AllDataservTaglist.Tag("Inficon_" & oServerMachine.Name, "InficonLiveReading").Value
             If InficonPresent = "DISABLED" OrElse InficonPresent = "[NULL]" Then
                 AllDataservLog.AddLogItem("Failed to start cycle -- no communications with inficon.", LogItem.DataservEvents.CycleStartFailed, LogLevel.Info)
+                sResponse = "Failed to start cycle -- no communications with inficon."
+                Return Nothing
             End If
 
 
@@ -1471,6 +1486,11 @@ Module modStartCycle
                     Dim FoundModel As Model = SearchType(0)
                     CurrentIGuide = FoundModel.Guide
                 End If
+            End If
+
+            If CurrentIGuide Is Nothing Then
+                sResponse = "No valid iguide match found in the xml file."
+                Return Nothing
             End If
 
             DTr("IProgramNumber") = CurrentIGuide.ProgramNumber
@@ -1822,6 +1842,12 @@ Module modStartCycle
                 AllDataservLog.AddLogItem("The Recipe Field '" & RF.Display & "' Is not configured correctly.  Please check source and destination settings.", LogItem.DataservEvents.TagValueAssignmentFailed, LogLevel.Info)
             End If
 
+            If thisTag Is Nothing Then
+                WriteTagsSuccessful = False
+                sResponse = "The Tag '" & RF.Destination & "' reference in the recipe field '" & RF.Source & "' does not exist."
+                Exit For
+            End If
+
             If thisTag.GroupName = "DATASERVTAGS" Then
                 ' Just write the value and continue.  No need for clone.
                 thisTag.Value = RF.Value
@@ -1860,6 +1886,10 @@ Module modStartCycle
                         AllDataservLog.AddLogItem("Error while writing tag '" & ActualDestinationTag.ToString() & "' in recipe for circuit '" & myCircuit.Name & "'", LogItem.DataservEvents.RecipeWriteFailed, ex.Message, ex.StackTrace)
                         Exit For
                     Catch ex As Exception
+                        WriteTagsSuccessful = False
+                        sResponse = "Failed to write tag '" & ActualDestinationTag.Name & "'"
+                        AllDataservLog.AddLogItem("Error while writing tag '" & ActualDestinationTag.ToString() & "' in recipe for circuit '" & myCircuit.Name & "'", LogItem.DataservEvents.RecipeWriteFailed, ex.Message, ex.StackTrace)
+                        Exit For
                     End Try
                 End If
             End If
