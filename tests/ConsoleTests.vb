@@ -162,6 +162,23 @@ Public Class ConsoleMenuTests
     End Sub
 
     <Fact>
+    Public Sub AnUnreadableFileIsKeptWhenItsDesignerOpens()
+        Dim circuits = Path.Combine(_engine.DataPath, "Circuit.xml")
+        Dim original = File.ReadAllText(circuits)
+        Dim unreadable = original & "<"
+        Try
+            File.WriteAllText(circuits, unreadable)
+            Using user As New SignedInUser("ViewOptions"), shown As New ShownConsole(_engine)
+                Dim designer = Opened(DataservForm.mnuCircuits)
+                _engine.OnUi(Sub() designer.Close())
+            End Using
+            Assert.Equal(unreadable, File.ReadAllText(circuits))
+        Finally
+            File.WriteAllText(circuits, original)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SavingInTheEnvironmentDesignerReloadsTheEnvironment()
         Try
             Using user As New SignedInUser("ViewOptions"), shown As New ShownConsole(_engine)

@@ -116,6 +116,7 @@ Public Class RequestTests
         ' A global preset sets the field in every row; the sample model is given its own value.
         Assert.Equal("1:All Records Updated", Say("SetGlobalPreset?RECIPENAME=SampleRecipe&RECIPEFIELD=TestPressure&NEWVALUE=" & sampleValue))
         Assert.Equal(sampleValue, CDbl(RecipeRows("T8-RECIPE").Single()("TestPressure")))
+        Assert.Equal("0:Failed to update records, see log for details.", Say("SetGlobalPreset?RECIPENAME=SampleRecipe&RECIPEFIELD=NoSuchField&NEWVALUE=1"))
         Assert.Equal("1:Data Deleted Successfully", Say("DeleteData?Table=SampleRecipes&ModelNumber_OLD=T8-RECIPE"))
 
         Assert.Equal("0:CYCLE is currently not a supported GETXAML object type.", Say("XAML?OBJECTTYPE=CYCLE&OBJECTNAME=SampleCycle"))
@@ -246,7 +247,9 @@ Public Class RequestTests
         Dim start = Ask("StartCycle?").Single
         Assert.Equal("System.String", start.ObjectClass)
         Assert.DoesNotContain("Exception", start.Data)
+        Assert.Contains("Success", _engine.Send("Write?WRITESTYLE=KEYPAIR&TAGGROUP::Press::TAG::Step=5"))
         Assert.Equal("1:Cycles Wiped", Say("ResetAllCycles?"))
+        Assert.True(EngineFixture.WaitFor(Function() CInt(modMainProgram.AllDataservTaglist.Tag("TAGGROUP::Press::TAG::Step").Value) = 0))
 
         ' Manual operations are requested by name (ManualOperation.xml, PressSequence).
         Assert.Equal("1:Sequence of Operations 'PressSequence' Completed Successfully", Say("PressurizeLine?Pressure=55.5"))

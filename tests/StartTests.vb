@@ -49,8 +49,12 @@ Public Class LicenceAndExitTests
     End Sub
 
     <Fact>
-    Public Sub TheConfiguredFlowmetersAreKeptAtTheStart()
+    Public Sub TheConfiguredFlowmetersAndUnreadableFilesAreKeptAtTheStart()
         Dim dataPath = EngineFixture.CopySampleConfiguration()
+        Dim unreadable = "<BELTADORAUTOSTART><AUTOSTARTSOURCE>"
+        For Each name In {"AutoStart.xml", "PrintLink.xml"}
+            File.WriteAllText(dataPath & name, unreadable)
+        Next
         Dim meter = Function(name As String) <FLOWMETER><Display><%= name %></Display><NodeAddress>1</NodeAddress><CommPort>9</CommPort><BaudRate>9600</BaudRate>
                                                  <StopBits>1</StopBits><DataBits>8</DataBits><Parity>0</Parity><TagPrefix><%= name %></TagPrefix></FLOWMETER>
         Call New XElement("FLOWMETERS", meter("MeterA"), meter("MeterB")).Save(dataPath & "Flowmeter.xml")
@@ -63,6 +67,8 @@ Public Class LicenceAndExitTests
             Assert.True(engine.WaitForExit(30000))
         End Using
         Assert.Equal({"MeterA", "MeterB"}, XDocument.Load(dataPath & "Flowmeter.xml")...<Display>.Select(Function(d) d.Value))
+        Assert.Equal(unreadable, File.ReadAllText(dataPath & "AutoStart.xml"))
+        Assert.Equal(unreadable, File.ReadAllText(dataPath & "PrintLink.xml"))
     End Sub
 
 End Class
@@ -154,6 +160,8 @@ Public Class ParseTests
     <Fact>
     Public Sub ParseReadsEnvironmentItemsAndRejectsAComparisonWithNothing()
         Assert.Equal(True, RegularExpression.Parse("EQUALS(ENVIRONMENT::RENSANORSerial,LITERAL::SAMPLE-0001)"))
+        Assert.Equal("S/N SAMPLE-0001", RegularExpression.ParseInserts("S/N %%ENVIRONMENT::RENSANORSerial%%"))
+        Assert.Equal(True, RegularExpression.Parse("and(LITERAL::True,LITERAL::True)"))
         Dim ex = Assert.Throws(Of NullReferenceException)(Sub() RegularExpression.Parse("EQUALS(ENVIRONMENT::NoSuchItem,LITERAL::1)"))
         Assert.Contains("ENVIRONMENT::NoSuchItem", ex.Message)
     End Sub

@@ -55,6 +55,12 @@ Public Class WorkOrderDesignerTests
                 ClickLater(AddressOf designer.btnSave.PerformClick)
                 Answer(_engine, "Validation", Sub(box) box.Close())
                 Assert.False(File.Exists(WorkOrderFile(id)))
+                ' Closing with Yes to the save keeps the designer open while the save fails.
+                ClickLater(AddressOf designer.Close)
+                Answer(_engine, "Save?", Sub(box) box.DialogResult = DialogResult.Yes)
+                Answer(_engine, "Validation", Sub(box) box.Close())
+                Threading.Thread.Sleep(500)
+                Assert.False(designer.IsDisposed)
 
                 _engine.OnUi(Sub() designer.txtSelOptions.Text = "Pump A" & vbLf & "Pump B")
                 Assert.True(WaitForUi(Function() designer.lblValidation.Text = "Valid"))
