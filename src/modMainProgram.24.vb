@@ -7,13 +7,13 @@ Imports AlveZa.Components.Tags
 
 Partial Public Module modMainProgram
 
-    Partial Friend NotInheritable Class da
+    Partial Friend NotInheritable Class MainProgramCallbacks
 
-        Public Shared ReadOnly aid As da
-        Public Shared aiv As Action
-        Public Shared ajb As Action
-        Public Shared ajx As Func(Of Object, Circuit)
-        Public Shared akb As Func(Of Object, Circuit)
+        Public Shared ReadOnly Instance As MainProgramCallbacks
+        Public Shared loadHmiInstanceAction As Action
+        Public Shared exitApplicationAction As Action
+        Public Shared toCycleCircuitSelector As Func(Of Object, Circuit)
+        Public Shared toRunningCircuitSelector As Func(Of Object, Circuit)
 
         Friend Function IsSiqSerialRow(dr As DataRow) As Boolean
             Return dr("Name") = "SIQSerial"
@@ -31,12 +31,12 @@ Partial Public Module modMainProgram
 
         Friend Sub LoadHmiInstanceFromState(state As Object)
             Dim launch As Action
-            ' The delegate is built once, cached in aiv and reused on later calls.
-            If aiv IsNot Nothing Then
-                launch = aiv
+            ' The delegate is built once, cached in loadHmiInstanceAction and reused on later calls.
+            If loadHmiInstanceAction IsNot Nothing Then
+                launch = loadHmiInstanceAction
             Else
-                launch = AddressOf aid.LoadHmiInstance
-                aiv = launch
+                launch = AddressOf Instance.LoadHmiInstance
+                loadHmiInstanceAction = launch
             End If
             launch.Invoke()
         End Sub
@@ -180,12 +180,12 @@ Partial Public Module modMainProgram
 
         Friend Sub TrayClickExit(sender As Object, e As EventArgs)
             Dim exitAction As Action
-            ' The delegate is built once, cached in ajb and reused on later calls.
-            If ajb IsNot Nothing Then
-                exitAction = ajb
+            ' The delegate is built once, cached in exitApplicationAction and reused on later calls.
+            If exitApplicationAction IsNot Nothing Then
+                exitAction = exitApplicationAction
             Else
-                exitAction = AddressOf aid.ExitApplication
-                ajb = exitAction
+                exitAction = AddressOf Instance.ExitApplication
+                exitApplicationAction = exitAction
             End If
             exitAction.Invoke()
         End Sub
@@ -281,12 +281,12 @@ Partial Public Module modMainProgram
             ' InvalidCastException only when the result is enumerated.
             Dim items As IEnumerable(Of Object) = Enumerable.Cast(Of Object)(cy.Circuits)
             Dim selector As Func(Of Object, Circuit)
-            ' The selector is built once, cached in ajx and reused on later calls.
-            If ajx IsNot Nothing Then
-                selector = ajx
+            ' The selector is built once, cached in toCycleCircuitSelector and reused on later calls.
+            If toCycleCircuitSelector IsNot Nothing Then
+                selector = toCycleCircuitSelector
             Else
-                selector = New Func(Of Object, Circuit)(AddressOf aid.ToCycleCircuit)
-                ajx = selector
+                selector = New Func(Of Object, Circuit)(AddressOf Instance.ToCycleCircuit)
+                toCycleCircuitSelector = selector
             End If
             Return Enumerable.Select(items, selector)
         End Function
@@ -306,12 +306,12 @@ Partial Public Module modMainProgram
         Friend Function SelectRunningCycleCircuits(cy As Cycle) As IEnumerable(Of Circuit)
             Dim items As IEnumerable(Of Object) = Enumerable.Cast(Of Object)(cy.Circuits)
             Dim selector As Func(Of Object, Circuit)
-            ' The selector is built once, cached in akb and reused on later calls.
-            If akb IsNot Nothing Then
-                selector = akb
+            ' The selector is built once, cached in toRunningCircuitSelector and reused on later calls.
+            If toRunningCircuitSelector IsNot Nothing Then
+                selector = toRunningCircuitSelector
             Else
-                selector = New Func(Of Object, Circuit)(AddressOf aid.ToRunningCircuit)
-                akb = selector
+                selector = New Func(Of Object, Circuit)(AddressOf Instance.ToRunningCircuit)
+                toRunningCircuitSelector = selector
             End If
             Return Enumerable.Select(items, selector)
         End Function

@@ -20,7 +20,7 @@ Imports DataservWatchdog
 
 Public Module modMainProgram
 
-    Partial Friend NotInheritable Class da
+    Partial Friend NotInheritable Class MainProgramCallbacks
 
 Friend Async Sub RunPLCConnectionMonitor_Main()
     ' Cancellation is tested only after each pass, so one check always runs, and stopping can lag

@@ -46,16 +46,16 @@ Imports System.Threading
 
 Partial Public Module modMainProgram
 
-    Partial Friend NotInheritable Class eq
-        Public auj As String
-        Public auk As FileTemplate
-        Public aul As String()
-        Public aum As Exception
+    Partial Friend NotInheritable Class WordTemplateFill
+        Public templatePath As String
+        Public template As FileTemplate
+        Public imagePaths As String()
+        Public failure As Exception
 
         Friend Sub FillWordTemplate()
             Try
                 Dim tempPath As String = Path.GetTempFileName()
-                File.Copy(auj, tempPath, True)
+                File.Copy(templatePath, tempPath, True)
                 Dim wordApp As Word.Application = New Word.Application()
                 Dim doc As Word.Document = wordApp.Documents.Open(tempPath)
                 Dim mapping As String = ""
@@ -63,7 +63,7 @@ Partial Public Module modMainProgram
                     Try
                         ' Activate so that wordApp.Selection searches this document.
                         doc.Activate()
-                        For Each fieldMapping As TemplateMapping In auk.FieldMappings
+                        For Each fieldMapping As TemplateMapping In template.FieldMappings
                             ' Kept so the failure log names the mapping that was being processed.
                             mapping = fieldMapping.Source & " -to- " & fieldMapping.Destination
                             Dim finder As Word.Find = wordApp.Selection.Find
@@ -77,11 +77,11 @@ Partial Public Module modMainProgram
                             End With
                         Next
 
-                        ' aul is indexed alongside ChildTableMappings, so it needs at least as
+                        ' imagePaths is indexed alongside ChildTableMappings, so it needs at least as
                         ' many entries as there are mappings. Only the first picture whose title
                         ' matches is replaced for each mapping.
-                        For i As Integer = 0 To auk.ChildTableMappings.Count - 1
-                            Dim childMapping As ChildTableMapping = auk.ChildTableMappings(i)
+                        For i As Integer = 0 To template.ChildTableMappings.Count - 1
+                            Dim childMapping As ChildTableMapping = template.ChildTableMappings(i)
                             For Each shape As Word.InlineShape In doc.InlineShapes
                                 If shape.Type = Word.WdInlineShapeType.wdInlineShapePicture Then
                                     If shape.Title = childMapping.ImageTitle Then
@@ -90,8 +90,8 @@ Partial Public Module modMainProgram
                                         ' place.
                                         Dim imageRange As Word.Range = shape.Range
                                         shape.Delete()
-                                        AllDataservLog.AddLogItem("Adding image from: '" & aul(i) & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
-                                        imageRange.InlineShapes.AddPicture(aul(i))
+                                        AllDataservLog.AddLogItem("Adding image from: '" & imagePaths(i) & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                                        imageRange.InlineShapes.AddPicture(imagePaths(i))
                                         ' Stop here rather than keep enumerating InlineShapes
                                         ' after one of them was deleted.
                                         Exit For
@@ -100,29 +100,29 @@ Partial Public Module modMainProgram
                             Next
                         Next
 
-                        Dim destinationPath As String = RegularExpression.ParseInserts(auk.DestinationFilePath)
+                        Dim destinationPath As String = RegularExpression.ParseInserts(template.DestinationFilePath)
                         If Not Directory.Exists(Path.GetDirectoryName(destinationPath)) Then Directory.CreateDirectory(Path.GetDirectoryName(destinationPath))
                         AllDataservLog.AddLogItem("Saving Word Document to '" & destinationPath & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                         Try
-                            doc.SaveAs2(destinationPath, auk.WordFileOutputType)
+                            doc.SaveAs2(destinationPath, template.WordFileOutputType)
                         Catch ex As Exception
                             AllDataservLog.AddLogItem("Failed to save word document: '" & ex.Message & "'", LogItem.DataservEvents.OutputDataWriteFailed, LogLevel.Info)
                         End Try
                     Catch ex As Exception
                         AllDataservLog.AddLogItem("Failed word replacement automation: " & ex.Message & vbCrLf & ex.StackTrace & vbCrLf & "Mapping: '" & mapping & "'", LogItem.DataservEvents.OutputFieldParseFailed, LogLevel.Info)
-                        aum = ex
+                        failure = ex
                     End Try
                 Finally
                     ' Printing, closing and cleanup run on a pool thread, so this method returns
-                    ' without waiting for Word. The lambda uses doc, wordApp and aum.
+                    ' without waiting for Word. The lambda uses doc, wordApp and failure.
                     ThreadPool.QueueUserWorkItem(
                         Sub()
-                            ' Print only when no error was stored in aum. A failed save is only
+                            ' Print only when no error was stored in failure. A failed save is only
                             ' logged, so it does not stop printing.
                             Try
-                                If auk.Printed AndAlso aum Is Nothing Then
+                                If template.Printed AndAlso failure Is Nothing Then
                                     ' The parsed condition must read TRUE, in any letter case.
-                                    If RegularExpression.Parse(auk.PrintConditional, Nothing).ToString().ToUpper() = "TRUE" Then
+                                    If RegularExpression.Parse(template.PrintConditional, Nothing).ToString().ToUpper() = "TRUE" Then
                                         doc.PrintOut()
                                     End If
                                 End If
@@ -157,9 +157,9 @@ Partial Public Module modMainProgram
 
                             ' The image files are deleted only after Word has quit. A file that
                             ' cannot be deleted is skipped.
-                            For i As Integer = 0 To aul.Count() - 1
+                            For i As Integer = 0 To imagePaths.Count() - 1
                                 Try
-                                    File.Delete(aul(i))
+                                    File.Delete(imagePaths(i))
                                 Catch ex As Exception
                                 End Try
                             Next
@@ -170,7 +170,7 @@ Partial Public Module modMainProgram
                 Catch
                 End Try
             Catch ex As Exception
-                aum = ex
+                failure = ex
                 Try
                     File.WriteAllText("c:\rensanor\templateerror.txt", ex.Message & vbCrLf & ex.StackTrace)
                 Catch
