@@ -133,8 +133,8 @@ Public Class frmFixHistoryFromScanItems
         Dim cyclemapsDS As DataSet = AllBeltadorTables(rel.ChildTable).Database.QuickQuery($"SELECT Cycle_ID FROM {rel.ChildTable} WHERE {rel.RelationFields(0).ChildField} = {cid}")
         For Each cyclemapRow As DataRow In cyclemapsDS.Tables(0).Rows
 
-            Dim ckds As DataSet = AllBeltadorTables("Cycle").Database.QuickQuery($"SELECT ScanItems FROM [Cycle] WHERE [Cycle_ID] = {cyclemapRow("Cycle_ID")}")
-            Dim siss As ScanItemCollection = DeserializeFromBase64(ckds.Tables(0).Rows(0)("ScanItems"))
+            Dim cycleDs As DataSet = AllBeltadorTables("Cycle").Database.QuickQuery($"SELECT ScanItems FROM [Cycle] WHERE [Cycle_ID] = {cyclemapRow("Cycle_ID")}")
+            Dim scanItems As ScanItemCollection = DeserializeFromBase64(cycleDs.Tables(0).Rows(0)("ScanItems"))
 
             Dim odic As List(Of KeyValuePair(Of String, String)) = GetScanItemColumnMappings(rel)
             Dim sel As String = "SELECT"
@@ -149,7 +149,7 @@ Public Class frmFixHistoryFromScanItems
             For Each kvp In odic
                 ' Only scan items present in the scan are compared; a DBNull column counts as a
                 ' mismatch, and mapped items missing from the scan are ignored.
-                If Not siss.Item(kvp.Key) Is Nothing AndAlso (IsDBNull(row(kvp.Value)) OrElse Not row(kvp.Value) = siss.Item(kvp.Key).Value) Then
+                If Not scanItems.Item(kvp.Key) Is Nothing AndAlso (IsDBNull(row(kvp.Value)) OrElse Not row(kvp.Value) = scanItems.Item(kvp.Key).Value) Then
                     needUpdate = True
                 End If
             Next
@@ -160,7 +160,7 @@ Public Class frmFixHistoryFromScanItems
                 Dim setCount As Integer = 0
                 Dim setColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For i As Integer = 0 To odic.Count - 1
-                    If Not siss.Item(odic(i).Key) Is Nothing AndAlso setColumns.Add(odic(i).Value) Then
+                    If Not scanItems.Item(odic(i).Key) Is Nothing AndAlso setColumns.Add(odic(i).Value) Then
                         ' Commas go only between column-value pairs. Values are written as quoted
                         ' strings with single quotes doubled.
                         If setCount > 0 Then
@@ -168,7 +168,7 @@ Public Class frmFixHistoryFromScanItems
                         End If
                         setCount += 1
                         'add column-value pair to update statement
-                        upd = String.Format("{0} [{1}] = '{2}'", upd, odic(i).Value, Replace(Convert.ToString(siss.Item(odic(i).Key).Value), "'", "''"))
+                        upd = String.Format("{0} [{1}] = '{2}'", upd, odic(i).Value, Replace(Convert.ToString(scanItems.Item(odic(i).Key).Value), "'", "''"))
                     End If
                 Next
                 upd = String.Format("{0} WHERE [{1}] = {2}", upd, rel.RelationFields(0).ParentField, cid)
@@ -185,8 +185,8 @@ Public Class frmFixHistoryFromScanItems
 
     'Returns the different mapping between the ScanItem Name and the database column name where they are mapped
     Private Function GetScanItemColumnMappings(rel As BeltadorData.Relation) As List(Of KeyValuePair(Of String, String))
-        Dim okvps As New List(Of KeyValuePair(Of String, String))
-        Dim omapps = (From cyc As BeltadorCycle.Cycle In AllBeltadorCycles
+        Dim returnList As New List(Of KeyValuePair(Of String, String))
+        Dim scanItemFields = (From cyc As BeltadorCycle.Cycle In AllBeltadorCycles
                       From cir As BeltadorCycle.Circuit In cyc.Circuits
                       From om As BeltadorData.OutputMapping In cir.OutputMappings
                       Where om.DestinationTable.Name = rel.ParentTable
@@ -194,32 +194,32 @@ Public Class frmFixHistoryFromScanItems
                       From mf As BeltadorData.FieldMapping In om.FieldMappings
                       Where mf.Source.ToUpper.Contains("SCANITEM")
                       Select mf).ToArray
-        For Each mapp In omapps
+        For Each mapp In scanItemFields
 
 
             'extract scanitem name
-            Dim scavals As String = ""
+            Dim scanItem As String = ""
             If mapp.Source.ToUpper.Contains(".SCANITEM.") Then
                 Dim idx As Integer = mapp.Source.ToUpper.IndexOf(".SCANITEM.")
                 ' The name is the first token after the marker, split on "::" or "."; for
                 ' "X.ScanItem.Weight.Value" it is "Weight".
                 Dim valarr As String() = mapp.Source.Substring(idx + ".SCANITEM.".Length).Split(New String() {"::", "."}, StringSplitOptions.RemoveEmptyEntries)
-                scavals = valarr(0)
+                scanItem = valarr(0)
             ElseIf mapp.Source.ToUpper.Contains("::SCANITEM::") Then
                 Dim idx As Integer = mapp.Source.ToUpper.IndexOf("::SCANITEM::")
                 Dim valarr As String() = mapp.Source.Substring(idx + "::SCANITEM::".Length).Split(New String() {"::", "."}, StringSplitOptions.RemoveEmptyEntries)
-                scavals = valarr(0)
+                scanItem = valarr(0)
             End If
             ' Sources with neither marker form leave the name empty and are skipped.
-            If Not String.IsNullOrEmpty(scavals) Then
+            If Not String.IsNullOrEmpty(scanItem) Then
 
                 ' A scan item mapped by several cycles adds one pair for each mapping, so keys can
                 ' repeat.
-                okvps.Add(New KeyValuePair(Of String, String)(scavals, mapp.Destination.Name))
+                returnList.Add(New KeyValuePair(Of String, String)(scanItem, mapp.Destination.Name))
             End If
         Next
 
-        Return okvps
+        Return returnList
     End Function
     Private Function GetCheckParentTables() As BeltadorData.Relation()
         ' Only relations whose child table is Circuit are repaired.
