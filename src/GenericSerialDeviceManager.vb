@@ -87,13 +87,13 @@ Public Module GenericSerialDeviceManager
                     Continue For
                 End If
 
-                Dim rfv As New List(Of DataRow)
+                Dim regexValidatorRows As New List(Of DataRow)
                 If ds.Tables.Contains("RegexValidator") Then
                     For Each rdr As DataRow In ds.Tables("RegexValidator").Rows
                         ' Only validator rows whose parent ID matches this device row are handed
                         ' to the device.
                         If rdr("ASCIISerialDevice_ID") = dr("ASCIISerialDevice_ID") Then
-                            rfv.Add(rdr)
+                            regexValidatorRows.Add(rdr)
                         End If
                     Next
                 End If
@@ -109,7 +109,7 @@ Public Module GenericSerialDeviceManager
 
                 ' Each ASCII device gets just its own regex validators and accepted values. Either
                 ' array is empty when its table is absent.
-                Dim ad As New ASCIISerialDevice(dr, rfv.ToArray, av.ToArray)
+                Dim ad As New ASCIISerialDevice(dr, regexValidatorRows.ToArray, av.ToArray)
                 AllBeltadorGenericSerialDevices.Add(ad.Name, ad)
                 AllBeltadorLog.AddLogItem($"Added ASCII Serial Device: {ad.Name}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 

@@ -207,12 +207,12 @@ Skip:
                     oTag = Nothing
                 End Try
                 If oTag IsNot Nothing Then
-                    Dim lkRep As LookupState = AllDataservLookups.LookupValue(CType(oTag, Tag))
-                    If lkRep IsNot Nothing Then
-                        If lkRep.BaseText.Contains("%%") Then
-                            retval = ParseInserts(lkRep.BaseText)
+                    Dim lookupResult As LookupState = AllDataservLookups.LookupValue(CType(oTag, Tag))
+                    If lookupResult IsNot Nothing Then
+                        If lookupResult.BaseText.Contains("%%") Then
+                            retval = ParseInserts(lookupResult.BaseText)
                         Else
-                            retval = lkRep.BaseText
+                            retval = lookupResult.BaseText
                         End If
                     End If
                 Else
@@ -244,12 +244,12 @@ Skip:
                     dIdentifier = Nothing
                 End Try
                 If Not sIdentifier Is Nothing AndAlso Not dIdentifier Is Nothing Then
-                    Dim lkRep As LookupState = AllDataservLookups.LookupValue(CType(sIdentifier, String), CType(dIdentifier, Decimal))
-                    If lkRep IsNot Nothing Then
-                        If lkRep.BaseText.Contains("%%") Then
-                            retval = ParseInserts(lkRep.BaseText)
+                    Dim lookupResult As LookupState = AllDataservLookups.LookupValue(CType(sIdentifier, String), CType(dIdentifier, Decimal))
+                    If lookupResult IsNot Nothing Then
+                        If lookupResult.BaseText.Contains("%%") Then
+                            retval = ParseInserts(lookupResult.BaseText)
                         Else
-                            retval = lkRep.BaseText
+                            retval = lookupResult.BaseText
                         End If
                     End If
                 Else
@@ -589,7 +589,7 @@ Skip:
 
     Public Function runFormat(sArgs() As String) As String
         Dim val As Object = Parse(sArgs(0))
-        Dim ofor As Object = Parse(sArgs(1))
+        Dim formatSpec As Object = Parse(sArgs(1))
         Try
             If TypeOf (val) Is String AndAlso IsNumeric(val) Then
                 val = Convert.ToDouble(val)
@@ -599,7 +599,7 @@ Skip:
             End If
         Catch ex As Exception
         End Try
-        Return String.Format("{0:" & ofor & "}", val)
+        Return String.Format("{0:" & formatSpec & "}", val)
     End Function
 
     'Logic parsing function. Will attempt to cast the parameters as booleans (will throw a fail exception for trying to parse a string) and return the resulting value. Assumes all values called are booleans
@@ -845,17 +845,17 @@ Skip:
     Function parseVal(val As String) As Object
         Dim objHolder As Object = Nothing                                               'Holds the current object of the parse evaluation
         Dim sVal = Split(val, "::")
-        Dim icharct As Integer = 0
-        While icharct < sVal.Length
-            Dim key As String = sVal(icharct)
+        Dim partIndex As Integer = 0
+        While partIndex < sVal.Length
+            Dim key As String = sVal(partIndex)
             key = key.ToUpper
-            icharct += 1
-            If Not icharct < sVal.Length Then
+            partIndex += 1
+            If Not partIndex < sVal.Length Then
                 AllDataservLog.AddLogItem("Failed to Properly ParseVal" & vbCrLf & "'" & val & "' is possibly malformed.", LogItem.DataservEvents.ParseValueException, 3, LogLevel.Info)
                 Return Nothing
             End If
-            Dim param As String = sVal(icharct)
-            icharct += 1
+            Dim param As String = sVal(partIndex)
+            partIndex += 1
             Select Case key.ToUpper.Trim()
                 Case "DATEFORMAT"
                     objHolder = Date.Parse(objHolder).ToString(param)

@@ -150,30 +150,30 @@ Public Class frmFixHistoryFromScanItems
                                                             Select mf).ToArray()
 
         'Map them to ScanItems
-        For Each tkm In scanItemField
+        For Each mapping In scanItemField
             'Find it's contained ScanItem Name
             Dim scanItem As String = ""
             ' ".SCANITEM." is tested before "::SCANITEM::". A source containing SCANITEM with
             ' neither delimiter yields an empty name and is dropped.
-            If tkm.Source.ToUpper.Contains(".SCANITEM.") Then
-                'tkm.Source contains .ScanItem.
-                Dim index As Integer = tkm.Source.ToUpper.IndexOf(".SCANITEM.")
-                Dim subField As String = tkm.Source.Substring(index + ".SCANITEM.".Length)
+            If mapping.Source.ToUpper.Contains(".SCANITEM.") Then
+                'mapping.Source contains .ScanItem.
+                Dim index As Integer = mapping.Source.ToUpper.IndexOf(".SCANITEM.")
+                Dim subField As String = mapping.Source.Substring(index + ".SCANITEM.".Length)
                 ' The name is the first segment after the marker. For example,
                 ' "X.ScanItem.Weight::Value" gives "Weight".
                 Dim ss As String() = subField.Split(New String() {"::", "."}, StringSplitOptions.RemoveEmptyEntries)
                 scanItem = ss(0)
-            ElseIf tkm.Source.ToUpper.Contains("::SCANITEM::") Then
-                'tkm.Source contains ::ScanItem::
-                Dim index As Integer = tkm.Source.ToUpper.IndexOf("::SCANITEM::")
-                Dim subField As String = tkm.Source.Substring(index + "::SCANITEM::".Length)
+            ElseIf mapping.Source.ToUpper.Contains("::SCANITEM::") Then
+                'mapping.Source contains ::ScanItem::
+                Dim index As Integer = mapping.Source.ToUpper.IndexOf("::SCANITEM::")
+                Dim subField As String = mapping.Source.Substring(index + "::SCANITEM::".Length)
                 Dim ss As String() = subField.Split(New String() {"::", "."}, StringSplitOptions.RemoveEmptyEntries)
                 scanItem = ss(0)
             End If
 
             'Map ScanItem to Column Name
             If Not String.IsNullOrEmpty(scanItem) Then
-                returnList.Add(New KeyValuePair(Of String, String)(scanItem, tkm.Destination.Name))
+                returnList.Add(New KeyValuePair(Of String, String)(scanItem, mapping.Destination.Name))
             End If
         Next
 

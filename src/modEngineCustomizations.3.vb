@@ -228,7 +228,7 @@ Partial Module modEngineCustomizations
     ''' </summary>
     Public Function GetChargeInfo(ByVal sSerial As String, ByRef sModel As String, ByRef sngCharge1 As Single, ByRef sngCharge2 As Single, ByRef iFillType As Integer, ByVal ConnectionString As String)
         Dim sParamModel As String
-        Dim bChargeCircumt1 As Boolean = False
+        Dim bChargeCircuit1 As Boolean = False
         Dim bChargeCircuit2 As Boolean = False
         Dim cn As Oracle.ManagedDataAccess.Client.OracleConnection
 
@@ -245,7 +245,7 @@ Partial Module modEngineCustomizations
         Try
             ' This must run first, because it replaces sModel with the shop-floor model that the
             ' translation below uses.
-            GetUnitsAttributesFromBrirariaShopFloorSystem(sSerial, sModel, bChargeCircumt1, bChargeCircuit2, iFillType, cn)
+            GetUnitsAttributesFromBrirariaShopFloorSystem(sSerial, sModel, bChargeCircuit1, bChargeCircuit2, iFillType, cn)
         Catch ex As Exception
             Dim Message As String = String.Format("Melremex Database - Failed to open attributes - {0}", ex.Message)
             AllBeltadorLog.AddLogItem(Message, LogItem.DataservEvents.CustomizationError, ex.Message, ex.StackTrace, LogLevel.Info)
@@ -280,11 +280,11 @@ Partial Module modEngineCustomizations
             Return "0 0"
         End Try
 
-        AllBeltadorLog.AddLogItem(String.Format("Charging circuits?: {0}, {1}", bChargeCircumt1, bChargeCircuit2), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+        AllBeltadorLog.AddLogItem(String.Format("Charging circuits?: {0}, {1}", bChargeCircuit1, bChargeCircuit2), LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
         ' A circuit that is not flagged for charging reports 0, whatever amount the parameter
         ' database gave.
-        If Not bChargeCircumt1 Then sngCharge1 = 0
+        If Not bChargeCircuit1 Then sngCharge1 = 0
         If Not bChargeCircuit2 Then sngCharge2 = 0
 
         cn.Close()

@@ -1244,7 +1244,7 @@ Public Module modEngineCustomizations_MISATIX
                 Dim Description As Reflection.PropertyInfo = SR_Type.GetProperty("Description")
                 Dim ActualStartTime As Reflection.PropertyInfo = SR_Type.GetProperty("ActualStartTime")
                 Dim ActualEndTime As Reflection.PropertyInfo = SR_Type.GetProperty("ActualEndTime")
-                Dim ProcessSegre As Reflection.PropertyInfo = SR_Type.GetProperty("ProcessSegment")
+                Dim ProcessSegment As Reflection.PropertyInfo = SR_Type.GetProperty("ProcessSegment")
                 Dim ProductionDatas As Reflection.PropertyInfo = SR_Type.GetProperty("ProductionDatas")
                 Dim EquipmentActual As Reflection.PropertyInfo = SR_Type.GetProperty("EquipmentActual")
 
@@ -1258,7 +1258,7 @@ Public Module modEngineCustomizations_MISATIX
                 ' ProcessSegment is built through a one-argument constructor taking the segment
                 ' text.
                 Dim CreatedPS As Object = Activator.CreateInstance(PS_Type, PS_Value)
-                ProcessSegre.SetValue(MS_SR, CreatedPS)
+                ProcessSegment.SetValue(MS_SR, CreatedPS)
 
                 ' Same rule as SRlist: the element type must be the library's ProductionData type.
                 Dim PList As Array = Array.CreateInstance(PD_Type, SegResp.ProductionData.Count())

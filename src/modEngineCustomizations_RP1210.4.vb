@@ -391,22 +391,22 @@ Partial Public Module modEngineCustomizations_RP1210
         Array.Copy(DATA, 0, finalData, 6, DATA.Length)
 
         Try
-            Dim riposteJ1939TxID As Integer = 1
-            Dim riposeSentMessage As String
+            Dim txChannel As Integer = 1
+            Dim sentText As String
 
             ' With several channel map entries, ClientID must be a key, or the lookup throws and
             ' the send is abandoned with cleanup. A single entry is used whatever the ClientID is.
             ' An empty map keeps ID 1. The ID only keys the last-sent text.
             If _ChannelMap.Count > 1 Then
-                riposteJ1939TxID = _ChannelMap(ClientID)
+                txChannel = _ChannelMap(ClientID)
             ElseIf _ChannelMap.Count = 1 Then
-                riposteJ1939TxID = _ChannelMap(_ChannelMap.Keys(0))
+                txChannel = _ChannelMap(_ChannelMap.Keys(0))
             End If
             ' The message is decoded only to record its text and for the debug log, but a failure
             ' here still stops the send.
             Dim msg = CAN_RP1210.DecodeTxJ1939Message(finalData, CType(LengthOfData, Short), 1)
-            riposeSentMessage = CAN_RP1210.J1939TxMessageToString(msg)
-            _LastTxMessage.AddOrUpdate(riposteJ1939TxID, riposeSentMessage, Function(id, Rmessage) riposeSentMessage)
+            sentText = CAN_RP1210.J1939TxMessageToString(msg)
+            _LastTxMessage.AddOrUpdate(txChannel, sentText, Function(id, Rmessage) sentText)
 
             If CAN_RP1210_DebugLoging Then AllBeltadorLog.AddLogItem($"RP1210 - Sending : {CAN_RP1210.J1939TxMessageToString(msg)}", LogItem.DataservEvents.CustomizationCheckpoint)
 

@@ -211,11 +211,11 @@ Partial Public Module modEngineCustomizations_RP1210
                     Exit While
                 End If
 
-                Dim canFrameBufffer(length - 1) As Byte
-                Array.Copy(readBuffer, indexControl, canFrameBufffer, 0, length)
+                Dim canFrameBuffer(length - 1) As Byte
+                Array.Copy(readBuffer, indexControl, canFrameBuffer, 0, length)
                 indexControl = indexControl + length
 
-                Dim gatewayFrame As New PCAN_GATEWAY_CAN_FD_FRAME(canFrameBufffer)
+                Dim gatewayFrame As New PCAN_GATEWAY_CAN_FD_FRAME(canFrameBuffer)
                 gatewayFrame.Channel = CByte(_ChannelMap(localEndPoint.Port))
                 Dim dataString As New System.Text.StringBuilder
                 If CAN_RP1210_DebugLoging = True Then

@@ -326,32 +326,32 @@ Partial Public Module modEngineCustomizations_RP1210
 																Return "Auto"
 															  End Function)
 			ElseIf _defaultBaud.ToUpper.StartsWith("UNIT") AndAlso _defaultBaud.Contains("-") Then
-				Dim unditBaudValue = "Auto"
+				Dim unitBaudValue = "Auto"
 				Try
 					Dim baudExpression = _defaultBaud.Split({"-"c}, StringSplitOptions.RemoveEmptyEntries)(1)
-					unditBaudValue = RegularExpression.Parse(baudExpression, Nothing)
-					If String.IsNullOrEmpty(unditBaudValue) Then
-						unditBaudValue = "Auto"
+					unitBaudValue = RegularExpression.Parse(baudExpression, Nothing)
+					If String.IsNullOrEmpty(unitBaudValue) Then
+						unitBaudValue = "Auto"
 					End If
 				Catch ex As Exception
 
 				End Try
-				_setBaud.AddOrUpdate(dpaChannelNum, unditBaudValue, Function(oldkey As Integer, oldvalue As String) As String
-																		Return unditBaudValue
+				_setBaud.AddOrUpdate(dpaChannelNum, unitBaudValue, Function(oldkey As Integer, oldvalue As String) As String
+																		Return unitBaudValue
 																	  End Function)
 			ElseIf _defaultBaud.ToUpper.StartsWith("UNIT") Then
 				Dim baudExpression = "RUNNINGCIRCUIT::RunTest_Circuit::ACTIVERECIPETABLEVALUE::ProgramDownload_Password_Baudrate"
-				Dim unditBaudValue = "Auto"
+				Dim unitBaudValue = "Auto"
 				Try
-					unditBaudValue = RegularExpression.Parse(baudExpression, Nothing)
-					If String.IsNullOrEmpty(unditBaudValue) Then
-						unditBaudValue = "Auto"
+					unitBaudValue = RegularExpression.Parse(baudExpression, Nothing)
+					If String.IsNullOrEmpty(unitBaudValue) Then
+						unitBaudValue = "Auto"
 					End If
 				Catch ex As Exception
 
 				End Try
-				_setBaud.AddOrUpdate(dpaChannelNum, unditBaudValue, Function(oldkey As Integer, oldvalue As String) As String
-																		Return unditBaudValue
+				_setBaud.AddOrUpdate(dpaChannelNum, unitBaudValue, Function(oldkey As Integer, oldvalue As String) As String
+																		Return unitBaudValue
 																	  End Function)
 			Else
 				' Otherwise each start flips a channel between 250000 and 500000, and replaces a

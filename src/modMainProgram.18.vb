@@ -141,12 +141,12 @@ Partial Public Module modMainProgram
                         End If
                         ' Milliseconds since the group's last poll. For example, a last poll 20.4
                         ' s ago gives 20400, which is over the 15000 ms limit.
-                        Dim timespanboyo As Double = (Now() - IteratingTagGroup.LastPollTime).TotalMilliseconds
-                        LastGroupReadTag.Value = timespanboyo.ToString("0")
+                        Dim msSinceLastPoll As Double = (Now() - IteratingTagGroup.LastPollTime).TotalMilliseconds
+                        LastGroupReadTag.Value = msSinceLastPoll.ToString("0")
                         ' A LastPollTime of Nothing (Date.MinValue) means the group was never
                         ' polled. The huge elapsed time it would give is ignored, so no restart is
                         ' triggered.
-                        If timespanboyo > 15000 AndAlso IteratingTagGroup.LastPollTime <> Nothing Then
+                        If msSinceLastPoll > 15000 AndAlso IteratingTagGroup.LastPollTime <> Nothing Then
                             ' The stop/start runs in the background on this iteration's group, so
                             ' the scan is not blocked by the restart itself.
                             Task.Run(Sub()
@@ -218,8 +218,8 @@ Partial Public Module modMainProgram
                     Else
                         ' For a circuit that is not running, the skip state is only computed when
                         ' EnableAdvanceCircuitState is set. Otherwise the state is forced to 0.
-                        Dim tmpCurrentlyLookingToChangeStepTo As DataservEnvironmentItem = AllBeltadorEnvironmentItems("EnableAdvanceCircuitState")
-                        If tmpCurrentlyLookingToChangeStepTo IsNot Nothing AndAlso tmpCurrentlyLookingToChangeStepTo.Value Then
+                        Dim advanceCircuitStateItem As DataservEnvironmentItem = AllBeltadorEnvironmentItems("EnableAdvanceCircuitState")
+                        If advanceCircuitStateItem IsNot Nothing AndAlso advanceCircuitStateItem.Value Then
                             ' Once a circuit is at 3 it is not re-evaluated. It stays 3 until the
                             ' circuit runs again or the setting is turned off.
                             If tmpTag.Value <> 3 Then

@@ -199,7 +199,7 @@ Partial Public Module modMainProgram
             For Each tm As TemplateMapping In ft.FieldMappings
 
                 Dim doc As DocumentFormat.OpenXml.Wordprocessing.Document = wordDoc.MainDocumentPart.Document
-                Dim totoken As String = $"%%{tm.Destination}%%"
+                Dim placeholder As String = $"%%{tm.Destination}%%"
                 Dim currentToken As New System.Text.StringBuilder
                 ' Word often splits a placeholder across several Text elements, so a match starts
                 ' at an element beginning with the token's first character and joins the following
@@ -210,17 +210,17 @@ Partial Public Module modMainProgram
 
                 For textIndex = 0 To texts.Count - 1
                     Dim text = texts.ElementAtOrDefault(textIndex)
-                    If text.Text.StartsWith(totoken(0)) Then
+                    If text.Text.StartsWith(placeholder(0)) Then
                         currentToken.Append(text.Text)
                         Dim idx As Integer = textIndex
                         'Match or buld a match
-                        While currentToken.Length < totoken.Length AndAlso idx < texts.Count - 1
+                        While currentToken.Length < placeholder.Length AndAlso idx < texts.Count - 1
                             idx = idx + 1
                             currentToken.Append(texts.ElementAtOrDefault(idx).Text)
                         End While
                         'We might still be half way thought accumlating the string, if we just exited the string then we're doomed
-                        If currentToken.ToString.Contains(totoken) Then
-                            Dim newText = currentToken.ToString.Replace(totoken, tm.Value)
+                        If currentToken.ToString.Contains(placeholder) Then
+                            Dim newText = currentToken.ToString.Replace(placeholder, tm.Value)
                             text.Text = newText
                             For idx2 = textIndex + 1 To idx
                                 texts.ElementAtOrDefault(idx2).Text = String.Empty

@@ -331,8 +331,8 @@ Partial Public Module modMainProgram
                 If TypeOf (odst) Is AlveZa.Components.Tags.Tag Then
                     CType(odst, AlveZa.Components.Tags.Tag).Value = tag.Value
                 End If
-            Catch exAccused As Exception
-                AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.DataservEvents.TagValueAssignmentFailed, exAccused.Message, exAccused.StackTrace, LogLevel.Info)
+            Catch ex As Exception
+                AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
             End Try
         End If
 
@@ -478,8 +478,8 @@ Partial Public Module modMainProgram
                         If TypeOf (odst) Is AlveZa.Components.Tags.Tag Then
                             CType(odst, AlveZa.Components.Tags.Tag).Value = tag.Value
                         End If
-                    Catch exAccused As Exception
-                        AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.DataservEvents.TagValueAssignmentFailed, exAccused.Message, exAccused.StackTrace, LogLevel.Info)
+                    Catch ex As Exception
+                        AllBeltadorLog.AddLogItem($"Could not write specific tag, source was nothing '{tag.FullName}'", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                     End Try
                 Next
             End If

@@ -129,11 +129,11 @@ Partial Module modMainProgram
         GetIPv4Address = String.Empty
         Dim strHostName As String
         strHostName = System.Net.Dns.GetHostName()
-        Dim iphe As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(strHostName)
+        Dim hostEntry As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(strHostName)
 
-        For Each ipheal As System.Net.IPAddress In iphe.AddressList
-            If ipheal.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
-                GetIPv4Address = ipheal.ToString()
+        For Each address As System.Net.IPAddress In hostEntry.AddressList
+            If address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
+                GetIPv4Address = address.ToString()
             End If
         Next
     End Function

@@ -392,9 +392,9 @@ Partial Public Module modMainProgram
             ' Only AdHoc samplings get a timer. The handler is attached before Start so the first
             ' Elapsed already reaches SampleStreamAdHoc.
             If AllDataservStreamSamplings(pos).SamplingType = DataservSampling.DataservSample.SamplingTypes.AdHoc Then
-                Dim timerone As Integer = AllDataservSampleTimers.Add(New SampleTimer(AllDataservStreamSamplings(pos)))
-                AddHandler AllDataservSampleTimers(timerone).Elapsed, AddressOf SampleStreamAdHoc
-                AllDataservSampleTimers(timerone).Start()
+                Dim timerIndex As Integer = AllDataservSampleTimers.Add(New SampleTimer(AllDataservStreamSamplings(pos)))
+                AddHandler AllDataservSampleTimers(timerIndex).Elapsed, AddressOf SampleStreamAdHoc
+                AllDataservSampleTimers(timerIndex).Start()
             End If
         Next
     End Sub

@@ -421,9 +421,9 @@ ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
     ''' </summary>
     Private Sub ExtractInternals()
         Try
-            Dim lus = System.IO.File.Exists("C:\rensanor\LocalUpdateServer.exe")
+            Dim localUpdateServerExists = System.IO.File.Exists("C:\rensanor\LocalUpdateServer.exe")
             Dim mine = My.Resources.Resources.LocalUpdateServer
-            If Not lus Then
+            If Not localUpdateServerExists Then
                 ' No effect when the folder already exists.
                 System.IO.Directory.CreateDirectory("C:\rensanor\")
                 IO.File.WriteAllBytes("C:\rensanor\LocalUpdateServer.exe", mine)

@@ -761,12 +761,12 @@ Module modOutputData
 		Dim strFilename As String = ""
 		If IsCircuit Then
 
-			Dim tmpCircuitJJJ = DirectCast(obj, DataservCycle.Circuit)
+			Dim outputCircuit = DirectCast(obj, DataservCycle.Circuit)
 			Try
 
-				strFilename = "Output_" & tmpCircuitJJJ.Cycle & "_" & tmpCircuitJJJ.Name &
-									   "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & tmpCircuitJJJ.Cycle & "::SCANITEM::Serial", Nothing), ScanItem).Value &
-									   "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & tmpCircuitJJJ.Cycle & "::SCANITEM::Model", Nothing), ScanItem).Value &
+				strFilename = "Output_" & outputCircuit.Cycle & "_" & outputCircuit.Name &
+									   "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & outputCircuit.Cycle & "::SCANITEM::Serial", Nothing), ScanItem).Value &
+									   "_" & DirectCast(RegularExpression.Parse("RUNNINGCYCLE::" & outputCircuit.Cycle & "::SCANITEM::Model", Nothing), ScanItem).Value &
 									   "_" & Now.Year & "_" & Now.Month & "_" & Now.Day &
 									   "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Second & "_" & Now.Millisecond &
 									   "_" & Guid.NewGuid().ToString() & ".xml"
@@ -774,7 +774,7 @@ Module modOutputData
 			Catch ex As Exception
 				' Used when the Serial or Model scan item cannot be read. The UTC time in "s"
 				' format contains colons, which the stripping below removes.
-				strFilename = String.Format("Output_{0}_{1}_{2}_{3}.xml", tmpCircuitJJJ.Cycle, tmpCircuitJJJ.Name, DateTime.UtcNow.ToString("s", System.Globalization.CultureInfo.InvariantCulture), Guid.NewGuid.ToString())
+				strFilename = String.Format("Output_{0}_{1}_{2}_{3}.xml", outputCircuit.Cycle, outputCircuit.Name, DateTime.UtcNow.ToString("s", System.Globalization.CultureInfo.InvariantCulture), Guid.NewGuid.ToString())
 			End Try
 
 		Else

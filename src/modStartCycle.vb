@@ -892,38 +892,38 @@ Module modStartCycle
                         End If
 
                         ' Now process all the branches for BRANCH statements.
-                        Dim subitms = From ThisItem As ScanItem In myScanItems
+                        Dim branchItems = From ThisItem As ScanItem In myScanItems
                                       Where ThisItem.Type.ToUpper = "BRANCH" And ThisItem.Source.ToUpper = esi.Name.ToUpper
-                        Dim biidx As Integer
+                        Dim branchIndex As Integer
 
-                        For biidx = 0 To subitms.Count - 1
-                            Dim SubItemParseString As String = ParseScanBranchMetaInserts(subitms(biidx), myScanItems)
-                            subitms(biidx).BranchResult = DirectCast(RegularExpression.Parse(SubItemParseString), String)
-                            AllDataservLog.AddLogItem($"Item '{subitms(biidx).Name}', Evaluates to '{subitms(biidx).BranchResult}'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                        For branchIndex = 0 To branchItems.Count - 1
+                            Dim SubItemParseString As String = ParseScanBranchMetaInserts(branchItems(branchIndex), myScanItems)
+                            branchItems(branchIndex).BranchResult = DirectCast(RegularExpression.Parse(SubItemParseString), String)
+                            AllDataservLog.AddLogItem($"Item '{branchItems(branchIndex).Name}', Evaluates to '{branchItems(branchIndex).BranchResult}'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
-                            If subitms(biidx).BranchResult <> "" Then
+                            If branchItems(branchIndex).BranchResult <> "" Then
                                 Try
-                                    AllDataservLog.AddLogItem($"Setting the value of branch scan item '{subitms(biidx).Name}' to '{esi.GetSubItemValue(subitms(biidx))}' from source value '{esi.Value}'", LogItem.DataservEvents.ScanSubItemValueParsed, LogLevel.Info)
-                                    subitms(biidx).Value = esi.GetSubItemValue(subitms(biidx), subitms(biidx).SubstringType)
+                                    AllDataservLog.AddLogItem($"Setting the value of branch scan item '{branchItems(branchIndex).Name}' to '{esi.GetSubItemValue(branchItems(branchIndex))}' from source value '{esi.Value}'", LogItem.DataservEvents.ScanSubItemValueParsed, LogLevel.Info)
+                                    branchItems(branchIndex).Value = esi.GetSubItemValue(branchItems(branchIndex), branchItems(branchIndex).SubstringType)
                                     'Be sure to add any outbound branch out to mimic the "outgoing" scans, which we bypass as they are found in the branch.
                                     Dim outBoundBranches = From ThisItem As ScanItem In myScanItems
-                                                           Where ThisItem.Type.ToUpper = "OUTGOING" And ThisItem.Source.ToUpper = "BRANCH ITEM" And ThisItem.Name = subitms(biidx).BranchResult
+                                                           Where ThisItem.Type.ToUpper = "OUTGOING" And ThisItem.Source.ToUpper = "BRANCH ITEM" And ThisItem.Name = branchItems(branchIndex).BranchResult
                                     If outBoundBranches.Count = 1 Then
-                                        outBoundBranches(0).Value = subitms(biidx).GetSubItemValue(outBoundBranches(0))
+                                        outBoundBranches(0).Value = branchItems(branchIndex).GetSubItemValue(outBoundBranches(0))
                                     End If
                                 Catch ex As Exception
-                                    AllDataservLog.AddLogItem("An error occured parsing a branch sub item (" & subitms(biidx).Name & ") from the start cycle command.", LogItem.DataservEvents.ScanItemValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
-                                    sResponse = "An error occured parsing a branch sub item (" & subitms(biidx).Name & ") from the start cycle command.  Error was '" & ex.Message & " " & ex.StackTrace & "'"
+                                    AllDataservLog.AddLogItem("An error occured parsing a branch sub item (" & branchItems(branchIndex).Name & ") from the start cycle command.", LogItem.DataservEvents.ScanItemValidationFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+                                    sResponse = "An error occured parsing a branch sub item (" & branchItems(branchIndex).Name & ") from the start cycle command.  Error was '" & ex.Message & " " & ex.StackTrace & "'"
                                 End Try
-                                If Not subitms(biidx).Validate Then
-                                    sResponse = "Scanning Sub-Item " & subitms(biidx).Name & " failed validation with value '" & subitms(biidx).Value & "'."
+                                If Not branchItems(branchIndex).Validate Then
+                                    sResponse = "Scanning Sub-Item " & branchItems(branchIndex).Name & " failed validation with value '" & branchItems(branchIndex).Value & "'."
                                     bValid = False
                                     Exit For
                                 End If
                             Else
                                 ' This is NOT an error condition as it exists for the "ELSE" condition!  Example below.
                                 ' Item.Branch = B1, Branch1 = "%%this.source, ==, 1%%", Branch2 = "%%this.source, >, 1%%".  This is why it is not an error condition.
-                                AllDataservLog.AddLogItem(subitms(biidx).Name & " Branch Result = '" & subitms(biidx).BranchResult & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
+                                AllDataservLog.AddLogItem(branchItems(branchIndex).Name & " Branch Result = '" & branchItems(branchIndex).BranchResult & "'", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
                             End If
                         Next
 
@@ -1570,8 +1570,8 @@ Module modStartCycle
             R = Nothing
         End If
 
-        Dim checkmack_ECS_AAS = modEngineCustomizations.CheckEllazo_ECS_AAS(ItemSerial(0).Value, scanModel, R, myCircuit, sResponse, myRequest)
-        If Not checkmack_ECS_AAS = 1 Then
+        Dim checkEcsAasResult = modEngineCustomizations.CheckEllazo_ECS_AAS(ItemSerial(0).Value, scanModel, R, myCircuit, sResponse, myRequest)
+        If Not checkEcsAasResult = 1 Then
             AllDataservLog.AddLogItem($"Ellazo Truck ECS_AAS Processing Failed for '{ItemSerial(0).Value}'. Response: {sResponse}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             If SuppressNotifyAllClients = False Then NotifyAllClients("PLC Read Start Interface Processing Failed for '" & ItemSerial(0).Value & "'. Response: " & sResponse)
             R = Nothing
