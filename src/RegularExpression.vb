@@ -201,7 +201,7 @@ Skip:
                 Try
                     Dim oParse As Object = Parse(args(0), "")
                     If TypeOf oParse Is Tag Then
-                        oTag = CType(oParse, Tag)
+                        oTag = oParse
                     End If
                 Catch ex As Exception
                     oTag = Nothing
@@ -238,13 +238,13 @@ Skip:
                     ElseIf TypeOf oParse Is String Then
                         dIdentifier = Double.Parse(oParse)
                     Else
-                        dIdentifier = CType(oParse, Object)
+                        dIdentifier = oParse
                     End If
                 Catch ex As Exception
                     dIdentifier = Nothing
                 End Try
                 If Not sIdentifier Is Nothing AndAlso Not dIdentifier Is Nothing Then
-                    Dim lookupResult As LookupState = AllDataservLookups.LookupValue(CType(sIdentifier, String), CType(dIdentifier, Decimal))
+                    Dim lookupResult As LookupState = AllDataservLookups.LookupValue(sIdentifier, CType(dIdentifier, Decimal))
                     If lookupResult IsNot Nothing Then
                         If lookupResult.BaseText.Contains("%%") Then
                             retval = ParseInserts(lookupResult.BaseText)

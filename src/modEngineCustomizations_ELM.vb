@@ -874,8 +874,7 @@ Module modEngineCustomizations_ELM
             Return tempBitArray
         ElseIf value.StartsWith("b") Then 'convert binary string to uint32
             Dim dec32 = Convert.ToUInt32(value.Substring(1), 2)
-            Dim intConvert As BitArray = New BitArray(New Integer() {BitConverter.ToInt32(BitConverter.GetBytes(dec32), 0)})
-            Return intConvert
+            Return New BitArray(New Integer() {BitConverter.ToInt32(BitConverter.GetBytes(dec32), 0)})
         End If
     End Function
 

@@ -235,8 +235,7 @@ Partial Public Module modEngineCustomizations_RP1210
                 AllBeltadorLog.AddLogItem("'holderData' was nothing in modEngineCustomizations_RP1210 when attempting to compile CANBus Command", LogItem.DataservEvents.CustomizationError)
             End If
         Next
-        Dim sData = CType(BitArrayToByteArray(sendData), Byte())
-        Return sData
+        Return CType(BitArrayToByteArray(sendData), Byte())
     End Function
 
 #End Region

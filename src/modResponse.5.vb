@@ -67,7 +67,7 @@ Partial Friend Module modResponse
         tmpObj = myRequest.QueryString.Item("UNITPIXELSIZE")
         iUnitPixelSize = Integer.Parse(CType(tmpObj, String))
 
-        fFont = New Drawing.Font(myRequest.QueryString.Item("FONTFAMILY").ToString, Integer.Parse(CType(myRequest.QueryString.Item("FONTSIZE"), String)), CType(Integer.Parse(CType(myRequest.QueryString.Item("FONTSTYLE").ToString, String)), FontStyle))
+        fFont = New Drawing.Font(myRequest.QueryString.Item("FONTFAMILY").ToString, Integer.Parse(CType(myRequest.QueryString.Item("FONTSIZE"), String)), CType(Integer.Parse(myRequest.QueryString.Item("FONTSTYLE").ToString), FontStyle))
         cForeColor = Drawing.Color.FromArgb(CType(myRequest.QueryString.Item("FORECOLOR"), Integer))
         cBackColor = Drawing.Color.FromArgb(CType(myRequest.QueryString.Item("BACKCOLOR"), Integer))
         cTextForeColor = Drawing.Color.FromArgb(CType(myRequest.QueryString.Item("TEXTFORECOLOR"), Integer))
