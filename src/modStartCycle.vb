@@ -1587,7 +1587,7 @@ Module modStartCycle
 
         'Run MISATIX Interface logic here.
         Dim MISATIXRecipeResult = modEngineCustomizations_MISATIX.GetMISATIXRecipe(ItemSerial(0).Value, scanModel, R, sResponse)
-        If Not MISATIXRecipeResult = 1 Then
+        If Not MISATIXRecipeResult = Intellisense.DONE Then
             AllDataservLog.AddLogItem($"MISATIX MES Interface Processing Failed for '{ItemSerial(0).Value}'. Response: {sResponse}", LogItem.DataservEvents.CustomizationError, LogLevel.Info)
             If SuppressNotifyAllClients = False Then NotifyAllClients("MISATIX MES Interface Processing Failed for '" & ItemSerial(0).Value & "'. Response: " & sResponse)
             R = Nothing
