@@ -271,7 +271,7 @@ Partial Public Module modMainProgram
             Dim device As BeltadorPLC.Device.AbstractGbipDevice = CType(oSource, BeltadorPLC.Device.AbstractGbipDevice)
             igRet = device.WriteTag(tag)
 
-            'DT674 - Lets not just assume we get a coil/register we may after some parsing.
+            'Lets not just assume we get a coil/register we may after some parsing.
         ElseIf TypeOf (oSource) Is BeltadorPLC.Transport.Flowmeter Then
 
             'Get the flowmeter being addressed.

@@ -410,7 +410,6 @@ Partial Module modResponse
     Private Sub RespondAllRecipes(ByVal myRequest As Request)
 
         Dim collectionForReturn As New RecipeCollection
-        'BUG#1295
         'Exclude recipes not marked
         For Each recipe As Recipe In AllBeltadorRecipes
             If recipe.ShowToUser = True Then
