@@ -69,7 +69,9 @@ Public Module GenericSerialDeviceManager
                 End If
 
                 Dim gsd As New GenericSerialDevice(dr)
-                AllBeltadorGenericSerialDevices.Add(gsd.Name, gsd)
+                SyncLock AllBeltadorGenericSerialDevices
+                    AllBeltadorGenericSerialDevices.Add(gsd.Name, gsd)
+                End SyncLock
                 AllBeltadorLog.AddLogItem($"Added Generic Serial Device: {gsd.Name}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                 AddHandler gsd.DataReceivedEvent, AddressOf ProcessGenericSerialDataRecieved
@@ -110,7 +112,9 @@ Public Module GenericSerialDeviceManager
                 ' Each ASCII device gets just its own regex validators and accepted values. Either
                 ' array is empty when its table is absent.
                 Dim ad As New ASCIISerialDevice(dr, regexValidatorRows.ToArray, av.ToArray)
-                AllBeltadorGenericSerialDevices.Add(ad.Name, ad)
+                SyncLock AllBeltadorGenericSerialDevices
+                    AllBeltadorGenericSerialDevices.Add(ad.Name, ad)
+                End SyncLock
                 AllBeltadorLog.AddLogItem($"Added ASCII Serial Device: {ad.Name}", LogItem.DataservEvents.Checkpoint, LogLevel.Info)
 
                 AddHandler ad.DataReceivedEvent, AddressOf ProcessGenericSerialDataRecieved
@@ -123,7 +127,12 @@ Public Module GenericSerialDeviceManager
     End Sub
 
     Public Sub Cleanup()
-        For Each sp In AllBeltadorGenericSerialDevices.Values
+        ' The devices are taken under the lock the reload loop and cleanup requests change them by.
+        Dim devices As GenericSerialDevice()
+        SyncLock AllBeltadorGenericSerialDevices
+            devices = AllBeltadorGenericSerialDevices.Values.ToArray
+        End SyncLock
+        For Each sp In devices
             Try : RemoveHandler sp.DataReceivedEvent, AddressOf ProcessGenericSerialDataRecieved : Catch ex As Exception : End Try
             Try : RemoveHandler sp.ErrorEvent, AddressOf ProcessGenericSerialErrorEvent : Catch ex As Exception : End Try
             Try : RemoveHandler sp.LogEvent, AddressOf ProcessGenericSerialLogEvent : Catch ex As Exception : End Try
@@ -147,7 +156,9 @@ Public Module GenericSerialDeviceManager
         ' Handlers come off before the wipe, so no late event can write tags back after they are
         ' cleared. Removing the name lets the reload loop create the device again.
         WipeSerialDeviceTags(sender)
-        AllBeltadorGenericSerialDevices.Remove(sender.Name)
+        SyncLock AllBeltadorGenericSerialDevices
+            AllBeltadorGenericSerialDevices.Remove(sender.Name)
+        End SyncLock
         Try : sender.Dispose() : Catch ex As Exception : End Try
     End Sub
 #End Region
@@ -268,7 +279,9 @@ Public Module GenericSerialDeviceManager
 
     Private Sub WipeSerialDeviceTags(sp As GenericSerialDevice)
         ' String tags are set to an empty string. Other types get Tag.GetDefaultValue for their
-        ' type. A tag that rejects the value is skipped without stopping the loop.
+        ' type. A tag that rejects the value is skipped without stopping the loop. A device that
+        ' has raised no event yet has no tag group, so nothing to wipe.
+        If AllBeltadorTaglist.TagGroups(sp.Name) Is Nothing Then Exit Sub
         For Each deviceTag As Tag In AllBeltadorTaglist.TagGroups(sp.Name).Tags.Values
             Try
                 If deviceTag.Type = Tag.Tag_Type.STR Then

@@ -327,8 +327,11 @@ Public Module ModMobileServiceMode
 
             Dim builder As New StringBuilder
             builder.Append("State:").Append(Session.State.ToString)
-            builder.Append("&Guid:").Append(Session.Guid)
-            If Not String.IsNullOrWhiteSpace(Session.QrPayload) Then builder.Append("&QrPayload:").Append(Session.QrPayload)
+            ' Only the client that asked for the session is told its GUID and QR payload.
+            If String.Equals(Session.ClientIp, GetClientIp(myRequest), StringComparison.OrdinalIgnoreCase) Then
+                builder.Append("&Guid:").Append(Session.Guid)
+                If Not String.IsNullOrWhiteSpace(Session.QrPayload) Then builder.Append("&QrPayload:").Append(Session.QrPayload)
+            End If
             builder.Append("&Allowed:").Append(If(Session.Allowed, "True", "False"))
             If Session.ExpiresAt > DateTime.MinValue Then builder.Append("&ExpiresAt:").Append(Session.ExpiresAt.ToString("o", CultureInfo.InvariantCulture))
             RespondPayload(myRequest, builder.ToString)

@@ -97,9 +97,12 @@ Partial Public Class frmDataServConsole
             Dim AdminTable As New AdministrationTable
             Dim DS As New DataSet
             DS.ReadXmlSchema(New StringReader("<?xml version=""1.0"" encoding=""utf-8""?><xs:schema attributeFormDefault=""unqualified"" elementFormDefault=""qualified"" xmlns:xs=""http://www.w3.org/2001/XMLSchema""><xs:element name=""TABLELIST""><xs:complexType></xs:complexType></xs:element></xs:schema>"))
-            ' There is no Try here, so a missing or unreadable Tables.xml throws out of this
-            ' handler instead of being created.
-            DS.ReadXml(Global.System.IO.Path.Combine([Global].Configuration.ConfigurationDataPath, "Table.xml"))
+            ' A missing or unreadable Table.xml is logged, and the editor still opens.
+            Try
+                DS.ReadXml(Global.System.IO.Path.Combine([Global].Configuration.ConfigurationDataPath, "Table.xml"))
+            Catch ex As Exception
+                AllDataservLog.AddLogItem("Failed to load Table.xml", LogItem.DataservEvents.LoadConfigFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            End Try
 
             ' The list is empty, so no fields are named as non-display.
             Dim sNonDisplayFields As New List(Of String)

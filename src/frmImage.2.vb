@@ -52,7 +52,14 @@ Public Class frmImage
 
     Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles Button2.Click
         If String.IsNullOrEmpty(sFile) Then Return
-        Dim img As System.Drawing.Image = Drawing.Image.FromFile(sFile)
+        Dim img As System.Drawing.Image
+        Try
+            img = Drawing.Image.FromFile(sFile)
+        Catch ex As Exception
+            ' The picked file may be no image; that is shown in a message, as when it is picked.
+            Dim msg As New MessageDisplay(String.Format("Error Saving Icon: '{0}'", ex.Message), Theme.Themes.Error, ButtonType.Okay, Nothing)
+            Return
+        End Try
 
         Dim it As New IO.FileInfo(sFile)
         Using ms As New IO.MemoryStream, fs As New IO.FileStream(it.DirectoryName & "\NewIcon.ico", IO.FileMode.Create), bw As New IO.BinaryWriter(fs)

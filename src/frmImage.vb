@@ -52,7 +52,13 @@ Public Class frmImage
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         If Me.sFile <> "" Then
             Dim original As System.Drawing.Image
-            original = System.Drawing.Image.FromFile(Me.sFile)
+            Try
+                original = System.Drawing.Image.FromFile(Me.sFile)
+            Catch ex As Exception
+                ' The picked file may be no image; that is shown in a message, as when it is picked.
+                Dim oTm As New BeltadorMessaging.MessageDisplay(String.Format("Error Saving Icon: '{0}'", ex.Message), BeltadorMessaging.Theme.Themes.Error, BeltadorMessaging.ButtonType.Okay, Nothing)
+                Exit Sub
+            End Try
             Dim oFinfo As New System.IO.FileInfo(Me.sFile)
             ' Saved under the same fixed name in the source file's folder on every click.
             original.Save(IO.Path.Combine(oFinfo.DirectoryName, "NewIcon.ico"), Imaging.ImageFormat.Icon)

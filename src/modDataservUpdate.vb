@@ -61,7 +61,8 @@ Public Module modDataservUpdate
             End If
         End If
 
-        DataservForm.mnuUpdateDS.Visible = HasDSUpdate
+        ' The timer runs on a pool thread; the menu is changed on the console's own thread.
+        DataservForm.Invoke(New MethodInvoker(Sub() DataservForm.mnuUpdateDS.Visible = HasDSUpdate))
     End Sub
 
     ' ***** Handler to check for the remote version *****

@@ -174,10 +174,11 @@ Partial Module modEngineCustomizations
         End If
 
         Try
-            ' From here on ProgrammedNumber holds the caller's model number, and ModelNumber is
-            ' replaced by the model scanned into the running cycle. A blank ModelNumber argument
-            ' therefore ends in the Catch below and returns Nothing.
-            ProgrammedNumber = ModelNumber
+            ' Without Oracle, ProgrammedNumber is the caller's model number; with it, the
+            ' PROGRAMMED part Oracle gave. ModelNumber is then replaced by the model scanned into
+            ' the running cycle. A blank programmed number ends in the Catch below and returns
+            ' Nothing.
+            If Not UseOracle Then ProgrammedNumber = ModelNumber
 
             If String.IsNullOrEmpty(ProgrammedNumber) Then
                 Dim warningMessage As New BeltadorMessaging.MessageDisplay("Programmed Number is BLANK", BeltadorMessaging.Theme.Themes.[Error], BeltadorMessaging.ButtonType.Okay, Nothing)
@@ -251,7 +252,11 @@ Partial Module modEngineCustomizations
 
         Dim oraAdapter As New OracleDataAdapter(oraCommand)
         Dim oraDS As New DataSet()
-        oraAdapter.Fill(oraDS)
+        Try
+            oraAdapter.Fill(oraDS)
+        Finally
+            connection.Close()
+        End Try
 
         ' Returns Nothing when the connection fails or when the model matches zero or several
         ' rows. Query errors are not caught here and reach the caller.
@@ -334,14 +339,16 @@ Partial Module modEngineCustomizations
     End Function
 
     ''' <summary>
-    ''' An employee code equal to CYRETOR in any letter case returns True without querying the
-    ''' database. A Nothing employee code throws at ToUpper.
+    ''' An employee code equal, in any letter case, to the environment item
+    ''' ServiceOperatorEmployeeCode returns True without querying the database; without that item
+    ''' every code is checked. While that item is set, a Nothing employee code throws at ToUpper.
     ''' </summary>
     Public Function getEmployeeFullSecurity(ByVal employeeCode As String, Optional ByVal applicationName As String = "AHRUNTEST", Optional ByVal securityName As String = "UVDL Manuf Final Assembly Run Test Certification") As Boolean
 
 
-        'always pass for Cyretor Operator
-        If employeeCode.ToUpper = "CYRETOR" Then
+        'always pass for the service operator the environment names
+        Dim serviceOperatorCode As String = AllBeltadorEnvironmentItems("ServiceOperatorEmployeeCode")?.ToString
+        If Not String.IsNullOrEmpty(serviceOperatorCode) AndAlso employeeCode.ToUpper = serviceOperatorCode.ToUpper Then
             Return True
         End If
 

@@ -118,7 +118,7 @@ Partial Public Module modEngineCustomizations_RP1210
                             'Since we already have it formatted in source for J1939, just add it in
                             If t.Source.Contains(",") Then
                                 For Each s In t.Source.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
-                                    itemList.Add($"0x{s.ToString("X2")}.{name}")
+                                    itemList.Add($"0x{GetValueFromDef(s.Trim).ToString("X2")}.{name}")
                                 Next
                             Else
                                 'Add the Messagename.dataname combo

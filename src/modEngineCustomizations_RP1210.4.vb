@@ -192,7 +192,7 @@ Partial Public Module modEngineCustomizations_RP1210
         ' an 8-byte payload.
         Dim sendData As New BitArray(txMsg.DataLength)  'The data to send to the available data field
         For Each dataPart In txMsg.Data
-            Dim holderData As BitArray
+            Dim holderData As BitArray = Nothing
             If dataPart.Value.Contains("::") Then
                 Try
                     Dim dataFinder = RegularExpression.Parse(dataPart.Value)
@@ -296,7 +296,6 @@ Partial Public Module modEngineCustomizations_RP1210
 
     Private Function ProcessWipeCondition() As Boolean
         Dim retval As Boolean = False
-        Dim condition As Boolean = False
         Dim wipeCheck As Boolean = False
 
         Try
@@ -321,7 +320,8 @@ Partial Public Module modEngineCustomizations_RP1210
                 End Select
             End If
 
-            If wipeCheck AndAlso condition Then ForceWipe()
+            If wipeCheck Then ForceWipe()
+            retval = wipeCheck
 
         Catch ex As Exception
             AllBeltadorLog.AddLogItem($"RP1210 - Failed parsing wipe condition - '{CAN_RP1210_WipeTag}' - '{CAN_RP1210_WipeValueTag}'. EX: '{ex.Message}'", LogItem.DataservEvents.CustomizationError)
@@ -478,7 +478,9 @@ Partial Public Module modEngineCustomizations_RP1210
         frame.DLC = sendData.Length
         ' J1939 uses 29-bit identifiers, hence the extended-ID flag.
         frame.Flags = CAN_FD_Frame_Flags.Frame_Is_Extended_ID Or CAN_FD_Frame_Flags.Priority_Should_Be_Ignored
-        Dim J1939Header = PGNtoJ1939ID(txMsg.PGN, 4, 6, 0, 240)
+        Dim J1939Header = PGNtoJ1939ID(txMsg.PGN, 4, CByte(GetValueFromDef(txMsg.Priority)), 0, CByte(GetValueFromDef(txMsg.Source)))
+        ' A PDU1 message (PDU format below 240) carries its destination in the PDU specific byte.
+        If J1939Header.PDUFormat < 240 Then J1939Header.PDUSpecific = GetValueFromDef(txMsg.Destination)
         frame.CANID = J1939toCANID(J1939Header)
         frame.CANDATA = sendData
 

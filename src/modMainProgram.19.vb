@@ -252,7 +252,11 @@ Partial Public Module modMainProgram
                 AllDataservLog.AddLogItem("Unexpected Error Processing Save Cycle State.", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
             End Try
         Else
-            If File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "CycleState.bin") Then File.Delete(AlveZa.Global.Configuration.ConfigurationDataPath & "CycleState.bin")
+            Try
+                If File.Exists(AlveZa.Global.Configuration.ConfigurationDataPath & "CycleState.bin") Then File.Delete(AlveZa.Global.Configuration.ConfigurationDataPath & "CycleState.bin")
+            Catch ex As Exception
+                AllDataservLog.AddLogItem("Unexpected Error Processing Save Cycle State.", LogItem.DataservEvents.TagValueAssignmentFailed, ex.Message, ex.StackTrace)
+            End Try
         End If
         DirectCast(sender, System.Timers.Timer).Start()
     End Sub
@@ -369,7 +373,11 @@ Partial Public Module modMainProgram
         End Try
 
         For Each thisplc As PLC In AllDataservPLCs
-            thisplc.Close()
+            Try
+                thisplc.Close()
+            Catch ex As Exception
+
+            End Try
         Next
 
         Try

@@ -13,7 +13,7 @@ Partial Public Module modMainProgram
         Dim scrapedException As Exception = Nothing
 
         For Each tm As TemplateMapping In ft.FieldMappings
-            ' A null result is only logged; it still goes through the type checks below.
+            ' A null result is logged, then becomes the literal text "NULL", as in the XML templates.
             Dim scrapedItem As Object = RegularExpression.Parse(tm.Source, Nothing)
             If scrapedItem Is Nothing Then
                 AllBeltadorLog.AddLogItem("The template mapping source '" & tm.Source & "' Resolved to NOTHING", LogItem.DataservEvents.OutputMappingMalformed, LogLevel.Info)
@@ -27,7 +27,7 @@ Partial Public Module modMainProgram
             ElseIf TypeOf scrapedItem Is BeltadorCycle.RecipeField Then
                 tm.Value = CType(scrapedItem, BeltadorCycle.RecipeField).Value
             Else
-                tm.Value = scrapedItem.ToString()
+                tm.Value = If(scrapedItem Is Nothing, "NULL", scrapedItem.ToString())
             End If
 
             'Numeric Format for Templates
@@ -143,8 +143,7 @@ Partial Public Module modMainProgram
 
             ' This work runs on a pool thread, so the function returns True before the output file
             ' exists. The values in ft.FieldMappings are read later, so ft must not change in the
-            ' meantime. An exception rethrown inside is unhandled on that thread, which ends the
-            ' process under .NET Framework.
+            ' meantime. A failure inside is logged there; the caller has already been given True.
             Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        Try
 
@@ -175,7 +174,7 @@ Partial Public Module modMainProgram
                                                            File.WriteAllText(ft.DestinationFilePath, wordDoc)
 
                                                        Catch ex As Exception
-                                                           Throw
+                                                           AllBeltadorLog.AddLogItem("Failed to write the Word template output '" & ft.DestinationFilePath & "'", LogItem.DataservEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
                                                        Finally
                                                        End Try
                                                    End Sub)
@@ -372,8 +371,7 @@ Partial Public Module modMainProgram
 
     ''' <summary>
     ''' Output is written only when This is a BeltadorCycle.Circuit; otherwise nothing is written.
-    ''' Any exception is caught below, so the function returns True in every case and the file may
-    ''' not be written.
+    ''' Any exception is caught below and logged, and the function then returns False.
     ''' </summary>
     Function ProcessFileTemplate_XML(This As Object, ByVal ft As FileTemplate) As Boolean
         ProcessFileTemplate_XML = True
@@ -452,7 +450,8 @@ Partial Public Module modMainProgram
             End If
 
         Catch ex As Exception
-            Console.WriteLine("")
+            AllBeltadorLog.AddLogItem("Failed to write the XML template output '" & ft.DestinationFilePath & "'", LogItem.DataservEvents.OutputDataWriteFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            ProcessFileTemplate_XML = False
         End Try
     End Function
 

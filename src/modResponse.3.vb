@@ -149,6 +149,7 @@ Partial Module modResponse
             StartCycle_RunThisModel(myRequest, myCycle, CircuitsToBePrepared, sDeserializedPreviousScanItem)
         Catch ex As Exception
             AllBeltadorLog.AddLogItem("Failed To Start Cycle", LogItem.DataservEvents.CycleStartFailed, ex.Message, ex.StackTrace, LogLevel.Info)
+            RespondBadCommand(myRequest, "Failed To Start Cycle - See Logs")
             Exit Sub
         End Try
 

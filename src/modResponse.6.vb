@@ -18,7 +18,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
 Partial Module modResponse
     Private Sub RespondPutFile(ByVal myRequest As Request)
-        Dim myputFile = DirectCast(DeserializeFromBase64(myRequest.QueryString("File")), DataServFile)
+        Dim myputFile = DirectCast(DeserializeFromBase64(myRequest.QueryString("File"), GetType(DataServFile)), DataServFile)
 
         Dim savePath As String = Configuration.ConfigurationDataPath
         Dim originalpath = "%%SPECIAL::CONFIGURATIONDATAPATH%%"
@@ -86,7 +86,7 @@ Partial Module modResponse
         End If
 
         Try
-            Dim myPutFile = DirectCast(DeserializeFromBase64(myRequest.QueryString("File")), DataServFile)
+            Dim myPutFile = DirectCast(DeserializeFromBase64(myRequest.QueryString("File"), GetType(DataServFile)), DataServFile)
             Dim originalFileName As String = myRequest.QueryString("OriginalRequest")
             Dim originalFileSavePath = originalFileName.Split({"\"c}, StringSplitOptions.RemoveEmptyEntries)(1)
             Dim savePath As String = Path.Combine(Configuration.ConfigurationDataPath, "ScreenRequests", originalFileSavePath)

@@ -249,7 +249,7 @@ Partial Module modResponse
 
         Try
 
-            Dim myDataServFile As DataServFile = DirectCast(DeserializeFromBase64(CStr(myRequest.QueryString("File"))), DataServFile)
+            Dim myDataServFile As DataServFile = DirectCast(DeserializeFromBase64(CStr(myRequest.QueryString("File")), GetType(DataServFile)), DataServFile)
 
             If myDataServFile IsNot Nothing Then
 

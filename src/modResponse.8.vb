@@ -385,6 +385,9 @@ Partial Module modResponse
                             End Select
                         End If
                     Next
+                    If Not commandTypes.Any(Function(t) t.Name.Equals(myRequest.QueryString("COMMAND"))) Then
+                        RespondBadCommand(myRequest, String.Format("Customization command '{0}' does not exist.", myRequest.QueryString("COMMAND")))
+                    End If
                 Else
                     AllBeltadorLog.AddLogItem(String.Format("Request - '{0}' cannot be performed due to customization not being enabled.", myRequest.OriginalRequest), LogItem.DataservEvents.CustomizationError, LogLevel.Info)
                     RespondBadCommand(myRequest, String.Format("Customization - '{0}' is not enabled, command cannot be performed.", myRequest.QueryString("CUSTOMIZATION")))

@@ -163,19 +163,21 @@ Public Class ConsoleMenuTests
 
     <Fact>
     Public Sub AnUnreadableFileIsKeptWhenItsDesignerOpens()
-        Dim circuits = Path.Combine(_engine.DataPath, "Circuit.xml")
-        Dim original = File.ReadAllText(circuits)
-        Dim unreadable = original & "<"
-        Try
-            File.WriteAllText(circuits, unreadable)
-            Using user As New SignedInUser("ViewOptions"), shown As New ShownConsole(_engine)
-                Dim designer = Opened(DataservForm.mnuCircuits)
-                _engine.OnUi(Sub() designer.Close())
-            End Using
-            Assert.Equal(unreadable, File.ReadAllText(circuits))
-        Finally
-            File.WriteAllText(circuits, original)
-        End Try
+        For Each designed In {("Circuit.xml", DataservForm.mnuCircuits), ("Table.xml", DataservForm.mnuDesigner_Table)}
+            Dim file = Path.Combine(_engine.DataPath, designed.Item1)
+            Dim original = IO.File.ReadAllText(file)
+            Dim unreadable = original & "<"
+            Try
+                IO.File.WriteAllText(file, unreadable)
+                Using user As New SignedInUser("ViewOptions"), shown As New ShownConsole(_engine)
+                    Dim designer = Opened(designed.Item2)
+                    _engine.OnUi(Sub() designer.Close())
+                End Using
+                Assert.Equal(unreadable, IO.File.ReadAllText(file))
+            Finally
+                IO.File.WriteAllText(file, original)
+            End Try
+        Next
     End Sub
 
     <Fact>

@@ -148,6 +148,17 @@ Public Class CycleTests
         Dim unit = XDocument.Load(report)...<Unit>.Single
         Assert.Equal("SAMPLE-MODEL", unit.<Model>.Value)
         Assert.Equal(Station("SetPressure").Value.ToString, unit.<Pressure>.Value)
+
+        ' A template that cannot be read is reported in the log.
+        Dim template = _engine.DataPath & "SampleTemplate.xml"
+        Dim original = File.ReadAllText(template)
+        Try
+            File.WriteAllText(template, original & "<")
+            _engine.OnUi(Sub() modMainProgram.DataservForm.FileTemplateTestToolStripMenuItem.PerformClick())
+            Assert.True(EngineFixture.WaitFor(Function() modMainProgram.AllDataservLog.Items.Any(Function(i) i.Message = "Failed to write the XML template output '" & report & "'")))
+        Finally
+            File.WriteAllText(template, original)
+        End Try
     End Sub
 
     <Fact>

@@ -161,6 +161,11 @@ Public Class EngineCustomizationTests
                 <RP1210_Data><RP1210Message_Id>1</RP1210Message_Id><Level>1</Level><Name>Torque</Name><StartBit>16</StartBit><Length>8</Length><Offset>-125</Offset></RP1210_Data>
                 <RP1210_Data><RP1210Message_Id>1</RP1210Message_Id><Level>1</Level><Name>Speed</Name><StartBit>24</StartBit><Length>16</Length><Factor>0.125</Factor></RP1210_Data>
                 <RP1210_Data><RP1210Message_Id>2</RP1210Message_Id><Level>1</Level><Name>Word</Name><StartBit>64</StartBit><Length>16</Length></RP1210_Data>
+                <RP1210Message><RP1210Message_Id>3</RP1210Message_Id><Name>Request</Name><PGN>59904</PGN><Priority>0x03</Priority><Source>0x21</Source><Destination>0x98</Destination><Channel>1</Channel><OneShot>1</OneShot></RP1210Message>
+                <RP1210_Data><RP1210Message_Id>3</RP1210Message_Id><Level>1</Level><Name>Low</Name><StartBit>0</StartBit><Length>8</Length><Value>0xAB</Value></RP1210_Data>
+                <RP1210_Data><RP1210Message_Id>3</RP1210Message_Id><Level>1</Level><Name>High</Name><StartBit>8</StartBit><Length>8</Length><Value>LITERAL::1</Value></RP1210_Data>
+                <RP1210Message><RP1210Message_Id>4</RP1210Message_Id><Name>Pair</Name><PGN>65262</PGN><Source>0x00,0x01</Source></RP1210Message>
+                <RP1210_Data><RP1210Message_Id>4</RP1210Message_Id><Level>1</Level><Name>Temp</Name><StartBit>0</StartBit><Length>8</Length></RP1210_Data>
             </RP1210Messages>.ToString)
 
         ' Through an adapter library: no adapter answers, so the connect fails into the com error.
@@ -169,6 +174,8 @@ Public Class EngineCustomizationTests
         Try
             Assert.True(EngineFixture.WaitFor(Function() CInt(comError.Value) = 2))
             Assert.True(Logged("Error Code: 142"))
+            ' A message of several senders has a tag for each.
+            Assert.Equal(-999, CInt(TagValue("TAGGROUP::RP1210::TAG::0x01.Pair.Temp")))
         Finally
             modEngineCustomizations_RP1210.CloseRequested()
         End Try
@@ -186,6 +193,18 @@ Public Class EngineCustomizationTests
             Dim accepted = gateway.AcceptTcpClientAsync()
             Assert.True(accepted.Wait(15000), "The gateway link was not opened.")
             Using link = accepted.Result
+                ' The sender's own link gets the transmit message once, with its own priority and
+                ' addresses; a field whose value is neither a tag nor bytes is left empty.
+                Dim senderLink = gateway.AcceptTcpClientAsync()
+                Assert.True(senderLink.Wait(15000), "The sender's link was not opened.")
+                Using sent = senderLink.Result
+                    Assert.True(EngineFixture.WaitFor(Function() sent.Available >= 36))
+                    Dim frame(35) As Byte
+                    sent.GetStream().Read(frame, 0, frame.Length)
+                    Dim request As New PCAN_GATEWAY_CAN_FD_FRAME(frame)
+                    Assert.Equal(&HCEA9821UI, request.CANID)
+                    Assert.Equal(New Byte() {&HAB, 0}, request.CANDATA.Take(2).ToArray)
+                End Using
                 For Each frame In {GatewayFrame(&HCF00400UI, &HFF, &HFF, 175, &H20, &H1C, &HFF, &HFF, &HFF),   ' EEC1 from 0x00
                                    GatewayFrame(&H18FEEC00UI, &H20, 10, 1, 2, 3, 4, 5, 6),                     ' 10 bytes in two packets
                                    GatewayFrame(&H18FEEC00UI, &H21, 7, 8, &H34, &H12, 11, 12, 13)}
@@ -318,6 +337,23 @@ Public Class EngineCustomizationTests
             Customize("BrinenexRecipeTest", "")
             Assert.True(shown())
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub NoBuiltInEmployeeCodePassesTheRunTestCertification()
+        ' The certification is looked up in the operator security database, which is not configured here.
+        Customize("TETRA WINDOW ENABLE", "")
+        Dim answer = XDocument.Parse(_engine.Send("StartCycle?SerialNumber=SN-OPID&ModelNumber=SAMPLE-MODEL&OPID=cyretor"))
+        Assert.Equal("User does not have operator permissions", answer...<ObjectData>.Value.Trim)
+        Assert.Equal(0, modMainProgram.AllRunningCycles.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AnEnabledCustomizationAnswersACommandItDoesNotHave()
+        Customize("OptionCodes", "")
+        Dim answer = XDocument.Parse(_engine.Send("PerformCustomization?CUSTOMIZATION=OptionCodes&COMMAND=NoSuchCommand"))
+        Assert.Equal("0", answer...<ResponseStatus>.Value)
+        Assert.Equal("Customization command 'NoSuchCommand' does not exist.", answer...<ObjectData>.Value)
     End Sub
 
 End Class

@@ -306,6 +306,15 @@ Public Class RequestTests
         ' The QR code names the PLC (SamplePLC's address) and the session.
         Assert.StartsWith(Answer & "State:Pending&Guid:" & guid & "&QrPayload:127.0.0.1:" & guid & "&ExpiresAt:", pending)
         Assert.StartsWith(Answer & "State:Pending&Guid:" & guid, Say("MobileServiceMode?Type=status"))
+        ' Another client (here from 127.0.0.2) is told the state, not the session it could act on.
+        Using other As New Net.Sockets.TcpClient(New Net.IPEndPoint(Net.IPAddress.Parse("127.0.0.2"), 0))
+            other.Connect(Net.IPAddress.Loopback, modMainProgram.iListenPort)
+            Dim status = Text.Encoding.ASCII.GetBytes("GET /MobileServiceMode?Type=status HTTP/1.1" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & vbCrLf)
+            other.GetStream.Write(status, 0, status.Length)
+            Dim otherAnswer = New StreamReader(other.GetStream).ReadToEnd
+            Assert.Contains("State:Pending&amp;Allowed:True&amp;ExpiresAt:", otherAnswer)
+            Assert.DoesNotContain(guid, otherAnswer)
+        End Using
         ' No HMI settings name a run-mode tag, so the PLC never reports service mode.
         Assert.Equal(Answer & "Allowed:False&PlcTransitionOk:False&State:Error&Error:PLC did not transition to service mode.",
                      Say("MobileServiceMode?Type=confirm&Guid=" & guid))

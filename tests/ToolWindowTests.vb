@@ -219,10 +219,17 @@ Public Class ToolWindowTests
                                          message = box.Controls.OfType(Of Label).Single().Text
                                          box.Close()
                                      End Sub)
+            Assert.StartsWith("Error Encapsulating Image: '", message)
+            ' Nor can it be saved as an icon.
+            _engine.OnUi(Sub() ClickLater(AddressOf window.Button2.PerformClick))
+            Answer(_engine, "Error", Sub(box)
+                                         message = box.Controls.OfType(Of Label).Single().Text
+                                         box.Close()
+                                     End Sub)
             _engine.OnUi(AddressOf window.Close)
         End Using
         IO.File.Delete(file)
-        Assert.StartsWith("Error Encapsulating Image: '", message)
+        Assert.StartsWith("Error Saving Icon: '", message)
     End Sub
 
     <Fact>

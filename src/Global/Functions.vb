@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Net.NetworkInformation
 Imports System.Runtime.CompilerServices
+Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -42,11 +43,30 @@ Namespace [Global]
             End Using
         End Function
 
-        Public Function DeserializeFromBase64(base64 As String) As Object
+        ''' <summary>The object the base64 holds; with onlyType, the data may name no other type.</summary>
+        Public Function DeserializeFromBase64(base64 As String, Optional onlyType As Type = Nothing) As Object
             Using ms As New MemoryStream(Base64ToBytes(base64))
-                Return New BinaryFormatter().Deserialize(ms)
+                Dim formatter As New BinaryFormatter()
+                If onlyType IsNot Nothing Then formatter.Binder = New OnlyTypeBinder(onlyType)
+                Return formatter.Deserialize(ms)
             End Using
         End Function
+
+        ''' <summary>Refuses, before it is built, every type but the one expected.</summary>
+        Private Class OnlyTypeBinder
+            Inherits SerializationBinder
+
+            Private ReadOnly _expected As Type
+
+            Public Sub New(expected As Type)
+                _expected = expected
+            End Sub
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                If typeName <> _expected.FullName Then Throw New SerializationException($"Type '{typeName}' is not expected here.")
+                Return _expected
+            End Function
+        End Class
 
         ''' <summary>
         ''' Reverses Convert.ToBase64String(SerializeToMemoryStream(x).Compress(...)): the data may be
