@@ -20,7 +20,7 @@ Partial Public Module modEngineCustomizations_RP1210
 
 
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions>
-    Private Async Sub CAN_RP1210_MonitorLoop(sender As System.Timers.Timer, e As EventArgs)
+    Private Sub CAN_RP1210_MonitorLoop(sender As System.Timers.Timer, e As EventArgs)
         Dim writeTask1 As Task
         Dim timeoutTask1 As Task
         ' Ticks that arrive within 100 ms of the last accepted one are ignored; the time is
@@ -46,7 +46,8 @@ Partial Public Module modEngineCustomizations_RP1210
 
                 ' WhenAny does not cancel the open task; if the timeout wins, OpenJ1939Connection
                 ' keeps running in the background.
-                Await Task.WhenAny(writeTask1, timeoutTask1)
+                ' Waited on, not awaited, so the attribute above covers the whole pass.
+                Task.WhenAny(writeTask1, timeoutTask1).Wait()
 
 
                 ' IsCompleted is also true when the open task faulted or was canceled, so this
@@ -110,7 +111,7 @@ Partial Public Module modEngineCustomizations_RP1210
     End Structure
 
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions>
-    Private Async Sub CAN_RP1210_Read_MonitorLoop(sender As System.Timers.Timer, e As EventArgs)
+    Private Sub CAN_RP1210_Read_MonitorLoop(sender As System.Timers.Timer, e As EventArgs)
         Dim timeoutTask1 As Task
         Dim writeTask1 As Task
         Dim lastread As Short
@@ -126,7 +127,8 @@ Partial Public Module modEngineCustomizations_RP1210
                 writeTask1 = Task.Run(Sub() OpenJ1939Connection(), _OpenCancelSource.Token)
                 timeoutTask1 = Task.Delay(_OpenTimeOut, _OpenCancelSource.Token)
 
-                Await Task.WhenAny(writeTask1, timeoutTask1)
+                ' Waited on, not awaited, so the attribute above covers the whole pass.
+                Task.WhenAny(writeTask1, timeoutTask1).Wait()
 
 
                 lastread = 0
